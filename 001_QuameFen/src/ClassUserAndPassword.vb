@@ -1,0 +1,16 @@
+Public Class ClassUserAndPassword
+    Friend User As String
+    Friend PasswordEncrypted As String
+    Friend Sub New(NewUser As String, NewPassword As String)
+        User = ""
+        PasswordEncrypted = ""
+        User = NewUser
+        ' VB treats Nothing as empty here, so a missing or empty password leaves PasswordEncrypted
+        ' empty.
+        If NewPassword <> "" Then
+            Dim tmpSecurity As New ClassSecEncrypt("ENCRYPTION_PHRASE_PLACEHOLDER")
+            Dim tmpEncrypted As String = tmpSecurity.EncryptData(NewPassword)
+            PasswordEncrypted = tmpEncrypted
+        End If
+    End Sub
+End Class

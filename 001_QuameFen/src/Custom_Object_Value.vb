@@ -1,0 +1,37 @@
+Imports ProtoBuf
+
+<Serializable()>
+<ProtoContract>
+Friend Class [Custom_Object_Value]
+
+    Private _Success As Boolean
+    <ProtoMember(1)>
+    Friend Property [Success] As Boolean
+        Get
+            Return Me._Success
+        End Get
+        Set(ByVal value As Boolean)
+            Me._Success = value
+        End Set
+    End Property
+    Private _ErrorString As String
+    <ProtoMember(2)>
+    Friend Property ErrorString As String
+        Get
+            Return Me._ErrorString
+        End Get
+        Set(ByVal value As String)
+            Me._ErrorString = value
+        End Set
+    End Property
+    Private _FENREVELValue As FENREVEL_Value
+    <ProtoMember(3)>
+    Friend Property [FENREVELValue] As FENREVEL_Value
+        Get 'Added for FENREVEL
+            Return Me._FENREVELValue
+        End Get
+        Set(ByVal value As FENREVEL_Value) 'Added for FENREVEL
+            Me._FENREVELValue = value
+        End Set
+    End Property
+End Class

@@ -1,0 +1,68 @@
+using ProtoBuf;
+using System;
+
+
+/// <summary>
+/// Batch form of Add_Tag_Alias. Credentials are in UEP.
+/// </summary>
+[ProtoContract]
+[Serializable]
+class Add_Tag_Aliases
+{
+    [ProtoMember(1)]
+    internal short Version { get; set; }
+
+    [ProtoMember(2)]
+    internal U_EP UEP { get; set; }
+
+    /// <summary>
+    /// Forwards to UEP and is not serialized. It returns "" while UEP is null.
+    /// </summary>
+    internal string UserName
+    {
+        get
+        {
+            if (UEP == null) return "";
+            return UEP.UserName;
+        }
+
+        set
+        {
+            if (UEP == null)
+                UEP = new U_EP(value, "");
+            else
+                UEP.UserName = value;
+        }
+    }
+
+    /// <summary>
+    /// Setting this first creates UEP with an empty user name.
+    /// </summary>
+    internal string EncryptedPassword
+    {
+        get
+        {
+            if (UEP == null) return "";
+            return UEP.EncryptedPassword;
+        }
+        set
+        {
+            if (UEP == null)
+                UEP = new U_EP("", value);
+            else
+                UEP.EncryptedPassword = value;
+        }
+    }
+
+    /// <summary>
+    /// Read by index with TagAliases, so alias i belongs to tag i.
+    /// </summary>
+    [ProtoMember(3)]
+    internal string[] TagNames { get; set; }
+
+    [ProtoMember(4)]
+    internal string[] TagAliases { get; set; }
+
+    [ProtoMember(5)]
+    internal string GroupName { get; set; }
+}

@@ -1,0 +1,72 @@
+using ProtoBuf;
+using System;
+
+
+/// <summary>
+/// Request to set several properties at once. Unlike the group requests, it has no group or tag
+/// name.
+/// </summary>
+[ProtoContract]
+[Serializable]
+class Set_Properties
+{
+    [ProtoMember(1)]
+    internal short Version { get; set; }
+
+    [ProtoMember(2)]
+    internal U_EP UEP { get; set; }
+
+    /// <summary>
+    /// Forwards to UEP and is not serialized. It returns "" while UEP is null.
+    /// </summary>
+    internal string UserName
+    {
+        get
+        {
+            if (UEP == null) return "";
+            return UEP.UserName;
+        }
+
+        set
+        {
+            if (UEP == null)
+                UEP = new U_EP(value, "");
+            else
+                UEP.UserName = value;
+        }
+    }
+
+    /// <summary>
+    /// Setting this first creates UEP with an empty user name.
+    /// </summary>
+    internal string EncryptedPassword
+    {
+        get
+        {
+            if (UEP == null) return "";
+            return UEP.EncryptedPassword;
+        }
+        set
+        {
+            if (UEP == null)
+                UEP = new U_EP("", value);
+            else
+                UEP.EncryptedPassword = value;
+        }
+    }
+
+    [ProtoMember(3)]
+    internal string[] ParameterNames { get; set; }
+
+    /// <summary>
+    /// Read by index with ParameterNames, so value i belongs to name i.
+    /// </summary>
+    [ProtoMember(4)]
+    internal FENREVEL_Value[] FENREVELValues { get; set; }
+
+    [ProtoMember(5)]
+    internal bool Adding { get; set; }
+
+    [ProtoMember(6)]
+    internal bool AddOrUpdate { get; set; }
+}

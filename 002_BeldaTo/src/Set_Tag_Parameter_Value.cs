@@ -1,0 +1,76 @@
+using ProtoBuf;
+using System;
+
+
+/// <summary>
+/// Request to write one parameter property of a tag. Credentials are in UEP and the new value is in
+/// FENREVELValue.
+/// </summary>
+[ProtoContract]
+[Serializable]
+class Set_Tag_Parameter_Value
+{
+    [ProtoMember(1)]
+    internal short Version { get; set; }
+
+    [ProtoMember(2)]
+    internal U_EP UEP { get; set; }
+
+    /// <summary>
+    /// Forwards to UEP and is not serialized. It returns "" while UEP is null.
+    /// </summary>
+    internal string UserName
+    {
+        get
+        {
+            if (UEP == null) return "";
+            return UEP.UserName;
+        }
+
+        set
+        {
+            if (UEP == null)
+                UEP = new U_EP(value, "");
+            else
+                UEP.UserName = value;
+        }
+    }
+
+    /// <summary>
+    /// Setting this first creates UEP with an empty user name.
+    /// </summary>
+    internal string EncryptedPassword
+    {
+        get
+        {
+            if (UEP == null) return "";
+            return UEP.EncryptedPassword;
+        }
+        set
+        {
+            if (UEP == null)
+                UEP = new U_EP("", value);
+            else
+                UEP.EncryptedPassword = value;
+        }
+    }
+
+    /// <summary>
+    /// Together with PropertyName, TagName and ReferenceGroup this picks the target.
+    /// </summary>
+    [ProtoMember(3)]
+    internal string ParameterName { get; set; }
+
+    [ProtoMember(4)]
+    internal string PropertyName { get; set; }
+
+    [ProtoMember(5)]
+    internal string TagName { get; set; }
+
+    [ProtoMember(6)]
+    internal string ReferenceGroup { get; set; }
+
+    [ProtoMember(7)]
+    internal FENREVEL_Value FENREVELValue { get; set; }
+
+}

@@ -1,0 +1,17 @@
+using ProtoBuf;
+using System;
+
+
+/// <summary>
+/// A string value paired with a bool flag.
+/// </summary>
+[ProtoContract]
+[Serializable]
+class String_Bool
+{
+    [ProtoMember(1)]
+    internal string StringValue { get; set; }
+
+    [ProtoMember(2)]
+    internal bool BoolValue { get; set; }
+}
