@@ -212,7 +212,7 @@ Partial Public Class PropertyForm
                     Serializer.Serialize(memStr, packet)
                     bytes = memStr.ToArray
                     ' The last argument is True when a remote host is selected.
-                    Dim bytesSecured As Byte() = m_OPCWCF.SecureOASProtobuf(bytes, netUser.User, netUser.PasswordEncrypted, Not m_RemoteSCADAHostNameSelected = "")
+                    Dim bytesSecured As Byte() = m_OPCWCF.SecureFENREVELProtobuf(bytes, netUser.User, netUser.PasswordEncrypted, Not m_RemoteSCADAHostNameSelected = "")
                     Dim resultAndError As Result_And_ErrorString = Serializer.Deserialize(Of Result_And_ErrorString)(New MemoryStream(bytesSecured))
                     If Not resultAndError.Success Then
                         Xceed.Wpf.Toolkit.MessageBox.Show(resultAndError.ErrorString, "Error", MessageBoxButton.OK, MessageBoxImage.Information)
@@ -325,7 +325,7 @@ Partial Public Class PropertyForm
                         For i = 0 To values.Length - 1
                             OASValues(i) = New OAS_Value(values(i))
                         Next
-                        setPropertiesRequest.OASValues = OASValues
+                        setPropertiesRequest.FENREVELValues = OASValues
                         Dim memStr As New MemoryStream
                         Serializer.Serialize(memStr, setPropertiesRequest)
                         Dim bytes0() As Byte = memStr.ToArray
@@ -369,7 +369,7 @@ Partial Public Class PropertyForm
                         packet.DataAsBytes = bytes2
                         Serializer.Serialize(memStr3, packet)
                         Dim bytes1() As Byte = memStr3.ToArray
-                        Dim bytesSecured As Byte() = m_OPCWCF.SecureOASProtobuf(bytes1, netUser.User, netUser.PasswordEncrypted, Not m_RemoteSCADAHostNameSelected = "")
+                        Dim bytesSecured As Byte() = m_OPCWCF.SecureFENREVELProtobuf(bytes1, netUser.User, netUser.PasswordEncrypted, Not m_RemoteSCADAHostNameSelected = "")
                         Dim networkErrorOccurred As Boolean = False
                         ' From 311 every reply is unpacked. The instance string is the credential
                         ' string for a remote host and BaseInstanceID for a local server. If

@@ -5,7 +5,7 @@ Imports System.Runtime.Serialization.Formatters.Binary
 Public Class ClassByteConvert
 
     '//Convert a object array to byte array
-    Public Shared Function ToByte(ByVal ValuesArray As Object()) As Byte()
+    Public Shared Function ToByte(ByVal ParamArray ValuesArray As Object()) As Byte()
         If ValuesArray Is Nothing Then
             Return Nothing
         End If

@@ -1,6 +1,6 @@
 Public Class ClassUserAndPassword
-    Friend User As String
-    Friend PasswordEncrypted As String
+    Friend Property User As String
+    Friend Property PasswordEncrypted As String
     Friend Sub New(NewUser As String, NewPassword As String)
         User = ""
         PasswordEncrypted = ""

@@ -107,7 +107,7 @@ Public Class FormAB_Browse
             lineCount += 1
             ' Fields must follow the header order above. Only the address is quoted; commas in tag
             ' names were already turned into underscores when AB_Tags was built.
-            lines(lineCount) = tag.OASTagName & "," & GetWelreZoDataType(tag.TagDataType) & "," & tag.Source & "," & comboBox_DriverInterface.SelectedValue & "," + textBox_PollRate.Text + ",""" & tag.TagAddress & """," & GetLogixDataType(tag.TagDataType) + ",Last Column"
+            lines(lineCount) = tag.FENREVELTagName & "," & GetWelreZoDataType(tag.TagDataType) & "," & tag.Source & "," & comboBox_DriverInterface.SelectedValue & "," + textBox_PollRate.Text + ",""" & tag.TagAddress & """," & GetLogixDataType(tag.TagDataType) + ",Last Column"
         Next
 
         Dim Save_Dialg As New Microsoft.Win32.SaveFileDialog()
@@ -209,13 +209,13 @@ Public Class FormAB_Browse
                 ' left out of AB_Tags.
                 If GetWelreZoDataType(OASTag.TagDataType) <> "Unknown" And Not OASTag.TagAddress.Contains("Hidden Field") Then
 
-                    OASTag.OASTagName = OASTag.TagName.Replace(",", "_")
+                    OASTag.FENREVELTagName = OASTag.TagName.Replace(",", "_")
                     If SelectTagGroup <> "" Then
                         ' Example: group "Plant.Line1" and tag "Motor,A" become
                         ' "Plant.Line1.Motor_A".
-                        OASTag.OASTagName = SelectTagGroup + "." + OASTag.OASTagName
+                        OASTag.FENREVELTagName = SelectTagGroup + "." + OASTag.FENREVELTagName
                     Else
-                        OASTag.OASTagName = OASTag.OASTagName
+                        OASTag.FENREVELTagName = OASTag.FENREVELTagName
                     End If
 
                     OASTag.Source = tagsource
@@ -223,7 +223,7 @@ Public Class FormAB_Browse
                     ' The poll-rate text is copied as typed.
                     OASTag.PollRate = textBox_PollRate.Text
                     OASTag.AB_DataType = GetLogixDataType(OASTag.TagDataType)
-                    OASTag.OASDataType = GetWelreZoDataType(OASTag.TagDataType)
+                    OASTag.FENREVELDataType = GetWelreZoDataType(OASTag.TagDataType)
                     AB_Tags.Add(OASTag)
                 End If
             Next
@@ -560,7 +560,7 @@ Public Class FormAB_Browse
             lineCount += 1
             ' Same line layout as CSVExport. TagCSVImport takes the same CSV text a user could
             ' export.
-            lines(lineCount) = tag.OASTagName & "," & GetWelreZoDataType(tag.TagDataType) & "," & tag.Source & "," & comboBox_DriverInterface.SelectedValue & "," + textBox_PollRate.Text + ",""" & tag.TagAddress & """," & GetLogixDataType(tag.TagDataType) + ",Last Column"
+            lines(lineCount) = tag.FENREVELTagName & "," & GetWelreZoDataType(tag.TagDataType) & "," & tag.Source & "," & comboBox_DriverInterface.SelectedValue & "," + textBox_PollRate.Text + ",""" & tag.TagAddress & """," & GetLogixDataType(tag.TagDataType) + ",Last Column"
         Next
 
         If NeedsLogin = True Then
@@ -596,7 +596,7 @@ Public Class FormAB_Browse
 
         For Each tag In AB_Tags
             lineCount += 1
-            lines(lineCount) = tag.OASTagName & "," & GetWelreZoDataType(tag.TagDataType) & "," & tag.Source & "," & comboBox_DriverInterface.SelectedValue & "," + textBox_PollRate.Text + ",""" & tag.TagAddress & """," & GetLogixDataType(tag.TagDataType) + ",Last Column"
+            lines(lineCount) = tag.FENREVELTagName & "," & GetWelreZoDataType(tag.TagDataType) & "," & tag.Source & "," & comboBox_DriverInterface.SelectedValue & "," + textBox_PollRate.Text + ",""" & tag.TagAddress & """," & GetLogixDataType(tag.TagDataType) + ",Last Column"
         Next
 
         If NeedsLogin = True Then

@@ -233,15 +233,15 @@ Public Class FormBrowseABAddress
 
                     ' The final argument tells the service the request is routed through the
                     ' remote host.
-                    Dim byteResult As Byte() = OPCWCF.SecureOASProtobuf(OASPacketAsBytes, newnetworkuser.User, newnetworkuser.PasswordEncrypted, m_RemoteSCADAHostNameSelected <> "")
+                    Dim byteResult As Byte() = OPCWCF.SecureFENREVELProtobuf(OASPacketAsBytes, newnetworkuser.User, newnetworkuser.PasswordEncrypted, m_RemoteSCADAHostNameSelected <> "")
                     Dim AnswerStreamas As System.IO.MemoryStream = New MemoryStream(byteResult)
                     Dim Result As Response_GetVersion_6
                     Result = Serializer.Deserialize(Of Response_GetVersion_6)(AnswerStreamas)
-                    If Result.OASVersion < 1 Then
+                    If Result.FENREVELVersion < 1 Then
                         CanNotDoProtobuf = True
 
                     Else
-                        m_NodeWelreZoVersion = Result.OASVersion
+                        m_NodeWelreZoVersion = Result.FENREVELVersion
                     End If
                 Catch ex As Exception
                     CanNotDoProtobuf = True
@@ -325,7 +325,7 @@ Public Class FormBrowseABAddress
 
                 Dim OASPacketAsBytes As Byte() = memstream2.ToArray
 
-                Dim byteResult As Byte() = OPCWCF.SecureOASProtobuf(OASPacketAsBytes, newnetworkuser.User, newnetworkuser.PasswordEncrypted, m_RemoteSCADAHostNameSelected <> "")
+                Dim byteResult As Byte() = OPCWCF.SecureFENREVELProtobuf(OASPacketAsBytes, newnetworkuser.User, newnetworkuser.PasswordEncrypted, m_RemoteSCADAHostNameSelected <> "")
                 Dim AnswerStreamas As System.IO.MemoryStream = New MemoryStream(byteResult)
                 Dim Result As AB_Browse_Result
 
@@ -444,15 +444,15 @@ Public Class FormBrowseABAddress
 
                     Dim OASPacketAsBytes As Byte() = memstream2.ToArray
 
-                    Dim byteResult As Byte() = OPCWCF.SecureOASProtobuf(OASPacketAsBytes, newnetworkuser.User, newnetworkuser.PasswordEncrypted, m_RemoteSCADAHostNameSelected <> "")
+                    Dim byteResult As Byte() = OPCWCF.SecureFENREVELProtobuf(OASPacketAsBytes, newnetworkuser.User, newnetworkuser.PasswordEncrypted, m_RemoteSCADAHostNameSelected <> "")
                     Dim AnswerStreamas As System.IO.MemoryStream = New MemoryStream(byteResult)
                     Dim Result As Response_GetVersion_6
                     Result = Serializer.Deserialize(Of Response_GetVersion_6)(AnswerStreamas)
-                    If Result.OASVersion < 1 Then
+                    If Result.FENREVELVersion < 1 Then
                         CanNotDoProtobuf = True
 
                     Else
-                        m_NodeWelreZoVersion = Result.OASVersion
+                        m_NodeWelreZoVersion = Result.FENREVELVersion
                     End If
                 Catch ex As Exception
                     CanNotDoProtobuf = True
@@ -526,7 +526,7 @@ Public Class FormBrowseABAddress
 
                 Dim OASPacketAsBytes As Byte() = memstream2.ToArray
 
-                Dim byteResult As Byte() = OPCWCF.SecureOASProtobuf(OASPacketAsBytes, newnetworkuser.User, newnetworkuser.PasswordEncrypted, m_RemoteSCADAHostNameSelected <> "")
+                Dim byteResult As Byte() = OPCWCF.SecureFENREVELProtobuf(OASPacketAsBytes, newnetworkuser.User, newnetworkuser.PasswordEncrypted, m_RemoteSCADAHostNameSelected <> "")
                 Dim AnswerStreamas As System.IO.MemoryStream = New MemoryStream(byteResult)
                 Dim Result As AB_Browse_Result
 

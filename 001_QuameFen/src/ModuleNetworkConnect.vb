@@ -210,7 +210,7 @@ Module ModuleNetworkConnect
                     SettingsFileVersionAndData.Add(s)
                 Next
                 SettingsFileVersionAndData.Add(Settings_DoNotShowQuickStart)
-                File.WriteAllBytes(SettingsFilePath & Path.DirectorySeparatorChar & "BeldaTo.Settings", ClassByteConvert.ToByte(SettingsFileVersionAndData.ToArray(GetType(Object))))
+                File.WriteAllBytes(SettingsFilePath & Path.DirectorySeparatorChar & "BeldaTo.Settings", ClassByteConvert.ToByte(SettingsFileVersionAndData.ToArray()))
             End SyncLock
         Catch ex As Exception
         End Try

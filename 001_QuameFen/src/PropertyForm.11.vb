@@ -15,8 +15,6 @@ Partial Public Class PropertyForm
 #Region "XAML Variables"
 
 
-    Private Property LV As ListView
-    Private Property TV As TreeView
 
 
 #End Region

@@ -14,8 +14,6 @@ Partial Public Class PropertyForm
 
 #End Region 'Data Members
 
-	Private Property LV As System.Windows.Controls.ListView
-	Private Property TV As System.Windows.Controls.TreeView
 
 	Private Sub DeleteReportGroup()
 		If m_OPCWCF Is Nothing Then

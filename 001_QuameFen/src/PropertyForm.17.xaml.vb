@@ -11,7 +11,6 @@ Partial Public Class PropertyForm
     Inherits System.Windows.Controls.Control
 
 #Region "Tag Data Collection"
-    Private Property Tags As String()
 #End Region
 
 #Region "Recipe Parameters Collection"

@@ -37,7 +37,7 @@ Partial Public Class PropertyForm
                         ' And evaluates UseProtobuf even below 300. m_OPCWCF is known to be set
                         ' from the check at the top of the method.
                         If m_LastSelectedWelreZoVersionBaseOrRemoteSCADA >= 300 And m_OPCWCF.UseProtobuf Then 'Tag Editor Extended with secure binary protobuf
-                            Dim Ver_User_Pass_IP_Port As New FENREVEL_API.Add_IPAddress_And_Port
+                            Dim Ver_User_Pass_IP_Port As New Add_IPAddress_And_Port
                             Ver_User_Pass_IP_Port.Version = 1
                             ' Below 311, the plain user name and encrypted password go in the
                             ' payload. From 311, a relayed request sends an empty user name and
@@ -54,10 +54,10 @@ Partial Public Class PropertyForm
                             End If
                             Ver_User_Pass_IP_Port.Port = PortNumber
                             Dim InStream As New IO.MemoryStream
-                            ProtoBuf.Serializer.Serialize(Of FENREVEL_API.Add_IPAddress_And_Port)(InStream, Ver_User_Pass_IP_Port)
+                            ProtoBuf.Serializer.Serialize(Of Add_IPAddress_And_Port)(InStream, Ver_User_Pass_IP_Port)
                             Dim Ver_User_Pass_IP_PortByte() As Byte = InStream.ToArray
                             Dim OutStream As New IO.MemoryStream
-                            Dim MyFENREVELPacket As New FENREVEL_API.FENREVELPacket
+                            Dim MyFENREVELPacket As New FENREVELPacket
                             ' Version 2 with LDCMode 1 and LDCHost routes the packet through the
                             ' selected remote host. Version 1 goes to the local server.
                             If m_RemoteSCADAHostNameSelected <> "" Then
@@ -69,7 +69,7 @@ Partial Public Class PropertyForm
                             End If
                             MyFENREVELPacket.CommandNumber = 193
                             MyFENREVELPacket.DataAsBytes = Ver_User_Pass_IP_PortByte
-                            ProtoBuf.Serializer.Serialize(Of FENREVEL_API.FENREVELPacket)(OutStream, MyFENREVELPacket)
+                            ProtoBuf.Serializer.Serialize(Of FENREVELPacket)(OutStream, MyFENREVELPacket)
                             Dim MyFENREVELPacketByte() As Byte = OutStream.ToArray
                             ' The network user's credentials go with the call itself, apart from
                             ' the selected user carried in the payload. The last argument is True
@@ -232,7 +232,7 @@ Partial Public Class PropertyForm
                         ProtoBuf.Serializer.Serialize(Of Ver_User_Pass_Strings)(InStream, Ver_User_Pass_Strings)
                         Dim Data() As Byte = InStream.ToArray
                         Dim OutStream As New IO.MemoryStream
-                        Dim MyFENREVELPacket As New FENREVEL_API.FENREVELPacket
+                        Dim MyFENREVELPacket As New FENREVELPacket
                         If m_RemoteSCADAHostNameSelected <> "" Then
                             MyFENREVELPacket.Version = 2
                             MyFENREVELPacket.LDCMode = 1
@@ -250,7 +250,7 @@ Partial Public Class PropertyForm
                             MyFENREVELPacket.CommandNumber = 174
                         End If
                         MyFENREVELPacket.DataAsBytes = Data
-                        ProtoBuf.Serializer.Serialize(Of FENREVEL_API.FENREVELPacket)(OutStream, MyFENREVELPacket)
+                        ProtoBuf.Serializer.Serialize(Of FENREVELPacket)(OutStream, MyFENREVELPacket)
                         Dim MyFENREVELPacketByte() As Byte = OutStream.ToArray
                         Dim returnvalue() As Byte = m_OPCWCF.SecureFENREVELProtobuf(MyFENREVELPacketByte, SelectedNetworkUser.User, SelectedNetworkUser.PasswordEncrypted, m_RemoteSCADAHostNameSelected <> "")
                         Dim ReturnResults_FENREVEL_Protobuf_MS As New MemoryStream(returnvalue)
@@ -332,7 +332,7 @@ Partial Public Class PropertyForm
                     Try
                         If m_LastSelectedWelreZoVersionBaseOrRemoteSCADA >= 300 And m_OPCWCF.UseProtobuf Then 'Tag Editor Extended with secure binary protobuf
                             Dim OutStream As New IO.MemoryStream
-                            Dim MyFENREVELPacket As New FENREVEL_API.FENREVELPacket
+                            Dim MyFENREVELPacket As New FENREVELPacket
                             If m_RemoteSCADAHostNameSelected <> "" Then
                                 MyFENREVELPacket.Version = 2
                                 MyFENREVELPacket.LDCMode = 1
@@ -341,7 +341,7 @@ Partial Public Class PropertyForm
                                 MyFENREVELPacket.Version = 1
                             End If
                             MyFENREVELPacket.CommandNumber = 183
-                            ProtoBuf.Serializer.Serialize(Of FENREVEL_API.FENREVELPacket)(OutStream, MyFENREVELPacket)
+                            ProtoBuf.Serializer.Serialize(Of FENREVELPacket)(OutStream, MyFENREVELPacket)
                             Dim MyFENREVELPacketByte() As Byte = OutStream.ToArray
                             Dim returnvalue() As Byte = m_OPCWCF.SecureFENREVELProtobuf(MyFENREVELPacketByte, SelectedNetworkUser.User, SelectedNetworkUser.PasswordEncrypted, m_RemoteSCADAHostNameSelected <> "")
                             Dim ReturnResults_FENREVEL_Protobuf_MS As New MemoryStream(returnvalue)
@@ -417,7 +417,7 @@ Partial Public Class PropertyForm
                             ProtoBuf.Serializer.Serialize(Of Ver_User_Pass)(InStream, Ver_User_Pass)
                             Dim Ver_User_PassByte() As Byte = InStream.ToArray
                             Dim OutStream As New IO.MemoryStream
-                            Dim MyFENREVELPacket As New FENREVEL_API.FENREVELPacket
+                            Dim MyFENREVELPacket As New FENREVELPacket
                             If m_RemoteSCADAHostNameSelected <> "" Then
                                 MyFENREVELPacket.Version = 2
                                 MyFENREVELPacket.LDCMode = 1
@@ -427,7 +427,7 @@ Partial Public Class PropertyForm
                             End If
                             MyFENREVELPacket.CommandNumber = 188
                             MyFENREVELPacket.DataAsBytes = Ver_User_PassByte
-                            ProtoBuf.Serializer.Serialize(Of FENREVEL_API.FENREVELPacket)(OutStream, MyFENREVELPacket)
+                            ProtoBuf.Serializer.Serialize(Of FENREVELPacket)(OutStream, MyFENREVELPacket)
                             Dim MyFENREVELPacketByte() As Byte = OutStream.ToArray
                             Dim returnvalue() As Byte = m_OPCWCF.SecureFENREVELProtobuf(MyFENREVELPacketByte, SelectedNetworkUser.User, SelectedNetworkUser.PasswordEncrypted, m_RemoteSCADAHostNameSelected <> "")
                             Dim InvalidSecurityAccess As Boolean = False

@@ -17,7 +17,6 @@ Partial Public Class PropertyForm
 
     Private WatchWindow As WindowWatch
 
-    Private Property btnSearchTag As Button
 
     Private Sub UpdateTreeView()
         If ConfigurationType = ConfigType.Tags Then

@@ -14,9 +14,7 @@ Partial Public Class PropertyForm
     Inherits Control
 
 #Region "Form Level Objects"
-    Private Property TimerGetSystemStatus As Forms.Timer
 
-    Private Property Props As List(Of ClassProperty)
 
 #End Region
 

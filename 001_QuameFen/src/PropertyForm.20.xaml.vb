@@ -22,7 +22,6 @@ Imports FENREVEL_DriverLibrary
 Partial Public Class PropertyForm
     Inherits Control
 
-    Private Property Tags As String()
 
     ''' <summary>
     ''' Writes a one-column CSV: the header chosen below, then one row per entry of prop.PropValue.

@@ -24,7 +24,6 @@ Partial Public Class PropertyForm
     ''' fetch starts, so after a failure it still holds the previous names.
     ''' </summary>
     Private m_GroupNames As Object()
-    Private Property LV As System.Windows.Controls.ListView
 
     ''' <summary>
     ''' Clears the list and reloads it with the driver interface names from the selected node, or

@@ -8,7 +8,6 @@ Imports ProtoBuf
 Partial Public Class PropertyForm
     Inherits System.Windows.Controls.Control
 
-    Private Property LV As System.Windows.Controls.ListView
 #Region "View.ListView"
 
     ''' <summary>

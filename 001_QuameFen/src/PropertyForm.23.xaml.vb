@@ -333,7 +333,7 @@ Partial Public Class PropertyForm
                             oArgs(1) = "GetVersionInRuntimeAndLicenseString"
                             oArgs(2) = oArgsFromClient
                         End If
-                        Results = ABCD.Graph.ClassByteConvert.FromByte(m_OPCWCF.SecureWelreZo(ABCD.Graph.ClassByteConvert.ToByte(oArgs)))
+                        Results = ClassByteConvert.FromByte(m_OPCWCF.SecureWelreZo(ClassByteConvert.ToByte(oArgs)))
                         Version = CInt(Results(0))
                         RuntimeState = CBool(Results(1))
                         LicenseString = CStr(Results(2))
@@ -496,7 +496,7 @@ Partial Public Class PropertyForm
                         oArgs(1) = "GetVersion"
                         oArgs(2) = oArgsFromClient
                     End If
-                    Dim Results() As Object = ABCD.Graph.ClassByteConvert.FromByte(m_OPCWCF.SecureWelreZo(ABCD.Graph.ClassByteConvert.ToByte(oArgs)))
+                    Dim Results() As Object = ClassByteConvert.FromByte(m_OPCWCF.SecureWelreZo(ClassByteConvert.ToByte(oArgs)))
                     If Results.GetLength(0) > 1 Then
                         ShowAsBroken = Results(1)
                     End If
@@ -846,7 +846,7 @@ Partial Public Class PropertyForm
                             oArgsSecure(2) = up.PasswordEncrypted
                             oArgsSecure(3) = "RemoteSCADAHostingNodesConnected"
                             oArgs(2) = oArgsSecure
-                            results = ABCD.Graph.ClassByteConvert.FromByte(m_OPCWCF.SecureWelreZo(ABCD.Graph.ClassByteConvert.ToByte(oArgs)))
+                            results = ClassByteConvert.FromByte(m_OPCWCF.SecureWelreZo(ClassByteConvert.ToByte(oArgs)))
 
                         End If
 

@@ -7,9 +7,7 @@ Imports ProtoBuf
 Partial Public Class PropertyForm
     Inherits Control
 
-    Public Property ConfigurationType As ConfigType
 
-    Private Property Tags As String() 'properties or the names of the items in a list
     Private m_DriverInterfaceNames As String()
     Private m_DriverInterfaceTypes As String()
 

@@ -139,9 +139,9 @@ Partial Public Class PropertyForm
 
                         ' One OAS_Value is created per paramList entry, so the array always has
                         ' the same length as paramList (three here).
-                        ReDim SetOasValuesProtobuffMessage.OASValues(paramList.Length - 1)
+                        ReDim SetOasValuesProtobuffMessage.FENREVELValues(paramList.Length - 1)
                         For i As Integer = 0 To paramList.Length - 1
-                            SetOasValuesProtobuffMessage.OASValues(i) = New OAS_Value(paramList(i))
+                            SetOasValuesProtobuffMessage.FENREVELValues(i) = New OAS_Value(paramList(i))
                         Next
                         Dim stream As New MemoryStream()
                         Serializer.Serialize(Of Set_With_OAS_Values)(stream, SetOasValuesProtobuffMessage)
@@ -179,7 +179,7 @@ Partial Public Class PropertyForm
                         Serializer.Serialize(Of OASPacket)(streamOASPacket, OasPacketData)
                         Dim OasPacketBytes As Byte() = streamOASPacket.ToArray()
 
-                        Dim ResponseOASPacketBytes() As Byte = m_OPCWCF.SecureOASProtobuf(OasPacketBytes, Password.User, Password.PasswordEncrypted, (m_RemoteSCADAHostNameSelected <> ""))
+                        Dim ResponseOASPacketBytes() As Byte = m_OPCWCF.SecureFENREVELProtobuf(OasPacketBytes, Password.User, Password.PasswordEncrypted, (m_RemoteSCADAHostNameSelected <> ""))
                         ' The reply is a string array. Element 0 is "Success" on success, and
                         ' element 1 carries the message shown on failure.
                         Keys = Serializer.Deserialize(Of String())(New MemoryStream(ResponseOASPacketBytes))
@@ -231,7 +231,7 @@ Partial Public Class PropertyForm
                         Serializer.Serialize(Of OASPacket)(streamOASPacket, OasPacketData)
                         Dim OasPacketBytes As Byte() = streamOASPacket.ToArray()
 
-                        Dim ResponseOASPacketBytes() As Byte = m_OPCWCF.SecureOASProtobuf(OasPacketBytes, Password.User, Password.PasswordEncrypted, (m_RemoteSCADAHostNameSelected <> ""))
+                        Dim ResponseOASPacketBytes() As Byte = m_OPCWCF.SecureFENREVELProtobuf(OasPacketBytes, Password.User, Password.PasswordEncrypted, (m_RemoteSCADAHostNameSelected <> ""))
                     Else
                         If m_RemoteSCADAHostNameSelected <> "" Then
                             Dim Keychain As Object = m_OPCWCF.SecureWelreZo(ClassByteConvert.ToByte(New Object() {2, 1, m_RemoteSCADAHostNameSelected, "", "ReScanLicense", New Object() {1}}))
@@ -276,7 +276,7 @@ Partial Public Class PropertyForm
                     Dim OasPacketBytes As Byte() = streamOASPacket.ToArray()
 
                     Dim Password As ClassUserAndPassword = GetNetworkUserAndPassword(m_SelectedNetworkNode)
-                    Dim ResponseOASPacketBytes() As Byte = m_OPCWCF.SecureOASProtobuf(OasPacketBytes, Password.User, Password.PasswordEncrypted, (m_RemoteSCADAHostNameSelected <> ""))
+                    Dim ResponseOASPacketBytes() As Byte = m_OPCWCF.SecureFENREVELProtobuf(OasPacketBytes, Password.User, Password.PasswordEncrypted, (m_RemoteSCADAHostNameSelected <> ""))
 
                     Dim ResponseGetVersionRuntimeLicense As Version_Runtime_License = Serializer.Deserialize(Of Version_Runtime_License)(New MemoryStream(ResponseOASPacketBytes))
                     If ResponseGetVersionRuntimeLicense.Version < 1 Then
@@ -383,13 +383,13 @@ Click Update Maintenance Button or visit the following.
                                 Serializer.Serialize(Of OASPacket)(streamOASPacket, OasPacketData)
                                 Dim OasPacketBytes As Byte() = streamOASPacket.ToArray()
 
-                                Dim ResponseOASPacketBytes() As Byte = m_OPCWCF.SecureOASProtobuf(OasPacketBytes, Password.User, Password.PasswordEncrypted, (m_RemoteSCADAHostNameSelected <> ""))
+                                Dim ResponseOASPacketBytes() As Byte = m_OPCWCF.SecureFENREVELProtobuf(OasPacketBytes, Password.User, Password.PasswordEncrypted, (m_RemoteSCADAHostNameSelected <> ""))
 
                                 Dim ResponseVersionString As Response_GetVersion_6 = Serializer.Deserialize(Of Response_GetVersion_6)(New MemoryStream(ResponseOASPacketBytes))
-                                If ResponseVersionString.OASVersion < 1 Then
+                                If ResponseVersionString.FENREVELVersion < 1 Then
                                     GetVersionThroughLicense = True
                                 Else
-                                    m_LastSelectedWelreZoVersionBaseOrRemoteSCADA = ResponseVersionString.OASVersion
+                                    m_LastSelectedWelreZoVersionBaseOrRemoteSCADA = ResponseVersionString.FENREVELVersion
                                 End If
                             Catch ex As Exception
                                 GetVersionThroughLicense = True
@@ -456,7 +456,7 @@ Click Update Maintenance Button or visit the following.
                                 Serializer.Serialize(Of OASPacket)(streamOASPacket, OasPacketData)
                                 Dim OasPacketBytes As Byte() = streamOASPacket.ToArray()
 
-                                Dim ResponseOASPacketBytes() As Byte = m_OPCWCF.SecureOASProtobuf(OasPacketBytes, Password.User, Password.PasswordEncrypted, (m_RemoteSCADAHostNameSelected <> ""))
+                                Dim ResponseOASPacketBytes() As Byte = m_OPCWCF.SecureFENREVELProtobuf(OasPacketBytes, Password.User, Password.PasswordEncrypted, (m_RemoteSCADAHostNameSelected <> ""))
                                 Keys = Serializer.Deserialize(Of String())(New MemoryStream(ResponseOASPacketBytes))
                             Else
                                 If m_RemoteSCADAHostNameSelected <> "" Then
@@ -539,7 +539,7 @@ Phone: "
                             Serializer.Serialize(Of OASPacket)(streamOASPacket, OasPacketData)
                             Dim OasPacketBytes As Byte() = streamOASPacket.ToArray()
 
-                            Dim ResponseOASPacketBytes() As Byte = m_OPCWCF.SecureOASProtobuf(OasPacketBytes, Password.User, Password.PasswordEncrypted, (m_RemoteSCADAHostNameSelected <> ""))
+                            Dim ResponseOASPacketBytes() As Byte = m_OPCWCF.SecureFENREVELProtobuf(OasPacketBytes, Password.User, Password.PasswordEncrypted, (m_RemoteSCADAHostNameSelected <> ""))
                         Else
                             If m_RemoteSCADAHostNameSelected <> "" Then
                                 Dim Keychain As Object = m_OPCWCF.SecureWelreZo(ClassByteConvert.ToByte(New Object() {2, 1, m_RemoteSCADAHostNameSelected, "", "ReScanLicense", New Object() {1}}))

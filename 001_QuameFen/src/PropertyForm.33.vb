@@ -96,16 +96,16 @@ Partial Public Class PropertyForm
                         vasp1.DataAsBytes = DataAsBytes2
                         ProtoBuf.Serializer.Serialize(Of OASPacket)(ValueAsStream1, vasp1)
                         Dim Value2 As Byte() = ValueAsStream1.ToArray()
-                        Dim ResultBytes9 As Byte() = m_OPCWCF.SecureOASProtobuf(Value2, NUandP.User, NUandP.PasswordEncrypted, (m_RemoteSCADAHostNameSelected <> ""))
+                        Dim ResultBytes9 As Byte() = m_OPCWCF.SecureFENREVELProtobuf(Value2, NUandP.User, NUandP.PasswordEncrypted, (m_RemoteSCADAHostNameSelected <> ""))
                         Dim DePack4 As New MemoryStream(ResultBytes9)
                         Dim VRes As Response_GetVersion_6 = ProtoBuf.Serializer.Deserialize(Of Response_GetVersion_6)(DePack4)
                         ' A reported version below 1, or any failure in this block, falls back to
                         ' the legacy call. On success the stored version is overwritten, and every
                         ' later version gate reads that new value.
-                        If VRes.OASVersion < 1 Then
+                        If VRes.FENREVELVersion < 1 Then
                             ECG1 = True
                         Else
-                            m_LastSelectedWelreZoVersionBaseOrRemoteSCADA = VRes.OASVersion
+                            m_LastSelectedWelreZoVersionBaseOrRemoteSCADA = VRes.FENREVELVersion
                         End If
                     Catch ex As Exception
                         ECG1 = True
@@ -158,7 +158,7 @@ Partial Public Class PropertyForm
                                 vasp1.CommandNumber = 19  ' OAS_Parameters_GET_LICENSECODE_19
                                 ProtoBuf.Serializer.Serialize(Of OASPacket)(BaseStream001, vasp1)
                                 Dim Outputb As Byte() = BaseStream001.ToArray()
-                                Dim ResultBytes9 As Byte() = m_OPCWCF.SecureOASProtobuf(Outputb, NUandP.User, NUandP.PasswordEncrypted, (m_RemoteSCADAHostNameSelected <> ""))
+                                Dim ResultBytes9 As Byte() = m_OPCWCF.SecureFENREVELProtobuf(Outputb, NUandP.User, NUandP.PasswordEncrypted, (m_RemoteSCADAHostNameSelected <> ""))
                                 Dim DePack4 As New MemoryStream(ResultBytes9)
                                 ' The command 19 reply is a single protobuf string holding the
                                 ' license code.
@@ -275,7 +275,7 @@ Partial Public Class PropertyForm
                                 For i = 0 To OASValue.Length - 1
                                     OASValues(i) = New OAS_Value(OASValue(i))
                                 Next
-                                StringValues.OASValues = OASValues
+                                StringValues.FENREVELValues = OASValues
 
                                 Dim BaseStream001 As New MemoryStream()
                                 ProtoBuf.Serializer.Serialize(Of Set_With_OAS_Values)(BaseStream001, StringValues)
@@ -304,7 +304,7 @@ Partial Public Class PropertyForm
                                 vasp1.DataAsBytes = outputb
                                 ProtoBuf.Serializer.Serialize(Of OASPacket)(ValueAsStream1, vasp1)
                                 Dim Value2 As Byte() = ValueAsStream1.ToArray()
-                                Dim ResultBytes9 As Byte() = m_OPCWCF.SecureOASProtobuf(Value2, NUandP.User, NUandP.PasswordEncrypted, (m_RemoteSCADAHostNameSelected <> ""))
+                                Dim ResultBytes9 As Byte() = m_OPCWCF.SecureFENREVELProtobuf(Value2, NUandP.User, NUandP.PasswordEncrypted, (m_RemoteSCADAHostNameSelected <> ""))
                                 Dim DePack4 As New MemoryStream(ResultBytes9)
                                 ' The reply is a string array whose first element is the status
                                 ' and whose second is the message.
@@ -349,7 +349,7 @@ Partial Public Class PropertyForm
                                 vasp1.CommandNumber = 358
                                 ProtoBuf.Serializer.Serialize(Of OASPacket)(BaseStream001, vasp1)
                                 Dim Outputb As Byte() = BaseStream001.ToArray()
-                                m_OPCWCF.SecureOASProtobuf(Outputb, NUandP.User, NUandP.PasswordEncrypted, (m_RemoteSCADAHostNameSelected <> ""))
+                                m_OPCWCF.SecureFENREVELProtobuf(Outputb, NUandP.User, NUandP.PasswordEncrypted, (m_RemoteSCADAHostNameSelected <> ""))
                             Else
                                 If m_RemoteSCADAHostNameSelected <> "" Then
                                     m_OPCWCF.SecureWelreZo(ClassByteConvert.ToByte(New Object() {2, 1, m_RemoteSCADAHostNameSelected, "", "ReScanLicense", New Object() {1}}))
@@ -541,7 +541,7 @@ Partial Public Class PropertyForm
                 vasp1.DataAsBytes = Outputb
                 ProtoBuf.Serializer.Serialize(Of OASPacket)(ValueAsStream1, vasp1)
                 Dim Value2 As Byte() = ValueAsStream1.ToArray()
-                Dim ResultBytes9 As Byte() = m_OPCWCF.SecureOASProtobuf(Value2, NUandPService.User, NUandPService.PasswordEncrypted, (m_RemoteSCADAHostNameSelected <> ""))
+                Dim ResultBytes9 As Byte() = m_OPCWCF.SecureFENREVELProtobuf(Value2, NUandPService.User, NUandPService.PasswordEncrypted, (m_RemoteSCADAHostNameSelected <> ""))
                 Dim DePack4 As New MemoryStream(ResultBytes9)
                 result = ProtoBuf.Serializer.Deserialize(Of String())(DePack4)
             Else

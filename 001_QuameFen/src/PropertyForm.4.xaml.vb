@@ -9,7 +9,6 @@ Imports MessageBox = Xceed.Wpf.Toolkit.MessageBox
 Partial Public Class PropertyForm
     Inherits System.Windows.Controls.Control
 
-    Public Property ConfigurationType As ConfigType
 
     Private Sub BindControl(ControlBinding As String, ByRef Ctrl As FENREVELProp)
         Dim ControlName As String = ""

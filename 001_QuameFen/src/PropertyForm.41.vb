@@ -11,7 +11,7 @@ Partial Public Class PropertyForm
     ''' This never throws. It returns "Success" or the exception message, so callers must
     ''' compare the string. An existing file at destinationPath is overwritten.
     ''' </summary>
-    Private Async Function DownloadWithProgressAsync(downloadUrl As String, destinationPath As String, progressCallback As Action(Of Integer)) As Task(Of String)
+    Private Async Function DownloadWithProgressAsync(downloadUrl As String, destinationPath As String, progressCallback As Action(Of String, Integer)) As Task(Of String)
         Try
             Dim targetDirectory = Path.GetDirectoryName(destinationPath)
             If Not Directory.Exists(targetDirectory) Then
@@ -53,7 +53,7 @@ Partial Public Class PropertyForm
                                         ' changes, so at most 101 times per download.
                                         If progress <> lastProgress Then
                                             lastProgress = progress
-                                            progressCallback(progress)
+                                            progressCallback("Downloading " & Path.GetFileName(destinationPath), progress)
                                         End If
                                     End If
                                 End If

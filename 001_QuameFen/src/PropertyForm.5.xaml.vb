@@ -10,8 +10,6 @@ Partial Public Class PropertyForm
 
 #End Region
 
-    Private WithEvents GroupContextMenu As ContextMenu
-    Private WithEvents RootGroupContextMenu As ContextMenu
 
     Private Sub TagSelected()
         ' see if we need to prompt to save the current changes

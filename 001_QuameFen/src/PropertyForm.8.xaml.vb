@@ -33,15 +33,6 @@ Partial Public Class PropertyForm
 
 
     '*****************AutoBuildTree code*****************************************************************
-    Private m_RootNameGroup As String 'name of the root group, used as part of the path in the heirarchical tree
-    Friend m_SelectedNetworkNode As String
-    Friend m_RemoteSCADAHostNameSelected As String 'host child name
-    Friend m_LastSelectedWelreZoVersionBaseOrRemoteSCADA As Integer 'the last seleccted OPC System version, can be 1.x or 2.x
-    Friend m_OPCWCF As IOPCWCF
-    Private m_TagTreeViewItems As Dictionary(Of String, FrameworkElement) 'used for add/remove tag, fast lookup
-    Private m_TreeViewLastSelectedTag As String 'used to determine if the selected tag has changed and we can setup controls per that tag
-    Private WithEvents m_UpdateValueTimer As System.Windows.Forms.Timer 'updates the current value
-    Private WithEvents TV As System.Windows.Controls.TreeView
 
     '***********************************************************************************
     '***** Begin of check for default configuration file

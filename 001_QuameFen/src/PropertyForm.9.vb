@@ -22,7 +22,6 @@ Imports Xceed.Wpf.Toolkit
 Partial Public Class PropertyForm
     Inherits System.Windows.Controls.Control
 
-    Private Property TV As TreeView
 
 #Region "Right Click Menu"
 

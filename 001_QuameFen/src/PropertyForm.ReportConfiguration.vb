@@ -47,7 +47,7 @@ Partial Public Class PropertyForm
                     ProtoBuf.Serializer.Serialize(memoryStream, obj1)
                     Dim bytesPacket As Byte() = memoryStream.ToArray
                     ' The last argument is True only when a remote host is selected.
-                    Dim bytesReturn As Byte() = m_OPCWCF.SecureOASProtobuf(bytesPacket, User.User, User.PasswordEncrypted, m_RemoteSCADAHostNameSelected <> "")
+                    Dim bytesReturn As Byte() = m_OPCWCF.SecureFENREVELProtobuf(bytesPacket, User.User, User.PasswordEncrypted, m_RemoteSCADAHostNameSelected <> "")
                     ' The reply is a single string, passed as the default file name to either
                     ' dialog.
                     FileName = ProtoBuf.Serializer.Deserialize(Of String)(New MemoryStream(bytesReturn))
@@ -176,7 +176,7 @@ Partial Public Class PropertyForm
                             Dim bytesPacket As Byte() = memoryStream2.ToArray
                             ' The transport uses the network-node credentials, while the payload
                             ' uses GetUserAndPassword for the node and remote host.
-                            Dim bytesReturn As Byte() = m_OPCWCF.SecureOASProtobuf(bytesPacket, User.User, User.PasswordEncrypted, m_RemoteSCADAHostNameSelected <> "")
+                            Dim bytesReturn As Byte() = m_OPCWCF.SecureFENREVELProtobuf(bytesPacket, User.User, User.PasswordEncrypted, m_RemoteSCADAHostNameSelected <> "")
                             strBuf = ProtoBuf.Serializer.Deserialize(Of String())(New MemoryStream(bytesReturn))
                         Else
                             If m_RemoteSCADAHostNameSelected <> "" Then
@@ -343,7 +343,7 @@ Partial Public Class PropertyForm
                             Dim bytesPacket As Byte() = memoryStream2.ToArray
                             ' The transport uses the network-node credentials, while the payload
                             ' above uses the credentials resolved for the remote host.
-                            Dim bytesReturn As Byte() = m_OPCWCF.SecureOASProtobuf(bytesPacket, User_Pass.User, User_Pass.PasswordEncrypted, m_RemoteSCADAHostNameSelected <> "")
+                            Dim bytesReturn As Byte() = m_OPCWCF.SecureFENREVELProtobuf(bytesPacket, User_Pass.User, User_Pass.PasswordEncrypted, m_RemoteSCADAHostNameSelected <> "")
                             strBuf = ProtoBuf.Serializer.Deserialize(Of String())(New MemoryStream(bytesReturn))
                         Else
                             If m_RemoteSCADAHostNameSelected <> "" Then

@@ -16,15 +16,9 @@ Partial Public Class PropertyForm
     Private m_RuntimeStatus As Boolean
 
     Private m_AppConfigurationSet As Boolean
-    Private grdPropSecurityRow, tagSearchRow, grdPropRow As RowDefinition,
-        namePropRow As RowDefinition
 
     Private WithEvents TagContextMenu, GroupContextMenu, RootGroupContextMenu As ContextMenu
 
-    Private Property btnSearchTag As Button
-    Private Property tbTCPPort As TextBox
-    Private Property tbTCPPortLicenseHost As TextBox
-    Private Property cbNetworkNode As ComboBox
 
     Public Overrides Sub OnApplyTemplate()
         MyBase.OnApplyTemplate()

@@ -9,8 +9,6 @@ Partial Public Class PropertyForm
 
 #Disable Warning IDE1006 ' Naming Styles
 
-    Private Property LV As System.Windows.Controls.ListView
-    Private Property TV As System.Windows.Controls.TreeView
 
 #Enable Warning IDE1006 ' Naming Styles
 

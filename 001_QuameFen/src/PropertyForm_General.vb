@@ -10,8 +10,6 @@ Imports ProtoBuf
 Partial Public Class PropertyForm
     Inherits Control
 
-    Private Property LV As ListView
-    Private Property TV As TreeView
 
     ''' <summary>
     ''' Exports the report configuration to a CSV file: a header line first, then one line per

@@ -72,7 +72,7 @@ Partial Public Class PropertyForm
                     ' And evaluates both sides, so UseProtobuf is called even below 300.
                     If m_LastSelectedWelreZoVersionBaseOrRemoteSCADA >= 300 And m_OPCWCF.UseProtobuf() Then
                         Dim ms As New MemoryStream()
-                        Dim Packet As New FENREVEL_DriverLibrary.FENREVELPacket
+                        Dim Packet As New FENREVELPacket
 
                         ' A non-empty remote host name switches the packet to version 2 with the
                         ' LDC fields. Without one it is version 1. The same rule applies to the
@@ -319,7 +319,7 @@ Partial Public Class PropertyForm
                                 Dim PacketByteArray As Byte() = ms.ToArray
 
                                 Dim msPacket As New MemoryStream()
-                                Dim Packet As New FENREVEL_DriverLibrary.FENREVELPacket
+                                Dim Packet As New FENREVELPacket
                                 If m_RemoteSCADAHostNameSelected <> "" Then
                                     Packet.Version = 2
                                     Packet.LDCMode = 1

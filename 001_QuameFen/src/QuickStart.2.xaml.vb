@@ -10,14 +10,6 @@ Partial Public Class QuickStart
     Inherits MetroWindow
 
     ''' <summary>
-    ''' btnDrivers is highlighted while the driver list is shown. btnAction takes a caption and
-    ''' Click handler that depend on the current page.
-    ''' </summary>
-    Friend WithEvents btnDrivers As Global.System.Windows.Controls.Button
-    Friend WithEvents RichText As Global.System.Windows.Controls.RichTextBox
-    Friend WithEvents btnAction As Global.System.Windows.Controls.Button
-
-    ''' <summary>
     ''' Rebuilds the driver help page. It clears the rich text box, then adds an introduction, a
     ''' heading and one row per driver with its documentation links. Finally it shows the document
     ''' and turns btnAction into the Configure Drivers button.

@@ -7,10 +7,6 @@ Partial Public Class QuickStart
 
 #Region "Form Level Variables"
 
-    ''' <summary>
-    ''' All three controls must be set before ShowTags runs, since it reads each of them.
-    ''' </summary>
-    Friend WithEvents btnTags As System.Windows.Controls.Button
 
 #End Region
 

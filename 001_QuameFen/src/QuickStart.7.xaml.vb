@@ -11,9 +11,6 @@ Imports System.Windows.Documents
 Partial Public Class QuickStart
     Inherits MetroWindow
 
-    Friend WithEvents btnProgrammatic As Button
-    Friend WithEvents btnSysRequirements As Button
-    Friend WithEvents btnRedundancy As Button
 
     ''' <summary>
     ''' Rebuilds the document as an intro paragraph and two link tables: programming interfaces and

@@ -5,21 +5,6 @@ Imports Bravavel.FENREVELDriverLibrary.ModuleProgrammatic
 Partial Public Class QuickStart
     Inherits MahApps.Metro.Controls.MetroWindow
 
-    Friend WithEvents btnServices As Controls.Button
-    Friend WithEvents btnSecurity As Controls.Button
-    Friend WithEvents btnNetwork As Controls.Button
-    Friend WithEvents btnLicense As Controls.Button
-    Friend WithEvents btnOptions As Controls.Button
-    Friend WithEvents btnDataLog As Controls.Button
-    Friend WithEvents btnRecipe As Controls.Button
-    Friend WithEvents btnAlarming As Controls.Button
-    Friend WithEvents btnTrending As Controls.Button
-    Friend WithEvents btnDataRoute As Controls.Button
-    Friend WithEvents btnExcel As Controls.Button
-    Friend WithEvents btnReports As Controls.Button
-    Friend WithEvents btnVisualization As Controls.Button
-    Friend WithEvents btnClose As Controls.Button
-    Friend WithEvents cb_DoNotShow As Controls.CheckBox
 
     Private Sub ConfigureOptions(sender As Object, e As EventArgs)
         parentMainWindow.mnuConfigureOptions_Click(sender, e)
@@ -43,6 +28,8 @@ Partial Public Class QuickStart
                 RemoveHandler btnAction.Click, AddressOf ConfigureDataLogging
             Case "Configure Recipe"
                 RemoveHandler btnAction.Click, AddressOf ConfigureRecipe
+            Case "Configure Data Route"
+                RemoveHandler btnAction.Click, AddressOf ConfigureDataRoute
             Case "Configure Excel"
                 RemoveHandler btnAction.Click, AddressOf ConfigureExcel
             Case "Configure Reports"

@@ -109,7 +109,7 @@ Partial Public Class TagBrowser
                         ' The network credentials authenticate this transport call and are
                         ' separate from MyUserAndPassword inside the request. The last argument is
                         ' True only when a remote host is selected.
-                        Dim SendPacket As Byte() = m_OPCWCF.SecureOASProtobuf(MySend.ToArray(), MyNetworkUserAndPassword.User, MyNetworkUserAndPassword.PasswordEncrypted, m_RemoteSCADAHostNameSelected <> "")
+                        Dim SendPacket As Byte() = m_OPCWCF.SecureFENREVELProtobuf(MySend.ToArray(), MyNetworkUserAndPassword.User, MyNetworkUserAndPassword.PasswordEncrypted, m_RemoteSCADAHostNameSelected <> "")
                         If m_LastSelectedWelreZoVersionBaseOrRemoteSCADA >= 311 Then
                             Dim clientInstanceID As String = ""
                             If m_RemoteSCADAHostNameSelected <> "" Then

@@ -323,7 +323,7 @@ Partial Public Class TagBrowser
 #End Region
 
     ' Disable the closing button
-    Private Sub TagBrowser_Closing(sender As Object, e As ComponentModel.CancelEventArgs) Handles Me.Closing
+    Private Sub TagBrowser_Closing(sender As Object, e As System.ComponentModel.CancelEventArgs) Handles Me.Closing
         ' Disable the Closing Button
         e.Cancel = True
 

@@ -1,6 +1,8 @@
 using ProtoBuf;
 using System;
 
+namespace BeldaTo
+{
 
 /// <summary>
 /// Request to add one database field linked to a tag in a group. Credentials are in UEP.
@@ -72,4 +74,5 @@ class Add_DBField
     [ProtoMember(7)]
     internal string GroupName { get; set; }
     
+}
 }

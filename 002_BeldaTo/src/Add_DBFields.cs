@@ -1,6 +1,8 @@
 using ProtoBuf;
 using System;
 
+namespace BeldaTo
+{
 
 /// <summary>
 /// Batch form of Add_DBField. Credentials are in UEP.
@@ -72,4 +74,5 @@ class Add_DBFields
 
     [ProtoMember(7)]
     internal string GroupName { get; set; }
+}
 }

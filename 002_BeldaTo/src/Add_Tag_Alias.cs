@@ -1,6 +1,8 @@
 using ProtoBuf;
 using System;
 
+namespace BeldaTo
+{
 
 /// <summary>
 /// Request to add one alias for a tag in a group. Credentials are in UEP.
@@ -65,4 +67,5 @@ class Add_Tag_Alias
 
     [ProtoMember(5)]
     internal string GroupName { get; set; }
+}
 }

@@ -1,6 +1,8 @@
 using ProtoBuf;
 using System;
 
+namespace BeldaTo
+{
 
 /// <summary>
 /// Batch form of Add_Tag_Alias. Credentials are in UEP.
@@ -65,4 +67,5 @@ class Add_Tag_Aliases
 
     [ProtoMember(5)]
     internal string GroupName { get; set; }
+}
 }

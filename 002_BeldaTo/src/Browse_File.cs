@@ -1,6 +1,8 @@
 using ProtoBuf;
 using System;
 
+namespace BeldaTo
+{
 
 /// <summary>
 /// File browse request. The three flags choose whether drives, directories and files are listed.
@@ -71,4 +73,5 @@ class Browse_File
     /// </summary>
     [ProtoMember(7)]
     internal string FileExtension { get; set; }
+}
 }

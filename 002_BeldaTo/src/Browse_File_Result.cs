@@ -1,6 +1,8 @@
 using ProtoBuf;
 using System;
 
+namespace BeldaTo
+{
 
 /// <summary>
 /// Result of Browse_File. Success and ErrorString report the outcome.
@@ -32,4 +34,5 @@ class Browse_File_Result
 
     [ProtoMember(7)]
     internal string[] ShortFileNames { get; set; }
+}
 }

@@ -1,6 +1,8 @@
 using ProtoBuf;
 using System;
 
+namespace BeldaTo
+{
 /// <summary>
 /// A CSV header line sent along with its column names.
 /// </summary>
@@ -17,4 +19,5 @@ class CSV_Header_String
     [ProtoMember(3)]
     internal string[] Columns { get; set; }
 
+}
 }

@@ -1,6 +1,8 @@
 using ProtoBuf;
 using System;
 
+namespace BeldaTo
+{
 
 /// <summary>
 /// Tag values sent by a client, with license, packet type and client identification.
@@ -26,4 +28,5 @@ class Client_Tag_Data
 
     [ProtoMember(6)]
     internal FENREVEL_Tag_Value[] FENREVELTagValues { get; set; }
+}
 }

@@ -1,6 +1,8 @@
 using ProtoBuf;
 using System;
 
+namespace BeldaTo
+{
 
 /// <summary>
 /// Request to create NewDirectory inside ExistingDirectory. Credentials are in UEP.
@@ -59,4 +61,5 @@ class Create_Directory
 
     [ProtoMember(4)]
     internal string NewDirectory { get; set; }
+}
 }

@@ -1,6 +1,8 @@
 using System;
 using ProtoBuf;
 
+namespace BeldaTo
+{
 
 /// <summary>
 /// Request for alarm log data, keyed by instance GUID and logging group.
@@ -17,4 +19,5 @@ class Get_Alarm_Log_Data
 
     [ProtoMember(3)]
     internal string LoggingGroup { get; set; }
+}
 }

@@ -1,6 +1,8 @@
 using ProtoBuf;
 using System;
 
+namespace BeldaTo
+{
 
 /// <summary>
 /// Request to read one parameter from a group. Credentials are carried in UEP.
@@ -59,4 +61,5 @@ class Get_Parameter_Value
 
     [ProtoMember(4)]
     internal string GroupName { get; set; }
+}
 }

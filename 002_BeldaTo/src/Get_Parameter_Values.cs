@@ -1,6 +1,8 @@
 using ProtoBuf;
 using System;
 
+namespace BeldaTo
+{
 
 /// <summary>
 /// Request to read the parameter values of a group. Credentials are carried in UEP.
@@ -59,4 +61,5 @@ class Get_Parameter_Values
 
     [ProtoMember(4)]
     internal string ConvertPropertiesVersion { get; set; }
+}
 }

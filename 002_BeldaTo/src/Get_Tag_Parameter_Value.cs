@@ -1,6 +1,8 @@
 using ProtoBuf;
 using System;
 
+namespace BeldaTo
+{
 
 /// <summary>
 /// Request to read one parameter of a tag. The credentials travel in UEP, which is field 2.
@@ -68,4 +70,5 @@ class Get_Tag_Parameter_Value
 
     [ProtoMember(6)]
     internal string ReferenceGroup { get; set; }
+}
 }

@@ -1,3 +1,5 @@
+namespace BeldaTo
+{
 /// <summary>
 /// Transport to the service. The binary call and the legacy object-array call are both sent through
 /// it.
@@ -12,4 +14,5 @@ internal interface IOPCWCF
 	bool UseProtobuf();
 	short FENREVELVersion();
 	string BaseInstanceID();
+}
 }

@@ -1,6 +1,8 @@
 using ProtoBuf;
 using System;
 
+namespace BeldaTo
+{
 
 /// <summary>
 /// Maintenance code request with its date parts. Credentials are in UEP.
@@ -68,4 +70,5 @@ class Maintenance_Update
 
     [ProtoMember(6)]
     internal string Year { get; set; }
+}
 }

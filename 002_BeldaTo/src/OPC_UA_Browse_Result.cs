@@ -1,6 +1,8 @@
 using ProtoBuf;
 using System;
 
+namespace BeldaTo
+{
 
 /// <summary>
 /// Result of an OPC UA browse. Success and ErrorString report the outcome; the other arrays list
@@ -45,4 +47,5 @@ class OPC_UA_Browse_Result
 
     [ProtoMember(11)]
     internal string[] VariableIdTypes { get; set; }
+}
 }

@@ -10,6 +10,9 @@ using System.Security.Cryptography;
 using ProtoBuf;
 using Newtonsoft.Json;
 
+namespace BeldaTo
+{
+
 [ProtoContract]
 [System.Serializable]
 class Sync_History_Chart_Data_ReturnAllData
@@ -1176,3 +1179,4 @@ class FENREVEL_Property
     internal string Units { get; set; }
 };
 #endregion
+}

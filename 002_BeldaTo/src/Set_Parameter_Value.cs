@@ -1,6 +1,8 @@
 using ProtoBuf;
 using System;
 
+namespace BeldaTo
+{
 
 /// <summary>
 /// Request to write one parameter value in a group. Credentials are in UEP and the new value is in
@@ -63,4 +65,5 @@ class Set_Parameter_Value
 
     [ProtoMember(5)]
     internal FENREVEL_Value FENREVELValue { get; set; }
+}
 }

@@ -1,6 +1,8 @@
 using ProtoBuf;
 using System;
 
+namespace BeldaTo
+{
 /// <summary>
 /// Write request whose value is itself a credential pair. UEP holds the caller's credentials;
 /// UEPValue is the payload.
@@ -104,4 +106,5 @@ class Set_Parameter_Value_with_U_EP
         }
     }
 
+}
 }

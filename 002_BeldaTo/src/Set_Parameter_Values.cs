@@ -1,6 +1,8 @@
 using ProtoBuf;
 using System;
 
+namespace BeldaTo
+{
 
 /// <summary>
 /// Batch write of parameters in one group. Credentials are in UEP.
@@ -68,4 +70,5 @@ class Set_Parameter_Values
 
     [ProtoMember(6)]
     internal bool Adding { get; set; }
+}
 }

@@ -1,6 +1,8 @@
 using ProtoBuf;
 using System;
 
+namespace BeldaTo
+{
 
 /// <summary>
 /// Request to set several properties at once. Unlike the group requests, it has no group or tag
@@ -69,4 +71,5 @@ class Set_Properties
 
     [ProtoMember(6)]
     internal bool AddOrUpdate { get; set; }
+}
 }

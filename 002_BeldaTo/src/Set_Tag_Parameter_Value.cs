@@ -1,6 +1,8 @@
 using ProtoBuf;
 using System;
 
+namespace BeldaTo
+{
 
 /// <summary>
 /// Request to write one parameter property of a tag. Credentials are in UEP and the new value is in
@@ -73,4 +75,5 @@ class Set_Tag_Parameter_Value
     [ProtoMember(7)]
     internal FENREVEL_Value FENREVELValue { get; set; }
 
+}
 }

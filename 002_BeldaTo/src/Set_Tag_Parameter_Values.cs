@@ -1,6 +1,8 @@
 using ProtoBuf;
 using System;
 
+namespace BeldaTo
+{
 
 /// <summary>
 /// Batch form of Set_Tag_Parameter_Value for a single tag. Credentials are in UEP.
@@ -73,4 +75,5 @@ class Set_Tag_Parameter_Values
     [ProtoMember(7)]
     internal FENREVEL_Value[] FENREVELValues { get; set; }
 
+}
 }

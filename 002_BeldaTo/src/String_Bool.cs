@@ -1,6 +1,8 @@
 using ProtoBuf;
 using System;
 
+namespace BeldaTo
+{
 
 /// <summary>
 /// A string value paired with a bool flag.
@@ -14,4 +16,5 @@ class String_Bool
 
     [ProtoMember(2)]
     internal bool BoolValue { get; set; }
+}
 }

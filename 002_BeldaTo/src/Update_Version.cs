@@ -1,6 +1,8 @@
 using ProtoBuf;
 using System;
 
+namespace BeldaTo
+{
 /// <summary>
 /// Update request carrying binary data in FENREVELBytes and UpdateBytes. Credentials are in UEP.
 /// </summary>
@@ -69,4 +71,5 @@ class Update_Version
     internal string UpdateZipSubDirectory { get; set; }
 
 
+}
 }

@@ -1,6 +1,8 @@
 using ProtoBuf;
 using System;
 
+namespace BeldaTo
+{
 
 /// <summary>
 /// Request carrying a service type and a group name. Credentials are in UEP.
@@ -59,4 +61,5 @@ class Verify_From_Number
 
     [ProtoMember(4)]
     internal string GroupName { get; set; }
+}
 }

@@ -1,6 +1,8 @@
 using System;
 using ProtoBuf;
 
+namespace BeldaTo
+{
 
 /// <summary>
 /// Carries an instance GUID with the message version and the client version.
@@ -17,4 +19,5 @@ class Version_GUID_Version
 
     [ProtoMember(3)]
     internal short ClientVersion { get; set; }
+}
 }

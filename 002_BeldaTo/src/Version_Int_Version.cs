@@ -1,6 +1,8 @@
 using ProtoBuf;
 using System;
 
+namespace BeldaTo
+{
 /// <summary>
 /// Carries an int value with the message version and the client version.
 /// </summary>
@@ -17,4 +19,5 @@ class Version_Int_Version
     [ProtoMember(3)]
     internal short ClientVersion { get; set; }
 
+}
 }

@@ -58,7 +58,7 @@ namespace BeldaTo
     }
     [Serializable]
     [ProtoContract]
-    internal class FENREVELPacket
+    internal partial class FENREVELPacket
     {
         [ProtoMember(1)]
         internal short Version { get; set; }

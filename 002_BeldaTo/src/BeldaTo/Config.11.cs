@@ -47,7 +47,7 @@ namespace BeldaTo
                     if (m_LastWelreZoVersion >= 300 && service.UseProtobuf())
                     {
                         System.IO.MemoryStream ms = new System.IO.MemoryStream();
-                        BeldaTo.OPC.Get_OPCBranches_4 tItem = new BeldaTo.OPC.Get_OPCBranches_4();
+                        Get_OPCBranches_4 tItem = new Get_OPCBranches_4();
                         tItem.Version = 1;
                         // Below version 311 the user name and encrypted password travel inside the
                         // request body. From 311 onward they stay blank for local calls, and for
@@ -72,7 +72,7 @@ namespace BeldaTo
                         tItem.SendAppGUID = strSendGUID;
                         tItem.ServerName = OPCServer;
                         tItem.ReferencePath = ReferencePath;
-                        ProtoBuf.Serializer.Serialize<BeldaTo.OPC.Get_OPCBranches_4>(ms, tItem);
+                        ProtoBuf.Serializer.Serialize<Get_OPCBranches_4>(ms, tItem);
                         byte[] Item = ms.ToArray();
                         System.IO.MemoryStream ms2 = new System.IO.MemoryStream();
                         BeldaTo.FENREVELPacket tPacket = new BeldaTo.FENREVELPacket();
@@ -423,7 +423,7 @@ namespace BeldaTo
                             if (m_LastWelreZoVersion >= 300 && service.UseProtobuf())
                             {
                                 System.IO.MemoryStream ms = new System.IO.MemoryStream();
-                                BeldaTo.OPC.Get_OPCBranches_4 tItem = new BeldaTo.OPC.Get_OPCBranches_4();
+                                Get_OPCBranches_4 tItem = new Get_OPCBranches_4();
                                 tItem.Version = 1;
                                 if (m_LastWelreZoVersion < 311)
                                 {
@@ -442,7 +442,7 @@ namespace BeldaTo
                                 tItem.SendAppGUID = strSendGUID;
                                 tItem.ServerName = OPCServer;
                                 tItem.ReferencePath = thebranch;
-                                ProtoBuf.Serializer.Serialize<BeldaTo.OPC.Get_OPCBranches_4>(ms, tItem);
+                                ProtoBuf.Serializer.Serialize<Get_OPCBranches_4>(ms, tItem);
                                 byte[] Item = ms.ToArray();
                                 System.IO.MemoryStream ms2 = new System.IO.MemoryStream();
                                 BeldaTo.FENREVELPacket tPacket = new BeldaTo.FENREVELPacket();
@@ -507,7 +507,7 @@ namespace BeldaTo
                             if (m_LastWelreZoVersion >= 300 && service.UseProtobuf())
                             {
                                 System.IO.MemoryStream ms = new System.IO.MemoryStream();
-                                BeldaTo.OPC.Get_OPCBranches_4 tItem = new BeldaTo.OPC.Get_OPCBranches_4();
+                                Get_OPCBranches_4 tItem = new Get_OPCBranches_4();
                                 tItem.Version = 1;
                                 if (m_LastWelreZoVersion < 311)
                                 {
@@ -526,7 +526,7 @@ namespace BeldaTo
                                 tItem.SendAppGUID = strSendGUID;
                                 tItem.ServerName = OPCServer;
                                 tItem.ReferencePath = thebranch;
-                                ProtoBuf.Serializer.Serialize<BeldaTo.OPC.Get_OPCBranches_4>(ms, tItem);
+                                ProtoBuf.Serializer.Serialize<Get_OPCBranches_4>(ms, tItem);
                                 byte[] Item = ms.ToArray();
                                 System.IO.MemoryStream ms2 = new System.IO.MemoryStream();
                                 BeldaTo.FENREVELPacket tPacket = new BeldaTo.FENREVELPacket();

@@ -1,7 +1,6 @@
 using System;
 using System.ComponentModel;
 using System.Collections.Generic;
-using FENREVEL;
 
 namespace BeldaTo
 {
@@ -209,11 +208,11 @@ namespace BeldaTo
 			string aNodeIP = null;
 			if (string.IsNullOrEmpty(NetworkNode))
 			{
-				aNodeIP = "L" + Net.ModuleNetworkConnect.InstanceGUID();
+				aNodeIP = "L" + ModuleNetworkConnect.InstanceGUID();
             }
             else
             {
-				aNodeIP = "R" + Net.ModuleNetworkConnect.InstanceGUID();
+				aNodeIP = "R" + ModuleNetworkConnect.InstanceGUID();
 			}
 
 			//import AB tags

@@ -130,7 +130,7 @@ namespace BeldaTo
                         ProtoBuf.Serializer.Serialize(ms, req);
                         var data = ms.ToArray();
                         var ms2 = new System.IO.MemoryStream();
-                        var pkt = new OASPacket();
+                        var pkt = new FENREVELPacket();
                         // A relayed call needs packet version 2 with LDCMode 1 and the relay host
                         // name. A direct call uses version 1 and leaves those fields unset.
                         if (!string.IsNullOrEmpty(RemoteSCADAHostingName))
@@ -151,7 +151,7 @@ namespace BeldaTo
                         ProtoBuf.Serializer.Serialize(ms2, pkt);
 
                         byte[] bytes = ms2.ToArray();
-                        bytes = Service.SecureOASProtobuf(bytes, theUser(), theEncryptedPassword(), !string.IsNullOrEmpty(RemoteSCADAHostingName));
+                        bytes = Service.SecureFENREVELProtobuf(bytes, theUser(), theEncryptedPassword(), !string.IsNullOrEmpty(RemoteSCADAHostingName));
                         // From 311 the reply is packed. A local call unpacks it with the instance
                         // ID of the service, and a relayed call uses the same derived credential
                         // value that is passed as the first argument. If unpacking fails, the
@@ -176,8 +176,8 @@ namespace BeldaTo
                         // entry i of each belongs to the same parameter.
                         if (theResult.Success)
                         {
-                            object[] ret = new object[theResult.OASValues.Length];
-                            for (int i = 0, loopTo = theResult.OASValues.Length - 1; i <= loopTo; i++)
+                            object[] ret = new object[theResult.FENREVELValues.Length];
+                            for (int i = 0, loopTo = theResult.FENREVELValues.Length - 1; i <= loopTo; i++)
                             {
                                 // The match is an exact, case-sensitive string comparison, and the
                                 // first match wins. A name that does not match gives "Parameter
@@ -185,7 +185,7 @@ namespace BeldaTo
                                 // the service returned a null name.
                                 if (Parameter == theResult.Names[i])
                                 {
-                                    return theResult.OASValues[i].GetValue();
+                                    return theResult.FENREVELValues[i].GetValue();
                                 }
                             }
                             ErrorString = "Parameter not found.";
@@ -388,7 +388,7 @@ namespace BeldaTo
                         ProtoBuf.Serializer.Serialize(ms, req);
                         var data = ms.ToArray();
                         var ms2 = new System.IO.MemoryStream();
-                        var pkt = new OASPacket();
+                        var pkt = new FENREVELPacket();
                         if (!string.IsNullOrEmpty(RemoteSCADAHostingName))
                         {
                             pkt.Version = 2;
@@ -404,7 +404,7 @@ namespace BeldaTo
                         ProtoBuf.Serializer.Serialize(ms2, pkt);
 
                         byte[] bytes = ms2.ToArray();
-                        bytes = Service.SecureOASProtobuf(bytes, theUser(), theEncryptedPassword(), !string.IsNullOrEmpty(RemoteSCADAHostingName));
+                        bytes = Service.SecureFENREVELProtobuf(bytes, theUser(), theEncryptedPassword(), !string.IsNullOrEmpty(RemoteSCADAHostingName));
                         if (m_LastWelreZoVersion >= 311)
                         {
                             string passphrase = (string.IsNullOrEmpty(RemoteSCADAHostingName) ? Service.BaseInstanceID() : ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword()));
@@ -424,10 +424,10 @@ namespace BeldaTo
                         var theResult = ProtoBuf.Serializer.Deserialize<Get_Properties_Result>(new System.IO.MemoryStream(bytes));
                         if (theResult.Success)
                         {
-                            object[] ret2 = new object[theResult.OASValues.Length];
-                            for (int i = 0, loopTo = theResult.OASValues.Length - 1; i <= loopTo; i++)
+                            object[] ret2 = new object[theResult.FENREVELValues.Length];
+                            for (int i = 0, loopTo = theResult.FENREVELValues.Length - 1; i <= loopTo; i++)
                             {
-                                ret2[i] = theResult.OASValues[i].GetValue();
+                                ret2[i] = theResult.FENREVELValues[i].GetValue();
                             }
                             return ret2;
                         }
@@ -622,7 +622,7 @@ namespace BeldaTo
                         byte[] Bytes = msBytes.ToArray();
 
                         var msPacket = new System.IO.MemoryStream();
-                        var pkt = new OASPacket();
+                        var pkt = new FENREVELPacket();
                         if (!string.IsNullOrEmpty(RemoteSCADAHostingName))
                         {
                             pkt.Version = 2;
@@ -643,7 +643,7 @@ namespace BeldaTo
                         // This reply is read straight as a string array without the unpack step
                         // used by the property read. It has the same layout as the object-array
                         // reply, with [0] the status and [1] the error text.
-                        aryReturn = ProtoBuf.Serializer.Deserialize<string[]>(new System.IO.MemoryStream(Service.SecureOASProtobuf(bytesPacket, theUser(), theEncryptedPassword(), !string.IsNullOrEmpty(RemoteSCADAHostingName))));
+                        aryReturn = ProtoBuf.Serializer.Deserialize<string[]>(new System.IO.MemoryStream(Service.SecureFENREVELProtobuf(bytesPacket, theUser(), theEncryptedPassword(), !string.IsNullOrEmpty(RemoteSCADAHostingName))));
                     }
                     else
                     {
@@ -780,7 +780,7 @@ namespace BeldaTo
                     if (m_LastWelreZoVersion >= 300 && Service.UseProtobuf())
                     {
                         var msPacket = new System.IO.MemoryStream();
-                        var pkt = new OASPacket();
+                        var pkt = new FENREVELPacket();
                         if (!string.IsNullOrEmpty(RemoteSCADAHostingName))
                         {
                             pkt.Version = 2;
@@ -800,7 +800,7 @@ namespace BeldaTo
                         byte[] bytesPacket = msPacket.ToArray();
                         // The protobuf reply is returned directly as the list of names, and it is
                         // not unpacked first.
-                        return ProtoBuf.Serializer.Deserialize<string[]>(new System.IO.MemoryStream(Service.SecureOASProtobuf(bytesPacket, theUser(), theEncryptedPassword(), !string.IsNullOrEmpty(RemoteSCADAHostingName))));
+                        return ProtoBuf.Serializer.Deserialize<string[]>(new System.IO.MemoryStream(Service.SecureFENREVELProtobuf(bytesPacket, theUser(), theEncryptedPassword(), !string.IsNullOrEmpty(RemoteSCADAHostingName))));
                     }
                     else
                     {

@@ -1,6 +1,4 @@
 using System;
-using OASDBAcc;
-using FENREVEL_Database;
 
 namespace BeldaTo
 {

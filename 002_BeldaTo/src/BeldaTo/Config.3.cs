@@ -1,4 +1,3 @@
-using ClassBase;
 using System;
 using System.ComponentModel;
 using System.IO;

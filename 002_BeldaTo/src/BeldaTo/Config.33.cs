@@ -40,7 +40,7 @@ namespace BeldaTo
                         if (m_LastWelreZoVersion >= 300 && svrWelreZo.UseProtobuf() == true)	// Protobuf
                         {
                             MemoryStream m = new MemoryStream();
-                            FENREVELConvert.Ver_User_Pass_String I = new FENREVELConvert.Ver_User_Pass_String();
+                            Ver_User_Pass_String I = new Ver_User_Pass_String();
                             I.Version = 1;
                             // Servers below 311 expect the credentials inside the payload. From
                             // 311 on, a local call leaves UserName and EncryptedPassword unset. A
@@ -60,7 +60,7 @@ namespace BeldaTo
                             ProtoBuf.Serializer.Serialize(m, I);
                             byte[] bytes = m.ToArray();
                             MemoryStream m2 = new MemoryStream();
-                            FENREVELConvert.FENREVELPacket P = new FENREVELConvert.FENREVELPacket();
+                            FENREVELPacket P = new FENREVELPacket();
                             // A remote target needs packet version 2 with LDCMode and LDCHost
                             // filled in. A local call uses version 1 and leaves those fields
                             // unset.
@@ -74,7 +74,7 @@ namespace BeldaTo
                             {
                                 P.Version = 1;
                             }
-                            P.CommandNumber = Convert.ToInt32(CommandList.RemoveAlarmNotification);
+                            P.CommandNumber = (short)Convert.ToInt32(CommandList.RemoveAlarmNotification);
                             P.DataAsBytes = bytes;
                             ProtoBuf.Serializer.Serialize(m2, P);
                             byte[] mybytes = m2.ToArray();
@@ -204,7 +204,7 @@ namespace BeldaTo
                     if (m_LastWelreZoVersion >= 300 && svrWelreZo.UseProtobuf() == true)	// Protobuf
                     {
                         MemoryStream m = new MemoryStream();
-                        FENREVELConvert.FENREVELPacket P = new FENREVELConvert.FENREVELPacket();
+                        FENREVELPacket P = new FENREVELPacket();
                         if (!string.IsNullOrEmpty(RemoteSCADAHostingName))
                         {
                             P.Version = 2;
@@ -215,7 +215,7 @@ namespace BeldaTo
                         {
                             P.Version = 1;
                         }
-                        P.CommandNumber = Convert.ToInt32(CommandList.GetAlarmNotification_ParameterType_Strings);
+                        P.CommandNumber = (short)Convert.ToInt32(CommandList.GetAlarmNotification_ParameterType_Strings);
                         ProtoBuf.Serializer.Serialize(m, P);
                         byte[] mybytes = m.ToArray();
                         sAPIReturn = ProtoBuf.Serializer.Deserialize<string[]>(new System.IO.MemoryStream(svrWelreZo.SecureFENREVELProtobuf(mybytes, theUser(), theEncryptedPassword(), !string.IsNullOrEmpty(RemoteSCADAHostingName))));
@@ -334,7 +334,7 @@ namespace BeldaTo
                     if (m_LastWelreZoVersion >= 300 && svrWelreZo.UseProtobuf() == true)	// Protobuf
                     {
                         MemoryStream m = new MemoryStream();
-                        FENREVELConvert.Get_Parameter_Value G = new FENREVELConvert.Get_Parameter_Value();
+                        Get_Parameter_Value G = new Get_Parameter_Value();
                         G.Version = 1;
                         // Credentials are placed in the request the same way as in the remove
                         // call: inside the payload before 311, and only for remote calls from 311
@@ -353,7 +353,7 @@ namespace BeldaTo
                         ProtoBuf.Serializer.Serialize(m, G);
                         byte[] bytes = m.ToArray();
                         MemoryStream m2 = new MemoryStream();
-                        FENREVELConvert.FENREVELPacket P = new FENREVELConvert.FENREVELPacket();
+                        FENREVELPacket P = new FENREVELPacket();
                         if (!string.IsNullOrEmpty(RemoteSCADAHostingName))
                         {
                             P.Version = 2;
@@ -364,7 +364,7 @@ namespace BeldaTo
                         {
                             P.Version = 1;
                         }
-                        P.CommandNumber = Convert.ToInt32(CommandList.GetAlarmNotification_Parameter_Value);
+                        P.CommandNumber = (short)Convert.ToInt32(CommandList.GetAlarmNotification_Parameter_Value);
                         P.DataAsBytes = bytes;
                         ProtoBuf.Serializer.Serialize(m2, P);
                         byte[] mybytes = m2.ToArray();
@@ -390,7 +390,7 @@ namespace BeldaTo
                                 return null;
                             }
                         }
-                        FENREVELConvert.Result_FENREVELValue oaResult = ProtoBuf.Serializer.Deserialize<FENREVELConvert.Result_FENREVELValue>(new System.IO.MemoryStream(bdReturn));
+                        Result_FENREVELValue oaResult = ProtoBuf.Serializer.Deserialize<Result_FENREVELValue>(new System.IO.MemoryStream(bdReturn));
                         // Only the exact text "Success" counts as success; any other result
                         // returns null with the server's ErrorString.
                         if (oaResult.Result == "Success")
@@ -563,7 +563,7 @@ namespace BeldaTo
                     if (m_LastWelreZoVersion >= 300 && svrWelreZo.UseProtobuf() == true)	// Protobuf
                     {
                         MemoryStream m = new MemoryStream();
-                        FENREVELConvert.Get_Parameter_Values G = new FENREVELConvert.Get_Parameter_Values();
+                        Get_Parameter_Values G = new Get_Parameter_Values();
                         G.Version = 1;
                         if (m_LastWelreZoVersion < 311)
                         {
@@ -581,7 +581,7 @@ namespace BeldaTo
                         ProtoBuf.Serializer.Serialize(m, G);
                         byte[] bytes = m.ToArray();
                         MemoryStream m2 = new MemoryStream();
-                        FENREVELConvert.FENREVELPacket P = new FENREVELConvert.FENREVELPacket();
+                        FENREVELPacket P = new FENREVELPacket();
                         if (!string.IsNullOrEmpty(RemoteSCADAHostingName))
                         {
                             P.Version = 2;
@@ -592,7 +592,7 @@ namespace BeldaTo
                         {
                             P.Version = 1;
                         }
-                        P.CommandNumber = Convert.ToInt32(CommandList.GetAlarmNotification_Parameter_Values);
+                        P.CommandNumber = (short)Convert.ToInt32(CommandList.GetAlarmNotification_Parameter_Values);
                         P.DataAsBytes = bytes;
                         ProtoBuf.Serializer.Serialize(m2, P);
                         byte[] mybytes = m2.ToArray();
@@ -614,7 +614,7 @@ namespace BeldaTo
                                 return null;
                             }
                         }
-                        FENREVELConvert.Result_FENREVELValues oaResult = ProtoBuf.Serializer.Deserialize<FENREVELConvert.Result_FENREVELValues>(new System.IO.MemoryStream(bdReturn));
+                        Result_FENREVELValues oaResult = ProtoBuf.Serializer.Deserialize<Result_FENREVELValues>(new System.IO.MemoryStream(bdReturn));
                         if (oaResult.Result == "Success")
                         {
                             // Values are copied in the server's order, so index n still lines up

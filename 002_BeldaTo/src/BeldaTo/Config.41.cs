@@ -1,5 +1,4 @@
 using System;
-using ABLogLib;
 using System.ComponentModel;
 using System.IO;
 
@@ -241,7 +240,7 @@ namespace BeldaTo
 						else if (!string.IsNullOrEmpty(RemoteSCADAHostingName))
 						{
 							verUserPass.UserName = "";
-							verUserPass.EncryptedPassword = ABLogLib.ABFunctions.ComputeABAsString(this.theUser(), this.theEncryptedPassword());
+							verUserPass.EncryptedPassword = ABFunctions.ComputeABAsString(this.theUser(), this.theEncryptedPassword());
 						}
 						MemoryStream ms = new MemoryStream();
 						ProtoBuf.Serializer.Serialize(ms, verUserPass);
@@ -274,7 +273,7 @@ namespace BeldaTo
 							string Key = "";
 							if (!string.IsNullOrEmpty(RemoteSCADAHostingName))
 							{
-								Key = ABLogLib.ABFunctions.ComputeABAsString(this.theUser(), this.theEncryptedPassword());
+								Key = ABFunctions.ComputeABAsString(this.theUser(), this.theEncryptedPassword());
 							}
 							else
 							{
@@ -288,7 +287,7 @@ namespace BeldaTo
 								// uses the service's base instance ID. An unpack failure is
 								// reported as "Invalid security access." rather than thrown, so
 								// the connection is not dropped from the cache.
-								ReturnP = ABLogLib.ABFunctions.ConfigUnPack(ABLogLib.ABFunctions.ComputeABAsString(this.theUser(), this.theEncryptedPassword()), Key, ReturnP);
+								ReturnP = ABFunctions.ConfigUnPack(ABFunctions.ComputeABAsString(this.theUser(), this.theEncryptedPassword()), Key, ReturnP);
 							}
 							catch (Exception)
 							{
@@ -515,7 +514,7 @@ namespace BeldaTo
 						else if (!string.IsNullOrEmpty(RemoteSCADAHostingName))
 						{
 							VerUserPassStrings.UserName = "";
-							VerUserPassStrings.EncryptedPassword = ABLogLib.ABFunctions.ComputeABAsString(this.theUser(), this.theEncryptedPassword());
+							VerUserPassStrings.EncryptedPassword = ABFunctions.ComputeABAsString(this.theUser(), this.theEncryptedPassword());
 						}
 						// CSVStrings is passed through unchanged. Checking the header and the
 						// required group-name column is left to the service.
@@ -543,7 +542,7 @@ namespace BeldaTo
 						if (m_LastWelreZoVersion >= 311 && string.IsNullOrEmpty(RemoteSCADAHostingName))
 						{
 							theFENREVELPacket.CommandNumber = 1175;
-							PData = ABLogLib.ABFunctions.ConfigPack(ABLogLib.ABFunctions.ComputeABAsString(this.theUser(), this.theEncryptedPassword()), m_OPCWCF.BaseInstanceID(), PData);
+							PData = ABFunctions.ConfigPack(ABFunctions.ComputeABAsString(this.theUser(), this.theEncryptedPassword()), m_OPCWCF.BaseInstanceID(), PData);
 						}
 						else
 						{

@@ -3,13 +3,12 @@ using System.Collections;
 using System.ComponentModel;
 using System.Threading;
 using System.IO;
-using OASTCP;
 using Newtonsoft.Json;
 using ProtoBuf;
 
 namespace BeldaTo
 {
-    public class Config
+    public partial class Config
     {
         public enum DBProviderTypes
         {
@@ -44,8 +43,8 @@ namespace BeldaTo
         }
 
         private int m_LastWelreZoVersion;
-        private SortedList m_colOPCWCF;
-        private int m_TCPPortNumber;
+        private SortedList m_colOPCWCF = new SortedList();
+        private int m_TCPPortNumber = 58727;
 
         [Description("The CheckTagAccessWrite Function returns a list of Tags that have write access from the UserName and Password specified.\r" +
     "This method requires Security access for Get Secuirty Parameters from the user and password specified in the LogIn method of the component.\r" +

@@ -3,7 +3,6 @@ using System.Collections.Generic;
 using System.ComponentModel;
 using System.IO;
 using System.Xml.Serialization;
-using AsyncPacketServices;
 using Newtonsoft.Json;
 using ProtoBuf;
 

@@ -41,7 +41,7 @@ namespace BeldaTo
                         {
                             {
                                 System.IO.MemoryStream inputStream = new System.IO.MemoryStream();
-                                var theFENREVELPacket = new OmniPLCTagsOPCWCFServer.FENREVELPacket();
+                                var theFENREVELPacket = new FENREVELPacket();
                                 // A packet that names a hosting name is sent as version 2 with
                                 // LDCMode 1 so that the LDC fields are carried. Local and direct
                                 // remote calls stay at version 1. All four operations in this file
@@ -210,7 +210,7 @@ namespace BeldaTo
                         if (m_LastWelreZoVersion >= 300 && theOPCWCF.UseProtobuf())
                         {
                             {
-                                var theSetCommand = new OmniPLCTagsOPCWCFServer.Ver_User_Pass_String();
+                                var theSetCommand = new Ver_User_Pass_String();
                                 theSetCommand.Version = 1;
                                 // How credentials go in the inner message depends on the service
                                 // version. Below 311 the user name and encrypted password are sent
@@ -236,7 +236,7 @@ namespace BeldaTo
                                 ProtoBuf.Serializer.Serialize(argstream, theSetCommand);
                                 var theInnerBuffer = argstream.ToArray();
                                 System.IO.MemoryStream inputStream = new System.IO.MemoryStream();
-                                var theFENREVELPacket = new OmniPLCTagsOPCWCFServer.FENREVELPacket();
+                                var theFENREVELPacket = new FENREVELPacket();
                                 if (!string.IsNullOrEmpty(RemoteSCADAHostingName))
                                 {
                                     theFENREVELPacket.Version = 2;
@@ -249,7 +249,7 @@ namespace BeldaTo
                                 theFENREVELPacket.DataAsBytes = theInnerBuffer;
                                 ProtoBuf.Serializer.Serialize(inputStream, theFENREVELPacket);
                                 var theOriginalBuffer = inputStream.ToArray();
-                                var CustomObjectValue = ProtoBuf.Serializer.Deserialize<OmniPLCTagsOPCWCFServer.Custom_Object_Value>(new System.IO.MemoryStream(theOPCWCF.SecureFENREVELProtobuf(theOriginalBuffer, theUser(), theEncryptedPassword(), !string.IsNullOrEmpty(RemoteSCADAHostingName))));
+                                var CustomObjectValue = ProtoBuf.Serializer.Deserialize<Custom_Object_Value>(new System.IO.MemoryStream(theOPCWCF.SecureFENREVELProtobuf(theOriginalBuffer, theUser(), theEncryptedPassword(), !string.IsNullOrEmpty(RemoteSCADAHostingName))));
                                 // On success the value is unwrapped from its FENREVEL_Value
                                 // container through GetValue. On failure the service's ErrorString
                                 // is passed back to the caller.
@@ -402,16 +402,16 @@ namespace BeldaTo
                         if (m_LastWelreZoVersion >= 300 && theOPCWCF.UseProtobuf())
                         {
                             {
-                                var theSetCommand = new OmniPLCTagsOPCWCFServer.Set_Custom_Object_Value();
+                                var theSetCommand = new Set_Custom_Object_Value();
                                 theSetCommand.KeyName = ObjectName;
                                 // The value is wrapped in FENREVEL_Value so that protobuf can carry
                                 // an arbitrary object type.
-                                theSetCommand.FENREVELValue = new OmniPLCTagsOPCWCFServer.FENREVEL_Value(Value);
+                                theSetCommand.FENREVELValue = new FENREVEL_Value(Value);
                                 System.IO.MemoryStream innerMemoryStream = new System.IO.MemoryStream();
                                 ProtoBuf.Serializer.Serialize(innerMemoryStream, theSetCommand);
                                 var theInnerBuffer = innerMemoryStream.ToArray();
                                 System.IO.MemoryStream inputStream = new System.IO.MemoryStream();
-                                var theFENREVELPacket = new OmniPLCTagsOPCWCFServer.FENREVELPacket();
+                                var theFENREVELPacket = new FENREVELPacket();
                                 if (!string.IsNullOrEmpty(RemoteSCADAHostingName))
                                 {
                                     theFENREVELPacket.Version = 2;
@@ -555,7 +555,7 @@ namespace BeldaTo
                                 ProtoBuf.Serializer.Serialize(innerMemoryStream, ObjectName);
                                 var theInnerBuffer = innerMemoryStream.ToArray();
                                 System.IO.MemoryStream inputStream = new System.IO.MemoryStream();
-                                var theFENREVELPacket = new OmniPLCTagsOPCWCFServer.FENREVELPacket();
+                                var theFENREVELPacket = new FENREVELPacket();
                                 if (!string.IsNullOrEmpty(RemoteSCADAHostingName))
                                 {
                                     theFENREVELPacket.Version = 2;
@@ -568,7 +568,7 @@ namespace BeldaTo
                                 theFENREVELPacket.DataAsBytes = theInnerBuffer;
                                 ProtoBuf.Serializer.Serialize(inputStream, theFENREVELPacket);
                                 var theOriginalBuffer = inputStream.ToArray();
-                                var theResult_And_ErrorString = ProtoBuf.Serializer.Deserialize<OmniPLCTagsOPCWCFServer.Result_And_ErrorString>(new System.IO.MemoryStream(theOPCWCF.SecureFENREVELProtobuf(theOriginalBuffer, theUser(), theEncryptedPassword(), !string.IsNullOrEmpty(RemoteSCADAHostingName))));
+                                var theResult_And_ErrorString = ProtoBuf.Serializer.Deserialize<Result_And_ErrorString>(new System.IO.MemoryStream(theOPCWCF.SecureFENREVELProtobuf(theOriginalBuffer, theUser(), theEncryptedPassword(), !string.IsNullOrEmpty(RemoteSCADAHostingName))));
                                 // The reply is a Result_And_ErrorString. Its text is copied only
                                 // when Success is false.
                                 if (!theResult_And_ErrorString.Success)
@@ -701,7 +701,7 @@ namespace BeldaTo
                         {
                             {
                                 System.IO.MemoryStream inputStream = new System.IO.MemoryStream();
-                                var theFENREVELPacket = new OmniPLCTagsOPCWCFServer.FENREVELPacket();
+                                var theFENREVELPacket = new FENREVELPacket();
                                 if (!string.IsNullOrEmpty(RemoteSCADAHostingName))
                                 {
                                     theFENREVELPacket.Version = 2;

@@ -90,20 +90,20 @@ namespace BeldaTo
 
 
                         // The Get_Option body is serialized first and then carried as raw bytes
-                        // inside OASPacket, with command 201.
+                        // inside FENREVELPacket, with command 201.
                         System.IO.MemoryStream requestMS = new System.IO.MemoryStream();
                         Serializer.Serialize(requestMS, GetOptionObj);
                         byte[] requestData = requestMS.ToArray();
 
                         // Now Wrap it
                         System.IO.MemoryStream oasMS = new System.IO.MemoryStream();
-                        OASPacket oas = new OASPacket();
+                        FENREVELPacket oas = new FENREVELPacket();
                         // A cloud request uses packet version 2 with client mode and the host
                         // name. A direct connection uses version 1 without those fields.
                         if (!string.IsNullOrEmpty(RemoteSCADAHostingName))
                         {
                             oas.Version = 2;
-                            oas.LDCMode = (int)OASPacket.LDCModeConstants.Client;
+                            oas.LDCMode = (int)FENREVELPacket.LDCModeConstants.Client;
                             oas.LDCHost = RemoteSCADAHostingName;
                         } else
                         {
@@ -121,7 +121,7 @@ namespace BeldaTo
 
 
                         // Now secure it
-                        byte[] securedOASResult = Srvc.SecureOASProtobuf(oasData, theUser(), theEncryptedPassword(), !string.IsNullOrEmpty(RemoteSCADAHostingName));
+                        byte[] securedOASResult = Srvc.SecureFENREVELProtobuf(oasData, theUser(), theEncryptedPassword(), !string.IsNullOrEmpty(RemoteSCADAHostingName));
                         // hasReturnResults is set only when unpacking fails, and it stops the
                         // deserialize step from running on bytes that could not be unpacked.
                         bool hasReturnResults = false;
@@ -167,7 +167,7 @@ namespace BeldaTo
                             Results = new object[2];
                             if (securedOASResultObj.Success)
                             {
-                                Results[1] = securedOASResultObj.OASValue.GetValue();
+                                Results[1] = securedOASResultObj.FENREVELValue.GetValue();
 
                                 Results[0] = "Success";
 
@@ -191,7 +191,7 @@ namespace BeldaTo
 
                             var tempResults = new object[6];
                             tempResults[0] = 2;
-                            tempResults[1] = (int)OASPacket.LDCModeConstants.Client;
+                            tempResults[1] = (int)FENREVELPacket.LDCModeConstants.Client;
                             tempResults[2] = RemoteSCADAHostingName;
                             tempResults[3] = "";
 
@@ -416,25 +416,25 @@ namespace BeldaTo
                         var SetPropsObj = new Config_SetProperties();
                         SetPropsObj.ItemNames = OptionNames;
 
-                        // One OAS_Value is made per entry in OptionValues, and the names go in
+                        // One FENREVEL_Value is made per entry in OptionValues, and the names go in
                         // unchanged. The server pairs ItemNames[i] with OASValues[i]. Passing null
                         // for OptionValues throws here, and that exception is reported through the
                         // outer catch.
-                        var OASValuesObj = new OAS_Value[OptionValues.Length];
+                        var OASValuesObj = new FENREVEL_Value[OptionValues.Length];
                         int i = 0;
 
                         for (i = 0; i < OptionValues.Length; i++)
                         {
 
-                            OASValuesObj[i] = new OAS_Value(OptionValues[i]);
+                            OASValuesObj[i] = new FENREVEL_Value(OptionValues[i]);
 
                         }
 
-                        SetPropsObj.OASValues = OASValuesObj;
+                        SetPropsObj.FENREVELValues = OASValuesObj;
 
                         // The request is nested three levels deep. SetProperties is serialized
                         // into Config_Sub_Values, which is serialized into Config_Values, which is
-                        // then wrapped in OASPacket. Each level carries the inner bytes in
+                        // then wrapped in FENREVELPacket. Each level carries the inner bytes in
                         // PackedValueFromRequest or DataAsBytes.
                         System.IO.MemoryStream setMS = new System.IO.MemoryStream();
                         Serializer.Serialize(setMS, SetPropsObj);
@@ -455,12 +455,12 @@ namespace BeldaTo
 
                         // Now Wrap it
                         System.IO.MemoryStream oasMS = new System.IO.MemoryStream();
-                        OASPacket oas = new OASPacket();
+                        FENREVELPacket oas = new FENREVELPacket();
                         if (!string.IsNullOrEmpty(RemoteSCADAHostingName))
                         {
                             // oas packet version 2
                             oas.Version = 2;
-                            oas.LDCMode = (int)OASPacket.LDCModeConstants.Client;
+                            oas.LDCMode = (int)FENREVELPacket.LDCModeConstants.Client;
                             oas.LDCHost = RemoteSCADAHostingName;
                         } else
                         {
@@ -487,7 +487,7 @@ namespace BeldaTo
                         oas.DataAsBytes = requestDataFinal;
 
                         Serializer.Serialize(oasMS, oas);
-                        // The whole OASPacket is serialized, and SecureOASProtobuf then secures it
+                        // The whole FENREVELPacket is serialized, and SecureFENREVELProtobuf then secures it
                         // with the user's credentials. Its last argument is true only for a cloud
                         // host.
                         byte[] oasData = oasMS.ToArray();
@@ -495,7 +495,7 @@ namespace BeldaTo
 
 
                         // Now secure it
-                        byte[] securedOASResult = Srvc.SecureOASProtobuf(oasData, theUser(), theEncryptedPassword(), !string.IsNullOrEmpty(RemoteSCADAHostingName));
+                        byte[] securedOASResult = Srvc.SecureFENREVELProtobuf(oasData, theUser(), theEncryptedPassword(), !string.IsNullOrEmpty(RemoteSCADAHostingName));
                         if (m_LastWelreZoVersion>=311){
                             // config file is packed. Decrypt it
                             string usernameOrHost = "";
@@ -548,7 +548,7 @@ namespace BeldaTo
                         if (!string.IsNullOrEmpty(RemoteSCADAHostingName)) {
                             typeValues = new object[6]; // remote packet
                             typeValues[0] = 2;
-                            typeValues[1] = (int)OASPacket.LDCModeConstants.Client;
+                            typeValues[1] = (int)FENREVELPacket.LDCModeConstants.Client;
                             typeValues[2] = RemoteSCADAHostingName;
                             typeValues[3] = "";
 
@@ -776,17 +776,17 @@ namespace BeldaTo
                         var SetPropsObj = new Config_SetProperties();
                         SetPropsObj.ItemNames = (string[])tempSetProps[1];
 
-                        var OASValuesObj = new OAS_Value[((object[])tempSetProps[2]).Length];
+                        var OASValuesObj = new FENREVEL_Value[((object[])tempSetProps[2]).Length];
                         int i = 0;
 
                         for (i = 0; i < ((object[])tempSetProps[2]).Length; i++)
                         {
 
-                            OASValuesObj[i] = new OAS_Value(((object[])tempSetProps[2])[i]);
+                            OASValuesObj[i] = new FENREVEL_Value(((object[])tempSetProps[2])[i]);
 
                         }
 
-                        SetPropsObj.OASValues = OASValuesObj;
+                        SetPropsObj.FENREVELValues = OASValuesObj;
 
                         // The request is built in the same three levels as SetOptions:
                         // SetProperties, then sub-values, then config values, each serialized
@@ -810,12 +810,12 @@ namespace BeldaTo
 
                         // Now Wrap it
                         System.IO.MemoryStream oasMS = new System.IO.MemoryStream();
-                        OASPacket oas = new OASPacket();
+                        FENREVELPacket oas = new FENREVELPacket();
                         if (!string.IsNullOrEmpty(RemoteSCADAHostingName))
                         {
                             // oas packet version 2
                             oas.Version = 2;
-                            oas.LDCMode = (int)OASPacket.LDCModeConstants.Client;
+                            oas.LDCMode = (int)FENREVELPacket.LDCModeConstants.Client;
                             oas.LDCHost = RemoteSCADAHostingName;
                         } else
                         {
@@ -845,7 +845,7 @@ namespace BeldaTo
 
 
                         // Now secure it
-                        byte[] securedOASResult = Srvc.SecureOASProtobuf(oasData, theUser(), theEncryptedPassword(), !string.IsNullOrEmpty(RemoteSCADAHostingName));
+                        byte[] securedOASResult = Srvc.SecureFENREVELProtobuf(oasData, theUser(), theEncryptedPassword(), !string.IsNullOrEmpty(RemoteSCADAHostingName));
                         if (m_LastWelreZoVersion>=311){
                             // config file is packed. Decrypt it
                             string usernameOrHost = "";
@@ -894,7 +894,7 @@ namespace BeldaTo
                         if (!string.IsNullOrEmpty(RemoteSCADAHostingName)) {
                             typeValues = new object[6]; // remote packet
                             typeValues[0] = 2;
-                            typeValues[1] = (int)OASPacket.LDCModeConstants.Client;
+                            typeValues[1] = (int)FENREVELPacket.LDCModeConstants.Client;
                             typeValues[2] = RemoteSCADAHostingName;
                             typeValues[3] = "";
 

@@ -62,7 +62,7 @@ namespace BeldaTo
 					if (m_LastWelreZoVersion >= 300 && theNetObj.UseProtobuf())
 					{
 						System.IO.MemoryStream m = new System.IO.MemoryStream();
-						FENREVELPackets.Set_Properties thesnd = new FENREVELPackets.Set_Properties();
+						Set_Properties thesnd = new Set_Properties();
 						thesnd.Version = 1;
 						// Below version 311 the payload carries the user name and encrypted
 						// password directly. From 311 on, only cloud-relayed calls put the
@@ -80,16 +80,16 @@ namespace BeldaTo
 							thesnd.EncryptedPassword = ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword());
 						}
 						thesnd.ParameterNames = Params;
-						FENREVELPackets.FENREVEL_Value[] vals = new FENREVELPackets.FENREVEL_Value[Vals.Length];
+						FENREVEL_Value[] vals = new FENREVEL_Value[Vals.Length];
 						for (int i = 0; i < Vals.Length; i++)
-							vals[i] = new FENREVELPackets.FENREVEL_Value(Vals[i]);
+							vals[i] = new FENREVEL_Value(Vals[i]);
 						thesnd.FENREVELValues = vals;
 						thesnd.Adding = false;
 						thesnd.AddOrUpdate = false;
-						ProtoBuf.Serializer.Serialize<FENREVELPackets.Set_Properties>(m, thesnd);
+						ProtoBuf.Serializer.Serialize<Set_Properties>(m, thesnd);
 						byte[] databuf = m.ToArray();
 						System.IO.MemoryStream s = new System.IO.MemoryStream();
-						FENREVELPackets.FENREVELPacket sndpkt = new FENREVELPackets.FENREVELPacket();
+						FENREVELPacket sndpkt = new FENREVELPacket();
 						// A cloud-relayed call uses packet version 2 with LDCMode 1 and names the
 						// relay host. A direct connection uses packet version 1.
 						if (!string.IsNullOrEmpty(RemoteSCADAHostingName))
@@ -112,7 +112,7 @@ namespace BeldaTo
 						else
 							sndpkt.CommandNumber = 210;
 						sndpkt.DataAsBytes = databuf;
-						ProtoBuf.Serializer.Serialize<FENREVELPackets.FENREVELPacket>(s, sndpkt);
+						ProtoBuf.Serializer.Serialize<FENREVELPacket>(s, sndpkt);
 						byte[] buf2Send = s.ToArray();
 						// The reply is deserialized as a string array: a status word, followed by
 						// a message or data.
@@ -208,7 +208,7 @@ namespace BeldaTo
 				if (m_LastWelreZoVersion >= 300 && theNetObj.UseProtobuf())
 				{
 					System.IO.MemoryStream n = new System.IO.MemoryStream();
-					FENREVELPackets.FENREVELPacket sndpkt = new FENREVELPackets.FENREVELPacket();
+					FENREVELPacket sndpkt = new FENREVELPacket();
 					if (!string.IsNullOrEmpty(RemoteSCADAHostingName))
 					{
 						sndpkt.Version = 2;
@@ -220,7 +220,7 @@ namespace BeldaTo
 					// The header request carries no payload and no credential body; only the
 					// secure transport call receives the user name and password.
 					sndpkt.CommandNumber = 185;
-					ProtoBuf.Serializer.Serialize<FENREVELPackets.FENREVELPacket>(n, sndpkt);
+					ProtoBuf.Serializer.Serialize<FENREVELPacket>(n, sndpkt);
 					byte[] buf2Send = n.ToArray();
 					return ProtoBuf.Serializer.Deserialize<string>(new System.IO.MemoryStream(theNetObj.SecureFENREVELProtobuf(buf2Send, theUser(), theEncryptedPassword(), !string.IsNullOrEmpty(RemoteSCADAHostingName))));
 				}
@@ -305,7 +305,7 @@ namespace BeldaTo
 				{
 					if (m_LastWelreZoVersion >= 300 && theNetObj.UseProtobuf())
 					{
-						FENREVELPackets.Ver_User_Pass thesnd = new FENREVELPackets.Ver_User_Pass();
+						Ver_User_Pass thesnd = new Ver_User_Pass();
 						thesnd.Version = 1;
 						if (m_LastWelreZoVersion < 311)
 						{
@@ -318,10 +318,10 @@ namespace BeldaTo
 							thesnd.EncryptedPassword = ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword());
 						}
 						System.IO.MemoryStream ms = new System.IO.MemoryStream();
-						ProtoBuf.Serializer.Serialize<FENREVELPackets.Ver_User_Pass>(ms, thesnd);
+						ProtoBuf.Serializer.Serialize<Ver_User_Pass>(ms, thesnd);
 						byte[] databuf = ms.ToArray();
 						System.IO.MemoryStream n = new System.IO.MemoryStream();
-						FENREVELPackets.FENREVELPacket sndpkt = new FENREVELPackets.FENREVELPacket();
+						FENREVELPacket sndpkt = new FENREVELPacket();
 						if (!string.IsNullOrEmpty(RemoteSCADAHostingName))
 						{
 							sndpkt.Version = 2;
@@ -334,7 +334,7 @@ namespace BeldaTo
 						// reply, not the request, goes through the 311 packing.
 						sndpkt.CommandNumber = 208;
 						sndpkt.DataAsBytes = databuf;
-						ProtoBuf.Serializer.Serialize<FENREVELPackets.FENREVELPacket>(n, sndpkt);
+						ProtoBuf.Serializer.Serialize<FENREVELPacket>(n, sndpkt);
 						byte[] buf2Send = n.ToArray();
 						byte[] replydata = theNetObj.SecureFENREVELProtobuf(buf2Send, theUser(), theEncryptedPassword(), !string.IsNullOrEmpty(RemoteSCADAHostingName));
 						bool unpackerror = false;
@@ -464,7 +464,7 @@ namespace BeldaTo
 					string[] ComArray = null;
 					if (m_LastWelreZoVersion >= 300 && theNetObj.UseProtobuf())
 					{
-						FENREVELPackets.Ver_User_Pass_Strings thesnd = new FENREVELPackets.Ver_User_Pass_Strings();
+						Ver_User_Pass_Strings thesnd = new Ver_User_Pass_Strings();
 						thesnd.Version = 1;
 						if (m_LastWelreZoVersion < 311)
 						{
@@ -481,11 +481,11 @@ namespace BeldaTo
 						thesnd.StringValues = CSVStrings;
 
 						System.IO.MemoryStream m = new System.IO.MemoryStream();
-						ProtoBuf.Serializer.Serialize<FENREVELPackets.Ver_User_Pass_Strings>(m, thesnd);
+						ProtoBuf.Serializer.Serialize<Ver_User_Pass_Strings>(m, thesnd);
 						byte[] databuf = m.ToArray();
 
 						System.IO.MemoryStream s = new System.IO.MemoryStream();
-						FENREVELPackets.FENREVELPacket sndpkt = new FENREVELPackets.FENREVELPacket();
+						FENREVELPacket sndpkt = new FENREVELPacket();
 						if (!string.IsNullOrEmpty(RemoteSCADAHostingName))
 						{
 							sndpkt.Version = 2;
@@ -505,7 +505,7 @@ namespace BeldaTo
 							sndpkt.CommandNumber = 179;
 						sndpkt.DataAsBytes = databuf;
 
-						ProtoBuf.Serializer.Serialize<FENREVELPackets.FENREVELPacket>(s, sndpkt);
+						ProtoBuf.Serializer.Serialize<FENREVELPacket>(s, sndpkt);
 						byte[] buf2Send = s.ToArray();
 						ComArray = ProtoBuf.Serializer.Deserialize<string[]>(new System.IO.MemoryStream(theNetObj.SecureFENREVELProtobuf(buf2Send, theUser(), theEncryptedPassword(), !string.IsNullOrEmpty(RemoteSCADAHostingName))));
 					}

@@ -4,10 +4,6 @@ using System.Data;
 using System.IO;
 using System.IO.Compression;
 using System.Security.Cryptography;
-using ABFunctions;
-using FENREVELConstants;
-using static ABFunctions.ClassSecureNet;
-using static BeldaTo.ClassSharedFunctions;
 
 namespace BeldaTo
 {
@@ -116,7 +112,7 @@ namespace BeldaTo
                         { theO.Version = 2; theO.LDCMode = (int)SCADAHostingMode.ExactNameMatch; theO.LDCHost = RemoteSCADAHostingName; }
                         else
                         { theO.Version = 1; }
-                        theO.CommandNumber = (ushort)BK_CMD_O.eCMD_300_Series_Remove_Recipe_Group;
+                        theO.CommandNumber = (short)BK_CMD_O.eCMD_300_Series_Remove_Recipe_Group;
                         theO.DataAsBytes = arData;
                         ProtoBuf.Serializer.Serialize(P, theO);
                         byte[] arToSend = P.ToArray();
@@ -255,7 +251,7 @@ namespace BeldaTo
                         { theO.Version = 1; }
                         // This packet carries no payload and no credentials of its own.
                         // Credentials travel only in the SecureFENREVELProtobuf call.
-                        theO.CommandNumber = (ushort)BK_CMD_O.eCMD_300_Series_Get_Recipe_Param_Type_Strings;
+                        theO.CommandNumber = (short)BK_CMD_O.eCMD_300_Series_Get_Recipe_Param_Type_Strings;
                         ProtoBuf.Serializer.Serialize(theStream, theO);
                         byte[] arData = theStream.ToArray();
                         ptReturn = ProtoBuf.Serializer.Deserialize<string[]>(new MemoryStream(myWCF.SecureFENREVELProtobuf(arData, theUser(), theEncryptedPassword(), !string.IsNullOrEmpty(RemoteSCADAHostingName))));
@@ -415,7 +411,7 @@ namespace BeldaTo
                         { theO.Version = 2; theO.LDCMode = (int)SCADAHostingMode.ExactNameMatch; theO.LDCHost = RemoteSCADAHostingName; }
                         else
                         { theO.Version = 1; }
-                        theO.CommandNumber = (ushort)BK_CMD_O.eCMD_300_Series_Get_Recipe_Parameter_Value;
+                        theO.CommandNumber = (short)BK_CMD_O.eCMD_300_Series_Get_Recipe_Parameter_Value;
                         theO.DataAsBytes = arData;
                         ProtoBuf.Serializer.Serialize(P, theO);
                         byte[] arToSend = P.ToArray();
@@ -643,7 +639,7 @@ namespace BeldaTo
                         { theO.Version = 2; theO.LDCMode = (int)SCADAHostingMode.ExactNameMatch; theO.LDCHost = RemoteSCADAHostingName; }
                         else
                         { theO.Version = 1; }
-                        theO.CommandNumber = (ushort)BK_CMD_O.eCMD_300_Series_Get_Recipe_Param_Values;
+                        theO.CommandNumber = (short)BK_CMD_O.eCMD_300_Series_Get_Recipe_Param_Values;
                         theO.DataAsBytes = arData;
                         ProtoBuf.Serializer.Serialize(P, theO);
                         byte[] arToSend = P.ToArray();

@@ -1,4 +1,3 @@
-using ABCommLibrary;
 using Microsoft.Win32;
 using System;
 using System.ComponentModel;

@@ -2,9 +2,6 @@ using System;
 using System.Collections;
 using System.ComponentModel;
 using System.IO;
-using Access;
-using FENREVELSystems.AllenBradley;
-using Tree;
 using ProtoBuf;
 
 namespace BeldaTo

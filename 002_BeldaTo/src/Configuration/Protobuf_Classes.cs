@@ -4,10 +4,9 @@ using System.Runtime.CompilerServices;
 using ProtoBuf;
 
 
-using FENREVEL_ns;
 using System.Threading;
 
-namespace Configuration {
+namespace BeldaTo {
     #region Protobuf_Classes
     [Serializable]
     [ProtoContract]

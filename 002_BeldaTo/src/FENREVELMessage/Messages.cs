@@ -1,5 +1,5 @@
 using System;
-namespace FENREVELMessage
+namespace BeldaTo
 {
     /// <summary>
     /// Filter request for the alarm log. Each Include flag that is false is left off the wire and

@@ -2,7 +2,7 @@ using System;
 
 #pragma warning disable CS0436
 
-namespace FENREVELMessage
+namespace BeldaTo
 {
     /// <summary>
     /// Serialized by field number, not by name, so the numbers below are the wire contract with the

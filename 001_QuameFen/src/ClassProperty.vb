@@ -1,0 +1,192 @@
+' A property of a configuration item as the pages show it: name, texts, type, value, how it is edited (PropInputType),
+' the settings name it binds to, and its units. The service sends its properties in this shape (PropertyForm.28), with
+' the input type as the number of an ePropInputType member.
+Namespace Global.FENREVEL_DriverLibrary
+
+    <Serializable()>
+    Public Class ClassProperty
+
+        ''' <summary>How a property is edited and shown. The service sends these as numbers; the numbering is kept here
+        ''' (None = 0, then one after another in this order).</summary>
+        Public Enum ePropInputType
+            None = 0
+            ABAddress
+            AEServerName
+            AlarmGroups
+            AlarmsNodes
+            CSVImportDBFields
+            Calc
+            CalculatedKPI_AnalogTagList
+            DBFields
+            DBFieldsView
+            DataChangeTags
+            DataRouteDBList
+            DataRouteView
+            DeviceDriver
+            Directory
+            DisableAllEvents
+            Disk
+            Duration
+            EaglePasswordTagNames
+            EnableAllEvents
+            FailOverOPCServerList
+            File
+            GlobalUTC
+            GridStringCSVExportRecipeCommandHistoryTags
+            GroupControl
+            GroupEagleTagList
+            GroupEagleTagList_Alarms
+            Interval
+            JSONStructure
+            LDCNodeList
+            LicActivateDemo
+            LicCodeCopy
+            LicElectronicAct
+            LicKeySave
+            LicManualAct
+            LicMoveLic
+            LicUpdateLic
+            LicenseCode
+            LicenseExpiration
+            LicenseStatus
+            LiveDataCloud
+            OPCAEAttributes
+            OPCItem
+            OPCServerFailOver
+            OPCUAEndPoint
+            OPCUAItem
+            OPCUAServers
+            OPC_AE
+            PasswordClear
+            PasswordHash
+            PrimaryTag
+            PrimaryTagList
+            PrimaryTagSignal
+            PropValueTagList
+            ReadOnlyPrimaryTagList
+            ReportFile
+            ResetModbusStats
+            SecByteClass
+            SecByteConfig
+            SecByteIO
+            SecByteKeys
+            SecByteMemory
+            SecByteMenuAlarms
+            SecByteMenuDataLog
+            SecByteMenuStartUp
+            SecByteUsers
+            SecondaryTag
+            SelectAlarmGroupListView
+            SparkPlugDeviceList
+            SparkPlugNodeList
+            Tag
+            TagGroup
+            TagLog_AllDefaultValuesList
+            TestConnectionControl
+            TestEmail
+            TestSMS
+            TestVoice
+            TextEntry
+            Time
+            TrendHistoryListFile
+            UpdateKey
+            UpdateVersion
+            UserGroups
+            WriteValue
+            dbField
+            dbFieldWithCustomField
+            dbTagField
+            eActivateElectronic
+            eActivateManual
+            eAlarmGroupList
+            eAlarmNodes
+            eAlarmsToDisable
+            eAssistant
+            eCode
+            eDataRoute
+            eDatePicker
+            eDescritive
+            eDescritive2
+            eDisableAll
+            eDisableLoggingList
+            eDistributeServer
+            eEnableAll
+            eEnableLoggingList
+            eEnterCode
+            eEnterFunction
+            eFunction
+            eHyperlink
+            eKeyFormatted
+            eLCStart
+            eLDCNodes
+            eLabel
+            eLicenseInfo
+            eLicenseStatus
+            eList
+            eLoadFile
+            eNONE
+            eNotes
+            eOPCAEAttributeList
+            ePasswordProtect
+            ePickOne
+            ePing
+            eProgressBar
+            eProgressBar2
+            eReadOnly
+            eReadOnlyHidden
+            eRecipe101
+            eRemoteScadaHostServerNodes
+            eResetStats
+            eRunProgram
+            eSaveFile
+            eSavedLog
+            eScriptLoadFile
+            eSecurityTagsList
+            eSelectFolder
+            eSelectUnits
+            eTagLogging
+            eTagsToDisable
+            eTestEmail
+            eTestSMS
+            eTimePicker
+            eUDPBroadcastList
+            eUDPReceiveList
+            eUpdateMaint
+            eUpdateMoveLicense
+            eUpdateStatus
+            eUpdateVersion
+            eValidateConfig
+            eWarning
+            eWizard
+            eWriteValue
+            groups
+            kPIAttributeWriteList
+        End Enum
+
+        Public Property PropName As String = ""
+        Public Property PropDescription As String = ""
+        Public Property PropHelp As String = ""
+        Public Property PropType As System.Type
+        Public Property PropValue As Object
+        Public Property PropInputType As ePropInputType
+        Public Property PropBinding As String = ""
+        Public Property PropUnits As String = ""
+
+        Public Sub New()
+        End Sub
+
+        Public Sub New(Name As String, Description As String, Help As String, Type As System.Type, Value As Object,
+                       InputType As ePropInputType, Binding As String, Units As String)
+            PropName = Name
+            PropDescription = Description
+            PropHelp = Help
+            PropType = Type
+            PropValue = Value
+            PropInputType = InputType
+            PropBinding = Binding
+            PropUnits = Units
+        End Sub
+
+    End Class
+
+End Namespace

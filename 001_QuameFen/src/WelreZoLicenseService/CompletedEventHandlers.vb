@@ -1,0 +1,27 @@
+' Handlers of the Service1 client's ...Completed events; their EventArgs classes are in FENREVELDotNetWebServices.vb.
+
+Namespace WelreZoLicenseService
+    Public Delegate Sub AddSerialNumberCompletedEventHandler(ByVal sender As Object, ByVal e As AddSerialNumberCompletedEventArgs)
+    Public Delegate Sub AddCompanyCompletedEventHandler(ByVal sender As Object, ByVal e As AddCompanyCompletedEventArgs)
+    Public Delegate Sub CSVImportSerialNumbersCompletedEventHandler(ByVal sender As Object, ByVal e As CSVImportSerialNumbersCompletedEventArgs)
+    Public Delegate Sub CSVImportCompaniesCompletedEventHandler(ByVal sender As Object, ByVal e As CSVImportCompaniesCompletedEventArgs)
+    Public Delegate Sub CSVDeleteSerialNumbersCompletedEventHandler(ByVal sender As Object, ByVal e As CSVDeleteSerialNumbersCompletedEventArgs)
+    Public Delegate Sub CSVDeleteCompaniesCompletedEventHandler(ByVal sender As Object, ByVal e As CSVDeleteCompaniesCompletedEventArgs)
+    Public Delegate Sub ModifySerialNumberCompletedEventHandler(ByVal sender As Object, ByVal e As ModifySerialNumberCompletedEventArgs)
+    Public Delegate Sub GetMasterInfoCompletedEventHandler(ByVal sender As Object, ByVal e As GetMasterInfoCompletedEventArgs)
+    Public Delegate Sub ModifyCompanyCompletedEventHandler(ByVal sender As Object, ByVal e As ModifyCompanyCompletedEventArgs)
+    Public Delegate Sub DeleteSerialNumberCompletedEventHandler(ByVal sender As Object, ByVal e As DeleteSerialNumberCompletedEventArgs)
+    Public Delegate Sub DeleteCompanyCompletedEventHandler(ByVal sender As Object, ByVal e As DeleteCompanyCompletedEventArgs)
+    Public Delegate Sub GetSerialNumbersCompletedEventHandler(ByVal sender As Object, ByVal e As GetSerialNumbersCompletedEventArgs)
+    Public Delegate Sub GetSerialNumberCompletedEventHandler(ByVal sender As Object, ByVal e As GetSerialNumberCompletedEventArgs)
+    Public Delegate Sub GetCompaniesCompletedEventHandler(ByVal sender As Object, ByVal e As GetCompaniesCompletedEventArgs)
+    Public Delegate Sub GetCompanyCompletedEventHandler(ByVal sender As Object, ByVal e As GetCompanyCompletedEventArgs)
+    Public Delegate Sub ManualActivationsCompletedEventHandler(ByVal sender As Object, ByVal e As ManualActivationsCompletedEventArgs)
+    Public Delegate Sub CSVImportActivationsCompletedEventHandler(ByVal sender As Object, ByVal e As CSVImportActivationsCompletedEventArgs)
+    Public Delegate Sub ExportActivationsCompletedEventHandler(ByVal sender As Object, ByVal e As ExportActivationsCompletedEventArgs)
+    Public Delegate Sub ExportSerialNumbersCompletedEventHandler(ByVal sender As Object, ByVal e As ExportSerialNumbersCompletedEventArgs)
+    Public Delegate Sub ExportCompaniesCompletedEventHandler(ByVal sender As Object, ByVal e As ExportCompaniesCompletedEventArgs)
+    Public Delegate Sub GetLicenseCompletedEventHandler(ByVal sender As Object, ByVal e As GetLicenseCompletedEventArgs)
+    Public Delegate Sub GetLicenseWithCodeCompletedEventHandler(ByVal sender As Object, ByVal e As GetLicenseWithCodeCompletedEventArgs)
+    Public Delegate Sub GetMaintenanceDateCompletedEventHandler(ByVal sender As Object, ByVal e As GetMaintenanceDateCompletedEventArgs)
+End Namespace

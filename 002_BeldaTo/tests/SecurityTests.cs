@@ -1,0 +1,56 @@
+using FENREVELService;
+using Xunit;
+
+namespace BeldaTo.Tests
+{
+    // L18 security groups and users, on an engine of its own: once a user is defined the anonymous
+    // log-in is refused, so this must not share an engine with other tests.
+    public class SecurityTests
+    {
+        [Fact]
+        public void SecurityGroupsAndUsersByCsvImportAndUserLogIn()
+        {
+            EngineServer server = new EngineServer(0, 311);
+            server.Start();
+            try
+            {
+                string node = "localhost:" + server.Port, error = "";
+                Config admin = new Config();
+                Assert.NotEqual("", admin.SecurityCSVImport(new[] { "Name,Description", "Operators,Shift staff" }, node, ref error));
+                Assert.Equal(new[] { "Operators" }, admin.GetSecurityGroupNames(node, ref error));
+                string[] groups = admin.SecurityCSVExport(node, ref error);
+                Assert.Equal(admin.SecurityCSVHeaderString(node), groups[0]);
+                Assert.Equal(1, admin.RemoveSecurityGroup("Operators", node, ref error));
+                Assert.Empty(admin.GetSecurityGroupNames(node, ref error));
+                Assert.NotEqual("", admin.SecurityCSVImport(groups, node, ref error));
+                Assert.Equal(new[] { "Operators" }, admin.GetSecurityGroupNames(node, ref error));
+
+                // A user of a group that does not exist is refused.
+                Assert.Equal("", admin.SecurityUsersCSVImport(new[] { "Name,Password,Group", "op1,pw1,NoSuchGroup" }, node, ref error));
+                Assert.Equal("Line 2: security group NoSuchGroup does not exist", error);
+                Assert.NotEqual("", admin.SecurityUsersCSVImport(new[] { "Name,Password,Group", "op1,pw1,Operators" }, node, ref error));
+                Assert.Equal(new[] { "op1" }, admin.GetSecurityUserNames(node, ref error));
+
+                // Export, remove, import the export: the user logs in with the same password.
+                string[] users = admin.SecurityUsersCSVExport(node, ref error);
+                Assert.Equal(admin.SecurityUsersCSVHeaderString(node), users[0]);
+                Assert.Equal(1, admin.RemoveSecurityUser("op1", node, ref error));
+                Assert.Equal(0, admin.RemoveSecurityUser("op1", node, ref error));
+                Assert.NotEqual("", admin.SecurityUsersCSVImport(users, node, ref error));
+
+                Config user = new Config();
+                user.LogIn("op1", "pw1");
+                Assert.Equal(new[] { "op1" }, user.GetSecurityUserNames(node, ref error));
+                Assert.Equal("Success", error);
+                Config intruder = new Config();
+                intruder.LogIn("op1", "wrong");
+                Assert.Empty(intruder.GetSecurityUserNames(node, ref error));
+                Assert.NotEqual("Success", error);
+            }
+            finally
+            {
+                server.Stop();
+            }
+        }
+    }
+}

@@ -1,0 +1,515 @@
+// A stand-in for the engine service: the server side of the TCP protocol that the library's
+// OASTCP.OASTCPClient speaks. Loopback only, in memory.
+//
+// Frames (little-endian, as BitConverter writes them):
+//   client -> [double 1.0][int32 n][Client_Send (n bytes)][body (Client_Send.Length bytes)]
+//             or, legacy, [double bodyLength][BinaryFormatter object[]]
+//   server -> [double 1.0][int32 n][Server_Send (n bytes)][body], written in one buffer;
+//             legacy replies [double bodyLength][body], or [double 0] for "nothing".
+// Bodies of an options frame: [10] asks for the CheckAB challenge; [1,1,1,1]+32 bytes is its
+// solution; anything else is a FENREVELPacket.
+// At version >= 311 a connection is identified at CheckAB; below it, each request is identified by
+// the UEP credentials it carries (field 2 of the request body). Requests of a connection that is
+// not identified as a known user get {"Error", ...}, except the version query (300).
+using System;
+using System.Collections.Generic;
+using System.IO;
+using System.Linq;
+using System.Net;
+using System.Net.Sockets;
+using System.Reflection;
+using System.Runtime.InteropServices;
+using System.Threading;
+using BeldaTo;
+using ProtoBuf;
+
+namespace FENREVELService
+{
+    internal sealed class EngineServer
+    {
+        private const string InvalidLogin = "Invalid user name or password";
+
+        private static readonly Dictionary<int, Handler> s_Commands = new Dictionary<int, Handler>();
+        private static readonly Dictionary<string, Func<LegacyRequest, object[]>> s_Legacy = new Dictionary<string, Func<LegacyRequest, object[]>>(StringComparer.Ordinal);
+
+        private readonly int m_RequestedPort;
+        private readonly Random m_Random = new Random();
+        private readonly List<TcpClient> m_Open = new List<TcpClient>();
+        private TcpListener m_Listener;
+        private volatile bool m_Stopping;
+
+        static EngineServer()
+        {
+            List<string> duplicates = new List<string>();
+            foreach (MethodInfo m in typeof(EngineServer).Assembly.GetTypes()
+                .SelectMany(t => t.GetMethods(BindingFlags.Static | BindingFlags.Public | BindingFlags.NonPublic)))
+            {
+                foreach (CommandAttribute c in m.GetCustomAttributes<CommandAttribute>())
+                {
+                    if (s_Commands.ContainsKey(c.Number))
+                    {
+                        duplicates.Add("command " + c.Number);
+                        continue;
+                    }
+                    s_Commands[c.Number] = new Handler((Func<Request, byte[]>)m.CreateDelegate(typeof(Func<Request, byte[]>)), c.PackedReply);
+                }
+                foreach (LegacyAttribute l in m.GetCustomAttributes<LegacyAttribute>())
+                {
+                    if (s_Legacy.ContainsKey(l.Name))
+                    {
+                        duplicates.Add("legacy " + l.Name);
+                        continue;
+                    }
+                    s_Legacy[l.Name] = (Func<LegacyRequest, object[]>)m.CreateDelegate(typeof(Func<LegacyRequest, object[]>));
+                }
+            }
+            if (duplicates.Count > 0)
+            {
+                throw new InvalidOperationException("Engine stand-in: handlers registered twice: " + string.Join(", ", duplicates));
+            }
+        }
+
+        /// <param name="port">Port on 127.0.0.1; 0 picks a free one (read Port after Start).</param>
+        /// <param name="version">The version reported in every reply header and in the command 300 reply.</param>
+        internal EngineServer(int port, int version)
+        {
+            m_RequestedPort = port;
+            Version = version;
+        }
+
+        internal int Port { get; private set; }
+
+        internal int Version { get; }
+
+        internal EngineState State { get; } = new EngineState();
+
+        /// <summary>Sent with every CheckAB challenge; the key of packed requests and replies.</summary>
+        internal string BaseInstanceID { get; } = Guid.NewGuid().ToString();
+
+        internal void Start()
+        {
+            m_Listener = new TcpListener(IPAddress.Loopback, m_RequestedPort);
+            m_Listener.Start();
+            Port = ((IPEndPoint)m_Listener.LocalEndpoint).Port;
+            Thread accept = new Thread(AcceptLoop) { IsBackground = true, Name = "Engine stand-in accept" };
+            accept.Start();
+        }
+
+        internal void Stop()
+        {
+            m_Stopping = true;
+            try { m_Listener?.Stop(); }
+            catch (SocketException) { }
+            lock (m_Open)
+            {
+                foreach (TcpClient c in m_Open)
+                {
+                    c.Close();
+                }
+                m_Open.Clear();
+            }
+        }
+
+        private void AcceptLoop()
+        {
+            while (!m_Stopping)
+            {
+                TcpClient tcp;
+                try
+                {
+                    tcp = m_Listener.AcceptTcpClient();
+                }
+                catch (Exception) when (m_Stopping)
+                {
+                    return;
+                }
+                catch (SocketException)
+                {
+                    continue;
+                }
+                lock (m_Open)
+                {
+                    m_Open.Add(tcp);
+                }
+                Thread t = new Thread(() => Serve(tcp)) { IsBackground = true, Name = "Engine stand-in client" };
+                t.Start();
+            }
+        }
+
+        /// <summary>Per-connection protocol state.</summary>
+        private sealed class Connection
+        {
+            internal ClientInfo Client;
+            internal short Offset;
+            internal string Challenge;
+            /// <summary>BaseInstanceID once a challenge has handed it to the client, "" before.</summary>
+            internal string InstanceID = "";
+        }
+
+        private void Serve(TcpClient tcp)
+        {
+            Connection conn = new Connection
+            {
+                Client = new ClientInfo(tcp.Client.RemoteEndPoint?.ToString() ?? ""),
+            };
+            lock (m_Random)
+            {
+                conn.Offset = (short)(4811 + m_Random.Next(1, 1000));
+            }
+            lock (State.Sync)
+            {
+                State.Clients.Add(conn.Client);
+            }
+            try
+            {
+                NetworkStream stream = tcp.GetStream();
+                while (!m_Stopping)
+                {
+                    byte[] header = ReadExactly(stream, 8);
+                    if (header == null)
+                    {
+                        return;
+                    }
+                    double first = BitConverter.ToDouble(header, 0);
+                    byte[] reply;
+                    if (first == 1.0)
+                    {
+                        int optionsLength = BitConverter.ToInt32(ReadExactly(stream, 4) ?? throw new EndOfStreamException(), 0);
+                        Client_Send options = Serializer.Deserialize<Client_Send>(new MemoryStream(ReadExactly(stream, optionsLength) ?? throw new EndOfStreamException()));
+                        byte[] body = ReadExactly(stream, options.Length) ?? throw new EndOfStreamException();
+                        byte[] replyBody;
+                        lock (State.Sync)
+                        {
+                            replyBody = HandleOptionsBody(conn, body);
+                        }
+                        reply = OptionsFrame(conn, replyBody);
+                    }
+                    else
+                    {
+                        byte[] body = ReadExactly(stream, (int)first) ?? throw new EndOfStreamException();
+                        object[] result;
+                        lock (State.Sync)
+                        {
+                            result = HandleLegacy(conn, body);
+                        }
+                        byte[] resultBytes = result == null ? null : ClassByteConvert.ToByte(result);
+                        reply = resultBytes == null ? BitConverter.GetBytes(0.0) : BitConverter.GetBytes((double)resultBytes.Length).Concat(resultBytes).ToArray();
+                    }
+                    stream.Write(reply, 0, reply.Length);
+                }
+            }
+            catch (Exception)
+            {
+                // The client went away or sent a frame that cannot be read: drop the connection.
+            }
+            finally
+            {
+                lock (State.Sync)
+                {
+                    State.Clients.Remove(conn.Client);
+                }
+                lock (m_Open)
+                {
+                    m_Open.Remove(tcp);
+                }
+                tcp.Close();
+            }
+        }
+
+        private static byte[] ReadExactly(NetworkStream stream, int count)
+        {
+            byte[] buffer = new byte[count];
+            int got = 0;
+            while (got < count)
+            {
+                int n = stream.Read(buffer, got, count - got);
+                if (n == 0)
+                {
+                    if (got == 0)
+                    {
+                        return null;
+                    }
+                    throw new EndOfStreamException();
+                }
+                got += n;
+            }
+            return buffer;
+        }
+
+        /// <summary>[1.0][options length][Server_Send][body] in one buffer.</summary>
+        private byte[] OptionsFrame(Connection conn, byte[] body)
+        {
+            Server_Send options = new Server_Send
+            {
+                Version = 1,
+                FENREVELVersion = (short)Version,
+                Offset = conn.Offset,
+                Length = body.Length,
+            };
+            lock (m_Random)
+            {
+                options.Handshake = m_Random.Next(1, 1073736821);
+            }
+            byte[] optionBytes;
+            using (MemoryStream ms = new MemoryStream())
+            {
+                Serializer.Serialize(ms, options);
+                optionBytes = ms.ToArray();
+            }
+            byte[] frame = new byte[12 + optionBytes.Length + body.Length];
+            Array.Copy(BitConverter.GetBytes(1.0), 0, frame, 0, 8);
+            Array.Copy(BitConverter.GetBytes(optionBytes.Length), 0, frame, 8, 4);
+            Array.Copy(optionBytes, 0, frame, 12, optionBytes.Length);
+            Array.Copy(body, 0, frame, 12 + optionBytes.Length, body.Length);
+            return frame;
+        }
+
+        private byte[] HandleOptionsBody(Connection conn, byte[] body)
+        {
+            if (body.Length == 1 && body[0] == 10)
+            {
+                return Challenge(conn);
+            }
+            if (body.Length == 36 && body[0] == 1 && body[1] == 1 && body[2] == 1 && body[3] == 1)
+            {
+                return Solution(conn, body.Skip(4).ToArray());
+            }
+
+            FENREVELPacket packet;
+            try
+            {
+                packet = Serializer.Deserialize<FENREVELPacket>(new MemoryStream(body));
+            }
+            catch (Exception)
+            {
+                return Serialize(new[] { "Error", "The request is not a FENREVELPacket" });
+            }
+            return Dispatch(conn, packet);
+        }
+
+        /// <summary>CheckAB step 2: {P, BaseInstanceID}.</summary>
+        private byte[] Challenge(Connection conn)
+        {
+            conn.Challenge = Guid.NewGuid().ToString("N");
+            conn.InstanceID = BaseInstanceID;
+            return Serialize(new[] { conn.Challenge, BaseInstanceID });
+        }
+
+        /// <summary>
+        /// CheckAB step 4: the solution is ComputeAB(P, ComputeABAsString(user, encryptedPassword)) of
+        /// one known login. Accepted: [1,1,1,1] and the connection is that user. Refused: [0,0,0,0];
+        /// the connection keeps what it was (the client keeps its last accepted pair too).
+        /// </summary>
+        private byte[] Solution(Connection conn, byte[] solution)
+        {
+            string p = conn.Challenge;
+            conn.Challenge = null;
+            string address = conn.Client.Address.Split(':')[0];
+            if (p != null)
+            {
+                foreach (KeyValuePair<string, string> login in State.KnownLogins())
+                {
+                    if (ABFunctions.ComputeAB(p, ABFunctions.ComputeABAsString(login.Key, login.Value)).SequenceEqual(solution))
+                    {
+                        conn.Client.User = login.Key;
+                        conn.Client.EncryptedPassword = login.Value;
+                        if (login.Key != "")
+                        {
+                            State.AddSystemError("Security", "Log In", address, "User " + login.Key + " logged in", false);
+                        }
+                        return new byte[] { 1, 1, 1, 1 };
+                    }
+                }
+            }
+            State.AddSystemError("Security", "Log In", address, "Log in refused: " + InvalidLogin.ToLowerInvariant(), true);
+            return new byte[] { 0, 0, 0, 0 };
+        }
+
+        private byte[] Dispatch(Connection conn, FENREVELPacket packet)
+        {
+            int number = packet.CommandNumber;
+            if (packet.LDCMode == 1)
+            {
+                return Serialize(new[] { "Error", "The stand-in does not relay to remote SCADA hosts" });
+            }
+
+            string user = conn.Client.User;
+            string encryptedPassword = conn.Client.EncryptedPassword;
+            if (Version < 311)
+            {
+                // Credentials travel in the request body (UEP, field 2) below 311.
+                ReadUEP(packet.DataAsBytes, out user, out encryptedPassword);
+                if (State.IsKnownLogin(user, encryptedPassword))
+                {
+                    conn.Client.User = user;
+                    conn.Client.EncryptedPassword = encryptedPassword;
+                }
+                else
+                {
+                    user = null;
+                }
+            }
+
+            Handler handler;
+            int handlerNumber = number;
+            if (!s_Commands.TryGetValue(number, out handler) && number >= 1000)
+            {
+                handlerNumber = number - 1000;
+                s_Commands.TryGetValue(handlerNumber, out handler);
+            }
+
+            if (user == null && number != 300)
+            {
+                return Serialize(new[] { "Error", InvalidLogin });
+            }
+            if (handler == null)
+            {
+                return Serialize(new[] { "Error", "Command " + number + " not supported by the stand-in" });
+            }
+
+            byte[] data = packet.DataAsBytes;
+            if (number >= 1000)
+            {
+                try
+                {
+                    data = ABFunctions.ConfigUnPack(ABFunctions.ComputeABAsString(user, encryptedPassword), conn.InstanceID, data ?? new byte[0]);
+                }
+                catch (Exception)
+                {
+                    return Serialize(new[] { "Error", "Invalid security access." });
+                }
+            }
+
+            Request request = new Request(packet, data, State, user ?? "", encryptedPassword ?? "", Version, handler.PackedReply, conn.InstanceID);
+            try
+            {
+                return handler.Run(request);
+            }
+            catch (Exception e)
+            {
+                return request.Error("Command " + number + " failed in the stand-in: " + e.Message);
+            }
+        }
+
+        /// <summary>The U_EP credentials at field 2 of a request body, ("", "") when there are none.</summary>
+        private static void ReadUEP(byte[] data, out string user, out string encryptedPassword)
+        {
+            user = "";
+            encryptedPassword = "";
+            if (data == null || data.Length == 0)
+            {
+                return;
+            }
+            try
+            {
+                U_EP uep = Serializer.Deserialize<Ver_User_Pass>(new MemoryStream(data)).UEP;
+                if (uep != null && uep.DataAsBytes != null)
+                {
+                    user = uep.UserName ?? "";
+                    encryptedPassword = uep.EncryptedPassword ?? "";
+                }
+            }
+            catch (Exception)
+            {
+                // Field 2 of this request is something else: no credentials.
+            }
+        }
+
+        /// <summary>
+        /// Legacy call {1, "Name", args}; the dispatchers carry the inner name ({1, user, encPw,
+        /// "Inner", ...} or GetWelreZoObject {1, "Inner"}). Relayed calls ({2, 1, host, ...}) are not
+        /// served: null, which the client reads as "nothing".
+        /// </summary>
+        private object[] HandleLegacy(Connection conn, byte[] body)
+        {
+            object[] call = ClassByteConvert.FromByte(body);
+            if (call == null || call.Length < 3 || !(call[0] is int) || (int)call[0] != 1)
+            {
+                return null;
+            }
+            string name = Convert.ToString(call[1]);
+            object[] args = call[2] as object[] ?? new object[0];
+            string user = conn.Client.User ?? (State.IsKnownLogin("", "") ? "" : null);
+            if (name == "SecureGetWelreZoObject" || name == "SecureSetWelreZoObject")
+            {
+                if (args.Length < 4)
+                {
+                    return new object[] { "Error", "Missing arguments" };
+                }
+                name = Convert.ToString(args[3]);
+                user = State.IsKnownLogin(Convert.ToString(args[1]), Convert.ToString(args[2])) ? Convert.ToString(args[1]) : null;
+            }
+            else if (name == "GetWelreZoObject" && args.Length >= 2)
+            {
+                name = Convert.ToString(args[1]);
+            }
+            else if (name.StartsWith("Secure", StringComparison.Ordinal) && args.Length >= 3 && args[1] is string && args[2] is string)
+            {
+                user = State.IsKnownLogin((string)args[1], (string)args[2]) ? (string)args[1] : null;
+            }
+            if (user == null && name != "GetVersion")
+            {
+                return new object[] { "Error", InvalidLogin };
+            }
+            if (!s_Legacy.TryGetValue(name, out Func<LegacyRequest, object[]> handler))
+            {
+                return new object[] { "Error", name + " not supported by the stand-in" };
+            }
+            try
+            {
+                return handler(new LegacyRequest(name, args, State, user ?? "", Version));
+            }
+            catch (Exception e)
+            {
+                return new object[] { "Error", name + " failed in the stand-in: " + e.Message };
+            }
+        }
+
+        private static byte[] Serialize<T>(T value)
+        {
+            using (MemoryStream ms = new MemoryStream())
+            {
+                Serializer.Serialize(ms, value);
+                return ms.ToArray();
+            }
+        }
+
+        private sealed class Handler
+        {
+            internal Handler(Func<Request, byte[]> run, bool packedReply)
+            {
+                Run = run;
+                PackedReply = packedReply;
+            }
+
+            internal Func<Request, byte[]> Run { get; }
+            internal bool PackedReply { get; }
+        }
+
+        /// <summary>Command 300: the version, the same number as in every reply header.</summary>
+        [Command(300)]
+        private static byte[] GetVersion(Request r)
+        {
+            return r.Reply(new Response_GetVersion_6
+            {
+                FENREVELVersion = (short)r.Version,
+                IsNetCore = true,
+                WinOS = RuntimeInformation.IsOSPlatform(OSPlatform.Windows),
+                LinuxOS = RuntimeInformation.IsOSPlatform(OSPlatform.Linux),
+                AssemblyVersion = AssemblyVersion,
+                ProductVersion = AssemblyVersion,
+                ProcessorType = RuntimeInformation.ProcessArchitecture.ToString().ToLowerInvariant(),
+            });
+        }
+
+        /// <summary>Legacy GetVersion, the fallback of the library's version query: {version}.</summary>
+        [Legacy("GetVersion")]
+        private static object[] LegacyGetVersion(LegacyRequest r)
+        {
+            return new object[] { r.Version };
+        }
+
+        /// <summary>The stand-in's own assembly version, four parts.</summary>
+        internal static string AssemblyVersion => typeof(EngineServer).Assembly.GetName().Version.ToString();
+    }
+}

@@ -1,0 +1,73 @@
+// A stand-in for the engine service: the state behind tag access tokens, service options, runtime
+// alarms, custom objects and the small fixed OPC DA / OPC UA / AB namespace the stand-in answers
+// browse requests from (library jobs L19-L25). In memory only; SaveOptions/LoadOptions use one file.
+using System;
+using System.Collections.Generic;
+using System.IO;
+using BeldaTo;
+
+namespace FENREVELService
+{
+    partial class EngineState
+    {
+        /// <summary>Tokens handed out by GetToken (326): token -> user the connection was identified as.</summary>
+        internal readonly Dictionary<string, string> Tokens = new Dictionary<string, string>();
+
+        /// <summary>Service options (199-204, 65): name -> value; the type of the default is the option's type.</summary>
+        internal readonly Dictionary<string, object> Options = new Dictionary<string, object>
+        {
+            { "ServiceDescription", "Engine stand-in" },
+            { "DefaultPollRate", 1.0 },
+            { "MaxClientConnections", 100 },
+            { "DataBufferingEnabled", false },
+        };
+
+        /// <summary>Where SaveOptions writes and LoadOptions reads, one file per engine instance.</summary>
+        internal string OptionsFile = Path.Combine(Path.GetTempPath(), "FENREVELService-" + Guid.NewGuid().ToString("N"), "Options.json");
+
+        /// <summary>Runtime alarms added by AddAlarms (378), read by GetAllAlarms (205) and GetAllAlarmGroups (336).</summary>
+        internal readonly List<Alarm_Data_Raw> Alarms = new List<Alarm_Data_Raw>();
+
+        /// <summary>Custom objects (353-357): name -> value.</summary>
+        internal readonly SortedDictionary<string, object> CustomObjects = new SortedDictionary<string, object>(StringComparer.Ordinal);
+
+        /// <summary>OPC DA server names the stand-in browses (one, backed by OPCItems) and alarm-and-event servers.</summary>
+        internal readonly string[] OPCServers = { "StandIn.Simulator.1" };
+        internal readonly string[] AEOPCServers = { "StandIn.AlarmsEvents.1" };
+
+        /// <summary>
+        /// The stand-in's fixed device namespace, served by OPC DA (branches are the dotted prefixes)
+        /// and OPC UA (node ids "ns=2;s=" + item id): item id -> (OPC variant type, description, units).
+        /// </summary>
+        internal readonly SortedDictionary<string, OPCItem> OPCItems = new SortedDictionary<string, OPCItem>(StringComparer.Ordinal)
+        {
+            { "Machine1.Temperature", new OPCItem(5, "Machine 1 temperature", "degC") },
+            { "Machine1.Pressure", new OPCItem(5, "Machine 1 pressure", "bar") },
+            { "Machine1.Motors.Speed", new OPCItem(5, "Main motor speed", "rpm") },
+            { "Machine1.Motors.Running", new OPCItem(11, "Main motor running", "") },
+            { "Machine2.Count", new OPCItem(3, "Machine 2 part count", "parts") },
+        };
+
+        /// <summary>The AB controller the stand-in browses: program -> tags (name, Logix data type).</summary>
+        internal readonly SortedDictionary<string, string[][]> ABPrograms = new SortedDictionary<string, string[][]>(StringComparer.Ordinal)
+        {
+            { "Conveyor", new[] { new[] { "BeltCount", "DINT" }, new[] { "BeltRunning", "BOOL" } } },
+            { "MainProgram", new[] { new[] { "Motor1Speed", "REAL" }, new[] { "Motor1Run", "BOOL" } } },
+        };
+    }
+
+    /// <summary>One item of the fixed OPC namespace.</summary>
+    internal class OPCItem
+    {
+        internal OPCItem(int varType, string description, string units)
+        {
+            VarType = varType;
+            Description = description;
+            Units = units;
+        }
+
+        internal int VarType { get; }
+        internal string Description { get; }
+        internal string Units { get; }
+    }
+}

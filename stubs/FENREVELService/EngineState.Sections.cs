@@ -1,0 +1,30 @@
+// A stand-in for the engine service: the state of the configuration sections (library jobs L9-L18).
+// Each section is one SectionStore of named groups holding parameter -> value; the parameter lists
+// and their defaults are the stand-in's own (the first value's type is the parameter's type).
+using System;
+using System.Collections.Generic;
+
+namespace FENREVELService
+{
+    partial class EngineState
+    {
+        /// <summary>The configuration sections by name.</summary>
+        internal readonly Dictionary<string, SectionStore> Sections = new Dictionary<string, SectionStore>
+        {
+            { SectionStore.DataLogging, new SectionStore("Enabled", false, "LoggingRate", 1.0, "DBProvider", "SQLite", "DBName", "", "TableName", "", "Fields", new string[0], "TagAliases", new string[0]) },
+            { SectionStore.AlarmLogging, new SectionStore("Enabled", false, "DBProvider", "SQLite", "DBName", "", "TableName", "") },
+            { SectionStore.AlarmNotification, new SectionStore("Enabled", false, "NotificationType", "Email", "Recipients", "", "AlarmGroups", new string[0]) },
+            { SectionStore.Recipe, new SectionStore("Enabled", false, "DBProvider", "SQLite", "TableName", "", "Tags", new string[0]) },
+            { SectionStore.Report, new SectionStore("Enabled", false, "ReportType", "PDF", "FilePath", "", "Tags", new string[0]) },
+            { SectionStore.UDPBroadcast, new SectionStore("Enabled", false, "IPAddress", "", "Port", 0, "Tags", new string[0]) },
+            { SectionStore.UDPReceive, new SectionStore("Enabled", false, "Port", 0) },
+            { SectionStore.RemoteSCADAHosting, new SectionStore("Enabled", false, "Host", "", "Port", 58727) },
+            { SectionStore.AEOPCServers, new SectionStore("AttributesForComment", new string[0]) },
+            { SectionStore.DriverInterface, new SectionStore("Driver", "", "Enabled", false, "IPAddress", "") },
+            { SectionStore.SecurityGroups, new SectionStore("Description", "", "AllowRead", true, "AllowWrite", true) },
+        };
+
+        /// <summary>The security group of each user defined by a users CSV import; the password is in the core's users.</summary>
+        internal readonly Dictionary<string, string> UserGroups = new Dictionary<string, string>(StringComparer.Ordinal);
+    }
+}

@@ -1,0 +1,39 @@
+// A stand-in for the engine service: drive, directory and file browsing on the service host
+// (BrowseFile, command 15), over the host's real file system.
+using System;
+using System.IO;
+using System.Linq;
+using BeldaTo;
+
+namespace FENREVELService
+{
+    internal static class FileHandlers
+    {
+        /// <summary>GetListOfDirectories (drives when the path is empty) and GetListOfFiles.</summary>
+        [Command((int)Protobuf_FENREVELComms_Enum.CommandTypes.BrowseFile)]
+        internal static byte[] BrowseFile(Request r)
+        {
+            var req = r.Read<Browse_File>();
+            var result = new Browse_File_Result { Success = true };
+            if (req.GetDrives)
+                result.Drives = DriveInfo.GetDrives().Where(d => d.IsReady).Select(d => d.Name).ToArray();
+            if (req.GetDirectories || req.GetFiles)
+            {
+                if (string.IsNullOrEmpty(req.DirectoryPath) || !Directory.Exists(req.DirectoryPath))
+                    return r.Reply(new Browse_File_Result { Success = false, ErrorString = "Directory " + req.DirectoryPath + " does not exist" });
+                if (req.GetDirectories)
+                {
+                    result.Directories = Directory.GetDirectories(req.DirectoryPath).OrderBy(d => d, StringComparer.Ordinal).ToArray();
+                    result.ShortDirectories = result.Directories.Select(Path.GetFileName).ToArray();
+                }
+                if (req.GetFiles)
+                {
+                    string ext = (req.FileExtension ?? "").TrimStart('*').TrimStart('.');
+                    result.Files = Directory.GetFiles(req.DirectoryPath, ext == "" ? "*" : "*." + ext).OrderBy(f => f, StringComparer.Ordinal).ToArray();
+                    result.ShortFileNames = result.Files.Select(Path.GetFileName).ToArray();
+                }
+            }
+            return r.Reply(result);
+        }
+    }
+}

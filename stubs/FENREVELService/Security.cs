@@ -1,0 +1,154 @@
+// A stand-in for the engine service: security groups and users (library job L18). Groups live in
+// the SecurityGroups section store; users are the core's Users (name -> encrypted password, checked
+// at log-in) with their group in EngineState.UserGroups. Both are defined only by CSV import.
+using System;
+using System.IO;
+using System.Linq;
+using BeldaTo;
+using ProtoBuf;
+
+namespace FENREVELService
+{
+    internal static class SecurityCommands
+    {
+        private const string UsersHeader = "Name,Password,EncryptedPassword,Group";
+
+        private static SectionStore Groups(Request r)
+        {
+            return r.State.Sections[SectionStore.SecurityGroups];
+        }
+
+        /// <summary>GetSecurityGroupNames / GetSecurityUserNames (version 303 and later): "GetListViewNames" of ConfigType Security or Users.</summary>
+        [Command(384, PackedReply = true)]
+        internal static byte[] GetListViewNames(Request r)
+        {
+            var req = r.Read<Config_Values_with_Encryption>();
+            var sub = Serializer.Deserialize<Config_Sub_Values>(new MemoryStream(req.GetPackedValueFromRequest() ?? new byte[0]));
+            string[] names;
+            if (sub.MethodName != "GetListViewNames")
+                return r.Reply(new Config_Values_Result_with_Encryption { Success = false, ErrorString = "Method " + sub.MethodName + " is not supported by the stand-in" });
+            if (req.ConfigType == "Security")
+                names = Groups(r).Names();
+            else if (req.ConfigType == "Users")
+                names = r.State.Users.Keys.ToArray();
+            else
+                return r.Reply(new Config_Values_Result_with_Encryption { Success = false, ErrorString = "Configuration type " + req.ConfigType + " is not supported by the stand-in" });
+            using (MemoryStream ms = new MemoryStream())
+            {
+                Serializer.Serialize(ms, names);
+                return r.Reply(new Config_Values_Result_with_Encryption(ms.ToArray()) { Success = true, ErrorString = "" });
+            }
+        }
+
+        [Command(104)]
+        internal static byte[] RemoveSecurityGroup(Request r)
+        {
+            string error = Groups(r).Remove(r.Read<Ver_User_Pass_String>().StringValue);
+            return error == null ? r.Ok() : r.Error(error);
+        }
+
+        [Command(137)]
+        internal static byte[] RemoveSecurityUser(Request r)
+        {
+            string user = r.Read<Ver_User_Pass_String>().StringValue;
+            if (user == null || !r.State.Users.Remove(user))
+                return r.Error("User " + user + " does not exist");
+            r.State.UserGroups.Remove(user);
+            return r.Ok();
+        }
+
+        [Command(112)]
+        internal static byte[] SecurityCSVHeader(Request r)
+        {
+            return r.Reply(Groups(r).Header());
+        }
+
+        /// <summary>Security groups as CSV: one field set whose first line the library replaces by the header.</summary>
+        [Command(113, PackedReply = true)]
+        internal static byte[] SecurityCSVExport(Request r)
+        {
+            SectionStore groups = Groups(r);
+            string[] lines = new[] { groups.Header() }.Concat(groups.Export()).ToArray();
+            return r.Reply(new CSV_DB_With_Fields_Export { Success = true, ErrorString = "", CSVDBFields = new[] { new CSV_DB_Fields { DBName = "Security", CSVStrings = lines } } });
+        }
+
+        [Command(115)]
+        internal static byte[] SecurityCSVImport(Request r)
+        {
+            string summary = Groups(r).Import(r.Read<CSV_Import_With_SubArrays>().CSVStrings, out string error);
+            return error != null ? r.Error(error) : r.Ok(summary);
+        }
+
+        [Command(145)]
+        internal static byte[] SecurityUsersCSVHeader(Request r)
+        {
+            return r.Reply(UsersHeader);
+        }
+
+        /// <summary>Users as CSV: {"Success", lines...}, the password only in its encrypted form.</summary>
+        [Command(146, PackedReply = true)]
+        internal static byte[] SecurityUsersCSVExport(Request r)
+        {
+            string[] lines = new[] { "Success" }.Concat(r.State.Users.Select(u =>
+                SectionStore.CsvLine(new[] { u.Key, "", u.Value, r.State.UserGroups.TryGetValue(u.Key, out string g) ? g : "" }))).ToArray();
+            if (r.Version < 303)
+                return r.Reply(lines);
+            var reply = new Strings_with_Encryption();
+            reply.SetStrings(lines);
+            return r.Reply(reply);
+        }
+
+        /// <summary>
+        /// Users CSV import: a header of any of Name (required), Password (plain, encrypted here),
+        /// EncryptedPassword (as exported) and Group (an existing security group); a user that exists is
+        /// updated, else added. Nothing is changed when a line is wrong.
+        /// </summary>
+        [Command(147)]
+        internal static byte[] SecurityUsersCSVImport(Request r)
+        {
+            string[] lines = (r.Read<Ver_User_Pass_Strings>().StringValues ?? new string[0]).Where(l => !string.IsNullOrWhiteSpace(l)).ToArray();
+            if (lines.Length == 0)
+                return r.Error("No CSV strings to import");
+            string[] columns = SectionStore.SplitCsv(lines[0]);
+            string[] known = SectionStore.SplitCsv(UsersHeader);
+            string unknown = columns.FirstOrDefault(c => !known.Contains(c));
+            if (unknown != null)
+                return r.Error("Unknown column " + unknown);
+            if (!columns.Contains("Name"))
+                return r.Error("The header must have a Name column");
+            var users = lines.Skip(1).Select(l => SectionStore.SplitCsv(l)).ToArray();
+            for (int i = 0; i < users.Length; i++)
+            {
+                if (users[i].Length != columns.Length || string.IsNullOrEmpty(Cell(columns, users[i], "Name")))
+                    return r.Error("Line " + (i + 2) + " does not match the header or has no name");
+                string group = Cell(columns, users[i], "Group");
+                if (!string.IsNullOrEmpty(group) && !Groups(r).Exists(group))
+                    return r.Error("Line " + (i + 2) + ": security group " + group + " does not exist");
+            }
+            int added = 0, updated = 0;
+            foreach (string[] cells in users)
+            {
+                string name = Cell(columns, cells, "Name");
+                string password = Cell(columns, cells, "Password");
+                string encrypted = Cell(columns, cells, "EncryptedPassword");
+                if (r.State.Users.TryGetValue(name, out string current))
+                    updated++;
+                else
+                {
+                    added++;
+                    current = EngineState.EncryptPassword("");
+                }
+                r.State.Users[name] = !string.IsNullOrEmpty(password) ? EngineState.EncryptPassword(password) : !string.IsNullOrEmpty(encrypted) ? encrypted : current;
+                if (columns.Contains("Group"))
+                    r.State.UserGroups[name] = Cell(columns, cells, "Group");
+            }
+            return r.Ok(added + " added, " + updated + " updated");
+        }
+
+        private static string Cell(string[] columns, string[] cells, string column)
+        {
+            int i = Array.IndexOf(columns, column);
+            return i < 0 ? null : cells[i];
+        }
+    }
+}
