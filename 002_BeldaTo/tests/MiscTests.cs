@@ -15,11 +15,13 @@ namespace BeldaTo.Tests
     public class MiscTests : IDisposable
     {
         private const string Server = "StandIn.Simulator.1";
+        private readonly EngineFixture Fixture;
         private readonly string Node;
         private readonly string TempDir = Path.Combine(Path.GetTempPath(), "BeldaToMiscTests-" + Guid.NewGuid().ToString("N"));
 
         public MiscTests(EngineFixture fixture)
         {
+            Fixture = fixture;
             Node = fixture.Node;
             Directory.CreateDirectory(TempDir);
         }
@@ -74,6 +76,7 @@ namespace BeldaTo.Tests
             Assert.Equal(true, values[Array.IndexOf(names, "DataBufferingEnabled")]);
 
             object[] csv = c.GetOptions(true, Node);
+            Fixture.Server.State.OptionsFile = Path.Combine(TempDir, "Options.json");
             c.SaveOptions(Node, ref err);
             Assert.Equal("Success", err);
             Assert.Equal("Success", c.SetOption("DefaultPollRate", 9.0, Node));
@@ -278,6 +281,26 @@ namespace BeldaTo.Tests
             c.GetDatabaseData(Config.DBProviderTypes.SQLite, "", db, "Readings", false, "", "", fields, new[] { Config.FieldDataTypes.StringData },
                 false, "", DateTime.MinValue, DateTime.MinValue, "", Node, ref err);
             Assert.Equal("FieldNames array length is not the same as the FieldDataTypes", err);
+        }
+
+        [Fact]
+        public void DatabaseQueryBelowVersion311CarriesTheLoggedInUser()
+        {
+            EngineServer server = EngineFixture.Start(305);
+            try
+            {
+                server.State.Users["admin"] = EngineState.EncryptPassword("secret");
+                var c = new Config();
+                c.LogIn("admin", "secret");
+                string err = "";
+                c.GetDatabaseData(Config.DBProviderTypes.SQLServer, "db1", "History", "Readings", true, "", "", new[] { "Tag" },
+                    new[] { Config.FieldDataTypes.StringData }, false, "", DateTime.MinValue, DateTime.MinValue, "", "localhost:" + server.Port, ref err);
+                Assert.Equal("Database provider SQLServer is not available in the stand-in", err);
+            }
+            finally
+            {
+                server.Stop();
+            }
         }
 
         [Fact]

@@ -10,8 +10,7 @@ namespace BeldaTo.Tests
         [Fact]
         public void SecurityGroupsAndUsersByCsvImportAndUserLogIn()
         {
-            EngineServer server = new EngineServer(0, 311);
-            server.Start();
+            EngineServer server = EngineFixture.Start();
             try
             {
                 string node = "localhost:" + server.Port, error = "";

@@ -1,6 +1,6 @@
 // A stand-in for the engine service: the state of the configuration sections (library jobs L9-L18).
 // Each section is one SectionStore of named groups holding parameter -> value; the parameter lists
-// and their defaults are the stand-in's own (the first value's type is the parameter's type).
+// and their defaults are the stand-in's own (a default's type is the parameter's type).
 using System;
 using System.Collections.Generic;
 

@@ -526,7 +526,7 @@ namespace BeldaTo
                     {
                         Get_Database_Data theRet = new Get_Database_Data();
                         theRet.Version = 1;
-                        theRet.DBUser = theUser();
+                        theRet.UserName = theUser();
                         theRet.EncryptedPassword = theEncryptedPassword();
                         theRet.InstanceGUID = instanceGUID;
                         theRet.DBProvider = DBProvider.ToString();
