@@ -3,7 +3,6 @@
 ' the input type as the number of an ePropInputType member.
 Namespace Global.FENREVEL_DriverLibrary
 
-    <Serializable()>
     Public Class ClassProperty
 
         ''' <summary>How a property is edited and shown. The service sends these as numbers; the numbering is kept here

@@ -308,7 +308,7 @@ Partial Public Class FENREVELProp
                 frmBrowseOPCUA.ShowDialog()
                 ' Blocks this thread in 100 ms steps until the dialog sets Done.
                 While frmBrowseOPCUA.Done = False
-                    Threading.Thread.Sleep(100)
+                    System.Threading.Thread.Sleep(100)
                 End While
                 If frmBrowseOPCUA.OKSelected Then
                     ' A blank node ID is rejected before anything is written back.

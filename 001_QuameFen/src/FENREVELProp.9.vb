@@ -214,7 +214,7 @@ Partial Public Class FENREVELProp
             ' returned.
             While TB.Done = False
                 'Loop
-                Threading.Thread.Sleep(100)
+                System.Threading.Thread.Sleep(100)
             End While
             If TB.OKSelected Then
                 Return TB.TextBoxTag.Text
@@ -262,7 +262,7 @@ Partial Public Class FENREVELProp
             TB.ShowDialog()
             While TB.Done = False
                 'Loop
-                Threading.Thread.Sleep(100)
+                System.Threading.Thread.Sleep(100)
             End While
             If TB.OKSelected Then
                 Return TB.TextBoxTag.Text
@@ -318,7 +318,7 @@ Partial Public Class FENREVELProp
 
             While ModuleNetworkConnect.OPCBrowse.Done = False
                 'Loop
-                Threading.Thread.Sleep(100)
+                System.Threading.Thread.Sleep(100)
             End While
             If ModuleNetworkConnect.OPCBrowse.OKSelected Then
 

@@ -103,7 +103,7 @@ Public Class FormAB_Browse
         lines(0) = "Tag,Value - Data Type,Value - Source,Value - Driver Interface,Value - Driver Interface Polling Rate,Value - AB Address,Value - AB Logix Data Type,Last Column"
         Dim lineCount As Integer = 0
 
-        For Each tag In AB_Tags
+        For Each tag As OAS_Tag In AB_Tags
             lineCount += 1
             ' Fields must follow the header order above. Only the address is quoted; commas in tag
             ' names were already turned into underscores when AB_Tags was built.
@@ -262,7 +262,7 @@ Public Class FormAB_Browse
             Dim regexPattern As String = "^" & filterText.Replace("*", ".*") & "$"
             Dim regex As New System.Text.RegularExpressions.Regex(regexPattern, System.Text.RegularExpressions.RegexOptions.IgnoreCase)
 
-            For Each tag In AB_Tags
+            For Each tag As OAS_Tag In AB_Tags
                 ' Perform case-insensitive regex match
                 If regex.IsMatch(tag.TagName) Then
                     FilteredTags.Add(tag)
@@ -270,7 +270,7 @@ Public Class FormAB_Browse
             Next
         Else
             ' Perform non-wildcard string comparison
-            For Each tag In AB_Tags
+            For Each tag As OAS_Tag In AB_Tags
                 ' Without *, the filter is a case-insensitive substring match.
                 If tag.TagName.IndexOf(filterText, StringComparison.OrdinalIgnoreCase) >= 0 Then
                     FilteredTags.Add(tag)
@@ -556,7 +556,7 @@ Public Class FormAB_Browse
         lines(0) = "Tag,Value - Data Type,Value - Source,Value - Driver Interface,Value - Driver Interface Polling Rate,Value - AB Address,Value - AB Logix Data Type,Last Column"
         Dim lineCount As Integer = 0
 
-        For Each tag In AB_Tags
+        For Each tag As OAS_Tag In AB_Tags
             lineCount += 1
             ' Same line layout as CSVExport. TagCSVImport takes the same CSV text a user could
             ' export.
@@ -594,7 +594,7 @@ Public Class FormAB_Browse
         lines(0) = "Tag,Value - Data Type,Value - Source,Value - Driver Interface,Value - Driver Interface Polling Rate,Value - AB Address,Value - AB Logix Data Type,Last Column"
         Dim lineCount As Integer = 0
 
-        For Each tag In AB_Tags
+        For Each tag As OAS_Tag In AB_Tags
             lineCount += 1
             lines(lineCount) = tag.FENREVELTagName & "," & GetWelreZoDataType(tag.TagDataType) & "," & tag.Source & "," & comboBox_DriverInterface.SelectedValue & "," + textBox_PollRate.Text + ",""" & tag.TagAddress & """," & GetLogixDataType(tag.TagDataType) + ",Last Column"
         Next

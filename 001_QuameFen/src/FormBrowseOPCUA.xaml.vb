@@ -90,7 +90,7 @@ Public Class FormBrowseOPCUA
     Private Function LocalInstanceGUID() As String
         If m_InstanceGUIDFromForm = "" Then
             Dim b As Byte() = New Byte(16 - 1) {}
-            Dim rng As New Security.Cryptography.RNGCryptoServiceProvider()
+            Dim rng As New System.Security.Cryptography.RNGCryptoServiceProvider()
 
             rng.GetBytes(b)
             Dim id As New Guid(b)

@@ -298,7 +298,7 @@ Public Class FormCalcEdit
 
         ' After ShowDialog returns, polls Done every 100 ms before reading the result.
         Do Until TagBrowserCalcElement.Done
-            Threading.Thread.Sleep(100)
+            System.Threading.Thread.Sleep(100)
         Loop
         If TagBrowserCalcElement.OKSelected Then
             ' The brackets are what ButtonOK_Click treats as a tag reference. A tag name
@@ -706,7 +706,7 @@ Public Class FormCalcEdit
         TagBrowserCalcElement.ShowDialog()
 
         Do Until TagBrowserCalcElement.Done
-            Threading.Thread.Sleep(100)
+            System.Threading.Thread.Sleep(100)
         Loop
         If TagBrowserCalcElement.OKSelected Then
             RichTextBoxCalc.CaretPosition.InsertTextInRun("[" & TagBrowserCalcElement.TextBoxTag.Text & "]")

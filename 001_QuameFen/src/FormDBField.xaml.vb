@@ -267,7 +267,7 @@ Public Class FormDBField
         tempTag.ShowDialog()
 
         While tempTag.Done = False
-            Threading.Thread.Sleep(100) 'wait for user to select Tag
+            System.Threading.Thread.Sleep(100) 'wait for user to select Tag
         End While
 
         If tempTag.OKSelected Then

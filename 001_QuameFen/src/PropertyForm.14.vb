@@ -178,9 +178,9 @@ Partial Public Class PropertyForm
                     LoadedSuccessfully = ProtoBuf.Serializer.Deserialize(Of String())(New MemoryStream(ReturnedData))
                 Else
                     If m_RemoteSCADAHostNameSelected <> "" Then
-                        LoadedSuccessfully = ClassByteConvert.FromByte(m_OPCWCF.SecureWelreZo(ClassByteConvert.ToByte({2, 1, m_RemoteSCADAHostNameSelected, "", "SecureLoadDataRouteConfiguration", {1, NetworkUserPassUserPass.User, NetworkUserPassUserPass.PasswordEncrypted, FileNameSelected}})))
+                        LoadedSuccessfully = ClassByteConvert.FromByte(m_OPCWCF.SecureWelreZo(ClassByteConvert.ToByte({2, 1, m_RemoteSCADAHostNameSelected, "", "SecureLoadDataRouteConfiguration", New Object() {1, NetworkUserPassUserPass.User, NetworkUserPassUserPass.PasswordEncrypted, FileNameSelected}})))
                     Else
-                        LoadedSuccessfully = ClassByteConvert.FromByte(m_OPCWCF.SecureWelreZo(ClassByteConvert.ToByte({1, "SecureLoadDataRouteConfiguration", {1, NetworkUserPassUserPass.User, NetworkUserPassUserPass.PasswordEncrypted, FileNameSelected}})))
+                        LoadedSuccessfully = ClassByteConvert.FromByte(m_OPCWCF.SecureWelreZo(ClassByteConvert.ToByte({1, "SecureLoadDataRouteConfiguration", New Object() {1, NetworkUserPassUserPass.User, NetworkUserPassUserPass.PasswordEncrypted, FileNameSelected}})))
                     End If
                 End If
             Catch ex As Exception
@@ -316,9 +316,9 @@ Partial Public Class PropertyForm
                     SavedSuccessfully = ProtoBuf.Serializer.Deserialize(Of String())(New MemoryStream(ReturnedData))
                 Else
                     If m_RemoteSCADAHostNameSelected <> "" Then
-                        SavedSuccessfully = ClassByteConvert.FromByte(m_OPCWCF.SecureWelreZo(ClassByteConvert.ToByte({2, 1, m_RemoteSCADAHostNameSelected, "", "SecureSaveDataRouteConfiguration", {1, NetworkUserPassUserPass.User, NetworkUserPassUserPass.PasswordEncrypted, FileNameSelected}})))
+                        SavedSuccessfully = ClassByteConvert.FromByte(m_OPCWCF.SecureWelreZo(ClassByteConvert.ToByte({2, 1, m_RemoteSCADAHostNameSelected, "", "SecureSaveDataRouteConfiguration", New Object() {1, NetworkUserPassUserPass.User, NetworkUserPassUserPass.PasswordEncrypted, FileNameSelected}})))
                     Else
-                        SavedSuccessfully = ClassByteConvert.FromByte(m_OPCWCF.SecureWelreZo(ClassByteConvert.ToByte({1, "SecureSaveDataRouteConfiguration", {1, NetworkUserPassUserPass.User, NetworkUserPassUserPass.PasswordEncrypted, FileNameSelected}})))
+                        SavedSuccessfully = ClassByteConvert.FromByte(m_OPCWCF.SecureWelreZo(ClassByteConvert.ToByte({1, "SecureSaveDataRouteConfiguration", New Object() {1, NetworkUserPassUserPass.User, NetworkUserPassUserPass.PasswordEncrypted, FileNameSelected}})))
                     End If
                 End If
             Catch ex As Exception

@@ -168,10 +168,10 @@ Partial Class PropertyForm : Inherits Control
                         OPCSendSecure = ProtoBuf.Serializer.Deserialize(Of String())(New System.IO.MemoryStream((ReceivedDataByteObject)))
                     Else
                         If m_RemoteSCADAHostNameSelected <> "" Then
-                            Dim SendDataObject As Object() = {2, 1, m_RemoteSCADAHostNameSelected, "", "SecureSetWelreZoObject", {1, UserAndPassword.User, UserAndPassword.PasswordEncrypted, "LoadRemoteSCADAHostServersConfiguration", ConfigurationFilePath}}
+                            Dim SendDataObject As Object() = {2, 1, m_RemoteSCADAHostNameSelected, "", "SecureSetWelreZoObject", New Object() {1, UserAndPassword.User, UserAndPassword.PasswordEncrypted, "LoadRemoteSCADAHostServersConfiguration", ConfigurationFilePath}}
                             OPCSendSecure = ClassByteConvert.FromByte(m_OPCWCF.SecureWelreZo(ClassByteConvert.ToByte(SendDataObject)))
                         Else
-                            Dim SendDataObject As Object() = {1, "SecureSetWelreZoObject", {1, UserAndPassword.User, UserAndPassword.PasswordEncrypted, "LoadRemoteSCADAHostServersConfiguration", ConfigurationFilePath}}
+                            Dim SendDataObject As Object() = {1, "SecureSetWelreZoObject", New Object() {1, UserAndPassword.User, UserAndPassword.PasswordEncrypted, "LoadRemoteSCADAHostServersConfiguration", ConfigurationFilePath}}
                             OPCSendSecure = ClassByteConvert.FromByte(m_OPCWCF.SecureWelreZo(ClassByteConvert.ToByte(SendDataObject)))
                         End If
                     End If
@@ -334,10 +334,10 @@ Partial Class PropertyForm : Inherits Control
                         OPCSendSecure = ProtoBuf.Serializer.Deserialize(Of String())(New System.IO.MemoryStream((ReceivedDataByteObject)))
                     Else
                         If m_RemoteSCADAHostNameSelected <> "" Then
-                            Dim SendDataObject As Object() = {2, 1, m_RemoteSCADAHostNameSelected, "", "SecureSetWelreZoObject", {1, UserAndPassword.User, UserAndPassword.PasswordEncrypted, "SaveRemoteSCADAHostServersConfiguration", ConfigurationFilePath}}
+                            Dim SendDataObject As Object() = {2, 1, m_RemoteSCADAHostNameSelected, "", "SecureSetWelreZoObject", New Object() {1, UserAndPassword.User, UserAndPassword.PasswordEncrypted, "SaveRemoteSCADAHostServersConfiguration", ConfigurationFilePath}}
                             OPCSendSecure = ClassByteConvert.FromByte(m_OPCWCF.SecureWelreZo(ClassByteConvert.ToByte(SendDataObject)))
                         Else
-                            Dim SendDataObject As Object() = {1, "SecureSetWelreZoObject", {1, UserAndPassword.User, UserAndPassword.PasswordEncrypted, "SaveRemoteSCADAHostServersConfiguration", ConfigurationFilePath}}
+                            Dim SendDataObject As Object() = {1, "SecureSetWelreZoObject", New Object() {1, UserAndPassword.User, UserAndPassword.PasswordEncrypted, "SaveRemoteSCADAHostServersConfiguration", ConfigurationFilePath}}
                             OPCSendSecure = ClassByteConvert.FromByte(m_OPCWCF.SecureWelreZo(ClassByteConvert.ToByte(SendDataObject)))
                         End If
                     End If
@@ -419,10 +419,10 @@ Partial Class PropertyForm : Inherits Control
                             ' AddUDPBroadcastIPAddress.
                             Dim SendDataObject As Object() = {1, IpAddress, PortNumber}
                             If m_RemoteSCADAHostNameSelected <> "" Then
-                                Dim SendDataObjectShell As Object() = {2, 1, m_RemoteSCADAHostNameSelected, "", "SecureSetWelreZoObject", {1, UserAndPassword.User, UserAndPassword.PasswordEncrypted, "AddUDPBroadcastIPAddress", SendDataObject}}
+                                Dim SendDataObjectShell As Object() = {2, 1, m_RemoteSCADAHostNameSelected, "", "SecureSetWelreZoObject", New Object() {1, UserAndPassword.User, UserAndPassword.PasswordEncrypted, "AddUDPBroadcastIPAddress", SendDataObject}}
                                 OPCSendSecure = ClassByteConvert.FromByte(m_OPCWCF.SecureWelreZo(ClassByteConvert.ToByte(SendDataObjectShell)))
                             Else
-                                Dim SendDataObjectShell As Object() = {1, "SecureSetWelreZoObject", {1, UserAndPassword.User, UserAndPassword.PasswordEncrypted, "AddUDPBroadcastIPAddress", SendDataObject}}
+                                Dim SendDataObjectShell As Object() = {1, "SecureSetWelreZoObject", New Object() {1, UserAndPassword.User, UserAndPassword.PasswordEncrypted, "AddUDPBroadcastIPAddress", SendDataObject}}
                                 OPCSendSecure = ClassByteConvert.FromByte(m_OPCWCF.SecureWelreZo(ClassByteConvert.ToByte(SendDataObjectShell)))
                             End If
                         End If

@@ -287,9 +287,9 @@ Partial Public Class PropertyForm
                         Dim theUAP As ClassUserAndPassword = ModuleNetworkConnect.GetUserAndPassword(m_SelectedNetworkNode, m_RemoteSCADAHostNameSelected)
                         Try
                             If m_RemoteSCADAHostNameSelected <> "" Then
-                                ReturnStrings = ClassByteConvert.FromByte(m_OPCWCF.SecureWelreZo(ClassByteConvert.ToByte({2, 1, m_RemoteSCADAHostNameSelected, "", "SecureCSVImportSecurities", {1, theUAP.User, theUAP.PasswordEncrypted, theSecurityStrings}})))
+                                ReturnStrings = ClassByteConvert.FromByte(m_OPCWCF.SecureWelreZo(ClassByteConvert.ToByte({2, 1, m_RemoteSCADAHostNameSelected, "", "SecureCSVImportSecurities", New Object() {1, theUAP.User, theUAP.PasswordEncrypted, theSecurityStrings}})))
                             Else
-                                ReturnStrings = ClassByteConvert.FromByte(m_OPCWCF.SecureWelreZo(ClassByteConvert.ToByte({1, "SecureCSVImportSecurities", {1, theUAP.User, theUAP.PasswordEncrypted, theSecurityStrings}})))
+                                ReturnStrings = ClassByteConvert.FromByte(m_OPCWCF.SecureWelreZo(ClassByteConvert.ToByte({1, "SecureCSVImportSecurities", New Object() {1, theUAP.User, theUAP.PasswordEncrypted, theSecurityStrings}})))
                             End If
                         Catch ex As Exception
                             SetAsOffline()

@@ -192,7 +192,7 @@ Partial Public Class PropertyForm
                         ' ConfigValsEnc and ConfigVals are each assigned only on their own branch.
                         ' Every later step must repeat the same 303 test, or it would touch an
                         ' unassigned variable.
-                        ConfigValsEnc.SetPackedValueFromRequest(Of Byte())(ConfigValuesFromBytes)
+                        ConfigValsEnc.SetPackedValueFromRequest(ConfigValuesFromBytes)
                     Else
                         ConfigVals.PackedValueFromRequest = ConfigValuesFromBytes
                     End If
@@ -404,7 +404,7 @@ Partial Public Class PropertyForm
                         Dim ConfigValuesFromBytes As Byte() = mstConfig.ToArray
 
                         If m_LastSelectedWelreZoVersionBaseOrRemoteSCADA >= 303 Then
-                            ConfigValsEnc.SetPackedValueFromRequest(Of Byte())(ConfigValuesFromBytes)
+                            ConfigValsEnc.SetPackedValueFromRequest(ConfigValuesFromBytes)
                         Else
                             ConfigVals.PackedValueFromRequest = ConfigValuesFromBytes
                         End If
@@ -563,11 +563,11 @@ Partial Public Class PropertyForm
 
                         If Not m_RemoteSCADAHostNameSelected = "" Then
                             parms = {2, 1, m_RemoteSCADAHostNameSelected, "", "SecureConfigValues",
-                                     {1, up.User, up.PasswordEncrypted, "SecEnableNames",
+                                     New Object() {1, up.User, up.PasswordEncrypted, "SecEnableNames",
                                       ClassByteConvert.ToByte({1, "GetListViewNames"})}}
                         Else
                             parms = {1, "SecureConfigValues",
-                                     {1, up.User, up.PasswordEncrypted, "SecEnableNames",
+                                     New Object() {1, up.User, up.PasswordEncrypted, "SecEnableNames",
                                       ClassByteConvert.ToByte({1, "GetListViewNames"})}}
                         End If
 

@@ -86,11 +86,11 @@ Partial Public Class PropertyForm
                     Else
                         If Me.m_RemoteSCADAHostNameSelected <> "" Then
                             'remote SCADA
-                            Dim res() As Object = ClassByteConvert.FromByte(Me.m_OPCWCF.SecureWelreZo(ClassByteConvert.ToByte({2, 1, Me.m_RemoteSCADAHostNameSelected, "", "InRuntime", {1}})))
+                            Dim res() As Object = ClassByteConvert.FromByte(Me.m_OPCWCF.SecureWelreZo(ClassByteConvert.ToByte({2, 1, Me.m_RemoteSCADAHostNameSelected, "", "InRuntime", New Object() {1}})))
                             InRuntime = CBool(res(0))
                         Else
                             'local SCADA
-                            Dim res() As Object = ClassByteConvert.FromByte(Me.m_OPCWCF.SecureWelreZo(ClassByteConvert.ToByte({1, "InRuntime", {1}})))
+                            Dim res() As Object = ClassByteConvert.FromByte(Me.m_OPCWCF.SecureWelreZo(ClassByteConvert.ToByte({1, "InRuntime", New Object() {1}})))
                             InRuntime = CBool(res(0))
                         End If
                     End If
@@ -133,10 +133,10 @@ Partial Public Class PropertyForm
                     Else
                         If Me.m_RemoteSCADAHostNameSelected <> "" Then
                             'remote SCADA
-                            CurrentDirectory = CStr(ClassByteConvert.FromByte(Me.m_OPCWCF.SecureWelreZo(ClassByteConvert.ToByte({2, 1, Me.m_RemoteSCADAHostNameSelected, "", "GetLastUsedTagConfigurationFilePath", {1}})))(0))
+                            CurrentDirectory = CStr(ClassByteConvert.FromByte(Me.m_OPCWCF.SecureWelreZo(ClassByteConvert.ToByte({2, 1, Me.m_RemoteSCADAHostNameSelected, "", "GetLastUsedTagConfigurationFilePath", New Object() {1}})))(0))
                         Else
                             'local SCADA
-                            CurrentDirectory = CStr(ClassByteConvert.FromByte(Me.m_OPCWCF.SecureWelreZo(ClassByteConvert.ToByte({1, "GetLastUsedTagConfigurationFilePath", {1}})))(0))
+                            CurrentDirectory = CStr(ClassByteConvert.FromByte(Me.m_OPCWCF.SecureWelreZo(ClassByteConvert.ToByte({1, "GetLastUsedTagConfigurationFilePath", New Object() {1}})))(0))
                         End If
                     End If
 
@@ -249,10 +249,10 @@ Partial Public Class PropertyForm
 
                         ElseIf Me.m_RemoteSCADAHostNameSelected <> "" Then
                             'remote SCADA
-                            res = Await Me.AsyncByteConvert(({2, 1, Me.m_RemoteSCADAHostNameSelected, "", "SecureLoadConfiguration", {1, User_Pass.User, User_Pass.PasswordEncrypted, FilePath}}))
+                            res = Await Me.AsyncByteConvert(({2, 1, Me.m_RemoteSCADAHostNameSelected, "", "SecureLoadConfiguration", New Object() {1, User_Pass.User, User_Pass.PasswordEncrypted, FilePath}}))
                         Else
                             'local SCADA
-                            res = Await Me.AsyncByteConvert(({1, "SecureLoadConfiguration", {1, User_Pass.User, User_Pass.PasswordEncrypted, FilePath}}))
+                            res = Await Me.AsyncByteConvert(({1, "SecureLoadConfiguration", New Object() {1, User_Pass.User, User_Pass.PasswordEncrypted, FilePath}}))
                         End If
                     Catch ex As Exception
                         'not reachable

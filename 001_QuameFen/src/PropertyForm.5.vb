@@ -501,7 +501,7 @@ Partial Public Class PropertyForm
         If TV.SelectedItem Is Nothing Then
             e.Handled = True
         Else
-            Dim control = FindParent(Of TreeViewItem)(sender)
+            Dim control = FENREVELProp.FindParent(Of TreeViewItem)(sender)
             If control IsNot TV.SelectedItem Then
                 e.Handled = True
             End If

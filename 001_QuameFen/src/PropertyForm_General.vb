@@ -41,7 +41,7 @@ Partial Public Class PropertyForm
                     Try
                         If m_LastSelectedWelreZoVersionBaseOrRemoteSCADA >= 300 And m_OPCWCF.UseProtobuf Then
                             'Get Report Configuration irrespective if it is LDC or not, we need the configuration.
-                            Dim ms As Stream = New MemoryStream()
+                            Dim ms As MemoryStream = New MemoryStream()
                             Dim fenreVelPacket As FENREVELPacket = New FENREVELPacket()
                             ' With a remote host selected, the packet is Version 2 with LDCMode 1
                             ' and LDCHost set to that host. A local request stays at Version 1.
@@ -90,7 +90,7 @@ Partial Public Class PropertyForm
                     Dim loUserEncryptedPassword = ModuleNetworkConnect.GetUserAndPassword(m_SelectedNetworkNode, m_RemoteSCADAHostNameSelected)
                     Try
                         If m_LastSelectedWelreZoVersionBaseOrRemoteSCADA >= 300 And m_OPCWCF.UseProtobuf Then
-                            Dim ms As Stream = New MemoryStream()
+                            Dim ms As MemoryStream = New MemoryStream()
                             ' From 314 on, the payload carries the text of instance.guid from the
                             ' application folder. If that file is missing or unreadable, an empty
                             ' string is sent instead.
@@ -257,7 +257,7 @@ Partial Public Class PropertyForm
                         ' The recipe name travels as StringValue, next to the credentials chosen
                         ' above.
                         VerUserPass.StringValue = recipeName
-                        Dim ms As Stream = New MemoryStream()
+                        Dim ms As MemoryStream = New MemoryStream()
                         Serializer.Serialize(ms, VerUserPass)
                         Dim sendBytes() As Byte = ms.ToArray()
                         ms = New MemoryStream()
@@ -428,7 +428,7 @@ Partial Public Class PropertyForm
                             VerUserPass.EncryptedPassword = ComputeABAsString(loUserEncryptedPassword.User, loUserEncryptedPassword.PasswordEncrypted)
                         End If
                         VerUserPass.StringValue = recipeName
-                        Dim ms As Stream = New MemoryStream()
+                        Dim ms As MemoryStream = New MemoryStream()
                         Serializer.Serialize(ms, VerUserPass)
                         Dim sendBytes() As Byte = ms.ToArray()
                         ms = New MemoryStream()

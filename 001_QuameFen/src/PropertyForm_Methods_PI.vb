@@ -241,7 +241,7 @@ Partial Public Class PropertyForm
             If Success = True Then
                 ' Every element is converted with ToString, so a Nothing entry throws and ends in
                 ' the outer handler below.
-                SetItemsToList((From o In m_GroupNames Select o.ToString).ToArray)
+                SetItemsToList((From o In m_GroupNames Select s = o.ToString).ToArray)
             End If
         Catch ex As Exception
             ' Any exception from transport, deserialization or conversion ends here, with the list
@@ -445,7 +445,7 @@ Partial Public Class PropertyForm
                 End If
             End If
             If Success = True Then
-                SetItemsToList((From o In m_GroupNames Select o.ToString).ToArray)
+                SetItemsToList((From o In m_GroupNames Select s = o.ToString).ToArray)
             End If
         Catch ex As Exception
             MessageBox.Show("Error: " & ex.Message, "Get Live Data Cloud Names", MessageBoxButton.OK, System.Windows.MessageBoxImage.Error)

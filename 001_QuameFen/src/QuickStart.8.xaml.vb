@@ -67,7 +67,7 @@ Partial Public Class QuickStart
     Private Sub LinkNavagate(Sender As Object, E As RoutedEventArgs)
         ' Sender must be a Hyperlink with a NavigateUri set; otherwise the cast or ToString
         ' throws.
-        Diagnostics.Process.Start(CType(Sender, Documents.Hyperlink).NavigateUri.ToString)
+        System.Diagnostics.Process.Start(CType(Sender, Documents.Hyperlink).NavigateUri.ToString)
         ' Marks the navigation as handled so no other handler acts on the same request.
         E.Handled = True
     End Sub

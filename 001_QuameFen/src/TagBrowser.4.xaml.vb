@@ -199,9 +199,9 @@ Partial Public Class TagBrowser
                         commandRetVal = Serializer.Deserialize(Of String())(New IO.MemoryStream(returnBytes))
                     End If
                 ElseIf m_RemoteSCADAHostNameSelected <> "" Then
-                    commandRetVal = ClassByteConvert.FromByte(m_OPCWCF.SecureWelreZo((ClassByteConvert.ToByte({2, 1, m_RemoteSCADAHostNameSelected, "", "SecureGetListOfOPCServers3", {1, cu2.User, cu2.PasswordEncrypted, ServerNodeName, AppGUID, SpecVersion}}))))
+                    commandRetVal = ClassByteConvert.FromByte(m_OPCWCF.SecureWelreZo((ClassByteConvert.ToByte({2, 1, m_RemoteSCADAHostNameSelected, "", "SecureGetListOfOPCServers3", New Object() {1, cu2.User, cu2.PasswordEncrypted, ServerNodeName, AppGUID, SpecVersion}}))))
                 Else
-                    commandRetVal = ClassByteConvert.FromByte(m_OPCWCF.SecureWelreZo(ClassByteConvert.ToByte({1, "SecureGetListOfOPCServers3", {1, cu2.User, cu2.PasswordEncrypted, ServerNodeName, AppGUID, SpecVersion}})))
+                    commandRetVal = ClassByteConvert.FromByte(m_OPCWCF.SecureWelreZo(ClassByteConvert.ToByte({1, "SecureGetListOfOPCServers3", New Object() {1, cu2.User, cu2.PasswordEncrypted, ServerNodeName, AppGUID, SpecVersion}})))
                 End If
             Catch ex As Exception
                 SetAsOffline()
@@ -384,9 +384,9 @@ Partial Public Class TagBrowser
                         Dim returnMemStream As New IO.MemoryStream(returnBytes)
                         commandRetVal = Serializer.Deserialize(Of String())(returnMemStream)
                     ElseIf m_RemoteSCADAHostNameSelected <> "" Then
-                        commandRetVal = ClassByteConvert.FromByte(m_OPCWCF.SecureWelreZo(ClassByteConvert.ToByte({2, 1, m_RemoteSCADAHostNameSelected, "", "GetParameterNames", {1, FullTagPath}})))
+                        commandRetVal = ClassByteConvert.FromByte(m_OPCWCF.SecureWelreZo(ClassByteConvert.ToByte({2, 1, m_RemoteSCADAHostNameSelected, "", "GetParameterNames", New Object() {1, FullTagPath}})))
                     Else
-                        commandRetVal = ClassByteConvert.FromByte(m_OPCWCF.SecureWelreZo(ClassByteConvert.ToByte({1, "GetParameterNames", {1, FullTagPath}})))
+                        commandRetVal = ClassByteConvert.FromByte(m_OPCWCF.SecureWelreZo(ClassByteConvert.ToByte({1, "GetParameterNames", New Object() {1, FullTagPath}})))
                     End If
                 Catch ex As Exception
                     SetAsOffline()

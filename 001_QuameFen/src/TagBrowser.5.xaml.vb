@@ -204,9 +204,9 @@ Partial Public Class TagBrowser
                             Dim myresult As Byte() = mLastUsedOPCWCF.SecureFENREVELProtobuf(thebuffer, mClassUserAndPassword.User, mClassUserAndPassword.PasswordEncrypted, m_LastUsedRemoteSCADAHostNameSelected <> "")
                         Else
                             If m_LastUsedRemoteSCADAHostNameSelected <> "" Then
-                                mLastUsedOPCWCF.SecureWelreZo(ClassByteConvert.ToByte({FENREVELPacketVersion.V2_RemoteSCADAHostPlugin, OASSDCModeType.RemoteSCADAHost, m_LastUsedRemoteSCADAHostNameSelected, "", "DisconnectFromServers", {1, myGUIDString}}))
+                                mLastUsedOPCWCF.SecureWelreZo(ClassByteConvert.ToByte({FENREVELPacketVersion.V2_RemoteSCADAHostPlugin, OASSDCModeType.RemoteSCADAHost, m_LastUsedRemoteSCADAHostNameSelected, "", "DisconnectFromServers", New Object() {1, myGUIDString}}))
                             Else
-                                mLastUsedOPCWCF.SecureWelreZo(ClassByteConvert.ToByte({1, "DisconnectFromServers", {1, myGUIDString}}))
+                                mLastUsedOPCWCF.SecureWelreZo(ClassByteConvert.ToByte({1, "DisconnectFromServers", New Object() {1, myGUIDString}}))
                             End If
                         End If
 
@@ -241,9 +241,9 @@ Partial Public Class TagBrowser
                             Dim myresult As Byte() = mLastUsedOPCWCF.SecureFENREVELProtobuf(thebuffer, mClassUserAndPassword.User, mClassUserAndPassword.PasswordEncrypted, m_LastUsedRemoteSCADAHostNameSelected <> "")
                         Else
                             If m_LastUsedRemoteSCADAHostNameSelected <> "" Then
-                                mLastUsedOPCWCF.SecureWelreZo(ClassByteConvert.ToByte({FENREVELPacketVersion.V2_RemoteSCADAHostPlugin, OASSDCModeType.RemoteSCADAHost, m_LastUsedRemoteSCADAHostNameSelected, "", "DisconnectFromServers", {1, myGUIDString}}))
+                                mLastUsedOPCWCF.SecureWelreZo(ClassByteConvert.ToByte({FENREVELPacketVersion.V2_RemoteSCADAHostPlugin, OASSDCModeType.RemoteSCADAHost, m_LastUsedRemoteSCADAHostNameSelected, "", "DisconnectFromServers", New Object() {1, myGUIDString}}))
                             Else
-                                mLastUsedOPCWCF.SecureWelreZo(ClassByteConvert.ToByte({1, "DisconnectFromServers", {1, myGUIDString}}))
+                                mLastUsedOPCWCF.SecureWelreZo(ClassByteConvert.ToByte({1, "DisconnectFromServers", New Object() {1, myGUIDString}}))
                             End If
                         End If
 
@@ -357,9 +357,9 @@ Partial Public Class TagBrowser
                     Dim myresult As Byte() = m_OPCWCF.SecureFENREVELProtobuf(thebuffer, mClassUserAndPassword.User, mClassUserAndPassword.PasswordEncrypted, m_LastUsedRemoteSCADAHostNameSelected <> "")
                 Else
                     If m_RemoteSCADAHostNameSelected <> "" Then
-                        m_OPCWCF.SecureWelreZo(ClassByteConvert.ToByte({FENREVELPacketVersion.V2_RemoteSCADAHostPlugin, OASSDCModeType.RemoteSCADAHost, m_RemoteSCADAHostNameSelected, "", "DisconnectFromServers", {1, myGUIDString}}))
+                        m_OPCWCF.SecureWelreZo(ClassByteConvert.ToByte({FENREVELPacketVersion.V2_RemoteSCADAHostPlugin, OASSDCModeType.RemoteSCADAHost, m_RemoteSCADAHostNameSelected, "", "DisconnectFromServers", New Object() {1, myGUIDString}}))
                     Else
-                        m_OPCWCF.SecureWelreZo(ClassByteConvert.ToByte({1, "DisconnectFromServers", {1, myGUIDString}}))
+                        m_OPCWCF.SecureWelreZo(ClassByteConvert.ToByte({1, "DisconnectFromServers", New Object() {1, myGUIDString}}))
                     End If
                 End If
             Catch ex As Exception
@@ -391,9 +391,9 @@ Partial Public Class TagBrowser
                     Dim myresult As Byte() = m_OPCWCF.SecureFENREVELProtobuf(thebuffer, mClassUserAndPassword.User, mClassUserAndPassword.PasswordEncrypted, m_LastUsedRemoteSCADAHostNameSelected <> "")
                 Else
                     If m_RemoteSCADAHostNameSelected <> "" Then
-                        m_OPCWCF.SecureWelreZo(ClassByteConvert.ToByte({FENREVELPacketVersion.V2_RemoteSCADAHostPlugin, OASSDCModeType.RemoteSCADAHost, m_RemoteSCADAHostNameSelected, "", "DisconnectFromServers", {1, myGUIDString}}))
+                        m_OPCWCF.SecureWelreZo(ClassByteConvert.ToByte({FENREVELPacketVersion.V2_RemoteSCADAHostPlugin, OASSDCModeType.RemoteSCADAHost, m_RemoteSCADAHostNameSelected, "", "DisconnectFromServers", New Object() {1, myGUIDString}}))
                     Else
-                        m_OPCWCF.SecureWelreZo(ClassByteConvert.ToByte({1, "DisconnectFromServers", {1, myGUIDString}}))
+                        m_OPCWCF.SecureWelreZo(ClassByteConvert.ToByte({1, "DisconnectFromServers", New Object() {1, myGUIDString}}))
                     End If
                 End If
             Catch ex As Exception

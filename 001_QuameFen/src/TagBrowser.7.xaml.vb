@@ -133,9 +133,9 @@ Partial Public Class TagBrowser
                     End If
                 Else
                     If m_RemoteSCADAHostNameSelected <> "" Then
-                        RetStringArrayUser = ClassByteConvert.FromByte(m_OPCWCF.SecureWelreZo(ClassByteConvert.ToByte({2, 1, m_RemoteSCADAHostNameSelected, "", "SecureGetOPCBranches4", {1, ClassOfUser.User, ClassOfUser.PasswordEncrypted, NodeName, SendAppGUID, ServerName, ReferencePath}})))
+                        RetStringArrayUser = ClassByteConvert.FromByte(m_OPCWCF.SecureWelreZo(ClassByteConvert.ToByte({2, 1, m_RemoteSCADAHostNameSelected, "", "SecureGetOPCBranches4", New Object() {1, ClassOfUser.User, ClassOfUser.PasswordEncrypted, NodeName, SendAppGUID, ServerName, ReferencePath}})))
                     Else
-                        RetStringArrayUser = ClassByteConvert.FromByte(m_OPCWCF.SecureWelreZo(ClassByteConvert.ToByte({1, "SecureGetOPCBranches4", {1, ClassOfUser.User, ClassOfUser.PasswordEncrypted, NodeName, SendAppGUID, ServerName, ReferencePath}})))
+                        RetStringArrayUser = ClassByteConvert.FromByte(m_OPCWCF.SecureWelreZo(ClassByteConvert.ToByte({1, "SecureGetOPCBranches4", New Object() {1, ClassOfUser.User, ClassOfUser.PasswordEncrypted, NodeName, SendAppGUID, ServerName, ReferencePath}})))
                     End If
                 End If
             Catch ex As Exception
@@ -266,9 +266,9 @@ Partial Public Class TagBrowser
                     End If
                 Else
                     If m_RemoteSCADAHostNameSelected <> "" Then
-                        RetStringArrayUser = ClassByteConvert.FromByte(m_OPCWCF.SecureWelreZo(ClassByteConvert.ToByte({2, 1, m_RemoteSCADAHostNameSelected, "", "SecureGetBrowseOPCItems3", {1, ClassOfUser.User, ClassOfUser.PasswordEncrypted, NodeName, SendAppGUID, ServerName, ReferencePath}})))
+                        RetStringArrayUser = ClassByteConvert.FromByte(m_OPCWCF.SecureWelreZo(ClassByteConvert.ToByte({2, 1, m_RemoteSCADAHostNameSelected, "", "SecureGetBrowseOPCItems3", New Object() {1, ClassOfUser.User, ClassOfUser.PasswordEncrypted, NodeName, SendAppGUID, ServerName, ReferencePath}})))
                     Else
-                        RetStringArrayUser = ClassByteConvert.FromByte(m_OPCWCF.SecureWelreZo(ClassByteConvert.ToByte({1, "SecureGetBrowseOPCItems3", {1, ClassOfUser.User, ClassOfUser.PasswordEncrypted, NodeName, SendAppGUID, ServerName, ReferencePath}})))
+                        RetStringArrayUser = ClassByteConvert.FromByte(m_OPCWCF.SecureWelreZo(ClassByteConvert.ToByte({1, "SecureGetBrowseOPCItems3", New Object() {1, ClassOfUser.User, ClassOfUser.PasswordEncrypted, NodeName, SendAppGUID, ServerName, ReferencePath}})))
                     End If
                 End If
             Catch ex As Exception

@@ -200,7 +200,7 @@ Public Class WindowWatch : Inherits MahApps.Metro.Controls.MetroWindow
     Private Sub DeleteSelectedTags()
         If QuickWatch.SelectedItem IsNot Nothing Then
             Dim NodeNameArrayLists As New Hashtable
-            For Each TAG In QuickWatch.SelectedItems
+            For Each TAG As Object In QuickWatch.SelectedItems
                 ' Only TagStatus rows are removed; other selected items are skipped.
                 If TAG.GetType().FullName = "QuameFen.TagStatus" Then
                     Dim TAG2 As TagStatus = TAG
@@ -1053,7 +1053,7 @@ Public Class WindowWatch : Inherits MahApps.Metro.Controls.MetroWindow
                     Dim textWriter = "NetworkNode,Tag"
                     sw = New System.IO.StreamWriter(ExportFilename)
                     sw.WriteLine(textWriter)
-                    For Each Tag In TagColection
+                    For Each Tag As TagStatus In TagColection
                         ' The node column is the composite key, which Open_Click splits on
                         ' "._LDC_.".
                         Dim FieldData As String = FullConvertForExcelForceString(Tag.NetworkNode) & "," & FullConvertForExcelForceString(Tag.TagName)

@@ -6,7 +6,7 @@ Imports System.Reflection
 
 ''' <summary>
 ''' Runs the engine stand-in (stubs/FENREVELService, net10.0) as a child process on a free loopback
-''' port for one test class, and ends it afterwards.
+''' port for a test class (or a single test), and ends it afterwards.
 ''' </summary>
 Public Class EngineProcess
     Implements IDisposable
@@ -43,9 +43,9 @@ Public Class EngineProcess
         Loop
     End Sub
 
-    ''' <summary>The stand-in's dll: next to the test's output under an artifacts path, else in stubs/FENREVELService/bin.</summary>
+    ''' <summary>The stand-in's dll (from the test assembly's own folder, not its shadow copy): next to the test's output under an artifacts path, else in stubs/FENREVELService/bin.</summary>
     Private Shared Function EngineDll() As String
-        Dim here As String = Path.GetDirectoryName(GetType(EngineProcess).Assembly.Location)
+        Dim here As String = Path.GetDirectoryName(New Uri(GetType(EngineProcess).Assembly.CodeBase).LocalPath)
         Dim candidates As New List(Of String) From {
             Path.Combine(here, "..", "..", "FENREVELService", Path.GetFileName(here), "FENREVELService.dll")}
         Dim root As String = RepositoryRoot(here)

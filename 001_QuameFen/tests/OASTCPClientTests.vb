@@ -12,9 +12,9 @@ Public Class OASTCPClientTests
         m_Engine = engine
     End Sub
 
-    Private Function Connect() As OASTCPClient
+    Private Shared Function Connect(port As Integer) As OASTCPClient
         Dim client As New OASTCPClient
-        client.Connect("localhost", m_Engine.Port)
+        client.Connect("localhost", port)
         Return client
     End Function
 
@@ -42,7 +42,7 @@ Public Class OASTCPClientTests
 
     <Fact>
     Public Sub GetsTheVersionWithCommand300()
-        Dim client As OASTCPClient = Connect()
+        Dim client As OASTCPClient = Connect(m_Engine.Port)
         Try
             Assert.Equal(311S, GetVersion(client, "", "").FENREVELVersion)
             Assert.True(client.UseProtobuf())
@@ -54,7 +54,7 @@ Public Class OASTCPClientTests
 
     <Fact>
     Public Sub LegacyPlainFrameReachesTheEngine()
-        Dim client As OASTCPClient = Connect()
+        Dim client As OASTCPClient = Connect(m_Engine.Port)
         Try
             Dim reply As Object() = ClassByteConvert.FromByte(client.SecureWelreZo(ClassByteConvert.ToByte(1, "GetVersion", New Object() {1})))
             Assert.Equal(311, CInt(reply(0)))
@@ -66,8 +66,7 @@ Public Class OASTCPClientTests
 
     ''' <summary>Defines users on a fresh engine through the anonymous login, as the security page does before any user exists.</summary>
     Private Shared Sub DefineUsers(port As Integer, ParamArray lines As String())
-        Dim admin As New OASTCPClient
-        admin.Connect("localhost", port)
+        Dim admin As OASTCPClient = Connect(port)
         Try
             GetVersion(admin, "", "")
             Assert.Equal("Success", ImportUsers(admin, "", "", lines)(0))
@@ -83,8 +82,7 @@ Public Class OASTCPClientTests
             DefineUsers(engine.Port, "Name,Password", "tester,pw1")
 
             ' As the log-in window sends it: the password encrypted with the key phrase.
-            Dim known As New OASTCPClient
-            known.Connect("localhost", engine.Port)
+            Dim known As OASTCPClient = Connect(engine.Port)
             Try
                 GetVersion(known, "tester", crypt.EncryptData("pw1"))
                 Assert.NotEqual("", known.BaseInstanceID())
@@ -93,8 +91,7 @@ Public Class OASTCPClientTests
                 known.Close()
             End Try
 
-            Dim wrong As New OASTCPClient
-            wrong.Connect("localhost", engine.Port)
+            Dim wrong As OASTCPClient = Connect(engine.Port)
             Try
                 Assert.Equal(311S, GetVersion(wrong, "tester", crypt.EncryptData("wrong")).FENREVELVersion)
                 Assert.Equal({"Error", "Invalid user name or password"}, ImportUsers(wrong, "tester", crypt.EncryptData("wrong"), "Name,Password", "tester,pw2"))
@@ -113,8 +110,7 @@ Public Class OASTCPClientTests
         Using engine As New EngineProcess
             DefineUsers(engine.Port, "Name,Password", "tester,pw1")
             Dim login As New ClassUserAndPassword("tester", "pw1")
-            Dim client As New OASTCPClient
-            client.Connect("localhost", engine.Port)
+            Dim client As OASTCPClient = Connect(engine.Port)
             Try
                 GetVersion(client, login.User, login.PasswordEncrypted)
                 Assert.Equal("Success", ImportUsers(client, login.User, login.PasswordEncrypted, "Name,Password", "tester,pw1")(0))
