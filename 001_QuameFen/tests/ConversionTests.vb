@@ -4,6 +4,10 @@ Imports System.Text
 ''' <summary>The program's encryption and conversion classes, and their agreement with the library's copies.</summary>
 Public Class ConversionTests
 
+    Public Sub New()
+        MonoPresentationFramework.Ensure()
+    End Sub
+
     <Fact>
     Public Sub SecEncryptDecryptsWhatItEncrypted()
         Dim crypt As New ClassSecEncrypt("ENCRYPTION_KEY_PLACEHOLDER")

@@ -5,6 +5,10 @@ Imports QuameFen.WelreZoLicenseService
 ''' <summary>The program's licence web-service client against the licence stand-in, which refuses everything.</summary>
 Public Class LicenseServiceTests
 
+    Public Sub New()
+        MonoPresentationFramework.Ensure()
+    End Sub
+
     <Fact>
     Public Sub LicenceServiceRefusalGrantsNoLicence()
         Dim listener As New TcpListener(IPAddress.Loopback, 0)

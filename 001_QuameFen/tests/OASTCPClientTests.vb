@@ -9,6 +9,7 @@ Public Class OASTCPClientTests
     Private ReadOnly m_Engine As EngineProcess
 
     Public Sub New(engine As EngineProcess)
+        MonoPresentationFramework.Ensure()
         m_Engine = engine
     End Sub
 

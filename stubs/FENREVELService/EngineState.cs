@@ -55,14 +55,31 @@ namespace FENREVELService
             return new ClassSecEncrypt("ENCRYPTION_KEY_PLACEHOLDER").EncryptData(password ?? "");
         }
 
-        /// <summary>The (user, encrypted password) pairs accepted at log in: the users, or only the anonymous pair while there are none.</summary>
+        /// <summary>
+        /// The (user, encrypted password) pairs accepted at log in: the users, or only the anonymous pair while there are none.
+        /// The program keeps its stored logins (ClassUserAndPassword) encrypted with its own phrase, so each user is
+        /// accepted with the password in that form too.
+        /// </summary>
         internal List<KeyValuePair<string, string>> KnownLogins()
         {
             if (Users.Count == 0)
             {
                 return new List<KeyValuePair<string, string>> { new KeyValuePair<string, string>("", "") };
             }
-            return Users.ToList();
+            return Users.Concat(Users.Select(u => new KeyValuePair<string, string>(u.Key, InProgramPhrase(u.Value))).Where(u => u.Value != null)).ToList();
+        }
+
+        private static string InProgramPhrase(string encryptedPassword)
+        {
+            try
+            {
+                string password = new ClassSecEncrypt("ENCRYPTION_KEY_PLACEHOLDER").DecryptData(encryptedPassword);
+                return new ClassSecEncrypt("ENCRYPTION_PHRASE_PLACEHOLDER").EncryptData(password);
+            }
+            catch (Exception)
+            {
+                return null; // an imported encrypted password that is not one
+            }
         }
 
         internal bool IsKnownLogin(string user, string encryptedPassword)

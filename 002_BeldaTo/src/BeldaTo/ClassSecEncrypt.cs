@@ -53,5 +53,24 @@ namespace BeldaTo
             // Convert the encrypted stream to a printable string.
             return Convert.ToBase64String(ms.ToArray());
         }
+
+        // The encrypted text back to the plain text.
+        internal string DecryptData(string encryptedtext)
+        {
+            // Convert the encrypted text string to a byte array.
+            byte[] encryptedBytes = Convert.FromBase64String(encryptedtext);
+
+            // Create the stream.
+            MemoryStream ms = new MemoryStream();
+            // Create the decoder to write to the stream.
+            CryptoStream decStream = new CryptoStream(ms, TripleDes.CreateDecryptor(), CryptoStreamMode.Write);
+
+            // Use the crypto stream to write the byte array to the stream.
+            decStream.Write(encryptedBytes, 0, encryptedBytes.Length);
+            decStream.FlushFinalBlock();
+
+            // Convert the plaintext stream to a string.
+            return Encoding.Unicode.GetString(ms.ToArray());
+        }
     }
 }
