@@ -5,8 +5,9 @@ Namespace Global.FENREVEL_DriverLibrary
 
     Public Class ClassProperty
 
-        ''' <summary>How a property is edited and shown. The service sends these as numbers; the numbering is kept here
-        ''' (None = 0, then one after another in this order).</summary>
+        ''' <summary>How a property is edited and shown. The service sends these as numbers, but no literal in the code
+        ''' gives one, so the numbers were chosen here ([free], as in CommandNumbers.vb): None = 0, then one after
+        ''' another in declaration order.</summary>
         Public Enum ePropInputType
             None = 0
             ABAddress

@@ -559,124 +559,7 @@ Partial Public Class PropertyForm
                 If m_IsGroupsMode Then
 
                     Dim mySelectedItem As TreeViewItem = TV.SelectedItem
-
-                    ' Pending edits are settled before the new item loads. A pending name change
-                    ' is discarded with a notice. Other edits are applied only if the dialog
-                    ' returns True. Either way the pending flags are cleared, so declined edits
-                    ' are lost.
-                    If m_ApplyChanges Then
-
-                        If m_NameChanged Then
-                            Xceed.Wpf.Toolkit.MessageBox.Show("New Name was not saved.", "Name Change Aborted", MessageBoxButton.OK, MessageBoxImage.Information)
-                        Else
-                            Dim myApplyChangesDLG As New dlgApplyChanges
-                            If myApplyChangesDLG.ShowDialog = True Then
-                                ApplyChanges()
-                            End If
-                        End If
-
-                        btnApplyChanges.IsEnabled = False
-                        m_NameChanged = False
-                        m_ApplyChanges = False
-                    End If
-
-                    ' Nodes tagged "@#+Folder" are folders; they have no properties, so the form
-                    ' is cleared instead.
-                    If mySelectedItem.Tag <> "@#+Folder" Then
-                        lblSelectedTag.Text = ""
-                        ' m_LoadingProperites stays True while controls are filled. Every exit
-                        ' from this branch sets it back to False.
-                        m_LoadingProperites = True
-                        Dim myTagName As String = TV.SelectedItem.tag
-                        If m_Props IsNot Nothing Then
-                            ' The form is rebuilt from defaults when no defaults exist or the
-                            ' current set differs in count. Or evaluates both sides, so
-                            ' m_DefaultProps must not be Nothing here.
-                            If m_DefaultProps.Count < 1 Or m_Props.Count <> m_DefaultProps.Count Then
-                                m_Props.Clear()
-                                m_Props = GetDefaultProperties("")
-                                GridProps.Children.Clear()
-                                SetUpUIProps()
-                                ' This check runs after SetUpUIProps, so the grid is already
-                                ' rebuilt from whatever GetDefaultProperties returned.
-                                If m_Props Is Nothing Then
-                                    m_LoadingProperites = False
-                                    Exit Sub
-                                End If
-                            End If
-                            btnAddTag.IsEnabled = False
-                            btnAddGroup.IsEnabled = True
-                            btnClearForm.IsEnabled = True
-                        End If
-
-                        GetProperties(myTagName)
-                        ' Raised again after GetProperties, so the rest of the fill runs with the
-                        ' flag set.
-                        m_LoadingProperites = True
-
-                        Dim classPropName As New ClassProperty
-                        ' Every property set must include a "Name" control. A missing key is
-                        ' reported and loading stops with the flag reset.
-                        Try
-                            classPropName = m_controls("Name").Prop
-                        Catch ex As Exception
-                            Xceed.Wpf.Toolkit.MessageBox.Show("Service is Missing Name Property", "TVItemSelected", MessageBoxButton.OK, MessageBoxImage.Error)
-                            m_LoadingProperites = False
-                            Exit Sub
-                        End Try
-
-                        ' For LiveDataCloud the Name field is hidden and keeps the loaded value.
-                        ' Every other type overwrites it with the tree item's tag.
-                        If Me.ConfigurationType <> PropertyForm.ConfigType.LiveDataCloud Then
-                            m_controls("Name").Visibility = Windows.Visibility.Visible
-                            classPropName.PropValue = myTagName
-                        Else
-                            m_controls("Name").Visibility = Windows.Visibility.Collapsed
-                        End If
-
-                        m_controls("Name").Prop = classPropName
-                        m_controls("Name").Refresh()
-
-                        ' A star height gives the property row all remaining space once an item is
-                        ' shown.
-                        grdPropRow.Height = New GridLength(1, GridUnitType.Star)
-
-                        m_LastSelectedTagName = myTagName
-
-                        ' The driver interface lists depend on the properties just loaded, so they
-                        ' are refreshed only after GetProperties.
-                        UpdateValueDriverInterfaces()
-                        UpdateHiHiDriverInterfaces()
-                        UpdateHiDriverInterfaces()
-                        UpdateLoDriverInterfaces()
-                        UpdateLoLoDriverInterfaces()
-                        UpdateDigDriverInterfaces()
-                        UpdateROCDriverInterfaces()
-                        UpdateTargetDriverInterfaces()
-                        m_SelectedGroup = ""
-
-                        lblSelectedTag.Text = myTagName
-                        btnAddTag.IsEnabled = False
-
-                        ' In Security the second button deletes, and the group named "Default"
-                        ' cannot be deleted.
-                        If Me.ConfigurationType = PropertyForm.ConfigType.Security Then
-                            Dim myIsDefault As Boolean = CStr(classPropName.PropValue) = "Default"
-                            btnAddGroup.IsEnabled = Not myIsDefault
-                        Else
-                            btnAddGroup.IsEnabled = True
-                        End If
-
-                        btnClearForm.IsEnabled = True
-                        m_TagSelected = True
-
-                        UpdateDatabaseText()
-                        UpdateTableNameText()
-
-                        m_LoadingProperites = False
-                    Else ' this is a folder item.
-                        ClearForm()
-                    End If
+                    LoadSelectedGroupItem(TV.SelectedItem.tag, mySelectedItem.Tag = "@#+Folder", "TVItemSelected")
 
                 End If
 
@@ -702,6 +585,132 @@ Partial Public Class PropertyForm
 
         End If
     End Sub
+
+    ''' <summary>
+    ''' Shows the properties of a group item picked in the tree (TV_SelectedItemChanged, groups mode) or
+    ''' in the list (LVItemSelected). Caption titles the missing-Name message. Returns True once the
+    ''' item is loaded; False for a folder or when loading stops.
+    ''' </summary>
+    Private Function LoadSelectedGroupItem(myTagName As String, IsFolder As Boolean, Caption As String) As Boolean
+        ' Pending edits are settled before the new item loads. A pending name change
+        ' is discarded with a notice. Other edits are applied only if the dialog
+        ' returns True. Either way the pending flags are cleared, so declined edits
+        ' are lost.
+        If m_ApplyChanges Then
+
+            If m_NameChanged Then
+                Xceed.Wpf.Toolkit.MessageBox.Show("New Name was not saved.", "Name Change Aborted", MessageBoxButton.OK, MessageBoxImage.Information)
+            Else
+                Dim myApplyChangesDLG As New dlgApplyChanges
+                If myApplyChangesDLG.ShowDialog = True Then
+                    ApplyChanges()
+                End If
+            End If
+
+            btnApplyChanges.IsEnabled = False
+            m_NameChanged = False
+            m_ApplyChanges = False
+        End If
+
+        ' Nodes tagged "@#+Folder" are folders; they have no properties, so the form
+        ' is cleared instead.
+        If Not IsFolder Then
+            lblSelectedTag.Text = ""
+            ' m_LoadingProperites stays True while controls are filled. Every exit
+            ' from this branch sets it back to False.
+            m_LoadingProperites = True
+            If m_Props IsNot Nothing Then
+                ' The form is rebuilt from defaults when no defaults exist or the
+                ' current set differs in count. Or evaluates both sides, so
+                ' m_DefaultProps must not be Nothing here.
+                If m_DefaultProps.Count < 1 Or m_Props.Count <> m_DefaultProps.Count Then
+                    m_Props.Clear()
+                    m_Props = GetDefaultProperties("")
+                    GridProps.Children.Clear()
+                    SetUpUIProps()
+                    ' This check runs after SetUpUIProps, so the grid is already
+                    ' rebuilt from whatever GetDefaultProperties returned.
+                    If m_Props Is Nothing Then
+                        m_LoadingProperites = False
+                        Return False
+                    End If
+                End If
+                btnAddTag.IsEnabled = False
+                btnAddGroup.IsEnabled = True
+                btnClearForm.IsEnabled = True
+            End If
+
+            GetProperties(myTagName)
+            ' Raised again after GetProperties, so the rest of the fill runs with the
+            ' flag set.
+            m_LoadingProperites = True
+
+            Dim classPropName As New ClassProperty
+            ' Every property set must include a "Name" control. A missing key is
+            ' reported and loading stops with the flag reset.
+            Try
+                classPropName = m_controls("Name").Prop
+            Catch ex As Exception
+                Xceed.Wpf.Toolkit.MessageBox.Show("Service is Missing Name Property", Caption, MessageBoxButton.OK, MessageBoxImage.Error)
+                m_LoadingProperites = False
+                Return False
+            End Try
+
+            ' For LiveDataCloud the Name field is hidden and keeps the loaded value.
+            ' Every other type overwrites it with the tree item's tag.
+            If Me.ConfigurationType <> PropertyForm.ConfigType.LiveDataCloud Then
+                m_controls("Name").Visibility = Windows.Visibility.Visible
+                classPropName.PropValue = myTagName
+            Else
+                m_controls("Name").Visibility = Windows.Visibility.Collapsed
+            End If
+
+            m_controls("Name").Prop = classPropName
+            m_controls("Name").Refresh()
+
+            ' A star height gives the property row all remaining space once an item is
+            ' shown.
+            grdPropRow.Height = New GridLength(1, GridUnitType.Star)
+
+            m_LastSelectedTagName = myTagName
+
+            ' The driver interface lists depend on the properties just loaded, so they
+            ' are refreshed only after GetProperties.
+            UpdateValueDriverInterfaces()
+            UpdateHiHiDriverInterfaces()
+            UpdateHiDriverInterfaces()
+            UpdateLoDriverInterfaces()
+            UpdateLoLoDriverInterfaces()
+            UpdateDigDriverInterfaces()
+            UpdateROCDriverInterfaces()
+            UpdateTargetDriverInterfaces()
+            m_SelectedGroup = ""
+
+            lblSelectedTag.Text = myTagName
+            btnAddTag.IsEnabled = False
+
+            ' In Security the second button deletes, and the group named "Default"
+            ' cannot be deleted.
+            If Me.ConfigurationType = PropertyForm.ConfigType.Security Then
+                Dim myIsDefault As Boolean = CStr(classPropName.PropValue) = "Default"
+                btnAddGroup.IsEnabled = Not myIsDefault
+            Else
+                btnAddGroup.IsEnabled = True
+            End If
+
+            btnClearForm.IsEnabled = True
+            m_TagSelected = True
+
+            UpdateDatabaseText()
+            UpdateTableNameText()
+
+            m_LoadingProperites = False
+            Return True
+        Else ' this is a folder item.
+            ClearForm()
+        End If
+        Return False
+    End Function
 
     ''' <summary>
     ''' Restores the unselected style on the previously highlighted tag if it is still in

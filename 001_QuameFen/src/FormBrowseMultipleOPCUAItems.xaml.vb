@@ -1,6 +1,4 @@
 Imports System.IO
-Imports System.Windows
-Imports System.Windows.Controls
 Imports MahApps.Metro.Controls
 Imports ProtoBuf
 

@@ -1,4 +1,3 @@
-Imports System.Windows
 Imports MahApps.Metro.Controls
 
 ''' <summary>

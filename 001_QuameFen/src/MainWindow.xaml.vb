@@ -33,8 +33,8 @@ Public Class MainWindow
 
     Private Sub exit_Click(sender As Object, e As RoutedEventArgs)
         Try
-            checkForSaves()
-            Application.Current.Shutdown()
+            ' MainWindow_Closing asks about unsaved changes and shuts the program down.
+            Me.Close()
 
         Catch ex As Exception
         End Try

@@ -1,9 +1,5 @@
 Imports System.IO
-Imports System.Windows
-Imports System.Windows.Controls
-Imports System.Windows.Media
 Imports System.Windows.Threading
-Imports FENREVEL_DriverLibrary
 Imports ProtoBuf
 Imports MessageBox = Xceed.Wpf.Toolkit.MessageBox
 
@@ -18,9 +14,10 @@ Partial Public Class PropertyForm
     Private m_LVItemLoaded As ListViewItem
 
     ''' <summary>
-    ''' The selection handler of the list: shows the selected item's properties the way
-    ''' TV_SelectedItemChanged does for a group item of the tree. Call sites select an item in code
-    ''' and then call this too, so an item already shown under the same name is not loaded twice.
+    ''' The selection handler of the list: shows the selected item's properties through
+    ''' LoadSelectedGroupItem, as TV_SelectedItemChanged does for a group item of the tree. Call
+    ''' sites select an item in code and then call this too, so an item already shown under the
+    ''' same name is not loaded twice.
     ''' </summary>
     Private Sub LVItemSelected() Handles LV.SelectionChanged
         Dim mySelectedItem As ListViewItem = TryCast(LV.SelectedItem, ListViewItem)
@@ -31,90 +28,7 @@ Partial Public Class PropertyForm
         Dim myItemName As String = CStr(mySelectedItem.Tag)
         If m_TagSelected AndAlso mySelectedItem Is m_LVItemLoaded AndAlso myItemName = m_LastSelectedTagName Then Exit Sub
 
-        ' Pending edits are settled before the new item loads, as for a tree item.
-        If m_ApplyChanges Then
-            If m_NameChanged Then
-                MessageBox.Show("New Name was not saved.", "Name Change Aborted", MessageBoxButton.OK, MessageBoxImage.Information)
-            Else
-                Dim myApplyChangesDLG As New dlgApplyChanges
-                If myApplyChangesDLG.ShowDialog = True Then
-                    ApplyChanges()
-                End If
-            End If
-            btnApplyChanges.IsEnabled = False
-            m_NameChanged = False
-            m_ApplyChanges = False
-        End If
-
-        lblSelectedTag.Text = ""
-        m_LoadingProperites = True
-        If m_Props IsNot Nothing Then
-            If m_DefaultProps.Count < 1 Or m_Props.Count <> m_DefaultProps.Count Then
-                m_Props.Clear()
-                m_Props = GetDefaultProperties("")
-                GridProps.Children.Clear()
-                SetUpUIProps()
-                If m_Props Is Nothing Then
-                    m_LoadingProperites = False
-                    Exit Sub
-                End If
-            End If
-            btnAddTag.IsEnabled = False
-            btnAddGroup.IsEnabled = True
-            btnClearForm.IsEnabled = True
-        End If
-
-        GetProperties(myItemName)
-        m_LoadingProperites = True
-
-        Dim classPropName As New ClassProperty
-        Try
-            classPropName = m_controls("Name").Prop
-        Catch ex As Exception
-            MessageBox.Show("Service is Missing Name Property", "LVItemSelected", MessageBoxButton.OK, MessageBoxImage.Error)
-            m_LoadingProperites = False
-            Exit Sub
-        End Try
-
-        ' For LiveDataCloud the Name field is hidden and keeps the loaded value.
-        If Me.ConfigurationType <> ConfigType.LiveDataCloud Then
-            m_controls("Name").Visibility = Visibility.Visible
-            classPropName.PropValue = myItemName
-        Else
-            m_controls("Name").Visibility = Visibility.Collapsed
-        End If
-        m_controls("Name").Prop = classPropName
-        m_controls("Name").Refresh()
-
-        grdPropRow.Height = New GridLength(1, GridUnitType.Star)
-        m_LastSelectedTagName = myItemName
-
-        UpdateValueDriverInterfaces()
-        UpdateHiHiDriverInterfaces()
-        UpdateHiDriverInterfaces()
-        UpdateLoDriverInterfaces()
-        UpdateLoLoDriverInterfaces()
-        UpdateDigDriverInterfaces()
-        UpdateROCDriverInterfaces()
-        UpdateTargetDriverInterfaces()
-        m_SelectedGroup = ""
-
-        lblSelectedTag.Text = myItemName
-        btnAddTag.IsEnabled = False
-        ' In Security the second button deletes, and the group named "Default" cannot be deleted.
-        If Me.ConfigurationType = ConfigType.Security Then
-            btnAddGroup.IsEnabled = CStr(classPropName.PropValue) <> "Default"
-        Else
-            btnAddGroup.IsEnabled = True
-        End If
-        btnClearForm.IsEnabled = True
-        m_TagSelected = True
-
-        UpdateDatabaseText()
-        UpdateTableNameText()
-
-        m_LVItemLoaded = mySelectedItem
-        m_LoadingProperites = False
+        If LoadSelectedGroupItem(myItemName, False, "LVItemSelected") Then m_LVItemLoaded = mySelectedItem
     End Sub
 
 #End Region
@@ -822,7 +736,7 @@ Partial Public Class PropertyForm
     End Class
 
     ''' <summary>
-    ''' The update sent as one protobuf packet (command 18), with upload progress.
+    ''' The update sent as one protobuf packet (command 18), with upload progress over TCP.
     ''' </summary>
     Friend Class ProtoType
         Friend Instance As UploadParams
@@ -831,7 +745,8 @@ Partial Public Class PropertyForm
 
         Friend Function SendProtoOverWCF() As Byte()
             Dim Form As PropertyForm = Instance.Instance.Form
-            Return Form.m_OPCWCF.SecureFENREVELProtobufWithProgress(NetStream, Instance.UserAndPassword.User, Instance.UserAndPassword.PasswordEncrypted, Form.m_RemoteSCADAHostNameSelected <> "", AddressOf Form.UpdateUploadProgress)
+            If TypeOf Form.m_OPCWCF Is OASTCP.OASTCPClient Then Return Form.m_OPCWCF.SecureFENREVELProtobufWithProgress(NetStream, Instance.UserAndPassword.User, Instance.UserAndPassword.PasswordEncrypted, Form.m_RemoteSCADAHostNameSelected <> "", AddressOf Form.UpdateUploadProgress)
+            Return Form.m_OPCWCF.SecureFENREVELProtobuf(NetStream, Instance.UserAndPassword.User, Instance.UserAndPassword.PasswordEncrypted, Form.m_RemoteSCADAHostNameSelected <> "")
         End Function
 
         Friend Sub FinishWithErrorMessage()

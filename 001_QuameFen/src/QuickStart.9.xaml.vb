@@ -1,12 +1,3 @@
-#Region "Imports"
-
-Imports System.Windows
-Imports System.Windows.Controls
-Imports System.Windows.Media
-Imports System.Windows.Documents
-
-#End Region ' Imports
-
 Partial Public Class QuickStart
     Inherits MahApps.Metro.Controls.MetroWindow
 

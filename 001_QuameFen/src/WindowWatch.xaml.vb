@@ -1092,7 +1092,7 @@ Public Class WindowWatch : Inherits MahApps.Metro.Controls.MetroWindow
     End Function
 
     Private Sub WindowWatch_Closing(sender As Object, e As ComponentModel.CancelEventArgs) Handles Me.Closing
-
+        m_UpdateValueTimer.Enabled = False
     End Sub
 
     ''' <summary>

@@ -1,5 +1,3 @@
-Imports System.Windows
-
 ''' <summary>
 ''' Shows a block of text the user may edit. Its callers copy tbInfo.Text to the clipboard when
 ''' ShowDialog returns True, so the OK button is labelled for that.

@@ -1,5 +1,3 @@
-Imports System.Windows
-
 ''' <summary>
 ''' First confirmation of a license move. The caller fills labelEmail and asks the engine for the
 ''' kill code only when ShowDialog returns True.

@@ -1,5 +1,3 @@
-Imports System.Windows
-
 ''' <summary>
 ''' Asks for the serial number that electronic activation sends to the licence service. The caller
 ''' reads tbSerialNumber.Text when ShowDialog returns True.

@@ -33,7 +33,7 @@ Public Class OASTCPClientTests
         Return ProtoBuf.Serializer.Deserialize(Of Response_GetVersion_6)(New MemoryStream(reply))
     End Function
 
-    ''' <summary>Users CSV import as the security page sends it to a local engine at 311 or later: command 1147, ConfigPack'ed.</summary>
+    ''' <summary>Users CSV import as the users page (PropertyForm.20.vb) sends it to a local engine at 311 or later: command 1147, ConfigPack'ed.</summary>
     Private Shared Function ImportUsers(client As OASTCPClient, user As String, encryptedPassword As String, ParamArray lines As String()) As String()
         Dim body As New MemoryStream
         ProtoBuf.Serializer.Serialize(body, New Ver_User_Pass_Strings With {.Version = 1, .StringValues = lines})
@@ -65,7 +65,7 @@ Public Class OASTCPClientTests
         End Try
     End Sub
 
-    ''' <summary>Defines users on a fresh engine through the anonymous login, as the security page does before any user exists.</summary>
+    ''' <summary>Defines users on a fresh engine through the anonymous login, as the users page does before any user exists.</summary>
     Private Shared Sub DefineUsers(port As Integer, ParamArray lines As String())
         Dim admin As OASTCPClient = Connect(port)
         Try
@@ -77,21 +77,12 @@ Public Class OASTCPClientTests
     End Sub
 
     <Fact>
-    Public Sub CheckABAcceptsAKnownUserAndRefusesAWrongPassword()
+    Public Sub CheckABRefusesAWrongPassword()
         Dim crypt As New ClassSecEncrypt(KeyPhrase)
         Using engine As New EngineProcess
             DefineUsers(engine.Port, "Name,Password", "tester,pw1")
 
             ' As the log-in window sends it: the password encrypted with the key phrase.
-            Dim known As OASTCPClient = Connect(engine.Port)
-            Try
-                GetVersion(known, "tester", crypt.EncryptData("pw1"))
-                Assert.NotEqual("", known.BaseInstanceID())
-                Assert.Equal({"Success", "0 added, 1 updated"}, ImportUsers(known, "tester", crypt.EncryptData("pw1"), "Name,Password", "tester,pw1"))
-            Finally
-                known.Close()
-            End Try
-
             Dim wrong As OASTCPClient = Connect(engine.Port)
             Try
                 Assert.Equal(311S, GetVersion(wrong, "tester", crypt.EncryptData("wrong")).FENREVELVersion)

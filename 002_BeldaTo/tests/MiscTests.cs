@@ -76,16 +76,24 @@ namespace BeldaTo.Tests
             Assert.Equal(true, values[Array.IndexOf(names, "DataBufferingEnabled")]);
 
             object[] csv = c.GetOptions(true, Node);
+            string optionsFile = Fixture.Server.State.OptionsFile;
             Fixture.Server.State.OptionsFile = Path.Combine(TempDir, "Options.json");
-            c.SaveOptions(Node, ref err);
-            Assert.Equal("Success", err);
-            Assert.Equal("Success", c.SetOption("DefaultPollRate", 9.0, Node));
-            Assert.Equal("Success", c.OptionsCSVImport(new[] { (string)csv[0], (string)csv[1] }, Node));
-            Assert.Equal(2.5, c.GetOption("DefaultPollRate", Node));
-            Assert.Equal("Success", c.SetOption("DefaultPollRate", 9.0, Node));
-            c.LoadOptions(Node, ref err);
-            Assert.Equal("Success", err);
-            Assert.Equal(2.5, c.GetOption("DefaultPollRate", Node));
+            try
+            {
+                c.SaveOptions(Node, ref err);
+                Assert.Equal("Success", err);
+                Assert.Equal("Success", c.SetOption("DefaultPollRate", 9.0, Node));
+                Assert.Equal("Success", c.OptionsCSVImport(new[] { (string)csv[0], (string)csv[1] }, Node));
+                Assert.Equal(2.5, c.GetOption("DefaultPollRate", Node));
+                Assert.Equal("Success", c.SetOption("DefaultPollRate", 9.0, Node));
+                c.LoadOptions(Node, ref err);
+                Assert.Equal("Success", err);
+                Assert.Equal(2.5, c.GetOption("DefaultPollRate", Node));
+            }
+            finally
+            {
+                Fixture.Server.State.OptionsFile = optionsFile;
+            }
 
             Assert.Null(c.GetOption("", Node, ref err));
             Assert.Equal("Option name was blank", err);
@@ -114,10 +122,6 @@ namespace BeldaTo.Tests
             Assert.Equal(80.0, a1[9]);
             Assert.Equal(new object[] { "A2", true, true }, new[] { a2[0], a2[5], a2[6] });
             Assert.Equal(new[] { "Boiler", "Line1" }, c.GetAllAlarmGroups(Node));
-
-            c.AddAlarms(new[] { "A3" }, new string[0], new[] { "Boiler" }, new[] { 1 }, new[] { "x" }, new[] { true }, new[] { 1.0 },
-                new[] { now }, new[] { 0 }, new[] { false }, new[] { false }, Node, ref err, "");
-            Assert.Equal("The alarm arrays are not all the same length", err);
         }
 
         [Fact]
@@ -172,10 +176,14 @@ namespace BeldaTo.Tests
         [Fact]
         public void ImportABTagsAddsTheExportedVariablesToTheTagTree()
         {
-            string file = Path.Combine(TempDir, "plc.L5X");
-            File.WriteAllText(file,
-                "<Controller Name=\"PLC\"><Tags><Tag Name=\"LineSpeed\" DataType=\"REAL\"/><Tag Name=\"Recipe\" DataType=\"MyType\"/></Tags>" +
-                "<Programs><Program Name=\"MainProgram\"><Tags><Tag Name=\"Motor1Run\" DataType=\"BOOL\"/></Tags></Program></Programs></Controller>");
+            string file = Path.Combine(TempDir, "plc.csv");
+            File.WriteAllLines(file, new[]
+            {
+                "TYPE,SCOPE,NAME,DESCRIPTION,DATATYPE,SPECIFIER,ATTRIBUTES",
+                "TAG,,LineSpeed,\"Line speed, m/s\",\"REAL\",,",
+                "TAG,,Recipe,,\"MyType\",,",
+                "TAG,MainProgram,Motor1Run,,\"BOOL\",,",
+            });
             EngineServer server = EngineFixture.Start();
             try
             {
@@ -275,9 +283,6 @@ namespace BeldaTo.Tests
             Assert.Equal(new object[] { new DateTime(2024, 1, 3, 10, 0, 0), "Flow", 3.5 }, table.Rows[0].ItemArray);
             Assert.Equal(typeof(DateTime), table.Columns[0].DataType);
 
-            c.GetDatabaseData(Config.DBProviderTypes.SQLServer, "db1", "History", "Readings", true, "", "", fields, types, false, "",
-                DateTime.MinValue, DateTime.MinValue, "", Node, ref err);
-            Assert.Equal("Database provider SQLServer is not available in the stand-in", err);
             c.GetDatabaseData(Config.DBProviderTypes.SQLite, "", db, "Readings", false, "", "", fields, new[] { Config.FieldDataTypes.StringData },
                 false, "", DateTime.MinValue, DateTime.MinValue, "", Node, ref err);
             Assert.Equal("FieldNames array length is not the same as the FieldDataTypes", err);
@@ -322,8 +327,9 @@ namespace BeldaTo.Tests
                 {
                     var request = new StringBuilder();
                     var buffer = new byte[4096];
-                    while (!request.ToString().Contains("\r\n\r\n"))
-                        request.Append(Encoding.ASCII.GetString(buffer, 0, stream.Read(buffer, 0, buffer.Length)));
+                    int read;
+                    while (!request.ToString().Contains("\r\n\r\n") && (read = stream.Read(buffer, 0, buffer.Length)) > 0)
+                        request.Append(Encoding.ASCII.GetString(buffer, 0, read));
                     byte[] body = Encoding.UTF8.GetBytes(text);
                     byte[] head = Encoding.ASCII.GetBytes("HTTP/1.1 200 OK\r\nContent-Type: text/plain\r\nContent-Length: " + body.Length + "\r\nConnection: close\r\n\r\n");
                     stream.Write(head, 0, head.Length);

@@ -80,42 +80,48 @@ namespace BeldaTo.Tests
         {
             Section s = Of(name, new Config());
             string group = name + "Group", error = "", file = TempFile();
-            Assert.Equal(1, s.Add(group, m_Node, ref error));
-            Assert.Equal(new[] { group }, s.Names(m_Node, ref error));
+            try
+            {
+                Assert.Equal(1, s.Add(group, m_Node, ref error));
+                Assert.Equal(new[] { group }, s.Names(m_Node, ref error));
 
-            Assert.Equal(1, s.SetAll(new[] { "Enabled", s.Text }, new object[] { true, "first" }, group, m_Node, ref error));
-            Assert.Equal(1, s.Set(s.Text, "second", group, m_Node, ref error));
-            string[] parameters = s.ParameterStrings(m_Node);
-            object[] values = s.GetAll(group, m_Node, ref error);
-            Assert.Equal(parameters.Length, values.Length);
-            Assert.Equal(group, values[Array.IndexOf(parameters, "Name")]);
-            Assert.Equal(true, values[Array.IndexOf(parameters, "Enabled")]);
-            Assert.Equal("second", s.Get(s.Text, group, m_Node, ref error));
+                Assert.Equal(1, s.SetAll(new[] { "Enabled", s.Text }, new object[] { true, "first" }, group, m_Node, ref error));
+                Assert.Equal(1, s.Set(s.Text, "second", group, m_Node, ref error));
+                string[] parameters = s.ParameterStrings(m_Node);
+                object[] values = s.GetAll(group, m_Node, ref error);
+                Assert.Equal(parameters.Length, values.Length);
+                Assert.Equal(group, values[Array.IndexOf(parameters, "Name")]);
+                Assert.Equal(true, values[Array.IndexOf(parameters, "Enabled")]);
+                Assert.Equal("second", s.Get(s.Text, group, m_Node, ref error));
 
-            // CSV export, then import into the emptied section.
-            string[] csv = new[] { s.Header(m_Node) }.Concat(s.Export(m_Node, ref error)).ToArray();
-            Assert.Equal(2, csv.Length);
-            Assert.Equal(1, s.Remove(group, m_Node, ref error));
-            Assert.Empty(s.Names(m_Node, ref error));
-            Assert.NotEqual("", s.Import(csv, m_Node, ref error));
-            Assert.Equal("second", s.Get(s.Text, group, m_Node, ref error));
+                // CSV export, then import into the emptied section.
+                string[] csv = new[] { s.Header(m_Node) }.Concat(s.Export(m_Node, ref error)).ToArray();
+                Assert.Equal(2, csv.Length);
+                Assert.Equal(1, s.Remove(group, m_Node, ref error));
+                Assert.Empty(s.Names(m_Node, ref error));
+                Assert.NotEqual("", s.Import(csv, m_Node, ref error));
+                Assert.Equal("second", s.Get(s.Text, group, m_Node, ref error));
 
-            // Save and load a configuration file on the service host.
-            s.Save(file, m_Node, ref error);
-            Assert.Equal("Success", error);
-            Assert.Equal(1, s.Remove(group, m_Node, ref error));
-            s.Load(file, m_Node, ref error);
-            Assert.Equal("Success", error);
-            Assert.Equal(true, s.Get("Enabled", group, m_Node, ref error));
+                // Save and load a configuration file on the service host.
+                s.Save(file, m_Node, ref error);
+                Assert.Equal("Success", error);
+                Assert.Equal(1, s.Remove(group, m_Node, ref error));
+                s.Load(file, m_Node, ref error);
+                Assert.Equal("Success", error);
+                Assert.Equal(true, s.Get("Enabled", group, m_Node, ref error));
 
-            // A group that does not exist.
-            Assert.Equal(0, s.Set(s.Text, "x", "NoSuchGroup", m_Node, ref error));
-            Assert.Equal("Group NoSuchGroup does not exist", error);
-            Assert.Null(s.Get(s.Text, "NoSuchGroup", m_Node, ref error));
-            Assert.Equal("Group NoSuchGroup does not exist", error);
+                // A group that does not exist.
+                Assert.Equal(0, s.Set(s.Text, "x", "NoSuchGroup", m_Node, ref error));
+                Assert.Equal("Group NoSuchGroup does not exist", error);
+                Assert.Null(s.Get(s.Text, "NoSuchGroup", m_Node, ref error));
+                Assert.Equal("Group NoSuchGroup does not exist", error);
 
-            Assert.Equal(1, s.Remove(group, m_Node, ref error));
-            File.Delete(file);
+                Assert.Equal(1, s.Remove(group, m_Node, ref error));
+            }
+            finally
+            {
+                File.Delete(file);
+            }
         }
 
         // L9: fields and tag aliases of a data logging group.
@@ -162,7 +168,8 @@ namespace BeldaTo.Tests
             Assert.Equal(1, c.RemoveReportGroup("Daily", m_Node, ref error));
         }
 
-        // L14 UDP broadcast and UDP receive, L15 remote SCADA hosting: groups come only by CSV import.
+        // L14 UDP broadcast and UDP receive, L15 remote SCADA hosting: groups come only by CSV import
+        // and the library removes none, so each runs on an engine of its own.
         [Theory]
         [InlineData("UDPBroadcast")]
         [InlineData("UDPReceive")]
@@ -171,26 +178,35 @@ namespace BeldaTo.Tests
         {
             Section s = Of(name, new Config());
             string error = "", file = TempFile();
-            string header = s.Header(m_Node);
-            Assert.StartsWith("Name,", header);
-            Assert.NotEqual("", s.Import(new[] { "Name,Enabled", "First,True" }, m_Node, ref error));
-            string[] saved = s.Export(m_Node, ref error);
-            Assert.Single(saved);
-            Assert.StartsWith("First,True", saved[0]);
+            EngineServer server = EngineFixture.Start();
+            string node = "localhost:" + server.Port;
+            try
+            {
+                string header = s.Header(node);
+                Assert.StartsWith("Name,", header);
+                Assert.NotEqual("", s.Import(new[] { "Name,Enabled", "First,True" }, node, ref error));
+                string[] saved = s.Export(node, ref error);
+                Assert.Single(saved);
+                Assert.StartsWith("First,True", saved[0]);
 
-            s.Save(file, m_Node, ref error);
-            Assert.Equal("Success", error);
-            Assert.NotEqual("", s.Import(new[] { header, saved[0].Replace("First", "Second") }, m_Node, ref error));
-            Assert.Equal(2, s.Export(m_Node, ref error).Length);
-            s.Load(file, m_Node, ref error);
-            Assert.Equal("Success", error);
-            Assert.Equal(saved, s.Export(m_Node, ref error));
+                s.Save(file, node, ref error);
+                Assert.Equal("Success", error);
+                Assert.NotEqual("", s.Import(new[] { header, saved[0].Replace("First", "Second") }, node, ref error));
+                Assert.Equal(2, s.Export(node, ref error).Length);
+                s.Load(file, node, ref error);
+                Assert.Equal("Success", error);
+                Assert.Equal(saved, s.Export(node, ref error));
 
-            // An import without the Name column changes nothing.
-            Assert.Equal("", s.Import(new[] { "Enabled", "False" }, m_Node, ref error));
-            Assert.Equal("The header must have a Name column", error);
-            Assert.Equal(saved, s.Export(m_Node, ref error));
-            File.Delete(file);
+                // An import without the Name column changes nothing.
+                Assert.Equal("", s.Import(new[] { "Enabled", "False" }, node, ref error));
+                Assert.Equal("The header must have a Name column", error);
+                Assert.Equal(saved, s.Export(node, ref error));
+            }
+            finally
+            {
+                server.Stop();
+                File.Delete(file);
+            }
         }
 
         // L16 alarm-and-event OPC servers.
@@ -199,28 +215,34 @@ namespace BeldaTo.Tests
         {
             Config c = new Config();
             string error = "", file = TempFile();
-            Assert.Equal(1, c.AddAEOPCServer("AE.Server.1", m_Node, ref error));
-            Assert.Equal(1, c.SetAEOPCServerParameter("AE.Server.1", "AttributesForComment", new[] { "Operator", "Area" }, m_Node, ref error));
-            Assert.Equal(new[] { "AE.Server.1" }, c.GetAEOPCServerNames(m_Node, ref error));
-            string[] csv = new[] { c.AEOPCServersCSVHeaderString(m_Node) }.Concat(c.AEOPCServersCSVExport(m_Node, ref error)).ToArray();
-            Assert.Equal(new[] { "Name,AttributesForComment", "AE.Server.1,Operator;Area" }, csv);
+            try
+            {
+                Assert.Equal(1, c.AddAEOPCServer("AE.Server.1", m_Node, ref error));
+                Assert.Equal(1, c.SetAEOPCServerParameter("AE.Server.1", "AttributesForComment", new[] { "Operator", "Area" }, m_Node, ref error));
+                Assert.Equal(new[] { "AE.Server.1" }, c.GetAEOPCServerNames(m_Node, ref error));
+                string[] csv = new[] { c.AEOPCServersCSVHeaderString(m_Node) }.Concat(c.AEOPCServersCSVExport(m_Node, ref error)).ToArray();
+                Assert.Equal(new[] { "Name,AttributesForComment", "AE.Server.1,Operator;Area" }, csv);
 
-            Assert.Equal(1, c.RemoveAEOPCServer("AE.Server.1", m_Node, ref error));
-            Assert.Empty(c.GetAEOPCServerNames(m_Node, ref error));
-            Assert.NotEqual("", c.AEOPCServersCSVImport(csv, m_Node, ref error));
-            c.SaveAEOPCServersConfiguration(file, m_Node, ref error);
-            Assert.Equal(1, c.RemoveAEOPCServer("AE.Server.1", m_Node, ref error));
-            c.LoadAEOPCServersConfiguration(file, m_Node, ref error);
-            Assert.Equal("Success", error);
-            Assert.Equal(csv.Skip(1), c.AEOPCServersCSVExport(m_Node, ref error));
+                Assert.Equal(1, c.RemoveAEOPCServer("AE.Server.1", m_Node, ref error));
+                Assert.Empty(c.GetAEOPCServerNames(m_Node, ref error));
+                Assert.NotEqual("", c.AEOPCServersCSVImport(csv, m_Node, ref error));
+                c.SaveAEOPCServersConfiguration(file, m_Node, ref error);
+                Assert.Equal(1, c.RemoveAEOPCServer("AE.Server.1", m_Node, ref error));
+                c.LoadAEOPCServersConfiguration(file, m_Node, ref error);
+                Assert.Equal("Success", error);
+                Assert.Equal(csv.Skip(1), c.AEOPCServersCSVExport(m_Node, ref error));
 
-            // The library accepts only AttributesForComment; the service refuses an unknown server.
-            Assert.Equal(0, c.SetAEOPCServerParameter("AE.Server.1", "Severity", 5, m_Node, ref error));
-            Assert.Equal("Invalid Parameter", error);
-            Assert.Equal(0, c.RemoveAEOPCServer("NoSuchServer", m_Node, ref error));
-            Assert.Equal("Group NoSuchServer does not exist", error);
-            Assert.Equal(1, c.RemoveAEOPCServer("AE.Server.1", m_Node, ref error));
-            File.Delete(file);
+                // The library accepts only AttributesForComment; the service refuses an unknown server.
+                Assert.Equal(0, c.SetAEOPCServerParameter("AE.Server.1", "Severity", 5, m_Node, ref error));
+                Assert.Equal("Invalid Parameter", error);
+                Assert.Equal(0, c.RemoveAEOPCServer("NoSuchServer", m_Node, ref error));
+                Assert.Equal("Group NoSuchServer does not exist", error);
+                Assert.Equal(1, c.RemoveAEOPCServer("AE.Server.1", m_Node, ref error));
+            }
+            finally
+            {
+                File.Delete(file);
+            }
         }
 
         // L17 driver interfaces: no Add in the library, so the interface comes by CSV import.

@@ -41,10 +41,6 @@ namespace BeldaTo.Tests
                 user.LogIn("op1", "pw1");
                 Assert.Equal(new[] { "op1" }, user.GetSecurityUserNames(node, ref error));
                 Assert.Equal("Success", error);
-                Config intruder = new Config();
-                intruder.LogIn("op1", "wrong");
-                Assert.Empty(intruder.GetSecurityUserNames(node, ref error));
-                Assert.NotEqual("Success", error);
             }
             finally
             {

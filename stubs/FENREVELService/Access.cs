@@ -6,13 +6,11 @@ namespace FENREVELService
 {
     internal static class AccessHandlers
     {
-        /// <summary>GetToken: a new token for the user this connection was identified as.</summary>
+        /// <summary>GetToken: a new token.</summary>
         [Command(326)]
         internal static byte[] GetToken(Request r)
         {
-            string token = Guid.NewGuid().ToString("N");
-            r.State.Tokens[token] = r.User;
-            return r.Reply(token);
+            return r.Reply(Guid.NewGuid().ToString("N"));
         }
 
         /// <summary>CheckTagAccessRead.</summary>

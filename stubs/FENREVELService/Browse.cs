@@ -1,13 +1,12 @@
 // A stand-in for the engine service: browsing OPC DA, OPC UA and AB controllers on the service host
 // (commands 13, 14, 101, 282-285, 288 and the legacy SecureGetBrowseOPCItemsAll). OPC servers and PLCs
 // are devices: the stand-in reaches none and answers from the small fixed namespace in
-// EngineState.Misc.cs. ImportABTags reads a real controller export file (L5X) and adds its tags to the
+// EngineState.Misc.cs. ImportABTags reads a controller's CSV tag export file and adds its tags to the
 // tag tree.
 using System;
 using System.Collections.Generic;
 using System.IO;
 using System.Linq;
-using System.Xml.Linq;
 using BeldaTo;
 
 namespace FENREVELService
@@ -160,43 +159,38 @@ namespace FENREVELService
         }
 
         /// <summary>
-        /// ImportABTags: reads the Logix5000 export (L5X, XML) at FilePath on the service host and adds
-        /// one tag per controller variable to TagGroup, program variables in a subgroup per program.
-        /// Data types map as the program's AB browser maps them; variables of other types are skipped.
+        /// ImportABTags: reads the CSV tag export at FilePath on the service host
+        /// and adds one tag per TAG row to TagGroup, program-scoped tags in a subgroup per program. The
+        /// columns are type, scope (empty for the controller, else the program), name, description, data
+        /// type, ...; other rows (remarks, the header, comments, aliases) are skipped. Data types map as
+        /// the program's AB browser maps them; tags of other types are skipped.
         /// </summary>
         [Command(101)]
         internal static byte[] ImportABTags(Request r)
         {
             var req = r.Read<Import_AB_Tags>();
             if (req.RSLogixType != (int)Config.LogixType.Logix5000)
-                return r.Error("The stand-in imports Logix5000 (L5X) files only");
+                return r.Error("The stand-in does not import .EAS files");
             if (!File.Exists(req.FilePath))
                 return r.Error("File " + req.FilePath + " not found");
-            XDocument doc;
-            try
-            {
-                doc = XDocument.Load(req.FilePath);
-            }
-            catch (System.Xml.XmlException ex)
-            {
-                return r.Error("File " + req.FilePath + " is not an L5X file: " + ex.Message);
-            }
             int count = 0;
-            foreach (XElement tag in doc.Descendants("Tag"))
+            foreach (string[] row in File.ReadAllLines(req.FilePath).Select(Csv.Split))
             {
-                string name = (string)tag.Attribute("Name");
-                string logixType = (string)tag.Attribute("DataType") ?? "";
-                string dataType = DataType(logixType);
-                if (string.IsNullOrEmpty(name) || dataType == null)
+                if (row.Length < 5 || row[0].Trim() != "TAG")
                     continue;
-                string program = (string)tag.Ancestors("Program").FirstOrDefault()?.Attribute("Name");
-                string full = TagTree.Full(program == null ? req.TagGroup : TagTree.Full(req.TagGroup, program), name);
+                string program = row[1].Trim();
+                string name = row[2].Trim();
+                string logixType = row[4].Trim();
+                string dataType = DataType(logixType);
+                if (name == "" || dataType == null)
+                    continue;
+                string full = TagTree.Full(program == "" ? req.TagGroup : TagTree.Full(req.TagGroup, program), name);
                 TagTree.AddTag(r.State, full);
                 TagTree.Set(r.State, full, "Value", "DataType", dataType);
                 TagTree.Set(r.State, full, "Value", "DataSource", "ABLogix");
                 TagTree.Set(r.State, full, "Value", "DriverInterface", req.DriverInterface ?? "");
                 TagTree.Set(r.State, full, "Value", "PollingRate", req.PollRate);
-                TagTree.Set(r.State, full, "Value", "ABAddress", program == null ? name : "Program:" + program + "." + name);
+                TagTree.Set(r.State, full, "Value", "ABAddress", program == "" ? name : "Program:" + program + "." + name);
                 TagTree.Set(r.State, full, "Value", "ABLogixDataType", logixType.ToUpperInvariant().Contains("STRING") ? "STR" : "AUTO");
                 count++;
             }
@@ -205,7 +199,7 @@ namespace FENREVELService
             return r.Ok(count + " tags imported");
         }
 
-        /// <summary>The tag data type of a Logix data type, null for types that are not imported.</summary>
+        /// <summary>The tag data type of a controller data type, null for types that are not imported.</summary>
         private static string DataType(string logixType)
         {
             if (logixType.ToUpperInvariant().Contains("STRING"))

@@ -298,7 +298,9 @@ namespace FENREVELService
         /// <summary>
         /// CheckAB step 4: the solution is ComputeAB(P, ComputeABAsString(user, encryptedPassword)) of
         /// one known login. Accepted: [1,1,1,1] and the connection is that user. Refused: [0,0,0,0];
-        /// the connection keeps what it was (the client keeps its last accepted pair too).
+        /// the connection keeps its last accepted user, as the client keeps its last accepted pair: the
+        /// client only re-challenges when its credentials change, so a refused challenge (e.g. a legacy
+        /// call with empty credentials) must not cut off a connection that is logged in.
         /// </summary>
         private byte[] Solution(Connection conn, byte[] solution)
         {
@@ -337,16 +339,20 @@ namespace FENREVELService
             string encryptedPassword = conn.Client.EncryptedPassword;
             if (Version < 311)
             {
-                // Credentials travel in the request body (UEP, field 2) below 311.
-                ReadUEP(packet.DataAsBytes, out user, out encryptedPassword);
-                if (State.IsKnownLogin(user, encryptedPassword))
+                // Credentials travel in the request body (UEP, field 2) below 311. A request without
+                // them (an empty body: InRuntime, GetAssemblyVersion, ...) runs as the connection's
+                // last identified user, or as the anonymous user while no user is defined; a wrong
+                // UEP is refused and clears the connection's identity.
+                if (ReadUEP(packet.DataAsBytes, out string uepUser, out string uepPassword))
                 {
-                    conn.Client.User = user;
-                    conn.Client.EncryptedPassword = encryptedPassword;
+                    bool known = State.IsKnownLogin(uepUser, uepPassword);
+                    conn.Client.User = user = known ? uepUser : null;
+                    conn.Client.EncryptedPassword = encryptedPassword = known ? uepPassword : null;
                 }
-                else
+                else if (user == null && State.IsKnownLogin("", ""))
                 {
-                    user = null;
+                    user = "";
+                    encryptedPassword = "";
                 }
             }
 
@@ -391,14 +397,14 @@ namespace FENREVELService
             }
         }
 
-        /// <summary>The U_EP credentials at field 2 of a request body, ("", "") when there are none.</summary>
-        private static void ReadUEP(byte[] data, out string user, out string encryptedPassword)
+        /// <summary>The U_EP credentials at field 2 of a request body; false, with ("", ""), when there are none.</summary>
+        private static bool ReadUEP(byte[] data, out string user, out string encryptedPassword)
         {
             user = "";
             encryptedPassword = "";
             if (data == null || data.Length == 0)
             {
-                return;
+                return false;
             }
             try
             {
@@ -407,12 +413,14 @@ namespace FENREVELService
                 {
                     user = uep.UserName ?? "";
                     encryptedPassword = uep.EncryptedPassword ?? "";
+                    return true;
                 }
             }
             catch (Exception)
             {
                 // Field 2 of this request is something else: no credentials.
             }
+            return false;
         }
 
         /// <summary>
@@ -457,7 +465,7 @@ namespace FENREVELService
             }
             try
             {
-                return handler(new LegacyRequest(name, args, State, user ?? "", Version));
+                return handler(new LegacyRequest(args, State, Version));
             }
             catch (Exception e)
             {

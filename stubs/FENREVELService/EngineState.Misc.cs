@@ -1,6 +1,6 @@
-// A stand-in for the engine service: the state behind tag access tokens, service options, runtime
-// alarms, custom objects and the small fixed OPC DA / OPC UA / AB namespace the stand-in answers
-// browse requests from (library jobs L19-L25). In memory only; SaveOptions/LoadOptions use one file.
+// A stand-in for the engine service: the state behind service options, runtime alarms, custom
+// objects and the small fixed OPC DA / OPC UA / AB namespace the stand-in answers browse requests
+// from (library jobs L19-L25). In memory only; SaveOptions/LoadOptions use one file.
 using System;
 using System.Collections.Generic;
 using System.IO;
@@ -10,9 +10,6 @@ namespace FENREVELService
 {
     partial class EngineState
     {
-        /// <summary>Tokens handed out by GetToken (326): token -> user the connection was identified as.</summary>
-        internal readonly Dictionary<string, string> Tokens = new Dictionary<string, string>();
-
         /// <summary>Service options (199-204, 65): name -> value; the type of the default is the option's type.</summary>
         internal readonly Dictionary<string, object> Options = new Dictionary<string, object>
         {
@@ -48,7 +45,7 @@ namespace FENREVELService
             { "Machine2.Count", new OPCItem(3, "Machine 2 part count", "parts") },
         };
 
-        /// <summary>The AB controller the stand-in browses: program -> tags (name, Logix data type).</summary>
+        /// <summary>The AB controller the stand-in browses: program -> tags (name, controller data type).</summary>
         internal readonly SortedDictionary<string, string[][]> ABPrograms = new SortedDictionary<string, string[][]>(StringComparer.Ordinal)
         {
             { "Conveyor", new[] { new[] { "BeltCount", "DINT" }, new[] { "BeltRunning", "BOOL" } } },

@@ -1,11 +1,5 @@
 // A stand-in for the engine service: the core of its in-memory state (users, runtime, OEM code,
 // system errors, connected clients).
-//
-// NOTE to the other job groups: add your own state in EngineState.<Area>.cs (fields/props only,
-// initialised inline). Every request runs under Sync, so no further locking is needed.
-// Tags helper (EngineState.Tags.cs): implement
-//     partial void CountTags(ref int count)   // set count to the number of tags in the tree
-// GetNumberOfTagsUsed (303) and GetSystemStatus (304) read TagCount, which calls it.
 using System;
 using System.Collections.Generic;
 using System.Linq;

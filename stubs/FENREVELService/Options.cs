@@ -5,7 +5,6 @@ using System.Collections.Generic;
 using System.Globalization;
 using System.IO;
 using System.Linq;
-using System.Text;
 using System.Text.Json;
 using BeldaTo;
 
@@ -17,7 +16,7 @@ namespace FENREVELService
         [Command(199, PackedReply = true)]
         internal static byte[] GetOptionsCSV(Request r)
         {
-            return r.Ok(CsvLine(r.State.Options.Keys), CsvLine(r.State.Options.Values.Select(ToText)));
+            return r.Ok(Csv.Line(r.State.Options.Keys), Csv.Line(r.State.Options.Values.Select(ToText)));
         }
 
         /// <summary>GetOptions as values.</summary>
@@ -68,8 +67,8 @@ namespace FENREVELService
             string[] lines = r.Read<CSV_Import>().Strings ?? new string[0];
             if (lines.Length < 2)
                 return r.Error("The CSV strings need a header line of option names and a line of values");
-            string[] names = SplitCsv(lines[0]);
-            string[] values = SplitCsv(lines[1]);
+            string[] names = Csv.Split(lines[0]);
+            string[] values = Csv.Split(lines[1]);
             if (names.Length != values.Length)
                 return r.Error("The CSV header has " + names.Length + " columns and the values " + values.Length);
             string error = SetAll(r.State, names, values);
@@ -123,25 +122,5 @@ namespace FENREVELService
         }
 
         private static string ToText(object value) => Convert.ToString(value, CultureInfo.InvariantCulture);
-
-        private static string CsvLine(IEnumerable<string> fields) =>
-            string.Join(",", fields.Select(f => f.IndexOfAny(new[] { ',', '"' }) >= 0 ? "\"" + f.Replace("\"", "\"\"") + "\"" : f));
-
-        private static string[] SplitCsv(string line)
-        {
-            var fields = new List<string>();
-            var field = new StringBuilder();
-            bool quoted = false;
-            for (int i = 0; i < line.Length; i++)
-            {
-                char c = line[i];
-                if (quoted && c == '"' && i + 1 < line.Length && line[i + 1] == '"') { field.Append('"'); i++; }
-                else if (c == '"') quoted = !quoted;
-                else if (c == ',' && !quoted) { fields.Add(field.ToString()); field.Clear(); }
-                else field.Append(c);
-            }
-            fields.Add(field.ToString());
-            return fields.ToArray();
-        }
     }
 }

@@ -110,25 +110,17 @@ namespace FENREVELService
     /// <summary>One legacy object-array call.</summary>
     internal sealed class LegacyRequest
     {
-        internal LegacyRequest(string name, object[] args, EngineState state, string user, int version)
+        internal LegacyRequest(object[] args, EngineState state, int version)
         {
-            Name = name;
             Args = args ?? new object[0];
             State = state;
-            User = user;
             Version = version;
         }
-
-        /// <summary>The method name, or the inner name of a dispatcher call.</summary>
-        internal string Name { get; }
 
         /// <summary>The object[] of arguments as sent (for the dispatchers: {1, user, encryptedPassword, innerName, ...}).</summary>
         internal object[] Args { get; }
 
         internal EngineState State { get; }
-
-        /// <summary>The user the call was identified as; "" is the anonymous user.</summary>
-        internal string User { get; }
 
         internal int Version { get; }
     }

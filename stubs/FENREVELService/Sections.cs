@@ -135,13 +135,13 @@ namespace FENREVELService
 
         internal string Header()
         {
-            return CsvLine(m_Parameters);
+            return Csv.Line(m_Parameters);
         }
 
         /// <summary>One CSV line per group, in the order of Header.</summary>
         internal string[] Export()
         {
-            return m_Groups.Select(g => CsvLine(GetAll(g.Key, out string unused).Select(ToText))).ToArray();
+            return m_Groups.Select(g => Csv.Line(GetAll(g.Key, out string unused).Select(ToText))).ToArray();
         }
 
         /// <summary>
@@ -158,7 +158,7 @@ namespace FENREVELService
                 error = "No CSV strings to import";
                 return null;
             }
-            string[] columns = SplitCsv(lines[0]);
+            string[] columns = Csv.Split(lines[0]);
             int nameColumn = Array.IndexOf(columns, NameParameter);
             if (nameColumn < 0)
             {
@@ -174,7 +174,7 @@ namespace FENREVELService
             var rows = new List<string[]>();
             for (int l = 1; l < lines.Length; l++)
             {
-                string[] cells = SplitCsv(lines[l]);
+                string[] cells = Csv.Split(lines[l]);
                 if (cells.Length != columns.Length || string.IsNullOrEmpty(cells[nameColumn]))
                 {
                     error = "Line " + (l + 1) + " does not match the header or has no name";
@@ -301,45 +301,6 @@ namespace FENREVELService
             if (value is double)
                 return ((double)value).ToString("R", CultureInfo.InvariantCulture);
             return Convert.ToString(value, CultureInfo.InvariantCulture) ?? "";
-        }
-
-        internal static string CsvLine(IEnumerable<string> cells)
-        {
-            return string.Join(",", cells.Select(c => c.IndexOfAny(new[] { ',', '"', '\r', '\n' }) >= 0 ? "\"" + c.Replace("\"", "\"\"") + "\"" : c));
-        }
-
-        internal static string[] SplitCsv(string line)
-        {
-            var cells = new List<string>();
-            var cell = new StringBuilder();
-            bool quoted = false;
-            for (int i = 0; i < line.Length; i++)
-            {
-                char ch = line[i];
-                if (quoted)
-                {
-                    if (ch == '"' && i + 1 < line.Length && line[i + 1] == '"')
-                    {
-                        cell.Append('"');
-                        i++;
-                    }
-                    else if (ch == '"')
-                        quoted = false;
-                    else
-                        cell.Append(ch);
-                }
-                else if (ch == '"')
-                    quoted = true;
-                else if (ch == ',')
-                {
-                    cells.Add(cell.ToString());
-                    cell.Clear();
-                }
-                else
-                    cell.Append(ch);
-            }
-            cells.Add(cell.ToString());
-            return cells.ToArray();
         }
     }
 }

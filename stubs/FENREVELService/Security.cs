@@ -90,7 +90,7 @@ namespace FENREVELService
         internal static byte[] SecurityUsersCSVExport(Request r)
         {
             string[] lines = new[] { "Success" }.Concat(r.State.Users.Select(u =>
-                SectionStore.CsvLine(new[] { u.Key, "", u.Value, r.State.UserGroups.TryGetValue(u.Key, out string g) ? g : "" }))).ToArray();
+                Csv.Line(new[] { u.Key, "", u.Value, r.State.UserGroups.TryGetValue(u.Key, out string g) ? g : "" }))).ToArray();
             if (r.Version < 303)
                 return r.Reply(lines);
             var reply = new Strings_with_Encryption();
@@ -109,14 +109,14 @@ namespace FENREVELService
             string[] lines = (r.Read<Ver_User_Pass_Strings>().StringValues ?? new string[0]).Where(l => !string.IsNullOrWhiteSpace(l)).ToArray();
             if (lines.Length == 0)
                 return r.Error("No CSV strings to import");
-            string[] columns = SectionStore.SplitCsv(lines[0]);
-            string[] known = SectionStore.SplitCsv(UsersHeader);
+            string[] columns = Csv.Split(lines[0]);
+            string[] known = Csv.Split(UsersHeader);
             string unknown = columns.FirstOrDefault(c => !known.Contains(c));
             if (unknown != null)
                 return r.Error("Unknown column " + unknown);
             if (!columns.Contains("Name"))
                 return r.Error("The header must have a Name column");
-            var users = lines.Skip(1).Select(l => SectionStore.SplitCsv(l)).ToArray();
+            var users = lines.Skip(1).Select(l => Csv.Split(l)).ToArray();
             for (int i = 0; i < users.Length; i++)
             {
                 if (users[i].Length != columns.Length || string.IsNullOrEmpty(Cell(columns, users[i], "Name")))
@@ -136,7 +136,7 @@ namespace FENREVELService
                 else
                 {
                     added++;
-                    current = EngineState.EncryptPassword("");
+                    current = "";
                 }
                 r.State.Users[name] = !string.IsNullOrEmpty(password) ? EngineState.EncryptPassword(password) : !string.IsNullOrEmpty(encrypted) ? encrypted : current;
                 if (columns.Contains("Group"))

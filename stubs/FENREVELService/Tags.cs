@@ -5,7 +5,6 @@ using System;
 using System.Collections.Generic;
 using System.Globalization;
 using System.Linq;
-using System.Text;
 
 namespace FENREVELService
 {
@@ -13,9 +12,6 @@ namespace FENREVELService
     internal class TagRecord
     {
         internal readonly Dictionary<string, object> Values = new Dictionary<string, object>(StringComparer.Ordinal);
-
-        /// <summary>When ResetTrendXSamples last cleared the tag's trend samples.</summary>
-        internal DateTime TrendSamplesResetAt = DateTime.MinValue;
     }
 
     internal static class TagTree
@@ -209,59 +205,6 @@ namespace FENREVELService
             if (column == LastColumn)
                 return LastColumn;
             return TryColumn(column, out int p, out int q) ? Get(t, p, q) : null;
-        }
-
-        // ---- CSV text ----
-
-        internal static string FormatCell(object v)
-        {
-            string s;
-            if (v == null)
-                s = "";
-            else if (v is IFormattable f)
-                s = f.ToString(null, CultureInfo.InvariantCulture);
-            else
-                s = v.ToString();
-            if (s.IndexOfAny(new[] { ',', '"', '\r', '\n' }) >= 0)
-                s = "\"" + s.Replace("\"", "\"\"") + "\"";
-            return s;
-        }
-
-        internal static string CsvLine(IEnumerable<object> cells) => string.Join(",", cells.Select(FormatCell));
-
-        /// <summary>Splits one CSV line, honouring double quotes.</summary>
-        internal static string[] SplitCsv(string line)
-        {
-            var cells = new List<string>();
-            var cell = new StringBuilder();
-            bool quoted = false;
-            for (int i = 0; i < (line ?? "").Length; i++)
-            {
-                char c = line[i];
-                if (quoted)
-                {
-                    if (c == '"' && i + 1 < line.Length && line[i + 1] == '"')
-                    {
-                        cell.Append('"');
-                        i++;
-                    }
-                    else if (c == '"')
-                        quoted = false;
-                    else
-                        cell.Append(c);
-                }
-                else if (c == '"')
-                    quoted = true;
-                else if (c == ',')
-                {
-                    cells.Add(cell.ToString());
-                    cell.Clear();
-                }
-                else
-                    cell.Append(c);
-            }
-            cells.Add(cell.ToString());
-            return cells.ToArray();
         }
 
         /// <summary>A CSV cell as a value of the property's type; the text itself when it does not parse.</summary>

@@ -15,7 +15,7 @@ namespace FENREVELService
         internal static byte[] TagCSVHeaderString(Request r)
         {
             string[] cols = TagTree.Columns();
-            return r.Reply(new CSV_Header_String { Version = 1, Header = TagTree.CsvLine(cols), Columns = cols });
+            return r.Reply(new CSV_Header_String { Version = 1, Header = Csv.Line(cols), Columns = cols });
         }
 
         /// <summary>TagCSVExport(WithDesiredColumns): one CSV row per tag, of the columns asked for (all when none).</summary>
@@ -41,7 +41,7 @@ namespace FENREVELService
         internal static byte[] TagCSVImport(Request r)
         {
             var req = r.Read<Ver_User_Pass_Strings>();
-            object[][] lines = (req.StringValues ?? new string[0]).Select(l => TagTree.SplitCsv(l).Cast<object>().ToArray()).ToArray();
+            object[][] lines = (req.StringValues ?? new string[0]).Select(l => Csv.Split(l).Cast<object>().ToArray()).ToArray();
             return r.Reply(TagTree.Import(r.State, lines.FirstOrDefault(), lines.Skip(1), true));
         }
 
@@ -105,7 +105,7 @@ namespace FENREVELService
         {
             string[] cols = TagTree.SelectColumns(desired);
             return s.Tags.Where(kv => TagTree.InGroup(kv.Key, group, true))
-                .Select(kv => TagTree.CsvLine(cols.Select(c => TagTree.Cell(kv.Key, kv.Value, c)))).ToArray();
+                .Select(kv => Csv.Line(cols.Select(c => TagTree.Cell(kv.Key, kv.Value, c)))).ToArray();
         }
     }
 

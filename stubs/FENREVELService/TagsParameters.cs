@@ -130,7 +130,7 @@ namespace FENREVELService
             if (req.GetAsValues)
                 reply.RowsOfFENREVELValues = rows.Select(row => new Array_of_FENREVEL_Values(row.Select(v => new FENREVEL_Value(v)).ToArray())).ToArray();
             else
-                reply.StringValues = rows.Select(TagTree.CsvLine).ToArray();
+                reply.StringValues = rows.Select(Csv.Line).ToArray();
             return r.Reply(reply);
         }
 

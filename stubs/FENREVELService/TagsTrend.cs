@@ -33,7 +33,7 @@ namespace FENREVELService
                 .Select(kv => TagTree.Relative(kv.Key, req.ReferenceGroup)).ToArray());
         }
 
-        /// <summary>ResetTrendXSamples: clears the trend samples of the tags named; all must exist.</summary>
+        /// <summary>ResetTrendXSamples: the stand-in keeps no trend samples, so it checks only that all tags named exist.</summary>
         [Command((int)EOASCommand.EOASCommand_SecureResetTrendXSamples)]
         internal static byte[] ResetTrendXSamples(Request r)
         {
@@ -41,8 +41,6 @@ namespace FENREVELService
             string missing = names.FirstOrDefault(n => !r.State.Tags.ContainsKey(n));
             if (missing != null)
                 return r.Error("Tag " + missing + " does not exist");
-            foreach (string n in names)
-                r.State.Tags[n].TrendSamplesResetAt = DateTime.Now;
             return r.Ok();
         }
 

@@ -172,7 +172,7 @@ namespace BeldaTo
                         }
                         var theResult = ProtoBuf.Serializer.Deserialize<Get_Properties_Result>(new System.IO.MemoryStream(bytes));
                         // A failed reply returns null with the error text from the service. A
-                        // successful reply holds Names and OASValues as parallel arrays, where
+                        // successful reply holds Names and FENREVELValues as parallel arrays, where
                         // entry i of each belongs to the same parameter.
                         if (theResult.Success)
                         {
@@ -419,7 +419,7 @@ namespace BeldaTo
                             }
                         }
                         // A successful reply is converted value by value, so the result has the
-                        // same length and order as OASValues. The parameter names are not returned
+                        // same length and order as FENREVELValues. The parameter names are not returned
                         // here, so callers pair the values with names by position.
                         var theResult = ProtoBuf.Serializer.Deserialize<Get_Properties_Result>(new System.IO.MemoryStream(bytes));
                         if (theResult.Success)

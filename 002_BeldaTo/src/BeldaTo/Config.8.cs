@@ -417,7 +417,7 @@ namespace BeldaTo
                         SetPropsObj.ItemNames = OptionNames;
 
                         // One FENREVEL_Value is made per entry in OptionValues, and the names go in
-                        // unchanged. The server pairs ItemNames[i] with OASValues[i]. Passing null
+                        // unchanged. The server pairs ItemNames[i] with FENREVELValues[i]. Passing null
                         // for OptionValues throws here, and that exception is reported through the
                         // outer catch.
                         var OASValuesObj = new FENREVEL_Value[OptionValues.Length];
@@ -770,7 +770,7 @@ namespace BeldaTo
                         // The single name and value are wrapped into one-element arrays in the
                         // same three-slot shape the object-array path uses, so the protobuf body
                         // matches a SetOptions call with one entry. For example, ("X", 5) becomes
-                        // ItemNames {"X"} and OASValues {5}.
+                        // ItemNames {"X"} and FENREVELValues {5}.
                         var tempSetProps = new object[] { "", new string[]{OptionName}, new object[]{OptionValue}};
 
                         var SetPropsObj = new Config_SetProperties();

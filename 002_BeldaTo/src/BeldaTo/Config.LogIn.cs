@@ -6,7 +6,7 @@ namespace BeldaTo
     public partial class Config
     {
         // The login of this component, sent with every call: the user name and the password as
-        // ClassSecEncrypt encrypts it, both "" when nobody is logged in.
+        // ClassSecEncrypt encrypts it ("" for an empty password), both "" when nobody is logged in.
         private string m_UserName = "";
         private string m_EncryptedPassword = "";
 
@@ -25,9 +25,13 @@ namespace BeldaTo
     "Password is the password of the user.")]
         public void LogIn(string UserName, string Password)
         {
-            ClassSecEncrypt Crypto = new ClassSecEncrypt("ENCRYPTION_KEY_PLACEHOLDER");
             m_UserName = UserName ?? "";
-            m_EncryptedPassword = Crypto.EncryptData(Password ?? "");
+            m_EncryptedPassword = "";
+            if (!string.IsNullOrEmpty(Password))
+            {
+                ClassSecEncrypt Crypto = new ClassSecEncrypt("ENCRYPTION_KEY_PLACEHOLDER");
+                m_EncryptedPassword = Crypto.EncryptData(Password);
+            }
         }
 
         [Description("The LogOff Function clears the user name and password set by the LogIn method.")]
