@@ -22,6 +22,8 @@ namespace FENREVELService
             { SectionStore.AEOPCServers, new SectionStore("AttributesForComment", new string[0]) },
             { SectionStore.DriverInterface, new SectionStore("Driver", "", "Enabled", false, "IPAddress", "") },
             { SectionStore.SecurityGroups, new SectionStore("Description", "", "AllowRead", true, "AllowWrite", true) },
+            { SectionStore.DataRoute, new SectionStore("Enabled", false, "DBProvider", "SQLite", "Server", "", "Database", "", "TableName", "", "DataRouteTags", new string[0]) },
+            { SectionStore.LiveDataCloud, new SectionStore("Enabled", false, "Host", "", "Port", 58727) },
         };
 
         /// <summary>The security group of each user defined by a users CSV import; the password is in the core's users.</summary>

@@ -25,6 +25,8 @@ namespace FENREVELService
         internal const string AEOPCServers = "AEOPCServers";
         internal const string DriverInterface = "DriverInterface";
         internal const string SecurityGroups = "SecurityGroups";
+        internal const string DataRoute = "DataRoute";
+        internal const string LiveDataCloud = "LiveDataCloud";
 
         internal const string NameParameter = "Name";
 
