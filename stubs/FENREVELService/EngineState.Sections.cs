@@ -26,6 +26,9 @@ namespace FENREVELService
             { SectionStore.LiveDataCloud, new SectionStore("Enabled", false, "Host", "", "Port", 58727) },
         };
 
+        /// <summary>The configuration file each section (by store name, or "Tags", "Options", ...) last saved or loaded.</summary>
+        internal readonly Dictionary<string, string> LastUsedPaths = new Dictionary<string, string>(StringComparer.Ordinal);
+
         /// <summary>The security group of each user defined by a users CSV import; the password is in the core's users.</summary>
         internal readonly Dictionary<string, string> UserGroups = new Dictionary<string, string>(StringComparer.Ordinal);
     }
