@@ -192,7 +192,7 @@ Partial Public Class PropertyForm
                         ' ConfigValsEnc and ConfigVals are each assigned only on their own branch.
                         ' Every later step must repeat the same 303 test, or it would touch an
                         ' unassigned variable.
-                        ConfigValsEnc.SetPackedValueFromRequest(ConfigValuesFromBytes)
+                        ConfigValsEnc.SetPackedValueFromRequest(Of Byte())(ConfigValuesFromBytes)
                     Else
                         ConfigVals.PackedValueFromRequest = ConfigValuesFromBytes
                     End If
@@ -404,7 +404,7 @@ Partial Public Class PropertyForm
                         Dim ConfigValuesFromBytes As Byte() = mstConfig.ToArray
 
                         If m_LastSelectedWelreZoVersionBaseOrRemoteSCADA >= 303 Then
-                            ConfigValsEnc.SetPackedValueFromRequest(ConfigValuesFromBytes)
+                            ConfigValsEnc.SetPackedValueFromRequest(Of Byte())(ConfigValuesFromBytes)
                         Else
                             ConfigVals.PackedValueFromRequest = ConfigValuesFromBytes
                         End If

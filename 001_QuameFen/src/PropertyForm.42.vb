@@ -633,42 +633,24 @@ Partial Public Class PropertyForm
 
         ''' <summary>
         ''' Extracts a package beside itself, which also proves it whole before the engine is
-        ''' stopped for it. A package that fails is deleted, so the next update downloads it again.
-        ''' Returns "" or the error text.
+        ''' stopped for it. Returns "" or the error text.
         ''' </summary>
         Private Function ExtractZip(ZipFilePath As String, ErrorText As String) As String
             Try
                 Dim TargetDirectory As String = Path.GetDirectoryName(ZipFilePath)
                 Using Archive As Compression.ZipArchive = Compression.ZipFile.OpenRead(ZipFilePath)
-                    Dim EntryCount As Integer = Archive.Entries.Count
-                    Dim EntriesDone As Integer = 0
-                    Dim LastProgress As Integer = -1
                     For Each Entry As Compression.ZipArchiveEntry In Archive.Entries
                         Dim EntryPath As String = Path.Combine(TargetDirectory, Entry.FullName)
-                        ' An entry name with ".." or a rooted path would land outside the folder.
-                        If Not IsPathInsideDirectory(TargetDirectory, EntryPath) Then
-                            Throw New InvalidDataException("Invalid entry " & Entry.FullName)
-                        End If
                         If Entry.Name = "" Then
                             Directory.CreateDirectory(EntryPath)
                         Else
                             Directory.CreateDirectory(Path.GetDirectoryName(EntryPath))
                             Compression.ZipFileExtensions.ExtractToFile(Entry, EntryPath, True)
                         End If
-                        EntriesDone += 1
-                        Dim Progress As Integer = CInt(EntriesDone * 100L \ EntryCount)
-                        If Progress <> LastProgress Then
-                            LastProgress = Progress
-                            Form.UpdateDownloadProgress("Extracting " & Path.GetFileName(ZipFilePath), Progress)
-                        End If
                     Next
                 End Using
                 Return ""
             Catch ex As Exception
-                Try
-                    File.Delete(ZipFilePath)
-                Catch
-                End Try
                 Return ErrorText & vbCrLf & ex.Message
             End Try
         End Function

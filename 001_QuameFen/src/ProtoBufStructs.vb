@@ -193,16 +193,12 @@ Friend Class Config_Values_with_Encryption
     <ProtoBuf.ProtoMember(6)> Private Property PackedValueFromRequest As Byte()
     <ProtoBuf.ProtoMember(7)> Private Property Seed As Integer
 
-    ''' <summary>Encrypts the packed request under a new seed.</summary>
-    Friend Sub SetPackedValueFromRequest(tempBytes As Byte())
+    ''' <summary>Encrypts the packed request (T is Byte()) under a new seed.</summary>
+    Friend Sub SetPackedValueFromRequest(Of T As Class)(tempBytes As T)
         If tempBytes Is Nothing Then Return
         NewSeed()
-        PackedValueFromRequest = AesOperation.EncryptBytes(KeyBytes(), tempBytes)
+        PackedValueFromRequest = AesOperation.EncryptBytes(KeyBytes(), DirectCast(CObj(tempBytes), Byte()))
     End Sub
-    Friend Function GetPackedValueFromRequest() As Byte()
-        If PackedValueFromRequest Is Nothing Then Return Nothing
-        Return AesOperation.DecryptBytes(KeyBytes(), PackedValueFromRequest)
-    End Function
 
     ' The AES key is the seed less 3274, padded to 32 characters from basekey, as in the other encrypted messages.
     Private Function KeyBytes() As Byte()
@@ -255,14 +251,6 @@ Friend Class Strings_with_Encryption
     <ProtoBuf.ProtoMember(1)> Private Property PackedValueFromRequest As Byte()
     <ProtoBuf.ProtoMember(2)> Friend Property Seed As Integer
 
-    ''' <summary>Serializes the strings and encrypts them under a new seed.</summary>
-    Friend Sub SetStrings(tempStrings() As String)
-        If tempStrings Is Nothing Then Return
-        Dim tempStream As New MemoryStream
-        ProtoBuf.Serializer.Serialize(Of String())(tempStream, tempStrings)
-        NewSeed()
-        PackedValueFromRequest = AesOperation.EncryptBytes(KeyBytes(), tempStream.ToArray)
-    End Sub
     Friend Function GetStrings() As String()
         If PackedValueFromRequest Is Nothing Then Return Nothing
         Return ProtoBuf.Serializer.Deserialize(Of String())(New MemoryStream(AesOperation.DecryptBytes(KeyBytes(), PackedValueFromRequest)))
@@ -276,13 +264,6 @@ Friend Class Strings_with_Encryption
         End If
         Return System.Text.Encoding.UTF8.GetBytes(tempkey)
     End Function
-    Private Sub NewSeed()
-        Dim randBytes(3) As Byte
-        Using rng As System.Security.Cryptography.RandomNumberGenerator = System.Security.Cryptography.RandomNumberGenerator.Create()
-            rng.GetBytes(randBytes)
-        End Using
-        Seed = CInt(BitConverter.ToUInt32(randBytes, 0) Mod 1073736821UI)
-    End Sub
 End Class
 
 <Serializable()>
