@@ -104,11 +104,11 @@ namespace FENREVELService
                 .ToArray());
         }
 
-        /// <summary>GetLiveDataCloudNodesConnected: the stand-in relays for no remote node, so none is connected.</summary>
+        /// <summary>GetLiveDataCloudNodesConnected: the hosting names of the Live Data Cloud servers kept with hosting enabled.</summary>
         [Command(27)]
         private static byte[] GetLiveDataCloudNodesConnected(Request r)
         {
-            return r.Reply(new Connected_Nodes { Result = "Success", ErrorString = "", Nodes = new string[0] });
+            return r.Reply(new Connected_Nodes { Result = "Success", ErrorString = "", Nodes = DataRouteCommands.HostingNames(r.State, true) });
         }
 
         /// <summary>GetLicenseString.</summary>

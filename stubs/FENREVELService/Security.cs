@@ -63,19 +63,30 @@ namespace FENREVELService
             return r.Reply(Groups(r).Header());
         }
 
-        /// <summary>Security groups as CSV: one field set whose first line the library replaces by the header.</summary>
+        /// <summary>
+        /// Security groups as CSV: one field set whose first line the library replaces by the header,
+        /// named after the file chosen in StringValue (the program writes it under that name).
+        /// </summary>
         [Command(113, PackedReply = true)]
         internal static byte[] SecurityCSVExport(Request r)
         {
             SectionStore groups = Groups(r);
+            string file = Path.GetFileName(r.Read<Ver_User_Pass_String>().StringValue ?? "");
             string[] lines = new[] { groups.Header() }.Concat(groups.Export()).ToArray();
-            return r.Reply(new CSV_DB_With_Fields_Export { Success = true, ErrorString = "", CSVDBFields = new[] { new CSV_DB_Fields { DBName = "Security", CSVStrings = lines } } });
+            return r.Reply(new CSV_DB_With_Fields_Export { Success = true, ErrorString = "", CSVDBFields = new[] { new CSV_DB_Fields { DBName = file == "" ? "Security.csv" : file, CSVStrings = lines } } });
         }
 
+        /// <summary>
+        /// Security groups CSV import: the lines in CSVStrings (the library), or from version 2 the
+        /// file names in CSVStrings with each file's lines in SubStrings (the program), of which the
+        /// first, the file chosen, holds the groups.
+        /// </summary>
         [Command(115)]
         internal static byte[] SecurityCSVImport(Request r)
         {
-            string summary = Groups(r).Import(r.Read<CSV_Import_With_SubArrays>().CSVStrings, out string error);
+            var req = r.Read<CSV_Import_With_SubArrays>();
+            string[] lines = req.Version >= 2 ? req.SubStrings?.FirstOrDefault()?.StringValues : req.CSVStrings;
+            string summary = Groups(r).Import(lines, out string error);
             return error != null ? r.Error(error) : r.Ok(summary);
         }
 
