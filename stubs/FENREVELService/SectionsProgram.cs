@@ -157,7 +157,7 @@ namespace FENREVELService
             return r.Ok();
         }
 
-        /// <summary>Verify from number: ServiceType 0 SMS, else voice; {"Success", message} on both outcomes' shape.</summary>
+        /// <summary>Verify from number: ServiceType 0 SMS, else voice; {"Success", message}, the program shows the message either way.</summary>
         [Command(248)]
         internal static byte[] VerifyFromNumber(Request r)
         {
