@@ -93,6 +93,29 @@ Public Class OASTCPClientTests
         End Using
     End Sub
 
+    ''' <summary>The connect of a page (PropertyForm.23 GetWelreZoService): 319 before any log-in, then the 383 log-in check, retried after a refusal.</summary>
+    <Fact>
+    Public Sub ConnectReadsVersionRuntimeLicenseThenChecksTheLogIn()
+        Dim crypt As New ClassSecEncrypt(KeyPhrase)
+        Using engine As New EngineProcess
+            DefineUsers(engine.Port, "Name,Password", "tester,pw1")
+            Dim client As OASTCPClient = Connect(engine.Port)
+            Try
+                Dim none As New ClassUserAndPassword("", "")
+                Dim version As Version_Runtime_License = ProtoBuf.Serializer.Deserialize(Of Version_Runtime_License)(New MemoryStream(Send(client, 319, Nothing, none.User, none.PasswordEncrypted)))
+                Assert.Equal(311, version.Version)
+                Assert.False(version.Runtime)
+                Dim check As New MemoryStream
+                ProtoBuf.Serializer.Serialize(check, New Ver_User_Pass With {.Version = 1})
+                Dim logIn = Function(password As String) ProtoBuf.Serializer.Deserialize(Of String())(New MemoryStream(Send(client, 383, check.ToArray, "tester", crypt.EncryptData(password))))
+                Assert.Equal({"Error", "Invalid user name or password"}, logIn("wrong"))
+                Assert.Equal("Success", logIn("pw1")(0))
+            Finally
+                client.Close()
+            End Try
+        End Using
+    End Sub
+
     ''' <summary>
     ''' After log-in the program keeps the node's login as a ClassUserAndPassword
     ''' (ModuleNetworkConnect.LogIn) and every later call hands its PasswordEncrypted to CheckAB.

@@ -45,7 +45,14 @@ namespace BeldaTo.Tests
                 Assert.Equal(tags, c.CheckTagAccessRead("admin", "secret", tags, node));
                 Assert.Equal(tags, c.CheckTagAccessWrite("admin", "secret", tags, node));
 
+                // A user whose security group allows no writes may read only.
                 string err = "";
+                c.SecurityCSVImport(new[] { "Name,AllowWrite", "Viewers,False" }, node, ref err);
+                c.SecurityUsersCSVImport(new[] { "Name,Password,Group", "viewer,pw,Viewers" }, node, ref err);
+                Assert.Equal(tags, c.CheckTagAccessRead("viewer", "pw", tags, node));
+                Assert.Empty(c.CheckTagAccessWrite("viewer", "pw", tags, node, ref err));
+                Assert.Equal("Success", err);
+
                 Assert.Empty(c.CheckTagAccessWrite("admin", "wrong", tags, node, ref err));
                 Assert.Equal("Invalid user name or password for admin", err);
                 Assert.Empty(c.CheckTagAccessRead("guest", "", tags, node, ref err));

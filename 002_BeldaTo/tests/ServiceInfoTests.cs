@@ -41,6 +41,12 @@ namespace BeldaTo.Tests
                 config.LogOff();
                 config.GetSystemStatus(node, ref error);
                 Assert.Equal("Invalid security access.", error);
+                Assert.Equal(0, config.AddTag("Flow", "", node, ref error));
+                Assert.Equal("Invalid user name or password", error);
+                Assert.Empty(server.State.Tags);
+
+                config.LogIn("admin", "secret");
+                Assert.Equal(1, config.AddTag("Flow", "", node, ref error));
             }
             finally
             {

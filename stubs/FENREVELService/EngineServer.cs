@@ -10,7 +10,7 @@
 // solution; anything else is a FENREVELPacket.
 // At version >= 311 a connection is identified at CheckAB; below it, each request is identified by
 // the UEP credentials it carries (field 2 of the request body). Requests of a connection that is
-// not identified as a known user get {"Error", ...}, except the version query (300).
+// not identified as a known user get {"Error", ...}, except the version queries (300, 319).
 using System;
 using System.Collections.Generic;
 using System.IO;
@@ -144,6 +144,8 @@ namespace FENREVELService
             internal string Challenge;
             /// <summary>BaseInstanceID once a challenge has handed it to the client, "" before.</summary>
             internal string InstanceID = "";
+            /// <summary>The latest CheckAB was refused: the next protobuf request drops the identity.</summary>
+            internal bool Refused;
         }
 
         private void Serve(TcpClient tcp)
@@ -297,10 +299,10 @@ namespace FENREVELService
 
         /// <summary>
         /// CheckAB step 4: the solution is ComputeAB(P, ComputeABAsString(user, encryptedPassword)) of
-        /// one known login. Accepted: [1,1,1,1] and the connection is that user. Refused: [0,0,0,0];
-        /// the connection keeps its last accepted user, as the client keeps its last accepted pair: the
-        /// client only re-challenges when its credentials change, so a refused challenge (e.g. a legacy
-        /// call with empty credentials) must not cut off a connection that is logged in.
+        /// one known login. Accepted: [1,1,1,1] and the connection is that user. Refused: [0,0,0,0],
+        /// and the request that follows runs without an identity when it is a protobuf request. A
+        /// legacy call is challenged with empty credentials (SecureWelreZo) and carries its own, so
+        /// its refused challenge leaves a logged-in connection as it was.
         /// </summary>
         private byte[] Solution(Connection conn, byte[] solution)
         {
@@ -315,6 +317,7 @@ namespace FENREVELService
                     {
                         conn.Client.User = login.Key;
                         conn.Client.EncryptedPassword = login.Value;
+                        conn.Refused = false;
                         if (login.Key != "")
                         {
                             State.AddSystemError("Security", "Log In", address, "User " + login.Key + " logged in", false);
@@ -324,6 +327,7 @@ namespace FENREVELService
                 }
             }
             State.AddSystemError("Security", "Log In", address, "Log in refused: " + InvalidLogin.ToLowerInvariant(), true);
+            conn.Refused = true;
             return new byte[] { 0, 0, 0, 0 };
         }
 
@@ -335,6 +339,11 @@ namespace FENREVELService
                 return Serialize(new[] { "Error", "The stand-in does not relay to remote SCADA hosts" });
             }
 
+            if (conn.Refused)
+            {
+                conn.Refused = false;
+                conn.Client.User = conn.Client.EncryptedPassword = null;
+            }
             string user = conn.Client.User;
             string encryptedPassword = conn.Client.EncryptedPassword;
             if (Version < 311)
@@ -364,7 +373,7 @@ namespace FENREVELService
                 s_Commands.TryGetValue(handlerNumber, out handler);
             }
 
-            if (user == null && number != 300)
+            if (user == null && number != 300 && number != 319)
             {
                 return Serialize(new[] { "Error", InvalidLogin });
             }
@@ -430,6 +439,7 @@ namespace FENREVELService
         /// </summary>
         private object[] HandleLegacy(Connection conn, byte[] body)
         {
+            conn.Refused = false;
             object[] call = ClassByteConvert.FromByte(body);
             if (call == null || call.Length < 3 || !(call[0] is int) || (int)call[0] != 1)
             {
@@ -455,7 +465,7 @@ namespace FENREVELService
             {
                 user = State.IsKnownLogin((string)args[1], (string)args[2]) ? (string)args[1] : null;
             }
-            if (user == null && name != "GetVersion")
+            if (user == null && name != "GetVersion" && name != "GetVersionInRuntimeAndLicenseString")
             {
                 return new object[] { "Error", InvalidLogin };
             }

@@ -27,6 +27,12 @@ namespace FENREVELService
         /// <summary>System errors as GetSystemErrors (329) reports them, oldest first.</summary>
         internal readonly List<SystemErrorEntry> SystemErrors = new List<SystemErrorEntry>();
 
+        /// <summary>How many of SystemErrors GetSystemErrors (329) has handed out; later errors are not read yet.</summary>
+        internal int SystemErrorsRead;
+
+        /// <summary>The interval, in ms, at which the engine asks watching clients to poll (317).</summary>
+        internal int ClientPacketRate = 100;
+
         /// <summary>Open client connections (GetClientUsers, 330).</summary>
         internal readonly List<ClientInfo> Clients = new List<ClientInfo>();
 
@@ -51,8 +57,8 @@ namespace FENREVELService
 
         /// <summary>
         /// The (user, encrypted password) pairs accepted at log in: the users, or only the anonymous pair while there are none.
-        /// The program keeps its stored logins (ClassUserAndPassword) encrypted with its own phrase, so each user is
-        /// accepted with the password in that form too.
+        /// The program's senders encrypt with other key phrases too (its stored logins, ClassUserAndPassword; the
+        /// tag browser; the alarm group browser), so each user is accepted with the password in each of those forms.
         /// </summary>
         internal List<KeyValuePair<string, string>> KnownLogins()
         {
@@ -60,15 +66,18 @@ namespace FENREVELService
             {
                 return new List<KeyValuePair<string, string>> { new KeyValuePair<string, string>("", "") };
             }
-            return Users.Concat(Users.Select(u => new KeyValuePair<string, string>(u.Key, InProgramPhrase(u.Value))).Where(u => u.Value != null)).ToList();
+            return Users.Concat(s_ProgramPhrases.SelectMany(phrase => Users.Select(u => new KeyValuePair<string, string>(u.Key, InProgramPhrase(u.Value, phrase))))
+                .Where(u => u.Value != null)).ToList();
         }
 
-        private static string InProgramPhrase(string encryptedPassword)
+        private static readonly string[] s_ProgramPhrases = { "ENCRYPTION_PHRASE_PLACEHOLDER", "YOUR_ENCRYPTION_KEY", "<encryption-key>" };
+
+        private static string InProgramPhrase(string encryptedPassword, string phrase)
         {
             try
             {
                 string password = new ClassSecEncrypt("ENCRYPTION_KEY_PLACEHOLDER").DecryptData(encryptedPassword);
-                return new ClassSecEncrypt("ENCRYPTION_PHRASE_PLACEHOLDER").EncryptData(password);
+                return new ClassSecEncrypt(phrase).EncryptData(password);
             }
             catch (Exception)
             {

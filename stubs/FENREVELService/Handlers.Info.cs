@@ -10,7 +10,7 @@ namespace FENREVELService
 {
     internal static class InfoHandlers
     {
-        private const string LicenseString = "Unlicensed";
+        internal const string LicenseString = "Unlicensed";
 
         /// <summary>GetAssemblyVersion: {"Success", version}.</summary>
         [Command(301)]
@@ -50,6 +50,7 @@ namespace FENREVELService
         {
             Get_System_Errors q = r.Read<Get_System_Errors>();
             List<SystemErrorEntry> all = r.State.SystemErrors;
+            r.State.SystemErrorsRead = all.Count;
             System_Error_Data[] result;
             if (string.IsNullOrEmpty(q.SystemType))
             {
@@ -86,7 +87,7 @@ namespace FENREVELService
         }
 
         /// <summary>The last message of each category whose last message is an error.</summary>
-        private static IEnumerable<SystemErrorEntry> CurrentErrors(EngineState s)
+        internal static IEnumerable<SystemErrorEntry> CurrentErrors(EngineState s)
         {
             return s.SystemErrors
                 .GroupBy(e => Tuple.Create(e.SystemType, e.Group, e.Category))

@@ -252,8 +252,8 @@ namespace BeldaTo.OASTCP
         /// Runs only when the last header reported version 311 or later and IsLDC is false. It
         /// starts a challenge exchange when no pair has been accepted yet or when A or B differ from
         /// the accepted pair. Returns false on a zero-length reply or any exception. When the reply
-        /// is not the 1,1,1,1 acknowledgement it still returns true, but the pair is not recorded,
-        /// so the next call challenges again.
+        /// is not the 1,1,1,1 acknowledgement it still returns true, but no pair stays accepted (the
+        /// service dropped the earlier one too), so the next call challenges again.
         /// </summary>
         protected bool CheckAB(string A, string B, bool IsLDC)
         {
@@ -345,6 +345,7 @@ namespace BeldaTo.OASTCP
                         }
 
                         //Verify response: only an exact 4-byte reply of 1,1,1,1 records the pair as accepted.
+                        m_ABSent = false;
                         if (checkData.Length == 4)
                         {
                             if (checkData[0] == 1 && checkData[1] == 1 && checkData[2] == 1 && checkData[3] == 1)
