@@ -20,7 +20,7 @@ Friend Class ClassClientNetworkNode
     Private m_PreviousRuntime As Boolean = False
     Friend ClientPacketRate As Integer = 100
     Private m_InProcessValuesMaster As Boolean = False
-    Private ProcessValuesTimer As New Threading.Timer(AddressOf ProcessValuesMaster, Nothing, Threading.Timeout.Infinite, Threading.Timeout.Infinite)
+    Friend ProcessValuesTimer As New Threading.Timer(AddressOf ProcessValuesMaster, Nothing, Threading.Timeout.Infinite, Threading.Timeout.Infinite)
     Private m_ClientTagsToAddList As New Hashtable
     Private m_ClientTagsToRemoveList As New Hashtable
     Private m_ClientTagsToRemoveExceptList As New Hashtable

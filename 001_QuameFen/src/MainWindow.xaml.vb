@@ -873,6 +873,12 @@ Public Class MainWindow
                     End If
                     Me.tabDynamic.SelectedItem = tbSelected
                 End If
+                Dim PageGrid As Grid = TryCast(TabItem.Content, Grid)
+                If PageGrid IsNot Nothing Then
+                    For Each Page As PropertyForm In PageGrid.Children.OfType(Of PropertyForm)()
+                        Page.CloseIfTabRemoved()
+                    Next
+                End If
             End If
         Catch ex As Exception
             MessageBox.Show(ex.Message, "Error", MessageBoxButton.OK, MessageBoxImage.Error)

@@ -49,9 +49,10 @@ Partial Public Class PropertyForm
     ''' <summary>
     ''' Tears the page down once its tab has left MainWindow's tab control: stops the timers, clears
     ''' the form, closes the service clients and the windows the page opened. A page only hidden
-    ''' by a tab switch keeps running.
+    ''' by a tab switch keeps running. MainWindow calls it for a closed tab that was not shown,
+    ''' whose page gets no Unloaded.
     ''' </summary>
-    Private Sub CloseIfTabRemoved()
+    Friend Sub CloseIfTabRemoved()
         If m_PageClosed OrElse IsLoaded OrElse parentMainWindow Is Nothing Then Exit Sub
         Dim PageTab As TabItem = Nothing
         Dim Element As DependencyObject = Me

@@ -1093,6 +1093,11 @@ Public Class WindowWatch : Inherits MahApps.Metro.Controls.MetroWindow
 
     Private Sub WindowWatch_Closing(sender As Object, e As ComponentModel.CancelEventArgs) Handles Me.Closing
         m_UpdateValueTimer.Enabled = False
+        SyncLock m_NetworkNodes.SyncRoot
+            For Each NetworkNodeClient As ClassClientNetworkNode In m_NetworkNodes.Values
+                NetworkNodeClient.ProcessValuesTimer.Change(Threading.Timeout.Infinite, Threading.Timeout.Infinite)
+            Next
+        End SyncLock
     End Sub
 
     ''' <summary>

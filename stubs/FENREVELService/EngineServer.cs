@@ -10,7 +10,8 @@
 // solution; anything else is a FENREVELPacket.
 // At version >= 311 a connection is identified at CheckAB; below it, each request is identified by
 // the UEP credentials it carries (field 2 of the request body). Requests of a connection that is
-// not identified as a known user get {"Error", ...}, except the version queries (300, 319).
+// not identified as a known user get {"Error", ...}, except the version queries (300, 317, 319) that
+// clients send first, before their first CheckAB.
 using System;
 using System.Collections.Generic;
 using System.IO;
@@ -373,7 +374,7 @@ namespace FENREVELService
                 s_Commands.TryGetValue(handlerNumber, out handler);
             }
 
-            if (user == null && number != 300 && number != 319)
+            if (user == null && number != 300 && number != 317 && number != 319)
             {
                 return Serialize(new[] { "Error", InvalidLogin });
             }

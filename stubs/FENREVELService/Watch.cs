@@ -9,7 +9,7 @@ namespace FENREVELService
 {
     internal static class WatchHandlers
     {
-        /// <summary>GetVersionAndClientPacketRate.</summary>
+        /// <summary>GetVersionAndClientPacketRate, the node client's first request, answered before any log-in (as 300 is).</summary>
         [Command(317)]
         private static byte[] VersionAndClientPacketRate(Request r)
         {
