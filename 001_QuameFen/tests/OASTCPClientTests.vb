@@ -93,7 +93,7 @@ Public Class OASTCPClientTests
         End Using
     End Sub
 
-    ''' <summary>The connect of a page (PropertyForm.23 GetWelreZoService): 319 before any log-in, then the 383 log-in check, retried after a refusal.</summary>
+    ''' <summary>The connect of a page (PropertyForm.23 GetWelreZoService): 319 before any log-in, then the 383 log-in check, which follows the latest CheckAB of the connection.</summary>
     <Fact>
     Public Sub ConnectReadsVersionRuntimeLicenseThenChecksTheLogIn()
         Dim crypt As New ClassSecEncrypt(KeyPhrase)
@@ -110,6 +110,7 @@ Public Class OASTCPClientTests
                 Dim logIn = Function(password As String) ProtoBuf.Serializer.Deserialize(Of String())(New MemoryStream(Send(client, 383, check.ToArray, "tester", crypt.EncryptData(password))))
                 Assert.Equal({"Error", "Invalid user name or password"}, logIn("wrong"))
                 Assert.Equal("Success", logIn("pw1")(0))
+                Assert.Equal("Error", logIn("wrong")(0))
             Finally
                 client.Close()
             End Try
