@@ -10,13 +10,26 @@ namespace FENREVELService
 {
     partial class EngineState
     {
-        /// <summary>Service options (199-204, 65): name -> value; the type of the default is the option's type.</summary>
+        /// <summary>Service options (199-204, 65/384): name -> value; the type of the default is the option's type.</summary>
         internal readonly Dictionary<string, object> Options = new Dictionary<string, object>
         {
             { "ServiceDescription", "Engine stand-in" },
             { "DefaultPollRate", 1.0 },
             { "MaxClientConnections", 100 },
             { "DataBufferingEnabled", false },
+            // The configuration each section loads at start-up (the program's CheckDefaultConfiguration sets them).
+            { "LoadDefaultDBConfiguration", false }, { "DBConfigurationFilePath", "" },
+            { "LoadDefaultAlarmDBConfiguration", false }, { "AlarmDBConfigurationFilePath", "" },
+            { "LoadDefaultAlarmNotificationConfiguration", false }, { "AlarmNotificationConfigurationFilePath", "" },
+            { "LoadDefaultTagConfiguration", false }, { "TagConfigurationFilePath", "" },
+            { "LoadDefaultReportConfiguration", false }, { "ReportConfigurationFilePath", "" },
+            { "LoadDefaultRecipeConfiguration", false }, { "RecipeConfigurationFilePath", "" },
+            { "LoadDefaultDataRouteConfiguration", false }, { "DataRouteConfigurationFilePath", "" },
+            { "LoadDefaultUDPBroadcastConfiguration", false }, { "UDPBroadcastConfigurationFilePath", "" },
+            { "LoadDefaultUDPReceiveConfiguration", false }, { "UDPReceiveConfigurationFilePath", "" },
+            { "LoadDefaultRemoteSCADAServersConfiguration", false }, { "RemoteSCADAHostServersConfigurationFilePath", "" },
+            { "LoadDefaultAEOPCServersConfiguration", false }, { "AEOPCServersConfigurationFilePath", "" },
+            { "LoadDefaultSecurityConfiguration", false }, { "SecurityConfigurationFilePath", "" },
         };
 
         /// <summary>Where SaveOptions writes and LoadOptions reads, one file per engine instance.</summary>

@@ -23,7 +23,7 @@ namespace FENREVELService
             { SectionStore.DriverInterface, new SectionStore("Driver", "", "Enabled", false, "IPAddress", "") },
             { SectionStore.SecurityGroups, new SectionStore("Description", "", "AllowRead", true, "AllowWrite", true) },
             { SectionStore.DataRoute, new SectionStore("Enabled", false, "DBProvider", "SQLite", "Server", "", "Database", "", "TableName", "", "DataRouteTags", new string[0]) },
-            { SectionStore.LiveDataCloud, new SectionStore("Enabled", false, "Host", "", "Port", 58727) },
+            { SectionStore.LiveDataCloud, new SectionStore("EnableHosting", false, "Server", "", "HostingName", "", "Port", 58727) },
         };
 
         /// <summary>The configuration file each section (by store name, or "Tags", "Options", ...) last saved or loaded.</summary>

@@ -10,7 +10,7 @@ namespace FENREVELService
 {
     internal static class InfoHandlers
     {
-        private const string LicenseString = "Unlicensed";
+        internal const string LicenseString = "Unlicensed";
 
         /// <summary>GetAssemblyVersion: {"Success", version}.</summary>
         [Command(301)]

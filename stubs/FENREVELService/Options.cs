@@ -1,4 +1,4 @@
-// A stand-in for the engine service: service options (commands 65, 199-204). The options are one
+// A stand-in for the engine service: service options (commands 199-204; 65 in Properties.cs). The options are one
 // dictionary in EngineState; SaveOptions/LoadOptions write and read it as JSON in EngineState.OptionsFile.
 using System;
 using System.Collections.Generic;
@@ -41,25 +41,6 @@ namespace FENREVELService
             return r.Reply(new Get_Option_Result { Success = true, FENREVELValue = new FENREVEL_Value(value) });
         }
 
-        /// <summary>SetOption / SetOptions: Config_Values "Options" carrying SetProperties.</summary>
-        [Command(65, PackedReply = true)]
-        internal static byte[] SetOptions(Request r)
-        {
-            var req = r.Read<Config_Values>();
-            if (req.ConfigType != "Options")
-                return r.Reply(new Config_Values_Result { Success = false, ErrorString = "Configuration type " + req.ConfigType + " is not supported by the stand-in" });
-            var sub = ProtoBuf.Serializer.Deserialize<Config_Sub_Values>(new MemoryStream(req.PackedValueFromRequest ?? new byte[0]));
-            if (sub.MethodName != "SetProperties")
-                return r.Reply(new Config_Values_Result { Success = false, ErrorString = "Method " + sub.MethodName + " is not supported for Options" });
-            var props = ProtoBuf.Serializer.Deserialize<Config_SetProperties>(new MemoryStream(sub.PackedValueFromRequest ?? new byte[0]));
-            string[] names = props.ItemNames ?? new string[0];
-            FENREVEL_Value[] values = props.FENREVELValues ?? new FENREVEL_Value[0];
-            if (names.Length != values.Length)
-                return r.Reply(new Config_Values_Result { Success = false, ErrorString = "The number of option names and values differ" });
-            string error = SetAll(r.State, names, values.Select(v => v.GetValue()).ToArray());
-            return r.Reply(new Config_Values_Result { Success = error == null, ErrorString = error ?? "" });
-        }
-
         /// <summary>OptionsCSVImport: a header line of names and a line of values, as GetOptions CSV gives them.</summary>
         [Command(202)]
         internal static byte[] OptionsCSVImport(Request r)
@@ -82,6 +63,7 @@ namespace FENREVELService
             var text = r.State.Options.ToDictionary(o => o.Key, o => ToText(o.Value));
             Directory.CreateDirectory(Path.GetDirectoryName(r.State.OptionsFile));
             File.WriteAllText(r.State.OptionsFile, JsonSerializer.Serialize(text));
+            r.State.LastUsedPaths["Options"] = r.State.OptionsFile;
             return r.Ok();
         }
 
@@ -93,6 +75,8 @@ namespace FENREVELService
                 return r.Error("No saved options to load");
             var text = JsonSerializer.Deserialize<Dictionary<string, string>>(File.ReadAllText(r.State.OptionsFile));
             string error = SetAll(r.State, text.Keys.ToArray(), text.Values.ToArray());
+            if (error == null)
+                r.State.LastUsedPaths["Options"] = r.State.OptionsFile;
             return error == null ? r.Ok() : r.Error(error);
         }
 
@@ -100,7 +84,7 @@ namespace FENREVELService
         /// Sets each named option, converting the value to the option's type; nothing is changed when a
         /// name is unknown or a value does not convert. Returns null or the error.
         /// </summary>
-        private static string SetAll(EngineState state, string[] names, object[] values)
+        internal static string SetAll(EngineState state, string[] names, object[] values)
         {
             var converted = new object[names.Length];
             for (int i = 0; i < names.Length; i++)

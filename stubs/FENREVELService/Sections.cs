@@ -47,6 +47,12 @@ namespace FENREVELService
 
         internal string[] Parameters { get { return m_Parameters.ToArray(); } }
 
+        /// <summary>The value a parameter of a new group starts with ("" for Name); its type is the parameter's type.</summary>
+        internal object Default(string parameter)
+        {
+            return parameter == NameParameter ? "" : m_Defaults[parameter];
+        }
+
         internal string[] Names()
         {
             return m_Groups.Select(g => g.Key).ToArray();

@@ -211,7 +211,10 @@ namespace FENREVELService
         {
             string path = r.Read<Ver_User_Pass_String>().StringValue;
             SectionStore s = Section(r);
-            return Done(r, s.Save(path));
+            string error = s.Save(path);
+            if (error == null)
+                r.State.LastUsedPaths[s_Sections[r.Packet.CommandNumber % 1000]] = path;
+            return Done(r, error);
         }
 
         [Command(90)]
@@ -226,7 +229,10 @@ namespace FENREVELService
         {
             string path = r.Read<Ver_User_Pass_String>().StringValue;
             SectionStore s = Section(r);
-            return Done(r, s.Load(path));
+            string error = s.Load(path);
+            if (error == null)
+                r.State.LastUsedPaths[s_Sections[r.Packet.CommandNumber % 1000]] = path;
+            return Done(r, error);
         }
 
         /// <summary>Data logging fields, each kept in the group's Fields as "field|tag|type|length".</summary>

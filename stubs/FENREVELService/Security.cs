@@ -1,11 +1,10 @@
 // A stand-in for the engine service: security groups and users (library job L18). Groups live in
 // the SecurityGroups section store; users are the core's Users (name -> encrypted password, checked
-// at log-in) with their group in EngineState.UserGroups. Both are defined only by CSV import.
+// at log-in) with their group in EngineState.UserGroups. Both are defined by CSV import and by the
+// property commands (Properties.cs); 116/117 save and load the groups to a file.
 using System;
-using System.IO;
 using System.Linq;
 using BeldaTo;
-using ProtoBuf;
 
 namespace FENREVELService
 {
@@ -16,28 +15,6 @@ namespace FENREVELService
         private static SectionStore Groups(Request r)
         {
             return r.State.Sections[SectionStore.SecurityGroups];
-        }
-
-        /// <summary>GetSecurityGroupNames / GetSecurityUserNames (version 303 and later): "GetListViewNames" of ConfigType Security or Users.</summary>
-        [Command(384, PackedReply = true)]
-        internal static byte[] GetListViewNames(Request r)
-        {
-            var req = r.Read<Config_Values_with_Encryption>();
-            var sub = Serializer.Deserialize<Config_Sub_Values>(new MemoryStream(req.GetPackedValueFromRequest() ?? new byte[0]));
-            string[] names;
-            if (sub.MethodName != "GetListViewNames")
-                return r.Reply(new Config_Values_Result_with_Encryption { Success = false, ErrorString = "Method " + sub.MethodName + " is not supported by the stand-in" });
-            if (req.ConfigType == "Security")
-                names = Groups(r).Names();
-            else if (req.ConfigType == "Users")
-                names = r.State.Users.Keys.ToArray();
-            else
-                return r.Reply(new Config_Values_Result_with_Encryption { Success = false, ErrorString = "Configuration type " + req.ConfigType + " is not supported by the stand-in" });
-            using (MemoryStream ms = new MemoryStream())
-            {
-                Serializer.Serialize(ms, names);
-                return r.Reply(new Config_Values_Result_with_Encryption(ms.ToArray()) { Success = true, ErrorString = "" });
-            }
         }
 
         [Command(104)]

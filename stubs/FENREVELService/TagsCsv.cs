@@ -67,6 +67,7 @@ namespace FENREVELService
             {
                 return r.Error("Error saving Tag Configuration to " + req.StringValue + ": " + ex.Message);
             }
+            r.State.LastUsedPaths["Tags"] = req.StringValue;
             return r.Ok();
         }
 
@@ -97,6 +98,7 @@ namespace FENREVELService
                     t.Values[keys[i]] = e.Values[i].GetValue();
                 r.State.Tags[e.Name] = t;
             }
+            r.State.LastUsedPaths["Tags"] = req.StringValue;
             return r.Ok();
         }
 

@@ -1,0 +1,322 @@
+// A stand-in for the engine service: the property commands every configuration page of the program
+// uses, 65 (Config_Values) and 384 (Config_Values_with_Encryption), packed as 1065 / 1384. The
+// request names a ConfigType and a method: GetDefaultProperties, GetListViewNames, GetProperties or
+// SetProperties. The properties are the parameters and defaults of the state the library's own
+// commands use (the section stores, the tags, the users, the options), so the program and the
+// library edit one state. System Status and License are read-only views of the runtime,
+// system-error and unlicensed state.
+using System;
+using System.Collections.Generic;
+using System.Globalization;
+using System.IO;
+using System.Linq;
+using BeldaTo;
+using ProtoBuf;
+
+namespace FENREVELService
+{
+    internal static class PropertiesCommands
+    {
+        private const string OneClick = "One Click Data Logging";
+        private const string BaseGroup = "DBBaseGroupName";
+        // ClassProperty.ePropInputType of the program's list editors.
+        private const int UDPBroadcastList = 140;
+        private const int UDPReceiveList = 141;
+
+        /// <summary>ConfigType -> the section store that holds its items.</summary>
+        private static readonly Dictionary<string, string> s_Stores = new Dictionary<string, string>
+        {
+            { "Drivers", SectionStore.DriverInterface },
+            { "Data Logging", SectionStore.DataLogging },
+            { OneClick, SectionStore.DataLogging },
+            { "Alarm Logging", SectionStore.AlarmLogging },
+            { "Alarm Notification", SectionStore.AlarmNotification },
+            { "Alarm And Event OPC Servers", SectionStore.AEOPCServers },
+            { "Reports", SectionStore.Report },
+            { "Recipes", SectionStore.Recipe },
+            { "Data Route", SectionStore.DataRoute },
+            { "Live Data Cloud Servers", SectionStore.LiveDataCloud },
+            { "Security", SectionStore.SecurityGroups },
+        };
+
+        /// <summary>
+        /// Config_Values (65) or Config_Values_with_Encryption (384); the reply is the matching
+        /// Config_Values_Result[_with_Encryption], its packed value the method's answer.
+        /// </summary>
+        [Command(65, PackedReply = true)]
+        [Command(384, PackedReply = true)]
+        internal static byte[] ConfigValues(Request r)
+        {
+            bool encrypted = r.Packet.CommandNumber % 1000 == 384;
+            string type;
+            byte[] packed;
+            if (encrypted)
+            {
+                var req = r.Read<Config_Values_with_Encryption>();
+                type = req.ConfigType;
+                packed = req.GetPackedValueFromRequest();
+            }
+            else
+            {
+                var req = r.Read<Config_Values>();
+                type = req.ConfigType;
+                packed = req.PackedValueFromRequest;
+            }
+            var sub = Read<Config_Sub_Values>(packed);
+            byte[] answer = Dispatch(r, type ?? "", sub, out string error);
+            if (encrypted)
+                return r.Reply(error == null ? new Config_Values_Result_with_Encryption(answer ?? new byte[0]) { Success = true, ErrorString = "" }
+                    : new Config_Values_Result_with_Encryption { Success = false, ErrorString = error });
+            return r.Reply(new Config_Values_Result { Success = error == null, ErrorString = error ?? "", PackedValueFromResponse = answer });
+        }
+
+        private static byte[] Dispatch(Request r, string type, Config_Sub_Values sub, out string error)
+        {
+            error = null;
+            switch (sub.MethodName)
+            {
+                case "GetDefaultProperties":
+                    return Bytes(Properties(r, type, null, out error));
+                case "GetProperties":
+                    string item = Read<string>(sub.PackedValueFromRequest) ?? "";
+                    FENREVEL_Property[] props = Properties(r, type, item, out error);
+                    if (type != "Tags" || error != null)
+                        return Bytes(props);
+                    SectionStore drivers = r.State.Sections[SectionStore.DriverInterface];
+                    return Bytes(new Get_All_Data_For_A_Tag_Result
+                    {
+                        Success = true,
+                        ErrorString = "",
+                        FENREVELProperties = props,
+                        DriverNames = drivers.Names(),
+                        DriverTypes = drivers.Names().Select(d => (string)drivers.Get(d, "Driver", out string unused)).ToArray(),
+                    });
+                case "GetListViewNames":
+                    return ListViewNames(r.State, type, out error);
+                case "SetProperties":
+                    error = SetProperties(r.State, type, Read<Config_SetProperties>(sub.PackedValueFromRequest), sub.Version);
+                    return null;
+            }
+            error = "Method " + sub.MethodName + " is not supported by the stand-in";
+            return null;
+        }
+
+        /// <summary>The properties of a page: the defaults when item is null, else the values of that item.</summary>
+        private static FENREVEL_Property[] Properties(Request r, string type, string item, out string error)
+        {
+            error = null;
+            EngineState s = r.State;
+            switch (type)
+            {
+                case "Tags":
+                    TagRecord t = new TagRecord();
+                    if (item != null && !s.Tags.TryGetValue(item, out t))
+                        break;
+                    var tag = new List<FENREVEL_Property> { Prop("TagName", item == null ? "" : item.Substring(item.LastIndexOf('.') + 1)), Prop("Name", item ?? "") };
+                    for (int p = 0; p < TagTree.Parameters.Length; p++)
+                        for (int q = 0; q < TagTree.Properties.Length; q++)
+                            tag.Add(Prop(TagTree.Parameters[p][0] + "_" + TagTree.Properties[q][0], TagTree.Get(t, p, q)));
+                    return tag.ToArray();
+                case "Users":
+                    if (item != null && !s.Users.ContainsKey(item))
+                        break;
+                    // The password is never shown, only replaced.
+                    return new[] { Prop("Name", item ?? ""), Prop("Password", ""), Prop("Group", item != null && s.UserGroups.TryGetValue(item, out string g) ? g : "") };
+                case "Options":
+                    return s.Options.Select(o => Prop(o.Key, o.Value)).ToArray();
+                case "System Status":
+                    int inError = s.SystemErrors.GroupBy(e => e.SystemType + "\n" + e.Group + "\n" + e.Category).Count(c => c.Last().IsError);
+                    return new[]
+                    {
+                        Prop("Version", r.Version), Prop("InRuntime", s.InRuntime), Prop("License", InfoHandlers.LicenseString),
+                        Prop("TagCount", s.TagCount), Prop("ClientsConnected", s.Clients.Count(c => c.User != null)), Prop("SystemErrors", inError),
+                    };
+                case "License":
+                    // An unlicensed engine: no code, no paid maintenance, no demo running.
+                    return new[] { Prop("LicenseCode", ""), Prop("License", InfoHandlers.LicenseString), Prop("MaintenanceExpired", true), Prop("EnableDemoMode", false), Prop("UpdateStatus", "") };
+                case "UDP Broadcast":
+                    SectionStore b = s.Sections[SectionStore.UDPBroadcast];
+                    object[] clients = { b.Names().Select(n => (string)b.Get(n, "IPAddress", out string unused)).ToArray(), b.Names().Select(n => (int)b.Get(n, "Port", out string unused)).ToArray() };
+                    return new[] { Prop("ClientIPsAndPorts", clients, UDPBroadcastList) };
+                case "UDP Receive":
+                    SectionStore u = s.Sections[SectionStore.UDPReceive];
+                    return new[] { Prop("PortNumbers", u.Names().Select(n => (int)u.Get(n, "Port", out string unused)).ToArray(), UDPReceiveList) };
+                default:
+                    if (!s_Stores.TryGetValue(type, out string name))
+                    {
+                        error = "Configuration type " + type + " is not supported by the stand-in";
+                        return null;
+                    }
+                    SectionStore store = s.Sections[name];
+                    object[] values = item == null ? store.Parameters.Select(store.Default).ToArray() : store.GetAll(item, out error);
+                    if (error != null)
+                        return null;
+                    var list = store.Parameters.Select((p, i) => Prop(p, values[i])).ToList();
+                    if (type == OneClick)
+                        list[0] = Prop(BaseGroup, values[0]);
+                    return list.ToArray();
+            }
+            error = type + " " + item + " does not exist";
+            return null;
+        }
+
+        private static byte[] ListViewNames(EngineState s, string type, out string error)
+        {
+            error = null;
+            if (type == "Users")
+                return Bytes(s.Users.Keys.ToArray());
+            if (type == "SecEnableNames")
+            {
+                // The security group switches that "enable all" turns on; none turns the other way.
+                SectionStore groups = s.Sections[SectionStore.SecurityGroups];
+                return Bytes(new Config_GetListViewNames_SecEnableNames_Result { EnableNames = groups.Parameters.Where(p => groups.Default(p) is bool).ToArray(), DisableNames = new string[0] });
+            }
+            if (!s_Stores.TryGetValue(type, out string name))
+            {
+                error = "Configuration type " + type + " is not supported by the stand-in";
+                return null;
+            }
+            SectionStore store = s.Sections[name];
+            if (type == "Drivers")
+                return Bytes(new Config_GetListViewNames_Drivers_Result { DriverNames = store.Names(), DriverTypes = store.Names().Select(d => (string)store.Get(d, "Driver", out string unused)).ToArray() });
+            return Bytes(store.Names());
+        }
+
+        /// <summary>Sets the named properties of the item, adding it when it is new; all or none. Null when done, else the error.</summary>
+        private static string SetProperties(EngineState s, string type, Config_SetProperties req, short subVersion)
+        {
+            string[] names = req.ItemNames ?? new string[0];
+            object[] values = (req.FENREVELValues ?? new FENREVEL_Value[0]).Select(v => v?.GetValue()).ToArray();
+            if (names.Length != values.Length)
+                return "The number of property names and values differ";
+            object Value(string n) => Array.IndexOf(names, n) < 0 ? null : values[Array.IndexOf(names, n)];
+            switch (type)
+            {
+                case "Options":
+                    return OptionsHandlers.SetAll(s, names, values);
+                case "Tags":
+                    return SetTag(s, req.Name, names, values);
+                case "Users":
+                    return SetUser(s, req.Name, Value("Password"), Convert.ToString(Value("Group"), CultureInfo.InvariantCulture), subVersion);
+                case "UDP Broadcast":
+                    object[] clients = Value("ClientIPsAndPorts") as object[] ?? new object[] { new string[0], new int[0] };
+                    string[] ips = (string[])clients[0];
+                    return Replace(s.Sections[SectionStore.UDPBroadcast], ips.Select((ip, i) => new object[] { ip, ((int[])clients[1])[i] }).ToArray(), "IPAddress", "Port");
+                case "UDP Receive":
+                    return Replace(s.Sections[SectionStore.UDPReceive], ((int[])Value("PortNumbers") ?? new int[0]).Select(p => new object[] { p }).ToArray(), "Port");
+            }
+            if (!s_Stores.TryGetValue(type, out string name))
+                return "Properties of " + type + " cannot be set";
+            SectionStore store = s.Sections[name];
+            string key = type == OneClick ? BaseGroup : SectionStore.NameParameter;
+            string group = type != OneClick && !string.IsNullOrEmpty(req.Name) ? req.Name : Convert.ToString(Value(key), CultureInfo.InvariantCulture);
+            bool adding = !store.Exists(group);
+            string error = adding ? store.Add(group) : null;
+            if (error == null)
+                error = store.Set(group, names.Where(n => n != key).ToArray(), values.Where((v, i) => names[i] != key).ToArray());
+            if (error != null && adding)
+                store.Remove(group);
+            return error;
+        }
+
+        /// <summary>Tag properties are "Parameter_Property"; TagName and Name name the tag, which is added when new.</summary>
+        private static string SetTag(EngineState s, string full, string[] names, object[] values)
+        {
+            if (string.IsNullOrEmpty(full))
+                return "The Tag name is blank";
+            var set = new List<Action<TagRecord>>();
+            for (int i = 0; i < names.Length; i++)
+            {
+                if (names[i] == "TagName" || names[i] == "Name")
+                    continue;
+                string[] parts = (names[i] ?? "").Split(new[] { '_' }, 2);
+                int p = TagTree.ParameterIndex(parts[0]);
+                int q = parts.Length < 2 ? -1 : TagTree.PropertyIndex(parts[1]);
+                if (p < 0 || q < 0)
+                    return "Invalid property " + names[i];
+                object value;
+                try
+                {
+                    value = Convert.ChangeType(values[i], TagTree.Get(new TagRecord(), p, q).GetType(), CultureInfo.InvariantCulture);
+                }
+                catch (Exception ex) when (ex is FormatException || ex is InvalidCastException || ex is OverflowException)
+                {
+                    return "Invalid value for property " + names[i];
+                }
+                set.Add(t => TagTree.Set(t, p, q, value));
+            }
+            TagTree.AddTag(s, full);
+            foreach (Action<TagRecord> a in set)
+                a(s.Tags[full]);
+            return null;
+        }
+
+        /// <summary>A user and its security group; the password in its plain form (below 311) or kept.</summary>
+        private static string SetUser(EngineState s, string user, object password, string group, short subVersion)
+        {
+            if (string.IsNullOrEmpty(user))
+                return "The user name is blank";
+            if (!string.IsNullOrEmpty(group) && !s.Sections[SectionStore.SecurityGroups].Exists(group))
+                return "Security group " + group + " does not exist";
+            // Sub version 3 (311 and later) carries only a one-way hash of the password, which the stand-in cannot log in with.
+            if (subVersion == 3 && password != null)
+                return "The stand-in keeps passwords in their encrypted form only: set the password by a users CSV import";
+            string current = s.Users.TryGetValue(user, out string c) ? c : "";
+            s.Users[user] = string.IsNullOrEmpty(password as string) ? current : EngineState.EncryptPassword((string)password);
+            s.UserGroups[user] = group ?? "";
+            return null;
+        }
+
+        /// <summary>
+        /// Makes a list-like section hold exactly the entries given (values of the parameters named):
+        /// groups that match an entry stay, the others go, and each missing entry is added as a group
+        /// named by its values joined with '_'.
+        /// </summary>
+        private static string Replace(SectionStore store, object[][] entries, params string[] parameters)
+        {
+            string Key(object[] e) => string.Join("_", e.Select(SectionStore.ToText));
+            var wanted = entries.Select(Key).ToList();
+            foreach (string g in store.Names())
+                if (!wanted.Remove(Key(parameters.Select(p => store.Get(g, p, out string unused)).ToArray())))
+                    store.Remove(g);
+            foreach (object[] e in entries.Where(e => wanted.Contains(Key(e))))
+            {
+                string error = store.Add(Key(e)) ?? store.Set(Key(e), parameters, e);
+                if (error != null)
+                    return error;
+            }
+            return null;
+        }
+
+        private static FENREVEL_Property Prop(string name, object value, int inputType = 0)
+        {
+            return new FENREVEL_Property
+            {
+                Name = name,
+                Description = name,
+                Help = "",
+                PropertyType = value.GetType().FullName,
+                FENREVELValue = new FENREVEL_Value(value),
+                InputType = inputType,
+                Binding = "",
+                Units = "",
+            };
+        }
+
+        private static T Read<T>(byte[] bytes)
+        {
+            return Serializer.Deserialize<T>(new MemoryStream(bytes ?? new byte[0]));
+        }
+
+        private static byte[] Bytes<T>(T value)
+        {
+            if (value == null)
+                return null;
+            using (MemoryStream ms = new MemoryStream())
+            {
+                Serializer.Serialize(ms, value);
+                return ms.ToArray();
+            }
+        }
+    }
+}
