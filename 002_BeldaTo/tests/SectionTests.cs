@@ -184,7 +184,8 @@ namespace BeldaTo.Tests
             {
                 string header = s.Header(node);
                 Assert.StartsWith("Name,", header);
-                Assert.NotEqual("", s.Import(new[] { "Name,Enabled", "First,True" }, node, ref error));
+                string enabled = header.Split(',')[1]; // Enabled, or EnableHosting
+                Assert.NotEqual("", s.Import(new[] { "Name," + enabled, "First,True" }, node, ref error));
                 string[] saved = s.Export(node, ref error);
                 Assert.Single(saved);
                 Assert.StartsWith("First,True", saved[0]);
@@ -198,7 +199,7 @@ namespace BeldaTo.Tests
                 Assert.Equal(saved, s.Export(node, ref error));
 
                 // An import without the Name column changes nothing.
-                Assert.Equal("", s.Import(new[] { "Enabled", "False" }, node, ref error));
+                Assert.Equal("", s.Import(new[] { enabled, "False" }, node, ref error));
                 Assert.Equal("The header must have a Name column", error);
                 Assert.Equal(saved, s.Export(node, ref error));
             }

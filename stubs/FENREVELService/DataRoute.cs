@@ -1,6 +1,6 @@
 // A stand-in for the engine service: the program's data route commands (add, remove, save, load, CSV
 // with a tag file per route) and Live Data Cloud servers (add, remove, the nodes they host), on the
-// DataRoute and LiveDataCloud section stores. A Live Data Cloud server is kept as the group named
+// DataRoute and RemoteSCADAHosting section stores (the Live Data Cloud page edits remote SCADA hosting). A Live Data Cloud server is kept as the group named
 // "Server: <server> Hosting Name: <hosting name>", the text the program lists and removes it by.
 using System.Linq;
 using BeldaTo;
@@ -61,15 +61,15 @@ namespace FENREVELService
             var req = r.Read<Remote_SCADA_Host_Server>();
             if (string.IsNullOrEmpty(req.ServerNodeName) || string.IsNullOrEmpty(req.RemoteSCADAHostingName))
                 return r.Error("A server and a hosting name are required");
-            SectionStore s = r.State.Sections[SectionStore.LiveDataCloud];
+            SectionStore s = r.State.Sections[SectionStore.RemoteSCADAHosting];
             string name = "Server: " + req.ServerNodeName + HostingNameLabel + req.RemoteSCADAHostingName;
-            return SectionsProgramCommands.Done(r, s.Add(name) ?? s.Set(name, new[] { "Enabled", "Host" }, new object[] { req.EnableHosting, req.ServerNodeName }));
+            return SectionsProgramCommands.Done(r, s.Add(name) ?? s.Set(name, new[] { "EnableHosting", "Server", "HostingName" }, new object[] { req.EnableHosting, req.ServerNodeName, req.RemoteSCADAHostingName }));
         }
 
         [Command(198)]
         internal static byte[] RemoveLiveDataCloudServer(Request r)
         {
-            return SectionsProgramCommands.Done(r, r.State.Sections[SectionStore.LiveDataCloud].Remove(r.Read<Ver_User_Pass_String>().StringValue));
+            return SectionsProgramCommands.Done(r, r.State.Sections[SectionStore.RemoteSCADAHosting].Remove(r.Read<Ver_User_Pass_String>().StringValue));
         }
 
         /// <summary>Live Data Cloud nodes trying to host here: the hosting name of every server kept.</summary>
@@ -82,9 +82,9 @@ namespace FENREVELService
         /// <summary>The hosting names of the Live Data Cloud servers kept, only those with hosting enabled when enabledOnly.</summary>
         internal static string[] HostingNames(EngineState state, bool enabledOnly)
         {
-            SectionStore s = state.Sections[SectionStore.LiveDataCloud];
-            return s.Names().Where(n => n.Contains(HostingNameLabel) && (!enabledOnly || (bool)s.Get(n, "Enabled", out string unused)))
-                .Select(n => n.Substring(n.IndexOf(HostingNameLabel) + HostingNameLabel.Length)).ToArray();
+            SectionStore s = state.Sections[SectionStore.RemoteSCADAHosting];
+            return s.Names().Where(n => !enabledOnly || (bool)s.Get(n, "EnableHosting", out string unused))
+                .Select(n => SectionStore.ToText(s.Get(n, "HostingName", out string unused))).Where(h => h != "").ToArray();
         }
     }
 }

@@ -35,7 +35,7 @@ namespace FENREVELService
             { "Reports", SectionStore.Report },
             { "Recipes", SectionStore.Recipe },
             { "Data Route", SectionStore.DataRoute },
-            { "Live Data Cloud Servers", SectionStore.LiveDataCloud },
+            { "Live Data Cloud Servers", SectionStore.RemoteSCADAHosting },
             { "Security", SectionStore.SecurityGroups },
         };
 
@@ -270,11 +270,11 @@ namespace FENREVELService
         /// <summary>
         /// Makes a list-like section hold exactly the entries given (values of the parameters named):
         /// groups that match an entry stay, the others go, and each missing entry is added as a group
-        /// named by its values joined with '_'.
+        /// named by its values joined with ':'.
         /// </summary>
         private static string Replace(SectionStore store, object[][] entries, params string[] parameters)
         {
-            string Key(object[] e) => string.Join("_", e.Select(SectionStore.ToText));
+            string Key(object[] e) => string.Join(":", e.Select(SectionStore.ToText));
             var wanted = entries.Select(Key).ToList();
             foreach (string g in store.Names())
                 if (!wanted.Remove(Key(parameters.Select(p => store.Get(g, p, out string unused)).ToArray())))

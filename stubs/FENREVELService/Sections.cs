@@ -26,7 +26,6 @@ namespace FENREVELService
         internal const string DriverInterface = "DriverInterface";
         internal const string SecurityGroups = "SecurityGroups";
         internal const string DataRoute = "DataRoute";
-        internal const string LiveDataCloud = "LiveDataCloud";
 
         internal const string NameParameter = "Name";
 
@@ -46,6 +45,9 @@ namespace FENREVELService
         }
 
         internal string[] Parameters { get { return m_Parameters.ToArray(); } }
+
+        /// <summary>The heading of the Name column in the CSV header ("Logging Group Name", "Recipe Name", ...); imports take either.</summary>
+        internal string NameColumn { get; set; } = NameParameter;
 
         /// <summary>The value a parameter of a new group starts with ("" for Name); its type is the parameter's type.</summary>
         internal object Default(string parameter)
@@ -143,7 +145,7 @@ namespace FENREVELService
 
         internal string Header()
         {
-            return Csv.Line(m_Parameters);
+            return Csv.Line(new[] { NameColumn }.Concat(m_Parameters.Skip(1)));
         }
 
         /// <summary>One CSV line per group, in the order of Header.</summary>
@@ -166,7 +168,7 @@ namespace FENREVELService
                 error = "No CSV strings to import";
                 return null;
             }
-            string[] columns = Csv.Split(lines[0]);
+            string[] columns = Csv.Split(lines[0]).Select(c => c == NameColumn ? NameParameter : c).ToArray();
             int nameColumn = Array.IndexOf(columns, NameParameter);
             if (nameColumn < 0)
             {

@@ -3,6 +3,7 @@
 // at log-in) with their group in EngineState.UserGroups. Both are defined by CSV import and by the
 // property commands (Properties.cs); 116/117 save and load the groups to a file.
 using System;
+using System.IO;
 using System.Linq;
 using BeldaTo;
 
