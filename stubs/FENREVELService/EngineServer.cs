@@ -312,12 +312,12 @@ namespace FENREVELService
             string address = conn.Client.Address.Split(':')[0];
             if (p != null)
             {
-                foreach (KeyValuePair<string, string> login in State.KnownLogins())
+                foreach (KeyValuePair<string, string> login in State.LoginKeys())
                 {
-                    if (ABFunctions.ComputeAB(p, ABFunctions.ComputeABAsString(login.Key, login.Value)).SequenceEqual(solution))
+                    if (ABFunctions.ComputeAB(p, login.Value).SequenceEqual(solution))
                     {
                         conn.Client.User = login.Key;
-                        conn.Client.EncryptedPassword = login.Value;
+                        conn.Client.Key = login.Value;
                         conn.Refused = false;
                         if (login.Key != "")
                         {
@@ -343,10 +343,10 @@ namespace FENREVELService
             if (conn.Refused)
             {
                 conn.Refused = false;
-                conn.Client.User = conn.Client.EncryptedPassword = null;
+                conn.Client.User = conn.Client.Key = null;
             }
             string user = conn.Client.User;
-            string encryptedPassword = conn.Client.EncryptedPassword;
+            string key = conn.Client.Key;
             if (Version < 311)
             {
                 // Credentials travel in the request body (UEP, field 2) below 311. A request without
@@ -357,12 +357,12 @@ namespace FENREVELService
                 {
                     bool known = State.IsKnownLogin(uepUser, uepPassword);
                     conn.Client.User = user = known ? uepUser : null;
-                    conn.Client.EncryptedPassword = encryptedPassword = known ? uepPassword : null;
+                    conn.Client.Key = key = known ? ABFunctions.ComputeABAsString(uepUser, uepPassword) : null;
                 }
                 else if (user == null && State.IsKnownLogin("", ""))
                 {
                     user = "";
-                    encryptedPassword = "";
+                    key = ABFunctions.ComputeABAsString("", "");
                 }
             }
 
@@ -388,7 +388,7 @@ namespace FENREVELService
             {
                 try
                 {
-                    data = ABFunctions.ConfigUnPack(ABFunctions.ComputeABAsString(user, encryptedPassword), conn.InstanceID, data ?? new byte[0]);
+                    data = ABFunctions.ConfigUnPack(key, conn.InstanceID, data ?? new byte[0]);
                 }
                 catch (Exception)
                 {
@@ -396,7 +396,7 @@ namespace FENREVELService
                 }
             }
 
-            Request request = new Request(packet, data, State, user ?? "", encryptedPassword ?? "", Version, handler.PackedReply, conn.InstanceID);
+            Request request = new Request(packet, data, State, user ?? "", key ?? "", Version, handler.PackedReply, conn.InstanceID);
             try
             {
                 return handler.Run(request);

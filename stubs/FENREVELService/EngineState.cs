@@ -18,6 +18,12 @@ namespace FENREVELService
         /// </summary>
         internal readonly Dictionary<string, string> Users = new Dictionary<string, string>(StringComparer.Ordinal);
 
+        /// <summary>
+        /// Users whose password the program set at 311 and later: it sends only the key ComputeABAsString(user,
+        /// encrypted password), which CheckAB checks as it is (their entry in Users is null).
+        /// </summary>
+        internal readonly Dictionary<string, string> PasswordKeys = new Dictionary<string, string>(StringComparer.Ordinal);
+
         /// <summary>Runtime flag: StartRuntime (376) sets it, StopRuntime (377) clears it.</summary>
         internal bool InRuntime;
 
@@ -66,8 +72,8 @@ namespace FENREVELService
             {
                 return new List<KeyValuePair<string, string>> { new KeyValuePair<string, string>("", "") };
             }
-            return Users.Concat(s_ProgramPhrases.SelectMany(phrase => Users.Select(u => new KeyValuePair<string, string>(u.Key, InProgramPhrase(u.Value, phrase))))
-                .Where(u => u.Value != null)).ToList();
+            return Users.Concat(s_ProgramPhrases.SelectMany(phrase => Users.Select(u => new KeyValuePair<string, string>(u.Key, InProgramPhrase(u.Value, phrase)))))
+                .Where(u => u.Value != null).ToList();
         }
 
         private static readonly string[] s_ProgramPhrases = { "ENCRYPTION_PHRASE_PLACEHOLDER", "YOUR_ENCRYPTION_KEY", "<encryption-key>" };
@@ -85,9 +91,17 @@ namespace FENREVELService
             }
         }
 
+        /// <summary>The (user, key) pairs CheckAB accepts: ComputeABAsString of each known login, and the users' password keys.</summary>
+        internal List<KeyValuePair<string, string>> LoginKeys()
+        {
+            return KnownLogins().Select(l => new KeyValuePair<string, string>(l.Key, ABFunctions.ComputeABAsString(l.Key, l.Value)))
+                .Concat(PasswordKeys.Where(k => Users.ContainsKey(k.Key))).ToList();
+        }
+
         internal bool IsKnownLogin(string user, string encryptedPassword)
         {
-            return KnownLogins().Any(l => l.Key == (user ?? "") && l.Value == (encryptedPassword ?? ""));
+            string key = ABFunctions.ComputeABAsString(user ?? "", encryptedPassword ?? "");
+            return LoginKeys().Any(l => l.Key == (user ?? "") && l.Value == key);
         }
 
         internal void AddSystemError(string systemType, string group, string category, string message, bool isError)
@@ -131,7 +145,7 @@ namespace FENREVELService
         /// <summary>The user the connection was identified as ("" anonymous), null while it is not identified.</summary>
         internal string User { get; set; }
 
-        /// <summary>The encrypted password of User.</summary>
-        internal string EncryptedPassword { get; set; }
+        /// <summary>ComputeABAsString(User, encrypted password): the key of packed requests and replies.</summary>
+        internal string Key { get; set; }
     }
 }

@@ -167,9 +167,12 @@ namespace FENREVELService
                 return Bytes(s.Users.Keys.ToArray());
             if (type == "SecEnableNames")
             {
-                // The security group switches that "enable all" turns on; none turns the other way.
+                // The security group switches that "enable all" turns on, and those it turns off (off by default).
+                // Protobuf sends an empty list as nothing, which the page cannot loop over: an empty list goes
+                // as one blank name, which the page skips.
                 SectionStore groups = s.Sections[SectionStore.SecurityGroups];
-                return Bytes(new Config_GetListViewNames_SecEnableNames_Result { EnableNames = groups.Parameters.Where(p => groups.Default(p) is bool).ToArray(), DisableNames = new string[0] });
+                string[] Switches(bool on) => groups.Parameters.Where(p => groups.Default(p) is bool b && b == on).DefaultIfEmpty("").ToArray();
+                return Bytes(new Config_GetListViewNames_SecEnableNames_Result { EnableNames = Switches(true), DisableNames = Switches(false) });
             }
             if (!s_Stores.TryGetValue(type, out string name))
             {
@@ -251,18 +254,22 @@ namespace FENREVELService
             return null;
         }
 
-        /// <summary>A user and its security group; the password in its plain form (below 311) or kept.</summary>
+        /// <summary>A user and its security group; the password in its plain form (below 311) or as its key (sub version 3, 311 and later), or kept when empty.</summary>
         private static string SetUser(EngineState s, string user, object password, string group, short subVersion)
         {
             if (string.IsNullOrEmpty(user))
                 return "The user name is blank";
             if (!string.IsNullOrEmpty(group) && !s.Sections[SectionStore.SecurityGroups].Exists(group))
                 return "Security group " + group + " does not exist";
-            // Sub version 3 (311 and later) carries only a one-way hash of the password, which the stand-in cannot log in with.
-            if (subVersion == 3 && password != null)
-                return "The stand-in keeps passwords in their encrypted form only: set the password by a users CSV import";
             string current = s.Users.TryGetValue(user, out string c) ? c : "";
-            s.Users[user] = string.IsNullOrEmpty(password as string) ? current : EngineState.EncryptPassword((string)password);
+            s.Users[user] = string.IsNullOrEmpty(password as string) ? current : subVersion == 3 ? null : EngineState.EncryptPassword((string)password);
+            // Sub version 3 (311 and later) carries the password as its key ComputeABAsString(user, encrypted password).
+            if (!string.IsNullOrEmpty(password as string))
+            {
+                s.PasswordKeys.Remove(user);
+                if (subVersion == 3)
+                    s.PasswordKeys[user] = (string)password;
+            }
             s.UserGroups[user] = group ?? "";
             return null;
         }

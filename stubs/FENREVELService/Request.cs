@@ -43,17 +43,17 @@ namespace FENREVELService
     /// <summary>One protobuf request, already checked and unpacked by the core.</summary>
     internal sealed class Request
     {
-        private readonly string m_EncryptedPassword;
+        private readonly string m_Key;
         private readonly string m_InstanceID;
 
-        internal Request(FENREVELPacket packet, byte[] data, EngineState state, string user, string encryptedPassword,
+        internal Request(FENREVELPacket packet, byte[] data, EngineState state, string user, string key,
             int version, bool packedReply, string instanceID)
         {
             Packet = packet;
             Data = data ?? new byte[0];
             State = state;
             User = user;
-            m_EncryptedPassword = encryptedPassword;
+            m_Key = key;
             Version = version;
             PackedReply = packedReply;
             m_InstanceID = instanceID;
@@ -89,7 +89,7 @@ namespace FENREVELService
             }
             if (PackedReply && Version >= 311)
             {
-                bytes = ABFunctions.ConfigPack(ABFunctions.ComputeABAsString(User, m_EncryptedPassword), m_InstanceID, bytes);
+                bytes = ABFunctions.ConfigPack(m_Key, m_InstanceID, bytes);
             }
             return bytes;
         }

@@ -32,6 +32,7 @@ namespace FENREVELService
             if (user == null || !r.State.Users.Remove(user))
                 return r.Error("User " + user + " does not exist");
             r.State.UserGroups.Remove(user);
+            r.State.PasswordKeys.Remove(user);
             return r.Ok();
         }
 
@@ -79,7 +80,7 @@ namespace FENREVELService
         internal static byte[] SecurityUsersCSVExport(Request r)
         {
             string[] lines = new[] { "Success" }.Concat(r.State.Users.Select(u =>
-                Csv.Line(new[] { u.Key, "", u.Value, r.State.UserGroups.TryGetValue(u.Key, out string g) ? g : "" }))).ToArray();
+                Csv.Line(new[] { u.Key, "", u.Value ?? "", r.State.UserGroups.TryGetValue(u.Key, out string g) ? g : "" }))).ToArray();
             if (r.Version < 303)
                 return r.Reply(lines);
             var reply = new Strings_with_Encryption();
@@ -128,6 +129,8 @@ namespace FENREVELService
                     current = "";
                 }
                 r.State.Users[name] = !string.IsNullOrEmpty(password) ? EngineState.EncryptPassword(password) : !string.IsNullOrEmpty(encrypted) ? encrypted : current;
+                if (r.State.Users[name] != current)
+                    r.State.PasswordKeys.Remove(name);
                 if (columns.Contains("Group"))
                     r.State.UserGroups[name] = Cell(columns, cells, "Group");
             }
