@@ -125,6 +125,22 @@ namespace BeldaTo.Tests
         }
 
         [Fact]
+        public void GetAllAlarmsBeforeAnyAlarmGivesTheHeaderOnly()
+        {
+            EngineServer server = EngineFixture.Start();
+            try
+            {
+                string err = "";
+                object[] rows = new Config().GetAllAlarms("localhost:" + server.Port, ref err);
+                Assert.Equal(23, ((object[])Assert.Single(rows)).Length);
+            }
+            finally
+            {
+                server.Stop();
+            }
+        }
+
+        [Fact]
         public void OpcDaBrowsingWalksTheStandInNamespace()
         {
             var c = new Config();

@@ -184,6 +184,7 @@ namespace BeldaTo.Tests
             {
                 string header = s.Header(node);
                 Assert.StartsWith("Name,", header);
+                Assert.Equal(new[] { header }, s.Export(node, ref error));
                 Assert.NotEqual("", s.Import(new[] { "Name,Enabled", "First,True" }, node, ref error));
                 string[] saved = s.Export(node, ref error);
                 Assert.Single(saved);

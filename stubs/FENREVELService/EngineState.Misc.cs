@@ -17,6 +17,8 @@ namespace FENREVELService
             { "DefaultPollRate", 1.0 },
             { "MaxClientConnections", 100 },
             { "DataBufferingEnabled", false },
+            { "UIEngineUseHttps", false },
+            { "UIEnginePort", 58728 },
         };
 
         /// <summary>Where SaveOptions writes and LoadOptions reads, one file per engine instance.</summary>
@@ -31,6 +33,12 @@ namespace FENREVELService
         /// <summary>OPC DA server names the stand-in browses (one, backed by OPCItems) and alarm-and-event servers.</summary>
         internal readonly string[] OPCServers = { "StandIn.Simulator.1" };
         internal readonly string[] AEOPCServers = { "StandIn.AlarmsEvents.1" };
+
+        /// <summary>The network nodes the stand-in sees: it listens on loopback only, so this host alone.</summary>
+        internal readonly string[] NetworkNodes = { "localhost" };
+
+        /// <summary>The end points (security profiles) of the stand-in's OPC UA server, which serves OPCItems.</summary>
+        internal readonly string[] OPCUAEndPoints = { "None", "Basic256Sha256 - Sign", "Basic256Sha256 - SignAndEncrypt" };
 
         /// <summary>
         /// The stand-in's fixed device namespace, served by OPC DA (branches are the dotted prefixes)

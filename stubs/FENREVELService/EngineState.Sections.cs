@@ -20,7 +20,7 @@ namespace FENREVELService
             { SectionStore.UDPReceive, new SectionStore("Enabled", false, "Port", 0) },
             { SectionStore.RemoteSCADAHosting, new SectionStore("Enabled", false, "Host", "", "Port", 58727) },
             { SectionStore.AEOPCServers, new SectionStore("AttributesForComment", new string[0]) },
-            { SectionStore.DriverInterface, new SectionStore("Driver", "", "Enabled", false, "IPAddress", "") },
+            { SectionStore.DriverInterface, new SectionStore("Driver", "", "Enabled", false, "IPAddress", "", "OPCUAServer", "", "OPCUAEndPoint", "") },
             { SectionStore.SecurityGroups, new SectionStore("Description", "", "AllowRead", true, "AllowWrite", true) },
             { SectionStore.DataRoute, new SectionStore("Enabled", false, "DBProvider", "SQLite", "Server", "", "Database", "", "TableName", "", "DataRouteTags", new string[0]) },
             { SectionStore.LiveDataCloud, new SectionStore("Enabled", false, "Host", "", "Port", 58727) },

@@ -10,7 +10,7 @@ namespace FENREVELService
 {
     internal static class InfoHandlers
     {
-        private const string LicenseString = "Unlicensed";
+        internal const string LicenseString = "Unlicensed";
 
         /// <summary>GetAssemblyVersion: {"Success", version}.</summary>
         [Command(301)]
@@ -86,7 +86,7 @@ namespace FENREVELService
         }
 
         /// <summary>The last message of each category whose last message is an error.</summary>
-        private static IEnumerable<SystemErrorEntry> CurrentErrors(EngineState s)
+        internal static IEnumerable<SystemErrorEntry> CurrentErrors(EngineState s)
         {
             return s.SystemErrors
                 .GroupBy(e => Tuple.Create(e.SystemType, e.Group, e.Category))

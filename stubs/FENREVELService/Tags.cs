@@ -47,10 +47,12 @@ namespace FENREVELService
             new[] { "PollingRate", "Driver Interface Polling Rate" },
             new[] { "ABAddress", "AB Address" },
             new[] { "ABLogixDataType", "AB Logix Data Type" },
+            new[] { "OPCItem", "OPC Item" },
+            new[] { "OPCUANodeID", "OPC UA Node ID" },
         };
 
         /// <summary>The value a property reads as until it is set; its type is the property's type.</summary>
-        private static readonly object[] Defaults = { 0.0, "Double", "Value", "", "", 100.0, 0.0, false, 0, "", false, "", "", 1.0, "", "" };
+        private static readonly object[] Defaults = { 0.0, "Double", "Value", "", "", 100.0, 0.0, false, 0, "", false, "", "", 1.0, "", "", "", "" };
 
         internal const string TagColumn = "Tag";
         internal const string LastColumn = "Last Column";

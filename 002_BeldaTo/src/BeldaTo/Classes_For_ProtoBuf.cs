@@ -328,8 +328,9 @@ namespace BeldaTo
         [ProtoMember(3)]
         internal string[] HeaderColumns { get; set; }
 
+        /// <summary>Protobuf sends no alarms as nothing at all; they read as an empty array.</summary>
         [ProtoMember(4)]
-        internal Alarm_Data_Raw[] Alarms { get; set; }
+        internal Alarm_Data_Raw[] Alarms { get; set; } = new Alarm_Data_Raw[0];
 
     }
 
