@@ -68,10 +68,12 @@ namespace FENREVELService
                 Copy(s, tag, to);
             else if (from != "" && s.TagGroups.Contains(from))
             {
+                var groups = s.TagGroups.Where(g => TagTree.InGroup(g, from, true)).ToList();
+                var tags = s.Tags.Where(kv => TagTree.InGroup(kv.Key, from, true)).ToList();
                 TagTree.EnsureGroup(s, to);
-                foreach (string g in s.TagGroups.Where(g => TagTree.InGroup(g, from, true)).ToList())
+                foreach (string g in groups)
                     TagTree.EnsureGroup(s, to + g.Substring(from.Length));
-                foreach (var kv in s.Tags.Where(kv => TagTree.InGroup(kv.Key, from, true)).ToList())
+                foreach (var kv in tags)
                     Copy(s, kv.Value, to + kv.Key.Substring(from.Length));
             }
             else
