@@ -62,21 +62,21 @@ namespace FENREVELService
         }
 
         /// <summary>
-        /// The status of 323 with the quality of every tag and group (the Tags page). A tag's value is
-        /// good while the runtime runs; a group is good when no tag under it is bad.
+        /// The status of 323 with the quality of every tag and group (the Tags page), as the tags page
+        /// reads it (TagsProgramHandlers.Quality); a group is good when no tag under it is bad.
         /// </summary>
         [Command(401)]
         private static byte[] StatusErrorAndTagNQs(Request r)
         {
             EngineState s = r.State;
-            string[] bad = s.InRuntime ? new string[0] : s.Tags.Keys.ToArray();
+            string[] bad = s.Tags.Where(t => !TagsProgramHandlers.Quality(s, t.Value)).Select(t => t.Key).ToArray();
             return r.Reply(new Status_Error_And_TagNQs
             {
                 Runtime = s.InRuntime,
                 LicenseString = InfoHandlers.LicenseString,
                 SystemErrorHasOccurredAndNotRead = UnreadError(s),
                 SystemErrorExists = InfoHandlers.CurrentErrors(s).Any(),
-                TagNQs = s.Tags.Keys.Select(t => new TagNQ { FullName = t, ShortName = ShortName(t), Quality = s.InRuntime }).ToArray(),
+                TagNQs = s.Tags.Keys.Select(t => new TagNQ { FullName = t, ShortName = ShortName(t), Quality = !bad.Contains(t) }).ToArray(),
                 GroupNQs = s.TagGroups.Select(g => GroupQuality(g, bad)).ToArray(),
             });
         }

@@ -91,9 +91,11 @@ namespace FENREVELService
         /// <summary>
         /// Users CSV import: a header of any of Name (required), Password (plain, encrypted here),
         /// EncryptedPassword (as exported) and Group (an existing security group); a user that exists is
-        /// updated, else added. Nothing is changed when a line is wrong.
+        /// updated, else added. Nothing is changed when a line is wrong. The program sends it as 385 to
+        /// engines 303-310.
         /// </summary>
         [Command(147)]
+        [Command(385)]
         internal static byte[] SecurityUsersCSVImport(Request r)
         {
             string[] lines = (r.Read<Ver_User_Pass_Strings>().StringValues ?? new string[0]).Where(l => !string.IsNullOrWhiteSpace(l)).ToArray();

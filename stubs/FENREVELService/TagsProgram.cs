@@ -24,7 +24,7 @@ namespace FENREVELService
                 Success = true,
                 ErrorString = "",
                 TagNQs = r.State.Tags.Where(kv => TagTree.InGroup(kv.Key, req.ReferenceGroup, req.GetAllTagNames))
-                    .Select(kv => new TagNQ { FullName = kv.Key, ShortName = kv.Key.Substring(kv.Key.LastIndexOf('.') + 1), Quality = Quality(kv.Value) })
+                    .Select(kv => new TagNQ { FullName = kv.Key, ShortName = kv.Key.Substring(kv.Key.LastIndexOf('.') + 1), Quality = Quality(r.State, kv.Value) })
                     .ToArray(),
             });
         }
@@ -49,7 +49,7 @@ namespace FENREVELService
                 reply.Success = true;
                 reply.ValueAsString = Convert.ToString(value, CultureInfo.InvariantCulture);
                 reply.ValueAsFENREVELValue = new FENREVEL_Value(value);
-                reply.Quality = Quality(t);
+                reply.Quality = Quality(r.State, t);
             }
             return r.Reply(reply);
         }
@@ -193,10 +193,10 @@ namespace FENREVELService
             return r.Reply(new[] { new FENREVEL_Value(r.State.Options["UIEngineUseHttps"]), new FENREVEL_Value(r.State.Options["UIEnginePort"]) });
         }
 
-        /// <summary>A tag's value is good while the stand-in holds it itself (DataSource Value); it reaches no device.</summary>
-        internal static bool Quality(TagRecord t)
+        /// <summary>A tag's value is good while the runtime runs and the stand-in holds the value itself (DataSource Value); it reaches no device.</summary>
+        internal static bool Quality(EngineState s, TagRecord t)
         {
-            return Convert.ToString(TagTree.Get(t, 0, TagTree.PropertyIndex("DataSource"))) == "Value";
+            return s.InRuntime && Convert.ToString(TagTree.Get(t, 0, TagTree.PropertyIndex("DataSource"))) == "Value";
         }
 
         /// <summary>The tag and parameter of "Tag" (its Value) or "Tag.Parameter"; null when found, else the error text.</summary>

@@ -17,8 +17,8 @@ namespace FENREVELService
         }
 
         /// <summary>
-        /// Tag values by name: each tag's Value, good while the runtime runs; a tag the engine does not
-        /// hold is bad.
+        /// Tag values by name: each tag's Value, of the quality the tags page reads (TagsProgramHandlers.Quality);
+        /// a tag the engine does not hold is bad.
         /// </summary>
         [Command(322)]
         private static byte[] TagValues(Request r)
@@ -33,7 +33,7 @@ namespace FENREVELService
                 ErrorString = "",
                 ValuesAsStrings = tags.Select(t => t == null ? "" : SectionStore.ToText(TagTree.Get(t, value, TagTree.PropertyIndex("Value")))).ToArray(),
                 TimestampsAsStrings = tags.Select(t => now).ToArray(),
-                Qualities = tags.Select(t => t != null && r.State.InRuntime).ToArray(),
+                Qualities = tags.Select(t => t != null && TagsProgramHandlers.Quality(r.State, t)).ToArray(),
             });
         }
     }
