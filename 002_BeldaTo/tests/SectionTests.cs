@@ -223,7 +223,7 @@ namespace BeldaTo.Tests
                 Assert.Equal(1, c.SetAEOPCServerParameter("AE.Server.1", "AttributesForComment", new[] { "Operator", "Area" }, m_Node, ref error));
                 Assert.Equal(new[] { "AE.Server.1" }, c.GetAEOPCServerNames(m_Node, ref error));
                 string[] csv = new[] { c.AEOPCServersCSVHeaderString(m_Node) }.Concat(c.AEOPCServersCSVExport(m_Node, ref error)).ToArray();
-                Assert.Equal(new[] { "Name,AttributesForComment", "AE.Server.1,Operator;Area" }, csv);
+                Assert.Equal(new[] { "Name,AttributesForComment,ClassicOPC,OPCClassicServer", "AE.Server.1,Operator;Area,False," }, csv);
 
                 Assert.Equal(1, c.RemoveAEOPCServer("AE.Server.1", m_Node, ref error));
                 Assert.Empty(c.GetAEOPCServerNames(m_Node, ref error));

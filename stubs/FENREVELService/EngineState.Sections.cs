@@ -19,7 +19,7 @@ namespace FENREVELService
             { SectionStore.UDPBroadcast, new SectionStore("Enabled", false, "IPAddress", "", "Port", 0, "Tags", new string[0]) },
             { SectionStore.UDPReceive, new SectionStore("Enabled", false, "Port", 0) },
             { SectionStore.RemoteSCADAHosting, new SectionStore("EnableHosting", false, "Server", "", "HostingName", "", "Port", 58727) },
-            { SectionStore.AEOPCServers, new SectionStore("AttributesForComment", new string[0]) },
+            { SectionStore.AEOPCServers, new SectionStore("AttributesForComment", new string[0], "ClassicOPC", false, "OPCClassicServer", "") },
             { SectionStore.DriverInterface, new SectionStore("Driver", "", "Enabled", false, "IPAddress", "", "OPCUAServer", "", "OPCUAEndPoint", "") },
             { SectionStore.SecurityGroups, new SectionStore("Description", "", "AllowRead", true, "AllowWrite", true) },
             { SectionStore.DataRoute, new SectionStore("Enabled", false, "DBProvider", "SQLite", "Server", "", "Database", "", "TableName", "", "DataRouteTags", new string[0]) },

@@ -151,7 +151,8 @@ namespace FENREVELService
                     object[] values = item == null ? store.Parameters.Select(store.Default).ToArray() : store.GetAll(item, out error);
                     if (error != null)
                         return null;
-                    var list = store.Parameters.Select((p, i) => Prop(p, values[i])).ToList();
+                    // A list goes as its ';'-joined text: the page shows a value in a text box and sends that text back.
+                    var list = store.Parameters.Select((p, i) => Prop(p, values[i] is string[] a ? SectionStore.ToText(a) : values[i])).ToList();
                     if (type == OneClick)
                         list[0] = Prop(BaseGroup, values[0]);
                     return list.ToArray();
