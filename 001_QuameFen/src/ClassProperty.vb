@@ -7,7 +7,8 @@ Namespace Global.FENREVEL_DriverLibrary
 
         ''' <summary>How a property is edited and shown. The service sends these as numbers, but no literal in the code
         ''' gives one, so the numbers were chosen here ([free], as in CommandNumbers.vb): None = 0, then one after
-        ''' another in declaration order.</summary>
+        ''' another in declaration order. eTestEmail and eTestSMS (the editor shows a Test button) are TestEmail and
+        ''' TestSMS (its click raises the test), so one property does both.</summary>
         Public Enum ePropInputType
             None = 0
             ABAddress
@@ -146,9 +147,9 @@ Namespace Global.FENREVEL_DriverLibrary
             eSelectUnits
             eTagLogging
             eTagsToDisable
-            eTestEmail
-            eTestSMS
-            eTimePicker
+            eTestEmail = TestEmail
+            eTestSMS = TestSMS
+            eTimePicker = 139
             eUDPBroadcastList
             eUDPReceiveList
             eUpdateMaint

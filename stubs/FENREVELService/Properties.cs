@@ -4,7 +4,7 @@
 // SetProperties. The properties are the parameters and defaults of the state the library's own
 // commands use (the section stores, the tags, the users, the options), so the program and the
 // library edit one state. System Status and License are read-only views of the runtime,
-// system-error and unlicensed state.
+// system-error and unlicensed state. The alarm notification and report pages also get their test buttons.
 using System;
 using System.Collections.Generic;
 using System.Globalization;
@@ -19,9 +19,18 @@ namespace FENREVELService
     {
         private const string OneClick = "One Click Data Logging";
         private const string BaseGroup = "DBBaseGroupName";
-        // ClassProperty.ePropInputType of the program's list editors.
+        // ClassProperty.ePropInputType of the program's list editors and test buttons.
         private const int UDPBroadcastList = 140;
         private const int UDPReceiveList = 141;
+        private const int TestEmail = 74;
+        private const int TestSMS = 75;
+
+        /// <summary>The test buttons of a page: properties shown with no value, left out when the page sets its properties.</summary>
+        private static readonly Dictionary<string, (string Name, int InputType)[]> s_Buttons = new Dictionary<string, (string, int)[]>
+        {
+            { "Alarm Notification", new[] { ("TestEmail", TestEmail), ("TestSMS", TestSMS) } },
+            { "Reports", new[] { ("TestReportEmail", TestEmail) } },
+        };
 
         /// <summary>ConfigType -> the section store that holds its items.</summary>
         private static readonly Dictionary<string, string> s_Stores = new Dictionary<string, string>
@@ -155,6 +164,8 @@ namespace FENREVELService
                     var list = store.Parameters.Select((p, i) => Prop(p, values[i] is string[] a ? SectionStore.ToText(a) : values[i])).ToList();
                     if (type == OneClick)
                         list[0] = Prop(BaseGroup, values[0]);
+                    if (s_Buttons.TryGetValue(type, out var buttons))
+                        list.AddRange(buttons.Select(b => Prop(b.Name, "", b.InputType)));
                     return list.ToArray();
             }
             error = type + " " + item + " does not exist";
@@ -216,8 +227,9 @@ namespace FENREVELService
             string group = type != OneClick && !string.IsNullOrEmpty(req.Name) ? req.Name : Convert.ToString(Value(key), CultureInfo.InvariantCulture);
             bool adding = !store.Exists(group);
             string error = adding ? store.Add(group) : null;
+            bool Kept(string n) => n != key && !(s_Buttons.TryGetValue(type, out var buttons) && buttons.Any(b => b.Name == n));
             if (error == null)
-                error = store.Set(group, names.Where(n => n != key).ToArray(), values.Where((v, i) => names[i] != key).ToArray());
+                error = store.Set(group, names.Where(Kept).ToArray(), values.Where((v, i) => Kept(names[i])).ToArray());
             if (error != null && adding)
                 store.Remove(group);
             return error;
