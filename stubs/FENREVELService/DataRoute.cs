@@ -52,7 +52,7 @@ namespace FENREVELService
         [Command(396, PackedReply = true)]
         internal static byte[] DataRouteCSVExportWithFields(Request r)
         {
-            return SectionsProgramCommands.ExportWithFields(r, SectionStore.DataRoute, "DataRouteTags", "Tag");
+            return SectionsProgramCommands.ExportWithFields(r, SectionStore.DataRoute, "DataRouteTags", "Destination Tag,Use Source Tag,Source Tag,Source Data Type,Source Value,Delay Time");
         }
 
         [Command(197)]

@@ -22,6 +22,8 @@ namespace FENREVELService
         // ClassProperty.ePropInputType of the program's list editors.
         private const int UDPBroadcastList = 140;
         private const int UDPReceiveList = 141;
+        private const int DataRouteList = 94;
+        private const string RouteTags = "DataRouteTags";
 
         /// <summary>ConfigType -> the section store that holds its items.</summary>
         private static readonly Dictionary<string, string> s_Stores = new Dictionary<string, string>
@@ -151,7 +153,7 @@ namespace FENREVELService
                     object[] values = item == null ? store.Parameters.Select(store.Default).ToArray() : store.GetAll(item, out error);
                     if (error != null)
                         return null;
-                    var list = store.Parameters.Select((p, i) => Prop(p, values[i])).ToList();
+                    var list = store.Parameters.Select((p, i) => name == SectionStore.DataRoute && p == RouteTags ? Prop(p, RouteView(values[i] as string[] ?? new string[0]), DataRouteList) : Prop(p, values[i])).ToList();
                     if (type == OneClick)
                         list[0] = Prop(BaseGroup, values[0]);
                     return list.ToArray();
@@ -211,6 +213,8 @@ namespace FENREVELService
             if (!s_Stores.TryGetValue(type, out string name))
                 return "Properties of " + type + " cannot be set";
             SectionStore store = s.Sections[name];
+            if (name == SectionStore.DataRoute && Value(RouteTags) is object[] view)
+                values[Array.IndexOf(names, RouteTags)] = RouteEntries(view);
             string key = type == OneClick ? BaseGroup : SectionStore.NameParameter;
             string group = type != OneClick && !string.IsNullOrEmpty(req.Name) ? req.Name : Convert.ToString(Value(key), CultureInfo.InvariantCulture);
             bool adding = !store.Exists(group);
@@ -220,6 +224,26 @@ namespace FENREVELService
             if (error != null && adding)
                 store.Remove(group);
             return error;
+        }
+
+        /// <summary>
+        /// A route's tags (entries "destination|use source|source|data type|value|delay") as the page's
+        /// route list holds them: {3, N, then six blocks of N, one per column}.
+        /// </summary>
+        private static object[] RouteView(string[] entries)
+        {
+            string[][] rows = entries.Select(e => (e + "|||||").Split('|')).ToArray();
+            var view = new List<object> { 3, rows.Length };
+            for (int c = 0; c < 6; c++)
+                view.AddRange(rows.Select(r => c == 1 ? r[1] == "1" || r[1] == "-1" || r[1].Equals("True", StringComparison.OrdinalIgnoreCase)
+                    : c == 5 ? double.TryParse(r[5], NumberStyles.Float, CultureInfo.InvariantCulture, out double d) ? d : 0.0 : (object)r[c]));
+            return view.ToArray();
+        }
+
+        private static string[] RouteEntries(object[] view)
+        {
+            int n = Convert.ToInt32(view[1], CultureInfo.InvariantCulture);
+            return Enumerable.Range(0, n).Select(i => string.Join("|", Enumerable.Range(0, 6).Select(c => Convert.ToString(view[2 + i + n * c], CultureInfo.InvariantCulture)))).ToArray();
         }
 
         /// <summary>Tag properties are "Parameter_Property"; TagName and Name name the tag, which is added when new.</summary>

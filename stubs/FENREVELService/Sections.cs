@@ -168,6 +168,9 @@ namespace FENREVELService
                 error = "No CSV strings to import";
                 return null;
             }
+            // A file written as a header and an export that was only the header repeats the header: skip the repeat.
+            string header = lines[0];
+            lines = lines.Where((l, i) => i == 0 || l != header).ToArray();
             string[] columns = Csv.Split(lines[0]).Select(c => c == NameColumn ? NameParameter : c).ToArray();
             int nameColumn = Array.IndexOf(columns, NameParameter);
             if (nameColumn < 0)
