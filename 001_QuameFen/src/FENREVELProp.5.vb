@@ -819,12 +819,12 @@ Partial Public Class FENREVELProp
             Case FENREVEL_DriverLibrary.ClassProperty.ePropInputType.eKeyFormatted
                 tbPropValue.Text = m_Prop.PropValue
                 btnBrowse.Visibility = Windows.Visibility.Visible
-            Case FENREVEL_DriverLibrary.ClassProperty.ePropInputType.eEnableAll
+            Case FENREVEL_DriverLibrary.ClassProperty.ePropInputType.eEnableAll, FENREVEL_DriverLibrary.ClassProperty.ePropInputType.EnableAllEvents
                 tbPropValue.Visibility = Windows.Visibility.Hidden
                 btnBrowse.Visibility = Windows.Visibility.Visible
                 btnBrowse.Content = "Enable All"
                 btnBrowse.Background = Brushes.Green
-            Case FENREVEL_DriverLibrary.ClassProperty.ePropInputType.eDisableAll
+            Case FENREVEL_DriverLibrary.ClassProperty.ePropInputType.eDisableAll, FENREVEL_DriverLibrary.ClassProperty.ePropInputType.DisableAllEvents
                 tbPropValue.Visibility = Windows.Visibility.Hidden
                 btnBrowse.Visibility = Windows.Visibility.Visible
                 btnBrowse.Content = "Disable All"

@@ -24,6 +24,8 @@ namespace FENREVELService
         private const int UDPReceiveList = 141;
         private const int DataRouteList = 94;
         private const string RouteTags = "DataRouteTags";
+        // ClassProperty.ePropInputType of the security page's "Enable All" and "Disable All" buttons, which store nothing.
+        private static readonly Dictionary<string, int> s_SecurityButtons = new Dictionary<string, int> { { "EnableAll", 19 }, { "DisableAll", 15 } };
 
         /// <summary>ConfigType -> the section store that holds its items.</summary>
         private static readonly Dictionary<string, string> s_Stores = new Dictionary<string, string>
@@ -156,6 +158,8 @@ namespace FENREVELService
                     var list = store.Parameters.Select((p, i) => name == SectionStore.DataRoute && p == RouteTags ? Prop(p, RouteView(values[i] as string[] ?? new string[0]), DataRouteList) : Prop(p, values[i])).ToList();
                     if (type == OneClick)
                         list[0] = Prop(BaseGroup, values[0]);
+                    if (type == "Security")
+                        list.AddRange(s_SecurityButtons.Select(b => Prop(b.Key, "", b.Value)));
                     return list.ToArray();
             }
             error = type + " " + item + " does not exist";
@@ -194,6 +198,11 @@ namespace FENREVELService
             object[] values = (req.FENREVELValues ?? new FENREVEL_Value[0]).Select(v => v?.GetValue()).ToArray();
             if (names.Length != values.Length)
                 return "The number of property names and values differ";
+            if (type == "Security")
+            {
+                values = values.Where((v, i) => !s_SecurityButtons.ContainsKey(names[i])).ToArray();
+                names = names.Where(n => !s_SecurityButtons.ContainsKey(n)).ToArray();
+            }
             object Value(string n) => Array.IndexOf(names, n) < 0 ? null : values[Array.IndexOf(names, n)];
             switch (type)
             {
