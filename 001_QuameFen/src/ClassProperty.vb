@@ -8,7 +8,8 @@ Namespace Global.FENREVEL_DriverLibrary
         ''' <summary>How a property is edited and shown. The service sends these as numbers, but no literal in the code
         ''' gives one, so the numbers were chosen here ([free], as in CommandNumbers.vb): None = 0, then one after
         ''' another in declaration order. eTestEmail and eTestSMS (the editor shows a Test button) are TestEmail and
-        ''' TestSMS (its click raises the test), so one property does both.</summary>
+        ''' TestSMS (its click raises the test), and eEnableAll and eDisableAll (the editor shows the button) are
+        ''' EnableAllEvents and DisableAllEvents (its click sets the switches), so one property does both.</summary>
         Public Enum ePropInputType
             None = 0
             ABAddress
@@ -108,11 +109,11 @@ Namespace Global.FENREVEL_DriverLibrary
             eDatePicker
             eDescritive
             eDescritive2
-            eDisableAll
-            eDisableLoggingList
+            eDisableAll = DisableAllEvents
+            eDisableLoggingList = 99
             eDistributeServer
-            eEnableAll
-            eEnableLoggingList
+            eEnableAll = EnableAllEvents
+            eEnableLoggingList = 102
             eEnterCode
             eEnterFunction
             eFunction

@@ -24,12 +24,17 @@ namespace FENREVELService
         private const int UDPReceiveList = 141;
         private const int TestEmail = 74;
         private const int TestSMS = 75;
+        private const int EnableAllEvents = 19;
+        private const int DisableAllEvents = 15;
+        private const int DataRouteList = 94;
+        private const string RouteTags = "DataRouteTags";
 
-        /// <summary>The test buttons of a page: properties shown with no value, left out when the page sets its properties.</summary>
+        /// <summary>The buttons of a page (tests, the security page's "Enable All" and "Disable All"): properties shown with no value, left out when the page sets its properties.</summary>
         private static readonly Dictionary<string, (string Name, int InputType)[]> s_Buttons = new Dictionary<string, (string, int)[]>
         {
             { "Alarm Notification", new[] { ("TestEmail", TestEmail), ("TestSMS", TestSMS) } },
             { "Reports", new[] { ("TestReportEmail", TestEmail) } },
+            { "Security", new[] { ("EnableAll", EnableAllEvents), ("DisableAll", DisableAllEvents) } },
         };
 
         /// <summary>ConfigType -> the section store that holds its items.</summary>
@@ -160,8 +165,10 @@ namespace FENREVELService
                     object[] values = item == null ? store.Parameters.Select(store.Default).ToArray() : store.GetAll(item, out error);
                     if (error != null)
                         return null;
-                    // A list goes as its ';'-joined text: the page shows a value in a text box and sends that text back.
-                    var list = store.Parameters.Select((p, i) => Prop(p, values[i] is string[] a ? SectionStore.ToText(a) : values[i])).ToList();
+                    // A list goes as its ';'-joined text (the page shows a value in a text box and sends that text back),
+                    // but for the data route's tags, which go to the page's route list as it holds them.
+                    var list = store.Parameters.Select((p, i) => name == SectionStore.DataRoute && p == RouteTags ? Prop(p, RouteView(values[i] as string[] ?? new string[0]), DataRouteList)
+                        : Prop(p, values[i] is string[] a ? SectionStore.ToText(a) : values[i])).ToList();
                     if (type == OneClick)
                         list[0] = Prop(BaseGroup, values[0]);
                     if (s_Buttons.TryGetValue(type, out var buttons))
@@ -204,6 +211,11 @@ namespace FENREVELService
             object[] values = (req.FENREVELValues ?? new FENREVEL_Value[0]).Select(v => v?.GetValue()).ToArray();
             if (names.Length != values.Length)
                 return "The number of property names and values differ";
+            if (s_Buttons.TryGetValue(type, out var buttons))
+            {
+                values = values.Where((v, i) => !buttons.Any(b => b.Name == names[i])).ToArray();
+                names = names.Where(n => !buttons.Any(b => b.Name == n)).ToArray();
+            }
             object Value(string n) => Array.IndexOf(names, n) < 0 ? null : values[Array.IndexOf(names, n)];
             switch (type)
             {
@@ -223,16 +235,38 @@ namespace FENREVELService
             if (!s_Stores.TryGetValue(type, out string name))
                 return "Properties of " + type + " cannot be set";
             SectionStore store = s.Sections[name];
+            if (name == SectionStore.DataRoute && Value(RouteTags) is object[] view)
+                values[Array.IndexOf(names, RouteTags)] = RouteEntries(view);
             string key = type == OneClick ? BaseGroup : SectionStore.NameParameter;
             string group = type != OneClick && !string.IsNullOrEmpty(req.Name) ? req.Name : Convert.ToString(Value(key), CultureInfo.InvariantCulture);
             bool adding = !store.Exists(group);
             string error = adding ? store.Add(group) : null;
-            bool Kept(string n) => n != key && !(s_Buttons.TryGetValue(type, out var buttons) && buttons.Any(b => b.Name == n));
+            bool Kept(string n) => n != key;
             if (error == null)
                 error = store.Set(group, names.Where(Kept).ToArray(), values.Where((v, i) => Kept(names[i])).ToArray());
             if (error != null && adding)
                 store.Remove(group);
             return error;
+        }
+
+        /// <summary>
+        /// A route's tags (entries "destination|use source|source|data type|value|delay") as the page's
+        /// route list holds them: {3, N, then six blocks of N, one per column}.
+        /// </summary>
+        private static object[] RouteView(string[] entries)
+        {
+            string[][] rows = entries.Select(e => (e + "|||||").Split('|')).ToArray();
+            var view = new List<object> { 3, rows.Length };
+            for (int c = 0; c < 6; c++)
+                view.AddRange(rows.Select(r => c == 1 ? r[1] == "1" || r[1] == "-1" || r[1].Equals("True", StringComparison.OrdinalIgnoreCase)
+                    : c == 5 ? double.TryParse(r[5], NumberStyles.Float, CultureInfo.InvariantCulture, out double d) ? d : 0.0 : (object)r[c]));
+            return view.ToArray();
+        }
+
+        private static string[] RouteEntries(object[] view)
+        {
+            int n = Convert.ToInt32(view[1], CultureInfo.InvariantCulture);
+            return Enumerable.Range(0, n).Select(i => string.Join("|", Enumerable.Range(0, 6).Select(c => Convert.ToString(view[2 + i + n * c], CultureInfo.InvariantCulture)))).ToArray();
         }
 
         /// <summary>Tag properties are "Parameter_Property"; TagName and Name name the tag, which is added when new.</summary>
