@@ -111,6 +111,7 @@ Public Class OASTCPClientTests
                 Assert.Equal({"Error", "Invalid user name or password"}, logIn("wrong"))
                 Assert.Equal("Success", logIn("pw1")(0))
                 Assert.Equal("Error", logIn("wrong")(0))
+                Assert.Equal("Success", logIn("pw1")(0))
             Finally
                 client.Close()
             End Try

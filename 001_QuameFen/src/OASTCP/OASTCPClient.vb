@@ -399,8 +399,8 @@ Friend Class OASTCPClient
     ''' Runs only when m_FENREVELVersion is at least 311 and IsLDC is False. It starts a challenge
     ''' exchange when no pair has been accepted yet or when A or B differ from the accepted pair.
     ''' Returns False on a zero-length reply or any exception. When the reply is not the 1,1,1,1
-    ''' acknowledgement it still returns True, but the pair is not recorded, so the next call
-    ''' generates again.
+    ''' acknowledgement it still returns True, but no pair stays accepted (the service dropped the
+    ''' earlier one too), so the next call generates again.
     ''' </summary>
     Protected Function CheckAB(A As String, B As String, IsLDC As Boolean) As Boolean
 
@@ -611,6 +611,7 @@ Friend Class OASTCPClient
                         'Verify response
                         Dim checkData As Byte() = ms.ToArray
                         ' Only an exact 4-byte reply of 1,1,1,1 records the pair as accepted.
+                        m_ABSent = False
                         If checkData.Length = 4 Then
                             If checkData(0) = 1 AndAlso checkData(1) = 1 AndAlso checkData(2) = 1 AndAlso checkData(3) = 1 Then
                                 m_activeA = A
