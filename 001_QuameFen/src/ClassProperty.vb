@@ -7,7 +7,7 @@ Namespace Global.FENREVEL_DriverLibrary
 
         ''' <summary>How a property is edited and shown. The service sends these as numbers, but no literal in the code
         ''' gives one, so the numbers were chosen here ([free], as in CommandNumbers.vb): None = 0, then one after
-        ''' another in declaration order.</summary>
+        ''' another in declaration order; a button's display type (e...) shares the number of its click type.</summary>
         Public Enum ePropInputType
             None = 0
             ABAddress
@@ -96,9 +96,9 @@ Namespace Global.FENREVEL_DriverLibrary
             dbField
             dbFieldWithCustomField
             dbTagField
-            eActivateElectronic
-            eActivateManual
-            eAlarmGroupList
+            eActivateElectronic = LicElectronicAct
+            eActivateManual = LicManualAct
+            eAlarmGroupList = 89
             eAlarmNodes
             eAlarmsToDisable
             eAssistant
@@ -117,8 +117,8 @@ Namespace Global.FENREVEL_DriverLibrary
             eFunction
             eHyperlink
             eKeyFormatted
-            eLCStart
-            eLDCNodes
+            eLCStart = LicActivateDemo
+            eLDCNodes = 109
             eLabel
             eLicenseInfo
             eLicenseStatus
@@ -130,14 +130,14 @@ Namespace Global.FENREVEL_DriverLibrary
             ePasswordProtect
             ePickOne
             ePing
-            eProgressBar
-            eProgressBar2
-            eReadOnly
+            eProgressBar = LicCodeCopy
+            eProgressBar2 = LicKeySave
+            eReadOnly = 123
             eReadOnlyHidden
             eRecipe101
             eRemoteScadaHostServerNodes
-            eResetStats
-            eRunProgram
+            eResetStats = ResetModbusStats
+            eRunProgram = 128
             eSaveFile
             eSavedLog
             eScriptLoadFile
@@ -151,11 +151,11 @@ Namespace Global.FENREVEL_DriverLibrary
             eTimePicker
             eUDPBroadcastList
             eUDPReceiveList
-            eUpdateMaint
-            eUpdateMoveLicense
-            eUpdateStatus
-            eUpdateVersion
-            eValidateConfig
+            eUpdateMaint = LicUpdateLic
+            eUpdateMoveLicense = LicMoveLic
+            eUpdateStatus = 144
+            eUpdateVersion = UpdateVersion
+            eValidateConfig = 146
             eWarning
             eWizard
             eWriteValue

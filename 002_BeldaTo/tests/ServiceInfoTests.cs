@@ -101,8 +101,8 @@ namespace BeldaTo.Tests
             string[] types = config.GetSystemErrors("", "", "", ref inError, node, ref error);
             Assert.True(inError[Array.IndexOf(types, "Security")]);
             string[] messages = config.GetSystemErrors("Security", "Log In", "127.0.0.1", ref inError, node, ref error);
-            Assert.EndsWith("Log in refused: invalid user name or password", messages[messages.Length - 1]);
-            Assert.True(inError[messages.Length - 1]);
+            Assert.EndsWith("Log in refused: invalid user name or password", messages[0]);
+            Assert.True(inError[0]);
             Assert.Equal("Success", error);
         }
 

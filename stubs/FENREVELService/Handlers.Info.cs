@@ -43,7 +43,8 @@ namespace FENREVELService
         /// <summary>
         /// GetSystemErrors: with SystemType blank the system types, with Group blank the groups of
         /// the type, with Category blank the categories of the group, each flagged when one of its
-        /// categories is in error now; with all three the messages of that category.
+        /// categories is in error now; with all three the messages of that category, newest first (the
+        /// program's System Errors page shows the first as the category's state, the rest as its history).
         /// </summary>
         [Command(329, PackedReply = true)]
         private static byte[] GetSystemErrors(Request r)
@@ -66,7 +67,7 @@ namespace FENREVELService
             }
             else
             {
-                result = all.Where(e => e.SystemType == q.SystemType && e.Group == q.Group && e.Category == q.Category)
+                result = all.Where(e => e.SystemType == q.SystemType && e.Group == q.Group && e.Category == q.Category).Reverse()
                     .Select(e => new System_Error_Data { IsError = e.IsError, ErrorTime = e.Time, Message = e.Message })
                     .ToArray();
             }

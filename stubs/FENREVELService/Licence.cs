@@ -30,10 +30,13 @@ namespace FENREVELService
 
         /// <summary>LicenseCode: the code that names this host to the licence service, from its machine name.</summary>
         [Command(19)]
-        internal static byte[] GetLicenseCode(Request r)
+        internal static byte[] GetLicenseCode(Request r) => r.Reply(Code());
+
+        /// <summary>The licence code of this host (19, and the licence page's LicenseCode).</summary>
+        internal static string Code()
         {
             byte[] hash = SHA256.HashData(Encoding.UTF8.GetBytes(Environment.MachineName.ToUpperInvariant()));
-            return r.Reply(string.Join("-", Enumerable.Range(0, 4).Select(i => Convert.ToHexString(hash, i * 2, 2))));
+            return string.Join("-", Enumerable.Range(0, 4).Select(i => Convert.ToHexString(hash, i * 2, 2)));
         }
 
         /// <summary>MaintenanceUpdate (1020 is its packed form): refused.</summary>

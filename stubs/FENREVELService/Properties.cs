@@ -22,6 +22,8 @@ namespace FENREVELService
         // ClassProperty.ePropInputType of the program's list editors.
         private const int UDPBroadcastList = 140;
         private const int UDPReceiveList = 141;
+        private const int LicActivateDemo = 30, LicCodeCopy = 31, LicElectronicAct = 32, LicKeySave = 33, LicManualAct = 34, LicMoveLic = 35, LicUpdateLic = 36;
+        private const int UpdateVersion = 81, UpdateStatus = 144;
 
         /// <summary>ConfigType -> the section store that holds its items.</summary>
         private static readonly Dictionary<string, string> s_Stores = new Dictionary<string, string>
@@ -132,8 +134,15 @@ namespace FENREVELService
                         Prop("TagCount", s.TagCount), Prop("ClientsConnected", s.Clients.Count(c => c.User != null)), Prop("SystemErrors", inError),
                     };
                 case "License":
-                    // An unlicensed engine: no code, no paid maintenance, no demo running.
-                    return new[] { Prop("LicenseCode", ""), Prop("License", InfoHandlers.LicenseString), Prop("MaintenanceExpired", true), Prop("EnableDemoMode", false), Prop("UpdateStatus", "") };
+                    // An unlicensed engine: its licence code (as 19 gives it), no key, no paid maintenance, no demo running;
+                    // one button per licence command, each of which the engine refuses (Licence.cs).
+                    return new[]
+                    {
+                        Prop("LicenseCode", LicenceHandlers.Code(), LicCodeCopy), Prop("LicenseKey", "", LicKeySave), Prop("License", InfoHandlers.LicenseString),
+                        Prop("MaintenanceExpired", true), Prop("EnableDemoMode", false), Prop("UpdateStatus", "", UpdateStatus),
+                        Prop("ActivateDemo", "", LicActivateDemo), Prop("ElectronicActivation", "", LicElectronicAct), Prop("ManualActivation", "", LicManualAct),
+                        Prop("UpdateMaintenance", "", LicUpdateLic), Prop("MoveLicense", "", LicMoveLic), Prop("UpdateVersion", "", UpdateVersion),
+                    };
                 case "UDP Broadcast":
                     SectionStore b = s.Sections[SectionStore.UDPBroadcast];
                     object[] clients = { b.Names().Select(n => (string)b.Get(n, "IPAddress", out string unused)).ToArray(), b.Names().Select(n => (int)b.Get(n, "Port", out string unused)).ToArray() };

@@ -1,5 +1,6 @@
 // A stand-in for the engine service: tag CSV export and import and tag configuration files (library
-// job L7). A configuration file is the tag configuration in protobuf, at a path on this host.
+// job L7), and the legacy tag CSV strings of the program's watch window. A configuration file is the
+// tag configuration in protobuf, at a path on this host.
 using System;
 using System.IO;
 using System.Linq;
@@ -103,6 +104,13 @@ namespace FENREVELService
         }
 
         /// <summary>The CSV rows of the tags in group and its subgroups, of the columns asked for.</summary>
+        /// <summary>The legacy call of the watch window's tag search, {1 or 2, user, password[, columns]}: {"Success", rows...}.</summary>
+        [Legacy("SecureGetCSVTagStrings")]
+        internal static object[] LegacyTagCSVStrings(LegacyRequest r)
+        {
+            return new[] { "Success" }.Concat(Rows(r.State, "", r.Args.Length > 3 ? r.Args[3] as string[] : null)).ToArray();
+        }
+
         private static string[] Rows(EngineState s, string group, string[] desired)
         {
             string[] cols = TagTree.SelectColumns(desired);

@@ -1,5 +1,7 @@
 // A stand-in for the engine service: tags and groups (library job L5) served from the in-memory tag
-// configuration: add, remove, list and rename, and the lookup of tags by the TagID of their Value.
+// configuration: add, remove, list and rename, and the lookup of tags by the TagID of their Value;
+// also the legacy tag listing of the program's watch window.
+using System;
 using System.Collections.Generic;
 using System.Linq;
 using BeldaTo;
@@ -62,6 +64,16 @@ namespace FENREVELService
                 return r.Error("Group " + req.ReferenceGroup + " does not exist");
             return r.Ok(r.State.Tags.Keys.Where(k => TagTree.InGroup(k, req.ReferenceGroup, req.GetAllTagNames))
                 .Select(k => TagTree.Relative(k, req.ReferenceGroup)).ToArray());
+        }
+
+        /// <summary>The legacy call of the watch window's group add, {1, user, password, ReferenceGroup}: {"Success", the group's tags...}.</summary>
+        [Legacy("SecureGetTagNames")]
+        internal static object[] LegacyGetTagNames(LegacyRequest r)
+        {
+            string group = r.Args.Length > 3 ? Convert.ToString(r.Args[3]) : "";
+            if (!GroupExists(r.State, group))
+                return new[] { "Error", "Group " + group + " does not exist" };
+            return new[] { "Success" }.Concat(r.State.Tags.Keys.Where(k => TagTree.InGroup(k, group, false)).Select(k => TagTree.Relative(k, group))).ToArray();
         }
 
         /// <summary>GetTagsAndProperties: the common properties of the tags in ReferenceGroup (and its subgroups).</summary>
