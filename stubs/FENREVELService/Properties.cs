@@ -19,7 +19,7 @@ namespace FENREVELService
     {
         private const string OneClick = "One Click Data Logging";
         private const string BaseGroup = "DBBaseGroupName";
-        // ClassProperty.ePropInputType of the program's list editors.
+        // ClassProperty.ePropInputType of the program's list editors and licence page fields and buttons.
         private const int UDPBroadcastList = 140;
         private const int UDPReceiveList = 141;
         private const int LicActivateDemo = 30, LicCodeCopy = 31, LicElectronicAct = 32, LicKeySave = 33, LicManualAct = 34, LicMoveLic = 35, LicUpdateLic = 36;
