@@ -81,7 +81,7 @@ namespace FENREVELService
             });
         }
 
-        private static GroupNQ GroupQuality(string group, string[] badTags)
+        internal static GroupNQ GroupQuality(string group, string[] badTags)
         {
             int bad = badTags.Count(t => TagTree.InGroup(t, group, true));
             return new GroupNQ { FullName = group, ShortName = ShortName(group), Quality = bad == 0, NumberOfBadTags = bad };

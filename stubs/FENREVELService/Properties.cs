@@ -112,11 +112,7 @@ namespace FENREVELService
                     TagRecord t = new TagRecord();
                     if (item != null && !s.Tags.TryGetValue(item, out t))
                         break;
-                    var tag = new List<FENREVEL_Property> { Prop("TagName", item == null ? "" : item.Substring(item.LastIndexOf('.') + 1)), Prop("Name", item ?? "") };
-                    for (int p = 0; p < TagTree.Parameters.Length; p++)
-                        for (int q = 0; q < TagTree.Properties.Length; q++)
-                            tag.Add(Prop(TagTree.Parameters[p][0] + "_" + TagTree.Properties[q][0], TagTree.Get(t, p, q)));
-                    return tag.ToArray();
+                    return TagProperties(s, item, t);
                 case "Users":
                     if (item != null && !s.Users.ContainsKey(item))
                         break;
@@ -222,21 +218,103 @@ namespace FENREVELService
             return error;
         }
 
-        /// <summary>Tag properties are "Parameter_Property"; TagName and Name name the tag, which is added when new.</summary>
+        /// <summary>
+        /// The tags page's editors: TagName and Name, then a tab per parameter and one for the value target
+        /// (the page reads tabs 1-7), each property named "Prefix_Name" as the page looks it up. Data type,
+        /// source and driver interface are choice lists; the page's properties that the tag model has no
+        /// place for are kept on the tag by their name. The defaults (item null) carry the tab markers.
+        /// </summary>
+        private static FENREVEL_Property[] TagProperties(EngineState s, string item, TagRecord t)
+        {
+            SectionStore drivers = s.Sections[SectionStore.DriverInterface];
+            string[] sources = new[] { "Value" }.Concat(drivers.Names().Select(d => Convert.ToString(drivers.Get(d, "Driver", out string unused)))).ToArray();
+            object Kept(string name, object def) => t.Values.TryGetValue(name, out object v) ? v : def;
+            var list = new List<FENREVEL_Property> { Prop("TagName", item == null ? "" : item.Substring(item.LastIndexOf('.') + 1)), Prop("Name", item ?? "") };
+            for (int p = 0; p <= TagTree.Parameters.Length; p++)
+            {
+                bool target = p == TagTree.Parameters.Length;
+                string tab = target ? "Target" : TagTree.PageName(TagTree.Parameters[p]);
+                if (item == null)
+                    list.Add(Tab("<TAB>", tab, target ? tab : TagTree.Parameters[p][1]));
+                if (target)
+                {
+                    list.Add(Prop("Value_TargetEnable", Kept("Value_TargetEnable", false)));
+                    list.Add(Choice("Value_TargetDestinationType", new[] { "Tag" }.Concat(sources.Skip(1)), Kept("Value_TargetDestinationType", "Tag")));
+                    foreach (string n in new[] { "Value_TargetMQTTDriverInterface", "Value_TargetAzureIoTDriverInterface" })
+                        list.Add(Choice(n, drivers.Names(), Kept(n, "")));
+                }
+                else
+                {
+                    if (p == 0)
+                        list.AddRange(s_TagViews.Select(n => Prop(n, "")));
+                    for (int q = 0; q < TagTree.Properties.Length; q++)
+                    {
+                        string name = tab + "_" + TagTree.PageName(TagTree.Properties[q]);
+                        object v = TagTree.Get(t, p, q);
+                        string[] choices = q == TagTree.PropertyIndex("DataType") ? s_DataTypes : q == TagTree.PropertyIndex("DataSource") ? sources
+                            : q == TagTree.PropertyIndex("DriverInterface") ? drivers.Names() : null;
+                        list.Add(choices == null ? Prop(name, v) : Choice(name, choices, v));
+                    }
+                    list.Add(Prop(tab + "_OPCUANamespace", Kept(tab + "_OPCUANamespace", "")));
+                    list.Add(Choice(tab + "_OPCUAIdType", s_OPCUAIdTypes, Kept(tab + "_OPCUAIdType", "String")));
+                    if (p > 0)
+                        list.Add(Prop(tab + "_AlarmEnableWithTag", Kept(tab + "_AlarmEnableWithTag", false)));
+                }
+                if (item == null)
+                    list.Add(Tab("</TAB>", tab, ""));
+            }
+            return list.ToArray();
+        }
+
+        private static readonly string[] s_TagViews = { "Value_ActualValue", "Value_DataQuality", "Value_Timestamp" };
+        // The tag data types in the order of the program's data type lists (its write-value dialog reads the index).
+        private static readonly string[] s_DataTypes = { "Double", "Single", "SByte", "Byte", "Short", "UShort", "Integer", "UInteger", "Long", "ULong", "Boolean", "String" };
+        private static readonly string[] s_OPCUAIdTypes = { "Numeric", "String", "Guid", "Opaque" };
+
+        /// <summary>A tab marker of the tags page: its name, header and image.</summary>
+        private static FENREVEL_Property Tab(string marker, string name, string header)
+        {
+            FENREVEL_Property tab = Prop(marker, "");
+            tab.Description = name;
+            tab.Help = header;
+            tab.Binding = "appbar.tag.png";
+            tab.PropertyType = "blank";
+            return tab;
+        }
+
+        /// <summary>A choice list as the page's editors read it: index, name and "1" on the chosen one (kept when not a choice).</summary>
+        private static FENREVEL_Property Choice(string name, IEnumerable<string> choices, object chosen)
+        {
+            string c = Convert.ToString(chosen, CultureInfo.InvariantCulture) ?? "";
+            string[] all = choices.Concat(new[] { c }).Where(x => x != "").Distinct().ToArray();
+            FENREVEL_Property prop = Prop(name, all.SelectMany((x, i) => new[] { i.ToString(CultureInfo.InvariantCulture), x, x == c ? "1" : "0" }).ToArray());
+            prop.PropertyType = "System.Linq.Enumerable";
+            return prop;
+        }
+
+        /// <summary>Tag properties are "Parameter_Property" (either name); TagName and Name name the tag, which is added when new.</summary>
         private static string SetTag(EngineState s, string full, string[] names, object[] values)
         {
             if (string.IsNullOrEmpty(full))
                 return "The Tag name is blank";
+            var kept = new HashSet<string>(TagProperties(s, "", new TagRecord()).Select(x => x.Name));
             var set = new List<Action<TagRecord>>();
             for (int i = 0; i < names.Length; i++)
             {
-                if (names[i] == "TagName" || names[i] == "Name")
+                if (names[i] == "TagName" || names[i] == "Name" || s_TagViews.Contains(names[i]))
                     continue;
                 string[] parts = (names[i] ?? "").Split(new[] { '_' }, 2);
                 int p = TagTree.ParameterIndex(parts[0]);
                 int q = parts.Length < 2 ? -1 : TagTree.PropertyIndex(parts[1]);
+                string n = names[i];
+                object v = values[i];
                 if (p < 0 || q < 0)
-                    return "Invalid property " + names[i];
+                {
+                    if (!kept.Contains(n ?? ""))
+                        return "Invalid property " + n;
+                    set.Add(t => t.Values[n] = v);
+                    continue;
+                }
                 object value;
                 try
                 {

@@ -16,29 +16,29 @@ namespace FENREVELService
 
     internal static class TagTree
     {
-        /// <summary>The parameters of every tag (GetTag_Parameter_Strings order): name, CSV name.</summary>
+        /// <summary>The parameters of every tag (GetTag_Parameter_Strings order): name, CSV name, the tags page's prefix when another.</summary>
         internal static readonly string[][] Parameters =
         {
             new[] { "Value", "Value" },
-            new[] { "HighHighAlarm", "High High Alarm" },
-            new[] { "HighAlarm", "High Alarm" },
-            new[] { "LowAlarm", "Low Alarm" },
-            new[] { "LowLowAlarm", "Low Low Alarm" },
-            new[] { "DigitalAlarm", "Digital Alarm" },
-            new[] { "ROCAlarm", "ROC Alarm" },
+            new[] { "HighHighAlarm", "High High Alarm", "HiHi" },
+            new[] { "HighAlarm", "High Alarm", "Hi" },
+            new[] { "LowAlarm", "Low Alarm", "Lo" },
+            new[] { "LowLowAlarm", "Low Low Alarm", "LoLo" },
+            new[] { "DigitalAlarm", "Digital Alarm", "Dig" },
+            new[] { "ROCAlarm", "ROC Alarm", "ROC" },
         };
 
-        /// <summary>The properties of every parameter (GetParameter_Property_Strings order): name, CSV name.</summary>
+        /// <summary>The properties of every parameter (GetParameter_Property_Strings order): name, CSV name, the tags page's name when another.</summary>
         internal static readonly string[][] Properties =
         {
             new[] { "Value", "Value" },
             new[] { "DataType", "Data Type" },
-            new[] { "DataSource", "Source" },
-            new[] { "Description", "Description" },
+            new[] { "DataSource", "Source", "ParameterSource" },
+            new[] { "Description", "Description", "Desc" },
             new[] { "Units", "Units" },
             new[] { "HighRange", "High Range" },
             new[] { "LowRange", "Low Range" },
-            new[] { "Enable", "Enable" },
+            new[] { "Enable", "Enable", "AlarmEnable" },
             new[] { "Priority", "Priority" },
             new[] { "Text", "Text" },
             new[] { "TrendPoint", "Trend Point" },
@@ -106,14 +106,17 @@ namespace FENREVELService
 
         // ---- parameters and properties ----
 
-        /// <summary>The index of a parameter or property by its name or CSV name, -1 when unknown.</summary>
+        /// <summary>The index of a parameter or property by any of its names, -1 when unknown.</summary>
         private static int IndexOf(string[][] table, string name)
         {
             for (int i = 0; i < table.Length; i++)
-                if (string.Equals(table[i][0], name, StringComparison.OrdinalIgnoreCase) || string.Equals(table[i][1], name, StringComparison.OrdinalIgnoreCase))
+                if (table[i].Any(n => string.Equals(n, name, StringComparison.OrdinalIgnoreCase)))
                     return i;
             return -1;
         }
+
+        /// <summary>The name the tags page gives a parameter (its prefix) or a property.</summary>
+        internal static string PageName(string[] row) => row[row.Length > 2 ? 2 : 0];
 
         internal static int ParameterIndex(string name) => IndexOf(Parameters, name);
 

@@ -149,15 +149,20 @@ namespace FENREVELService
             return r.Ok();
         }
 
-        /// <summary>GetGroupNames: the groups directly in ReferenceGroup.</summary>
+        /// <summary>GetGroupNames: the groups directly in ReferenceGroup; at Version 3 (the tags page) as GroupNQs with their quality.</summary>
         [Command((int)FENREVELPacket.CommandNumbers.OP__Get_Group_Names)]
         internal static byte[] GetGroupNames(Request r)
         {
             var req = r.Read<Get_Group_Names>();
+            bool nq = req.Version >= 3;
             if (!GroupExists(r.State, req.ReferenceGroup))
-                return r.Error("Group " + req.ReferenceGroup + " does not exist");
-            return r.Ok(r.State.TagGroups.Where(g => TagTree.InGroup(g, req.ReferenceGroup, false))
-                .Select(g => TagTree.Relative(g, req.ReferenceGroup)).ToArray());
+                return nq ? r.Reply(new Get_GroupNQsResult { ErrorString = "Group " + req.ReferenceGroup + " does not exist" })
+                    : r.Error("Group " + req.ReferenceGroup + " does not exist");
+            var groups = r.State.TagGroups.Where(g => TagTree.InGroup(g, req.ReferenceGroup, false));
+            if (!nq)
+                return r.Ok(groups.Select(g => TagTree.Relative(g, req.ReferenceGroup)).ToArray());
+            string[] bad = r.State.Tags.Where(t => !TagsProgramHandlers.Quality(r.State, t.Value)).Select(t => t.Key).ToArray();
+            return r.Reply(new Get_GroupNQsResult { Success = true, ErrorString = "", GroupNQs = groups.Select(g => ConnectHandlers.GroupQuality(g, bad)).ToArray() });
         }
 
         /// <summary>GetTagNamesFromTagID: the full names of the tags whose Value.TagID is the one asked for.</summary>
