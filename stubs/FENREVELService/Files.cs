@@ -1,5 +1,7 @@
 // A stand-in for the engine service: drive, directory and file browsing on the service host
-// (BrowseFile, command 15), over the host's real file system.
+// (BrowseFile, command 15), over the host's real file system; the configuration files directory the
+// program's Load and Save dialogs list ("ConfigFiles", after "GetBaseAndConfigFilesDir") is
+// ConfigFiles under the stand-in's base directory.
 using System;
 using System.IO;
 using System.Linq;
@@ -9,14 +11,19 @@ namespace FENREVELService
 {
     internal static class FileHandlers
     {
-        /// <summary>GetListOfDirectories (drives when the path is empty) and GetListOfFiles.</summary>
+        private static readonly string s_ConfigFiles = Path.Combine(AppContext.BaseDirectory, "ConfigFiles");
+
+        /// <summary>GetListOfDirectories (drives when the path is empty; the base and configuration files directories for "GetBaseAndConfigFilesDir") and GetListOfFiles.</summary>
         [Command((int)Protobuf_FENREVELComms_Enum.CommandTypes.BrowseFile)]
         internal static byte[] BrowseFile(Request r)
         {
             var req = r.Read<Browse_File>();
+            bool config = req.DirectoryPath == "GetBaseAndConfigFilesDir";
+            if (config || req.DirectoryPath == "ConfigFiles")
+                req.DirectoryPath = Directory.CreateDirectory(s_ConfigFiles).FullName;
             var result = new Browse_File_Result { Success = true };
             if (req.GetDrives)
-                result.Drives = DriveInfo.GetDrives().Where(d => d.IsReady).Select(d => d.Name).ToArray();
+                result.Drives = config ? new[] { AppContext.BaseDirectory, s_ConfigFiles } : DriveInfo.GetDrives().Where(d => d.IsReady).Select(d => d.Name).ToArray();
             if (req.GetDirectories || req.GetFiles)
             {
                 if (string.IsNullOrEmpty(req.DirectoryPath) || !Directory.Exists(req.DirectoryPath))
