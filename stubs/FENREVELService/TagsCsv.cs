@@ -1,5 +1,6 @@
 // A stand-in for the engine service: tag CSV export and import and tag configuration files (library
-// job L7). A configuration file is the tag configuration in protobuf, at a path on this host.
+// job L7). A configuration file is the tag configuration in protobuf, at a path on this host, with the
+// driver interfaces the tags read from (the program's Drivers page saves and loads the same file).
 using System;
 using System.IO;
 using System.Linq;
@@ -58,6 +59,8 @@ namespace FENREVELService
                 Keys = kv.Value.Values.Keys.ToArray(),
                 Values = kv.Value.Values.Values.Select(v => new FENREVEL_Value(v)).ToArray(),
             }).ToArray();
+            SectionStore drivers = r.State.Sections[SectionStore.DriverInterface];
+            file.DriverInterfaces = new[] { drivers.Header() }.Concat(drivers.Export()).ToArray();
             try
             {
                 using (var stream = File.Create(req.StringValue ?? ""))
@@ -98,6 +101,11 @@ namespace FENREVELService
                     t.Values[keys[i]] = e.Values[i].GetValue();
                 r.State.Tags[e.Name] = t;
             }
+            if (file.DriverInterfaces != null)
+            {
+                r.State.Sections[SectionStore.DriverInterface].Clear();
+                r.State.Sections[SectionStore.DriverInterface].Import(file.DriverInterfaces, out string unused);
+            }
             r.State.LastUsedPaths["Tags"] = req.StringValue;
             return r.Ok();
         }
@@ -111,7 +119,7 @@ namespace FENREVELService
         }
     }
 
-    /// <summary>A tag configuration file: the groups, and each tag with the values set on it.</summary>
+    /// <summary>A tag configuration file: the groups, each tag with the values set on it, and the driver interfaces as CSV lines.</summary>
     [ProtoContract]
     internal class TagConfigurationFile
     {
@@ -120,6 +128,9 @@ namespace FENREVELService
 
         [ProtoMember(2)]
         internal TagConfigurationEntry[] Tags { get; set; }
+
+        [ProtoMember(3)]
+        internal string[] DriverInterfaces { get; set; }
     }
 
     [ProtoContract]
