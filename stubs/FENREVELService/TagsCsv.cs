@@ -27,14 +27,14 @@ namespace FENREVELService
             return r.Ok(Rows(r.State, "", req.StringValues));
         }
 
-        /// <summary>TagCSVExportByGroup: the rows of the tags in a group and its subgroups.</summary>
+        /// <summary>TagCSVExportByGroup: the rows of the tags in a group and its subgroups, of the columns asked for (all when none).</summary>
         [Command(69, PackedReply = true)]
         internal static byte[] TagCSVExportByGroup(Request r)
         {
             var req = r.Read<Ver_User_Pass_String_Strings>();
             if (!TagsStructureHandlers.GroupExists(r.State, req.StringValue))
                 return r.Error("Group " + req.StringValue + " does not exist");
-            return r.Ok(Rows(r.State, req.StringValue, null));
+            return r.Ok(Rows(r.State, req.StringValue, req.StringValues));
         }
 
         /// <summary>TagCSVImport: a header line, then one line per tag to add or update.</summary>
