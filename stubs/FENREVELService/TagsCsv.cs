@@ -1,6 +1,7 @@
 // A stand-in for the engine service: tag CSV export and import and tag configuration files (library
-// job L7), and the legacy tag CSV strings of the program's watch window. A configuration file is the
-// tag configuration in protobuf, at a path on this host.
+// job L7). A configuration file is the tag configuration in protobuf, at a path on this host, with the
+// driver interfaces the tags read from (the program's Drivers page saves and loads the same file); and the
+// legacy tag CSV strings of the program's watch window.
 using System;
 using System.IO;
 using System.Linq;
@@ -27,14 +28,14 @@ namespace FENREVELService
             return r.Ok(Rows(r.State, "", req.StringValues));
         }
 
-        /// <summary>TagCSVExportByGroup: the rows of the tags in a group and its subgroups.</summary>
+        /// <summary>TagCSVExportByGroup: the rows of the tags in a group and its subgroups, of the columns asked for (all when none).</summary>
         [Command(69, PackedReply = true)]
         internal static byte[] TagCSVExportByGroup(Request r)
         {
             var req = r.Read<Ver_User_Pass_String_Strings>();
             if (!TagsStructureHandlers.GroupExists(r.State, req.StringValue))
                 return r.Error("Group " + req.StringValue + " does not exist");
-            return r.Ok(Rows(r.State, req.StringValue, null));
+            return r.Ok(Rows(r.State, req.StringValue, req.StringValues));
         }
 
         /// <summary>TagCSVImport: a header line, then one line per tag to add or update.</summary>
@@ -59,6 +60,8 @@ namespace FENREVELService
                 Keys = kv.Value.Values.Keys.ToArray(),
                 Values = kv.Value.Values.Values.Select(v => new FENREVEL_Value(v)).ToArray(),
             }).ToArray();
+            SectionStore drivers = r.State.Sections[SectionStore.DriverInterface];
+            file.DriverInterfaces = new[] { drivers.Header() }.Concat(drivers.Export()).ToArray();
             try
             {
                 using (var stream = File.Create(req.StringValue ?? ""))
@@ -99,6 +102,11 @@ namespace FENREVELService
                     t.Values[keys[i]] = e.Values[i].GetValue();
                 r.State.Tags[e.Name] = t;
             }
+            if (file.DriverInterfaces != null)
+            {
+                r.State.Sections[SectionStore.DriverInterface].Clear();
+                r.State.Sections[SectionStore.DriverInterface].Import(file.DriverInterfaces, out string unused);
+            }
             r.State.LastUsedPaths["Tags"] = req.StringValue;
             return r.Ok();
         }
@@ -119,7 +127,7 @@ namespace FENREVELService
         }
     }
 
-    /// <summary>A tag configuration file: the groups, and each tag with the values set on it.</summary>
+    /// <summary>A tag configuration file: the groups, each tag with the values set on it, and the driver interfaces as CSV lines.</summary>
     [ProtoContract]
     internal class TagConfigurationFile
     {
@@ -128,6 +136,9 @@ namespace FENREVELService
 
         [ProtoMember(2)]
         internal TagConfigurationEntry[] Tags { get; set; }
+
+        [ProtoMember(3)]
+        internal string[] DriverInterfaces { get; set; }
     }
 
     [ProtoContract]
