@@ -158,8 +158,8 @@ Namespace Global.FENREVEL_DriverLibrary
             eValidateConfig = 146
             eWarning
             eWizard
-            eWriteValue
-            groups
+            eWriteValue = WriteValue
+            groups = 150
             kPIAttributeWriteList
         End Enum
 

@@ -27,16 +27,18 @@ namespace FENREVELService
         private const int EnableAllEvents = 19;
         private const int DisableAllEvents = 15;
         private const int DataRouteList = 94;
+        private const int WriteValue = 83;
         private const int LicActivateDemo = 30, LicCodeCopy = 31, LicElectronicAct = 32, LicKeySave = 33, LicManualAct = 34, LicMoveLic = 35, LicUpdateLic = 36;
         private const int UpdateVersion = 81, UpdateStatus = 144;
         private const string RouteTags = "DataRouteTags";
 
-        /// <summary>The buttons of a page (tests, the security page's "Enable All" and "Disable All"): properties shown with no value, left out when the page sets its properties.</summary>
+        /// <summary>The buttons of a page (tests, the security page's "Enable All" and "Disable All", the tags page's "Write Value"): properties shown with no value, left out when the page sets its properties.</summary>
         private static readonly Dictionary<string, (string Name, int InputType)[]> s_Buttons = new Dictionary<string, (string, int)[]>
         {
             { "Alarm Notification", new[] { ("TestEmail", TestEmail), ("TestSMS", TestSMS) } },
             { "Reports", new[] { ("TestReportEmail", TestEmail) } },
             { "Security", new[] { ("EnableAll", EnableAllEvents), ("DisableAll", DisableAllEvents) } },
+            { "Tags", new[] { ("Value_WriteValue", WriteValue) } },
         };
 
         /// <summary>ConfigType -> the section store that holds its items.</summary>
@@ -302,7 +304,7 @@ namespace FENREVELService
                 else
                 {
                     if (p == 0)
-                        list.AddRange(s_TagViews.Select(n => Prop(n, "")));
+                        list.AddRange(s_TagViews.Select(n => Prop(n, "")).Concat(s_Buttons["Tags"].Select(b => Prop(b.Name, "", b.InputType))));
                     for (int q = 0; q < TagTree.Properties.Length; q++)
                     {
                         string name = tab + "_" + TagTree.PageName(TagTree.Properties[q]);
