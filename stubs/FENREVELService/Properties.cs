@@ -146,12 +146,12 @@ namespace FENREVELService
                         Prop("TagCount", s.TagCount), Prop("ClientsConnected", s.Clients.Count(c => c.User != null)), Prop("SystemErrors", inError),
                     };
                 case "License":
-                    // An unlicensed engine: its licence code (as 19 gives it), no key, no paid maintenance, no demo running;
+                    // An unlicensed engine, which runs in demo mode: its licence code (as 19 gives it), no key, no paid maintenance;
                     // one button per licence command, each of which the engine refuses (Licence.cs).
                     return new[]
                     {
                         Prop("LicenseCode", LicenceHandlers.Code(), LicCodeCopy), Prop("LicenseKey", "", LicKeySave), Prop("License", InfoHandlers.LicenseString),
-                        Prop("MaintenanceExpired", true), Prop("EnableDemoMode", false), Prop("UpdateStatus", "", UpdateStatus),
+                        Prop("MaintenanceExpired", true), Prop("EnableDemoMode", true), Prop("UpdateStatus", "", UpdateStatus),
                         Prop("ActivateDemo", "", LicActivateDemo), Prop("ElectronicActivation", "", LicElectronicAct), Prop("ManualActivation", "", LicManualAct),
                         Prop("UpdateMaintenance", "", LicUpdateLic), Prop("MoveLicense", "", LicMoveLic), Prop("UpdateVersion", "", UpdateVersion),
                     };
