@@ -1,5 +1,5 @@
-// A stand-in for the engine service: the program's data route commands (add, remove, save, load, CSV
-// with a tag file per route) and Live Data Cloud servers (add, remove, the nodes they host), on the
+// A stand-in for the engine service: the program's data route commands (add, remove, CSV with a tag
+// file per route; save and load are the sections' own, SectionsCommands) and Live Data Cloud servers (add, remove, the nodes they host), on the
 // DataRoute and RemoteSCADAHosting section stores (the Live Data Cloud page edits remote SCADA hosting). A Live Data Cloud server is kept as the group named
 // "Server: <server> Hosting Name: <hosting name>", the text the program lists and removes it by.
 using System.Linq;
@@ -14,32 +14,20 @@ namespace FENREVELService
         [Command(391)]
         internal static byte[] AddDataRoute(Request r)
         {
-            return SectionsProgramCommands.Done(r, r.State.Sections[SectionStore.DataRoute].Add(r.Read<Ver_User_Pass_String>().StringValue));
+            return SectionsCommands.Done(r, r.State.Sections[SectionStore.DataRoute].Add(r.Read<Ver_User_Pass_String>().StringValue));
         }
 
         [Command(392)]
         internal static byte[] RemoveDataRoute(Request r)
         {
-            return SectionsProgramCommands.Done(r, r.State.Sections[SectionStore.DataRoute].Remove(r.Read<Ver_User_Pass_String>().StringValue));
-        }
-
-        [Command(388)]
-        internal static byte[] SaveDataRouteConfiguration(Request r)
-        {
-            return SectionsProgramCommands.SaveOrLoad(r, SectionStore.DataRoute, true);
-        }
-
-        [Command(389)]
-        internal static byte[] LoadDataRouteConfiguration(Request r)
-        {
-            return SectionsProgramCommands.SaveOrLoad(r, SectionStore.DataRoute, false);
+            return SectionsCommands.Done(r, r.State.Sections[SectionStore.DataRoute].Remove(r.Read<Ver_User_Pass_String>().StringValue));
         }
 
         /// <summary>Data route CSV import: master lines with a Name column and one tag file per route.</summary>
         [Command(394)]
         internal static byte[] DataRouteCSVImportWithFields(Request r)
         {
-            return SectionsProgramCommands.ImportWithFields(r, SectionStore.DataRoute, SectionStore.NameParameter, "DataRouteTags");
+            return SectionsProgramCommands.ImportWithFields(r, SectionStore.DataRoute, "DataRouteTags");
         }
 
         /// <summary>The CSV header: a bare string.</summary>
@@ -63,13 +51,13 @@ namespace FENREVELService
                 return r.Error("A server and a hosting name are required");
             SectionStore s = r.State.Sections[SectionStore.RemoteSCADAHosting];
             string name = "Server: " + req.ServerNodeName + HostingNameLabel + req.RemoteSCADAHostingName;
-            return SectionsProgramCommands.Done(r, s.Add(name) ?? s.Set(name, new[] { "EnableHosting", "Server", "HostingName" }, new object[] { req.EnableHosting, req.ServerNodeName, req.RemoteSCADAHostingName }));
+            return SectionsCommands.Done(r, s.Add(name) ?? s.Set(name, new[] { "EnableHosting", "Server", "HostingName" }, new object[] { req.EnableHosting, req.ServerNodeName, req.RemoteSCADAHostingName }));
         }
 
         [Command(198)]
         internal static byte[] RemoveLiveDataCloudServer(Request r)
         {
-            return SectionsProgramCommands.Done(r, r.State.Sections[SectionStore.RemoteSCADAHosting].Remove(r.Read<Ver_User_Pass_String>().StringValue));
+            return SectionsCommands.Done(r, r.State.Sections[SectionStore.RemoteSCADAHosting].Remove(r.Read<Ver_User_Pass_String>().StringValue));
         }
 
         /// <summary>Live Data Cloud nodes trying to host here: the hosting name of every server kept.</summary>

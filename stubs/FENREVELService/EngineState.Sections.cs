@@ -3,6 +3,7 @@
 // and their defaults are the stand-in's own (a default's type is the parameter's type).
 using System;
 using System.Collections.Generic;
+using System.Linq;
 
 namespace FENREVELService
 {
@@ -24,6 +25,13 @@ namespace FENREVELService
             { SectionStore.SecurityGroups, new SectionStore("Description", "", "AllowRead", true, "AllowWrite", true) },
             { SectionStore.DataRoute, new SectionStore("Enabled", false, "DBProvider", "SQLite", "Server", "", "Database", "", "TableName", "", "DataRouteTags", new string[0]) },
         };
+
+        /// <summary>The driver (type) of each driver interface, in the order of its names.</summary>
+        internal string[] DriverTypes()
+        {
+            SectionStore drivers = Sections[SectionStore.DriverInterface];
+            return drivers.Names().Select(d => Convert.ToString(drivers.Get(d, "Driver", out string unused))).ToArray();
+        }
 
         /// <summary>The configuration file each section (by store name, or "Tags", "Options", ...) last saved or loaded.</summary>
         internal readonly Dictionary<string, string> LastUsedPaths = new Dictionary<string, string>(StringComparer.Ordinal);

@@ -1,7 +1,6 @@
 // A stand-in for the engine service: the configuration file each section last saved or loaded, asked
 // for before every Load/Save dialog of the program (a bare String, "" before the first save or load),
-// kept in EngineState.LastUsedPaths by the save and load handlers; and the security configuration
-// save (116) and load (117) of the security groups.
+// kept in EngineState.LastUsedPaths by the save and load handlers.
 using System.Collections.Generic;
 using BeldaTo;
 
@@ -41,19 +40,6 @@ namespace FENREVELService
         internal static byte[] LastUsedConfigurationFilePath(Request r)
         {
             return r.Reply(r.State.LastUsedPaths.TryGetValue(s_Keys[r.Packet.CommandNumber % 1000], out string path) ? path : "");
-        }
-
-        [Command(116)]
-        [Command(117)]
-        internal static byte[] SaveOrLoadSecurityConfiguration(Request r)
-        {
-            string path = r.Read<Ver_User_Pass_String>().StringValue;
-            SectionStore groups = r.State.Sections[SectionStore.SecurityGroups];
-            string error = r.Packet.CommandNumber % 1000 == 116 ? groups.Save(path) : groups.Load(path);
-            if (error != null)
-                return r.Error(error);
-            r.State.LastUsedPaths[SectionStore.SecurityGroups] = path;
-            return r.Ok();
         }
     }
 }

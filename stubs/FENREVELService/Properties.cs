@@ -107,7 +107,7 @@ namespace FENREVELService
                         ErrorString = "",
                         FENREVELProperties = props,
                         DriverNames = drivers.Names(),
-                        DriverTypes = drivers.Names().Select(d => (string)drivers.Get(d, "Driver", out string unused)).ToArray(),
+                        DriverTypes = r.State.DriverTypes(),
                     });
                 case "GetListViewNames":
                     return ListViewNames(r.State, type, out error);
@@ -139,7 +139,7 @@ namespace FENREVELService
                 case "Options":
                     return s.Options.Select(o => Prop(o.Key, o.Value)).ToArray();
                 case "System Status":
-                    int inError = s.SystemErrors.GroupBy(e => e.SystemType + "\n" + e.Group + "\n" + e.Category).Count(c => c.Last().IsError);
+                    int inError = InfoHandlers.CurrentErrors(s).Count();
                     return new[]
                     {
                         Prop("Version", r.Version), Prop("InRuntime", s.InRuntime), Prop("License", InfoHandlers.LicenseString),
@@ -207,7 +207,7 @@ namespace FENREVELService
             }
             SectionStore store = s.Sections[name];
             if (type == "Drivers")
-                return Bytes(new Config_GetListViewNames_Drivers_Result { DriverNames = store.Names(), DriverTypes = store.Names().Select(d => (string)store.Get(d, "Driver", out string unused)).ToArray() });
+                return Bytes(new Config_GetListViewNames_Drivers_Result { DriverNames = store.Names(), DriverTypes = s.DriverTypes() });
             return Bytes(store.Names());
         }
 
@@ -248,9 +248,8 @@ namespace FENREVELService
             string group = type != OneClick && !string.IsNullOrEmpty(req.Name) ? req.Name : Convert.ToString(Value(key), CultureInfo.InvariantCulture);
             bool adding = !store.Exists(group);
             string error = adding ? store.Add(group) : null;
-            bool Kept(string n) => n != key;
             if (error == null)
-                error = store.Set(group, names.Where(Kept).ToArray(), values.Where((v, i) => Kept(names[i])).ToArray());
+                error = store.Set(group, names.Where(n => n != key).ToArray(), values.Where((v, i) => names[i] != key).ToArray());
             if (error != null && adding)
                 store.Remove(group);
             return error;
@@ -285,7 +284,7 @@ namespace FENREVELService
         private static FENREVEL_Property[] TagProperties(EngineState s, string item, TagRecord t)
         {
             SectionStore drivers = s.Sections[SectionStore.DriverInterface];
-            string[] sources = new[] { "Value" }.Concat(drivers.Names().Select(d => Convert.ToString(drivers.Get(d, "Driver", out string unused)))).ToArray();
+            string[] sources = new[] { "Value" }.Concat(s.DriverTypes()).ToArray();
             object Kept(string name, object def) => t.Values.TryGetValue(name, out object v) ? v : def;
             var list = new List<FENREVEL_Property> { Prop("TagName", item == null ? "" : item.Substring(item.LastIndexOf('.') + 1)), Prop("Name", item ?? "") };
             for (int p = 0; p <= TagTree.Parameters.Length; p++)

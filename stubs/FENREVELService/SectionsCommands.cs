@@ -18,12 +18,14 @@ namespace FENREVELService
             Map(SectionStore.AlarmLogging, 232, 233, 235, 238, 239, 240, 237, 236, 242, 243, 241, 91, 92);
             Map(SectionStore.AlarmNotification, 244, 249, 251, 250, 254, 255, 253, 252, 258, 259, 257, 93, 94);
             Map(SectionStore.Recipe, 220, 221, 223, 222, 226, 227, 225, 224, 230, 231, 229, 97, 98);
-            Map(SectionStore.Report, 260, 261, 267, 268, 265, 264, 270, 269);
+            Map(SectionStore.Report, 260, 261, 267, 268, 265, 264, 270, 269, 95, 96);
             Map(SectionStore.UDPBroadcast, 182, 187, 173, 82, 86);
             Map(SectionStore.UDPReceive, 183, 188, 174, 83, 87);
             Map(SectionStore.RemoteSCADAHosting, 181, 189, 175, 84, 85);
             Map(SectionStore.AEOPCServers, 149, 152, 156, 150, 184, 194, 176, 88, 89);
             Map(SectionStore.DriverInterface, 169, 170, 168, 209, 210, 185, 208, 179);
+            Map(SectionStore.DataRoute, 388, 389);
+            Map(SectionStore.SecurityGroups, 116, 117);
         }
 
         private static void Map(string section, params int[] commands)
@@ -211,6 +213,9 @@ namespace FENREVELService
         [Command(83)]
         [Command(84)]
         [Command(88)]
+        [Command(95)]
+        [Command(388)]
+        [Command(116)]
         internal static byte[] SaveConfiguration(Request r)
         {
             string path = r.Read<Ver_User_Pass_String>().StringValue;
@@ -229,6 +234,9 @@ namespace FENREVELService
         [Command(87)]
         [Command(85)]
         [Command(89)]
+        [Command(96)]
+        [Command(389)]
+        [Command(117)]
         internal static byte[] LoadConfiguration(Request r)
         {
             string path = r.Read<Ver_User_Pass_String>().StringValue;
@@ -339,7 +347,7 @@ namespace FENREVELService
         }
 
         /// <summary>{"Success"} when error is null, else {"Error", error}.</summary>
-        private static byte[] Done(Request r, string error)
+        internal static byte[] Done(Request r, string error)
         {
             return error == null ? r.Ok() : r.Error(error);
         }

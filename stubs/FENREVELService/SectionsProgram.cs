@@ -1,6 +1,6 @@
 // A stand-in for the engine service: the section commands that the configuration program sends and
-// the library does not (data logging and recipe CSV with per-group field files, report save, load,
-// export and test, alarm notification tests, UDP targets, adding security groups and users), served
+// the library does not (data logging and recipe CSV with per-group field files, report export
+// and test, alarm notification tests, UDP targets, adding security groups and users), served
 // from the SectionStores and users in EngineState. The stand-in sends no mail, SMS or call: a test
 // prints what it would send to the console and answers as a sent test.
 using System;
@@ -20,7 +20,7 @@ namespace FENREVELService
         [Command(177)]
         internal static byte[] DataLoggingCSVImportWithFields(Request r)
         {
-            return ImportWithFields(r, SectionStore.DataLogging, "Logging Group Name", "Fields");
+            return ImportWithFields(r, SectionStore.DataLogging, "Fields");
         }
 
         /// <summary>Data logging CSV export: {"Success", master lines...} and one field file per group.</summary>
@@ -33,7 +33,7 @@ namespace FENREVELService
         [Command(178)]
         internal static byte[] RecipeCSVImportWithFields(Request r)
         {
-            return ImportWithFields(r, SectionStore.Recipe, "Recipe Name", "Tags");
+            return ImportWithFields(r, SectionStore.Recipe, "Tags");
         }
 
         [Command(196, PackedReply = true)]
@@ -43,17 +43,17 @@ namespace FENREVELService
         }
 
         /// <summary>
-        /// Imports the master lines (groupColumn in the header stands for Name), then sets each group's
+        /// Imports the master lines (the section's NameColumn in the header stands for Name), then sets each group's
         /// list parameter from the lines after the header of its field file, each line's cells joined with '|'.
         /// Nothing is changed when a field file names a group that neither exists nor is imported.
         /// </summary>
-        internal static byte[] ImportWithFields(Request r, string section, string groupColumn, string listParameter)
+        internal static byte[] ImportWithFields(Request r, string section, string listParameter)
         {
             var req = r.Read<CSV_DB_With_Fields>();
             SectionStore s = Store(r, section);
             string[] lines = (req.CSVDBStrings ?? new string[0]).Where(l => !string.IsNullOrWhiteSpace(l)).ToArray();
             if (lines.Length > 0)
-                lines[0] = Csv.Line(Csv.Split(lines[0]).Select(c => c.Trim() == groupColumn ? SectionStore.NameParameter : c.Trim()));
+                lines[0] = Csv.Line(Csv.Split(lines[0]).Select(c => c.Trim() == s.NameColumn ? SectionStore.NameParameter : c.Trim()));
             CSV_DB_Fields[] fields = req.CSVDBFields ?? new CSV_DB_Fields[0];
             int nameColumn = lines.Length == 0 ? -1 : Array.IndexOf(Csv.Split(lines[0]), SectionStore.NameParameter);
             var imported = lines.Skip(1).Select(Csv.Split).Where(c => nameColumn >= 0 && nameColumn < c.Length).Select(c => c[nameColumn]);
@@ -81,30 +81,6 @@ namespace FENREVELService
                 CSVStrings = new[] { header }.Concat(((string[])s.Get(g, listParameter, out string unused)).Select(e => Csv.Line(e.Split('|')))).ToArray(),
             }).ToArray();
             return r.Reply(new CSV_DB_With_Fields_Export { Success = true, ErrorString = "", CSVDBStrings = new[] { "Success" }.Concat(s.Export()).ToArray(), CSVDBFields = fields });
-        }
-
-        [Command(95)]
-        internal static byte[] SaveReportConfiguration(Request r)
-        {
-            return SaveOrLoad(r, SectionStore.Report, true);
-        }
-
-        [Command(96)]
-        internal static byte[] LoadReportConfiguration(Request r)
-        {
-            return SaveOrLoad(r, SectionStore.Report, false);
-        }
-
-        /// <summary>Saves or loads a section to or from the file in StringValue, and keeps it as the section's last used path.</summary>
-        internal static byte[] SaveOrLoad(Request r, string section, bool save)
-        {
-            string path = r.Read<Ver_User_Pass_String>().StringValue;
-            SectionStore s = Store(r, section);
-            string error = save ? s.Save(path) : s.Load(path);
-            if (error != null)
-                return r.Error(error);
-            r.State.LastUsedPaths[section] = path;
-            return r.Ok();
         }
 
         /// <summary>Report CSV export: {"Success", lines...}.</summary>
@@ -183,7 +159,7 @@ namespace FENREVELService
         internal static byte[] RemoveUDPBroadcastIPAddress(Request r)
         {
             var req = r.Read<Add_IPAddress_And_Port>();
-            return Done(r, Store(r, SectionStore.UDPBroadcast).Remove(req.IPAddress + ":" + req.Port));
+            return SectionsCommands.Done(r, Store(r, SectionStore.UDPBroadcast).Remove(req.IPAddress + ":" + req.Port));
         }
 
         /// <summary>UDP receive ports: each kept as group "Port" of the UDPReceive store.</summary>
@@ -197,19 +173,19 @@ namespace FENREVELService
         [Command(193)]
         internal static byte[] RemoveUDPReceivePort(Request r)
         {
-            return Done(r, Store(r, SectionStore.UDPReceive).Remove(r.Read<Add_IPAddress_And_Port>().Port.ToString()));
+            return SectionsCommands.Done(r, Store(r, SectionStore.UDPReceive).Remove(r.Read<Add_IPAddress_And_Port>().Port.ToString()));
         }
 
         private static byte[] AddTarget(Request r, string section, string name, string[] parameters, object[] values)
         {
             SectionStore s = Store(r, section);
-            return Done(r, s.Add(name) ?? s.Set(name, parameters, values));
+            return SectionsCommands.Done(r, s.Add(name) ?? s.Set(name, parameters, values));
         }
 
         [Command(103)]
         internal static byte[] AddSecurityGroup(Request r)
         {
-            return Done(r, Store(r, SectionStore.SecurityGroups).Add(r.Read<Ver_User_Pass_String>().StringValue));
+            return SectionsCommands.Done(r, Store(r, SectionStore.SecurityGroups).Add(r.Read<Ver_User_Pass_String>().StringValue));
         }
 
         /// <summary>Adds a user with no password and no group; the page then sets its properties.</summary>
@@ -223,11 +199,6 @@ namespace FENREVELService
                 return r.Error("User " + user + " already exists");
             r.State.Users[user] = "";
             return r.Ok();
-        }
-
-        internal static byte[] Done(Request r, string error)
-        {
-            return error == null ? r.Ok() : r.Error(error);
         }
     }
 }

@@ -124,7 +124,7 @@ namespace FENREVELService
                 Success = true,
                 ErrorString = "",
                 Strings1 = names,
-                Strings2 = names.Select(n => Convert.ToString(s.Get(n, "Driver", out string unused))).ToArray(),
+                Strings2 = r.State.DriverTypes(),
             });
         }
 
