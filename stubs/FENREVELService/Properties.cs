@@ -20,6 +20,7 @@ namespace FENREVELService
         private const string OneClick = "One Click Data Logging";
         private const string BaseGroup = "DBBaseGroupName";
         // ClassProperty.ePropInputType of the program's list editors, buttons and licence page fields.
+        private const int ENone = 115;
         private const int UDPBroadcastList = 140;
         private const int UDPReceiveList = 141;
         private const int TestEmail = 74;
@@ -430,7 +431,7 @@ namespace FENREVELService
             return null;
         }
 
-        private static FENREVEL_Property Prop(string name, object value, int inputType = 0)
+        private static FENREVEL_Property Prop(string name, object value, int inputType = ENone)
         {
             return new FENREVEL_Property
             {
