@@ -15,7 +15,7 @@ using ProtoBuf;
 
 namespace FENREVELService
 {
-    internal static class PropertiesCommands
+    internal static partial class PropertiesCommands
     {
         private const string OneClick = "One Click Data Logging";
         private const string BaseGroup = "DBBaseGroupName";
