@@ -141,11 +141,11 @@ namespace FENREVELService
                     return s.Options.Select(o => Prop(o.Key, o.Value)).ToArray();
                 case "System Status":
                     int inError = InfoHandlers.CurrentErrors(s).Count();
-                    return new[]
+                    return InTab(type, item, new[]
                     {
                         Prop("Version", r.Version), Prop("InRuntime", s.InRuntime), Prop("License", InfoHandlers.LicenseString),
                         Prop("TagCount", s.TagCount), Prop("ClientsConnected", s.Clients.Count(c => c.User != null)), Prop("SystemErrors", inError),
-                    };
+                    });
                 case "License":
                     // An unlicensed engine, which runs in demo mode: its licence code (as 19 gives it), no key, no paid maintenance;
                     // one button per licence command, each of which the engine refuses (Licence.cs).
@@ -181,7 +181,7 @@ namespace FENREVELService
                         list[0] = Prop(BaseGroup, values[0]);
                     if (s_Buttons.TryGetValue(type, out var buttons))
                         list.AddRange(buttons.Select(b => Prop(b.Name, "", b.InputType)));
-                    return list.ToArray();
+                    return InTab(type, item, list);
             }
             error = type + " " + item + " does not exist";
             return null;
@@ -329,15 +329,31 @@ namespace FENREVELService
         private static readonly string[] s_DataTypes = { "Double", "Single", "SByte", "Byte", "Short", "UShort", "Integer", "UInteger", "Long", "ULong", "Boolean", "String" };
         private static readonly string[] s_OPCUAIdTypes = { "Numeric", "String", "Guid", "Opaque" };
 
-        /// <summary>A tab marker of the tags page: its name, header and image.</summary>
-        private static FENREVEL_Property Tab(string marker, string name, string header)
+        /// <summary>A tab marker: its name (an identifier, the TabItem's Name), header and image (a file of graphicsDark and graphicsLight).</summary>
+        private static FENREVEL_Property Tab(string marker, string name, string header, string image = "appbar.tag.png")
         {
             FENREVEL_Property tab = Prop(marker, "");
             tab.Description = name;
             tab.Help = header;
-            tab.Binding = "appbar.tag.png";
+            tab.Binding = image;
             tab.PropertyType = "blank";
             return tab;
+        }
+
+        /// <summary>
+        /// Pages that get no panel before their first tab (PropertyForm.6.vb SetUpUIProps): ConfigType -> the one tab
+        /// (name, header, image) that holds their properties.
+        /// </summary>
+        private static readonly Dictionary<string, (string Name, string Header, string Image)> s_Tabs = new Dictionary<string, (string, string, string)>
+        {
+        };
+
+        /// <summary>The defaults (item null) inside the page's tab, for a page listed in s_Tabs; the properties as they are otherwise.</summary>
+        private static FENREVEL_Property[] InTab(string type, string item, IEnumerable<FENREVEL_Property> props)
+        {
+            if (item != null || !s_Tabs.TryGetValue(type, out var tab))
+                return props.ToArray();
+            return new[] { Tab("<TAB>", tab.Name, tab.Header, tab.Image) }.Concat(props).Concat(new[] { Tab("</TAB>", tab.Name, "", tab.Image) }).ToArray();
         }
 
         /// <summary>A choice list as the page's editors read it: index, name and "1" on the chosen one (kept when not a choice).</summary>
