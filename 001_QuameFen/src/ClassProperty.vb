@@ -7,7 +7,8 @@ Namespace Global.FENREVEL_DriverLibrary
 
         ''' <summary>How a property is edited and shown. The service sends these as numbers, but no literal in the code
         ''' gives one, so the numbers were chosen here ([free], as in CommandNumbers.vb): None = 0, then one after
-        ''' another in declaration order; a button's display type (e...) shares the number of its click type.</summary>
+        ''' another in declaration order; a button's display type (e...) shares the number of its click type, and the
+        ''' members that name one list editor (its display, add/edit/delete, CSV and value types) share one number.</summary>
         Public Enum ePropInputType
             None = 0
             ABAddress
@@ -16,13 +17,13 @@ Namespace Global.FENREVEL_DriverLibrary
             AlarmsNodes
             CSVImportDBFields
             Calc
-            CalculatedKPI_AnalogTagList
-            DBFields
+            CalculatedKPI_AnalogTagList = CSVImportDBFields
+            DBFields = 8
             DBFieldsView
             DataChangeTags
             DataRouteDBList
-            DataRouteView
-            DeviceDriver
+            DataRouteView = DataRouteDBList
+            DeviceDriver = 13
             Directory
             DisableAllEvents
             Disk
@@ -81,8 +82,8 @@ Namespace Global.FENREVEL_DriverLibrary
             SparkPlugNodeList
             Tag
             TagGroup
-            TagLog_AllDefaultValuesList
-            TestConnectionControl
+            TagLog_AllDefaultValuesList = GridStringCSVExportRecipeCommandHistoryTags
+            TestConnectionControl = 73
             TestEmail
             TestSMS
             TestVoice
@@ -103,8 +104,8 @@ Namespace Global.FENREVEL_DriverLibrary
             eAlarmsToDisable
             eAssistant
             eCode
-            eDataRoute
-            eDatePicker
+            eDataRoute = DataRouteDBList
+            eDatePicker = 95
             eDescritive
             eDescritive2
             eDisableAll = DisableAllEvents
@@ -122,8 +123,8 @@ Namespace Global.FENREVEL_DriverLibrary
             eLabel
             eLicenseInfo
             eLicenseStatus
-            eList
-            eLoadFile
+            eList = CSVImportDBFields
+            eLoadFile = 114
             eNONE
             eNotes
             eOPCAEAttributeList
@@ -134,8 +135,8 @@ Namespace Global.FENREVEL_DriverLibrary
             eProgressBar2 = LicKeySave
             eReadOnly = 123
             eReadOnlyHidden
-            eRecipe101
-            eRemoteScadaHostServerNodes
+            eRecipe101 = GridStringCSVExportRecipeCommandHistoryTags
+            eRemoteScadaHostServerNodes = 126
             eResetStats = ResetModbusStats
             eRunProgram = 128
             eSaveFile
@@ -160,7 +161,7 @@ Namespace Global.FENREVEL_DriverLibrary
             eWizard
             eWriteValue = WriteValue
             groups = 150
-            kPIAttributeWriteList
+            kPIAttributeWriteList = DataRouteDBList
         End Enum
 
         Public Property PropName As String = ""

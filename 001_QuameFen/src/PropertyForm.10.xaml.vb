@@ -327,7 +327,7 @@ Partial Public Class PropertyForm
 
                 ' Both checks run independently. An input type that matches neither exports
                 ' nothing after the file is chosen.
-                If Sender.Prop.PropInputType = ClassProperty.ePropInputType.DBFields Then
+                If Sender.Prop.PropInputType = ClassProperty.ePropInputType.CSVImportDBFields Then
                     CSVExportDBFields(fileexportname, CType(p.PropValue, Object()))
                 End If
                 If Sender.Prop.PropInputType = ClassProperty.ePropInputType.DataChangeTags Then

@@ -12,10 +12,10 @@ namespace FENREVELService
         /// <summary>The configuration sections by name.</summary>
         internal readonly Dictionary<string, SectionStore> Sections = new Dictionary<string, SectionStore>
         {
-            { SectionStore.DataLogging, new SectionStore("Enabled", false, "LoggingRate", 1.0, "DBProvider", "SQLite", "DBName", "", "TableName", "", "Fields", new string[0], "TagAliases", new string[0]) { NameColumn = "Logging Group Name" } },
+            { SectionStore.DataLogging, new SectionStore("Enabled", false, "LoggingRate", 1.0, "DBProvider", "SQLite", "DBName", "", "TableName", "", "Fields", new string[0], "TagAliases", new string[0], "StoredProcedureLogging", false) { NameColumn = "Logging Group Name" } },
             { SectionStore.AlarmLogging, new SectionStore("Enabled", false, "DBProvider", "SQLite", "DBName", "", "TableName", "") },
             { SectionStore.AlarmNotification, new SectionStore("Enabled", false, "NotificationType", "Email", "Recipients", "", "AlarmGroups", new string[0]) },
-            { SectionStore.Recipe, new SectionStore("Enabled", false, "DBProvider", "SQLite", "TableName", "", "Tags", new string[0]) { NameColumn = "Recipe Name" } },
+            { SectionStore.Recipe, new SectionStore("Enabled", false, "DBProvider", "SQLite", "TableName", "", "Tags", new string[0], "UseStoredProcedure", false) { NameColumn = "Recipe Name" } },
             { SectionStore.Report, new SectionStore("Enabled", false, "ReportType", "PDF", "FilePath", "", "Tags", new string[0]) },
             { SectionStore.UDPBroadcast, new SectionStore("Enabled", false, "IPAddress", "", "Port", 0, "Tags", new string[0]) },
             { SectionStore.UDPReceive, new SectionStore("Enabled", false, "Port", 0) },

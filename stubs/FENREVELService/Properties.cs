@@ -27,11 +27,9 @@ namespace FENREVELService
         private const int TestSMS = 75;
         private const int EnableAllEvents = 19;
         private const int DisableAllEvents = 15;
-        private const int DataRouteList = 94;
         private const int WriteValue = 83;
         private const int LicActivateDemo = 30, LicCodeCopy = 31, LicElectronicAct = 32, LicKeySave = 33, LicManualAct = 34, LicMoveLic = 35, LicUpdateLic = 36;
         private const int UpdateVersion = 81, UpdateStatus = 144;
-        private const string RouteTags = "DataRouteTags";
 
         /// <summary>The buttons of a page (tests, the security page's "Enable All" and "Disable All", the tags page's "Write Value"): properties shown with no value, left out when the page sets its properties.</summary>
         private static readonly Dictionary<string, (string Name, int InputType)[]> s_Buttons = new Dictionary<string, (string, int)[]>
@@ -174,9 +172,8 @@ namespace FENREVELService
                     if (error != null)
                         return null;
                     // A list goes as its ';'-joined text (the page shows a value in a text box and sends that text back),
-                    // but for the data route's tags, which go to the page's route list as it holds them.
-                    var list = store.Parameters.Select((p, i) => name == SectionStore.DataRoute && p == RouteTags ? Prop(p, RouteView(values[i] as string[] ?? new string[0]), DataRouteList)
-                        : Prop(p, values[i] is string[] a ? SectionStore.ToText(a) : values[i])).ToList();
+                    // but for the pages' list editors and choice lists (Properties.Logging.cs).
+                    var list = store.Parameters.Select((p, i) => PageProp(name, p, values[i]) ?? Prop(p, values[i] is string[] a ? SectionStore.ToText(a) : values[i])).ToList();
                     if (type == OneClick)
                         list[0] = Prop(BaseGroup, values[0]);
                     if (s_Buttons.TryGetValue(type, out var buttons))
@@ -243,8 +240,7 @@ namespace FENREVELService
             if (!s_Stores.TryGetValue(type, out string name))
                 return "Properties of " + type + " cannot be set";
             SectionStore store = s.Sections[name];
-            if (name == SectionStore.DataRoute && Value(RouteTags) is object[] view)
-                values[Array.IndexOf(names, RouteTags)] = RouteEntries(view);
+            FromPage(name, names, values);
             string key = type == OneClick ? BaseGroup : SectionStore.NameParameter;
             string group = type != OneClick && !string.IsNullOrEmpty(req.Name) ? req.Name : Convert.ToString(Value(key), CultureInfo.InvariantCulture);
             bool adding = !store.Exists(group);
@@ -254,26 +250,6 @@ namespace FENREVELService
             if (error != null && adding)
                 store.Remove(group);
             return error;
-        }
-
-        /// <summary>
-        /// A route's tags (entries "destination|use source|source|data type|value|delay") as the page's
-        /// route list holds them: {3, N, then six blocks of N, one per column}.
-        /// </summary>
-        private static object[] RouteView(string[] entries)
-        {
-            string[][] rows = entries.Select(e => (e + "|||||").Split('|')).ToArray();
-            var view = new List<object> { 3, rows.Length };
-            for (int c = 0; c < 6; c++)
-                view.AddRange(rows.Select(r => c == 1 ? r[1] == "1" || r[1] == "-1" || r[1].Equals("True", StringComparison.OrdinalIgnoreCase)
-                    : c == 5 ? double.TryParse(r[5], NumberStyles.Float, CultureInfo.InvariantCulture, out double d) ? d : 0.0 : (object)r[c]));
-            return view.ToArray();
-        }
-
-        private static string[] RouteEntries(object[] view)
-        {
-            int n = Convert.ToInt32(view[1], CultureInfo.InvariantCulture);
-            return Enumerable.Range(0, n).Select(i => string.Join("|", Enumerable.Range(0, 6).Select(c => Convert.ToString(view[2 + i + n * c], CultureInfo.InvariantCulture)))).ToArray();
         }
 
         /// <summary>
@@ -346,6 +322,11 @@ namespace FENREVELService
         /// </summary>
         private static readonly Dictionary<string, (string Name, string Header, string Image)> s_Tabs = new Dictionary<string, (string, string, string)>
         {
+            { "Data Logging", ("DataLogging", "Data Logging", "appbar.DB.png") },
+            { OneClick, ("DataLogging", "Data Logging", "appbar.DB.png") },
+            { "Recipes", ("Recipe", "Recipe", "appbar.journal.png") },
+            { "Data Route", ("DataRoute", "Data Route", "appbar.tag-transfer.png") },
+            { "Security", ("Security", "Security", "appbar.lock.png") },
         };
 
         /// <summary>The defaults (item null) inside the page's tab, for a page listed in s_Tabs; the properties as they are otherwise.</summary>

@@ -39,7 +39,7 @@ namespace FENREVELService
         [Command(196, PackedReply = true)]
         internal static byte[] RecipeCSVExportWithFields(Request r)
         {
-            return ExportWithFields(r, SectionStore.Recipe, "Tags", "Tag");
+            return ExportWithFields(r, SectionStore.Recipe, "Tags", "Tag,Field Name,Data Type,Text Length");
         }
 
         /// <summary>
