@@ -181,5 +181,29 @@ namespace BeldaTo.Tests
                 server.Stop();
             }
         }
+
+        // L15 remote SCADA hosting: a call with RemoteSCADAHostingName goes to that Live Data Cloud node.
+        [Fact]
+        public void ATagAddedThroughALiveDataCloudNodeIsOnThatNodeOnly()
+        {
+            EngineServer server = EngineFixture.Start();
+            string node = "localhost:" + server.Port;
+            try
+            {
+                var c = new Config();
+                string err = "";
+                Assert.NotEqual("", c.RemoteSCADAHostingCSVImport(new[] { "Name,EnableHosting,HostingName", "Cloud,True,Plant1" }, node, ref err));
+                Assert.Equal(1, c.AddTag("Flow", "Area", node, ref err, "Plant1"));
+                Assert.Equal(new[] { "Area.Flow" }, c.GetAllTagNames("", node, ref err, "Plant1"));
+                Assert.Empty(c.GetAllTagNames("", node, ref err));
+
+                Assert.Equal(-1, c.AddTag("Flow", "Area", node, ref err, "Plant2"));
+                Assert.Equal("Unable to access service", err);
+            }
+            finally
+            {
+                server.Stop();
+            }
+        }
     }
 }

@@ -12,6 +12,8 @@
 // the UEP credentials it carries (field 2 of the request body). Requests of a connection that is
 // not identified as a known user get {"Error", ...}, except the version queries (300, 317, 319) that
 // clients send first, before their first CheckAB.
+// A packet with LDCMode 1 is relayed to the Live Data Cloud node LDCHost, which the stand-in plays
+// itself: one engine state of its own per hosting name that 27 lists (see Relayed).
 using System;
 using System.Collections.Generic;
 using System.IO;
@@ -20,6 +22,7 @@ using System.Net;
 using System.Net.Sockets;
 using System.Reflection;
 using System.Runtime.InteropServices;
+using System.Text;
 using System.Threading;
 using BeldaTo;
 using ProtoBuf;
@@ -84,6 +87,9 @@ namespace FENREVELService
 
         internal EngineState State { get; } = new EngineState();
 
+        /// <summary>The Live Data Cloud nodes played for relayed packets: hosting name -> its engine state, made empty at its first packet.</summary>
+        private readonly Dictionary<string, EngineState> m_Nodes = new Dictionary<string, EngineState>(StringComparer.Ordinal);
+
         /// <summary>Sent with every CheckAB challenge; the key of packed requests and replies.</summary>
         internal string BaseInstanceID { get; } = Guid.NewGuid().ToString();
 
@@ -147,6 +153,8 @@ namespace FENREVELService
             internal string InstanceID = "";
             /// <summary>The latest CheckAB was refused: the next protobuf request drops the identity.</summary>
             internal bool Refused;
+            /// <summary>Per Live Data Cloud node, the key of the credentials the last relayed request carried.</summary>
+            internal readonly Dictionary<string, string> NodeKeys = new Dictionary<string, string>(StringComparer.Ordinal);
         }
 
         private void Serve(TcpClient tcp)
@@ -335,48 +343,58 @@ namespace FENREVELService
         private byte[] Dispatch(Connection conn, FENREVELPacket packet)
         {
             int number = packet.CommandNumber;
-            if (packet.LDCMode == 1)
-            {
-                return Serialize(new[] { "Error", "The stand-in does not relay to remote SCADA hosts" });
-            }
-
-            if (conn.Refused)
-            {
-                conn.Refused = false;
-                conn.Client.User = conn.Client.Key = null;
-            }
-            string user = conn.Client.User;
-            string key = conn.Client.Key;
-            if (Version < 311)
-            {
-                // Credentials travel in the request body (UEP, field 2) below 311. A request without
-                // them (an empty body: InRuntime, GetAssemblyVersion, ...) runs as the connection's
-                // last identified user, or as the anonymous user while no user is defined; a wrong
-                // UEP is refused and clears the connection's identity.
-                if (ReadUEP(packet.DataAsBytes, out string uepUser, out string uepPassword))
-                {
-                    bool known = State.IsKnownLogin(uepUser, uepPassword);
-                    conn.Client.User = user = known ? uepUser : null;
-                    conn.Client.Key = key = known ? ABFunctions.ComputeABAsString(uepUser, uepPassword) : null;
-                }
-                else if (user == null && State.IsKnownLogin("", ""))
-                {
-                    user = "";
-                    key = ABFunctions.ComputeABAsString("", "");
-                }
-            }
-
             Handler handler;
-            int handlerNumber = number;
             if (!s_Commands.TryGetValue(number, out handler) && number >= 1000)
             {
-                handlerNumber = number - 1000;
-                s_Commands.TryGetValue(handlerNumber, out handler);
+                s_Commands.TryGetValue(number - 1000, out handler);
             }
 
-            if (user == null && number != 300 && number != 317 && number != 319)
+            EngineState state;
+            string user;
+            string key;
+            string instanceID;
+            if (packet.LDCMode == 1)
             {
-                return Serialize(new[] { "Error", InvalidLogin });
+                state = Relayed(conn, packet, out user, out key);
+                instanceID = key;
+            }
+            else
+            {
+                if (conn.Refused)
+                {
+                    conn.Refused = false;
+                    conn.Client.User = conn.Client.Key = null;
+                }
+                state = State;
+                user = conn.Client.User;
+                key = conn.Client.Key;
+                instanceID = conn.InstanceID;
+                if (Version < 311)
+                {
+                    // Credentials travel in the request body (UEP, field 2) below 311. A request without
+                    // them (an empty body: InRuntime, GetAssemblyVersion, ...) runs as the connection's
+                    // last identified user, or as the anonymous user while no user is defined; a wrong
+                    // UEP is refused and clears the connection's identity.
+                    if (ReadUEP(packet.DataAsBytes, out string uepUser, out string uepPassword))
+                    {
+                        bool known = State.IsKnownLogin(uepUser, uepPassword);
+                        conn.Client.User = user = known ? uepUser : null;
+                        conn.Client.Key = key = known ? ABFunctions.ComputeABAsString(uepUser, uepPassword) : null;
+                    }
+                    else if (user == null && State.IsKnownLogin("", ""))
+                    {
+                        user = "";
+                        key = ABFunctions.ComputeABAsString("", "");
+                    }
+                }
+            }
+
+            if (state == null || (user == null && number != 300 && number != 317 && number != 319))
+            {
+                string message = state == null ? "Live Data Cloud node " + packet.LDCHost + " is not hosted by this service" : InvalidLogin;
+                // A relayed error is packed as its reply would be, with the key its request carried.
+                return packet.LDCMode == 1 ? new Request(packet, null, State, "", key, Version, handler != null && handler.PackedReply, instanceID).Error(message)
+                    : Serialize(new[] { "Error", message });
             }
             if (handler == null)
             {
@@ -388,7 +406,7 @@ namespace FENREVELService
             {
                 try
                 {
-                    data = ABFunctions.ConfigUnPack(key, conn.InstanceID, data ?? new byte[0]);
+                    data = ABFunctions.ConfigUnPack(key, instanceID, data ?? new byte[0]);
                 }
                 catch (Exception)
                 {
@@ -396,7 +414,7 @@ namespace FENREVELService
                 }
             }
 
-            Request request = new Request(packet, data, State, user ?? "", key ?? "", Version, handler.PackedReply, conn.InstanceID);
+            Request request = new Request(packet, data, state, user ?? "", key ?? "", Version, handler.PackedReply, instanceID);
             try
             {
                 return handler.Run(request);
@@ -407,7 +425,45 @@ namespace FENREVELService
             }
         }
 
-        /// <summary>The U_EP credentials at field 2 of a request body; false, with ("", ""), when there are none.</summary>
+        /// <summary>
+        /// A packet relayed to the Live Data Cloud node LDCHost: that node's engine state while 27
+        /// lists it (hosting enabled), else null. The client skips CheckAB for relayed packets, so the
+        /// node's user is found from the credentials in the request body (UEP, field 2: from 311
+        /// UserName "" and EncryptedPassword = ComputeABAsString(user, encrypted password), below it
+        /// the pair itself), or from those the connection's last relayed request to the node carried,
+        /// or is the anonymous user while the node has none; null when the node has no such user. The
+        /// key is that credentials' key string, with which packed requests and replies are keyed (as
+        /// key and as instance ID). The connection's own identity is left as it is.
+        /// </summary>
+        private EngineState Relayed(Connection conn, FENREVELPacket packet, out string user, out string key)
+        {
+            string host = packet.LDCHost ?? "";
+            if (ReadUEP(packet.DataAsBytes, out string uepUser, out string uepPassword))
+            {
+                conn.NodeKeys[host] = key = Version >= 311 ? uepPassword : ABFunctions.ComputeABAsString(uepUser, uepPassword);
+            }
+            else if (!conn.NodeKeys.TryGetValue(host, out key))
+            {
+                key = ABFunctions.ComputeABAsString("", "");
+            }
+            user = null;
+            if (!DataRouteCommands.HostingNames(State, true).Contains(host))
+            {
+                return null;
+            }
+            if (!m_Nodes.TryGetValue(host, out EngineState node))
+            {
+                m_Nodes[host] = node = new EngineState();
+            }
+            string nodeKey = key;
+            user = node.LoginKeys().Where(l => l.Value == nodeKey).Select(l => l.Key).FirstOrDefault();
+            return node;
+        }
+
+        /// <summary>The program seals its U_EP with a base key of its own (U_EP.vb), the library with the one its U_EP holds.</summary>
+        private const string ProgramUEPBaseKey = "PLACEHOLDER_BASE_KEY_32_CHARS_00";
+
+        /// <summary>The U_EP credentials at field 2 of a request body, from the library or the program; false, with ("", ""), when there are none.</summary>
         private static bool ReadUEP(byte[] data, out string user, out string encryptedPassword)
         {
             user = "";
@@ -421,8 +477,19 @@ namespace FENREVELService
                 U_EP uep = Serializer.Deserialize<Ver_User_Pass>(new MemoryStream(data)).UEP;
                 if (uep != null && uep.DataAsBytes != null)
                 {
-                    user = uep.UserName ?? "";
-                    encryptedPassword = uep.EncryptedPassword ?? "";
+                    try
+                    {
+                        user = uep.UserName ?? "";
+                        encryptedPassword = uep.EncryptedPassword ?? "";
+                    }
+                    catch (Exception)
+                    {
+                        string key = (uep.Seed - 3274).ToString();
+                        key += ProgramUEPBaseKey.Substring(0, Math.Max(0, 32 - key.Length));
+                        User_EncryptedPassword pair = Serializer.Deserialize<User_EncryptedPassword>(new MemoryStream(AesOperation.DecryptBytes(Encoding.UTF8.GetBytes(key), uep.DataAsBytes)));
+                        user = pair.Username ?? "";
+                        encryptedPassword = pair.EncyprtedPassword ?? "";
+                    }
                     return true;
                 }
             }
