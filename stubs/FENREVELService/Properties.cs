@@ -4,7 +4,7 @@
 // SetProperties. The properties are the parameters and defaults of the state the library's own
 // commands use (the section stores, the tags, the users, the options), so the program and the
 // library edit one state. System Status and License are read-only views of the runtime,
-// system-error and unlicensed state. The alarm notification and report pages also get their test buttons.
+// system-error and unlicensed state (Properties.Status.cs). The alarm notification and report pages also get their test buttons.
 using System;
 using System.Collections.Generic;
 using System.Globalization;
@@ -30,7 +30,7 @@ namespace FENREVELService
         private const int DataRouteList = 94;
         private const int WriteValue = 83;
         private const int LicActivateDemo = 30, LicCodeCopy = 31, LicElectronicAct = 32, LicKeySave = 33, LicManualAct = 34, LicMoveLic = 35, LicUpdateLic = 36;
-        private const int UpdateVersion = 81, UpdateStatus = 144;
+        private const int UpdateVersion = 81;
         private const string RouteTags = "DataRouteTags";
 
         /// <summary>The buttons of a page (tests, the security page's "Enable All" and "Disable All", the tags page's "Write Value"): properties shown with no value, left out when the page sets its properties.</summary>
@@ -135,27 +135,13 @@ namespace FENREVELService
                 case "Users":
                     if (item != null && !s.Users.ContainsKey(item))
                         break;
-                    // The password is never shown, only replaced.
-                    return new[] { Prop("Name", item ?? ""), Prop("Password", ""), Prop("Group", item != null && s.UserGroups.TryGetValue(item, out string g) ? g : "") };
+                    return User(s, item);
                 case "Options":
                     return s.Options.Select(o => Prop(o.Key, o.Value)).ToArray();
                 case "System Status":
-                    int inError = InfoHandlers.CurrentErrors(s).Count();
-                    return InTab(type, item, new[]
-                    {
-                        Prop("Version", r.Version), Prop("InRuntime", s.InRuntime), Prop("License", InfoHandlers.LicenseString),
-                        Prop("TagCount", s.TagCount), Prop("ClientsConnected", s.Clients.Count(c => c.User != null)), Prop("SystemErrors", inError),
-                    });
+                    return SystemStatus(r, item);
                 case "License":
-                    // An unlicensed engine, which runs in demo mode: its licence code (as 19 gives it), no key, no paid maintenance;
-                    // one button per licence command, each of which the engine refuses (Licence.cs).
-                    return new[]
-                    {
-                        Prop("LicenseCode", LicenceHandlers.Code(), LicCodeCopy), Prop("LicenseKey", "", LicKeySave), Prop("License", InfoHandlers.LicenseString),
-                        Prop("MaintenanceExpired", true), Prop("EnableDemoMode", true), Prop("UpdateStatus", "", UpdateStatus),
-                        Prop("ActivateDemo", "", LicActivateDemo), Prop("ElectronicActivation", "", LicElectronicAct), Prop("ManualActivation", "", LicManualAct),
-                        Prop("UpdateMaintenance", "", LicUpdateLic), Prop("MoveLicense", "", LicMoveLic), Prop("UpdateVersion", "", UpdateVersion),
-                    };
+                    return License();
                 case "UDP Broadcast":
                     SectionStore b = s.Sections[SectionStore.UDPBroadcast];
                     object[] clients = { b.Names().Select(n => (string)b.Get(n, "IPAddress", out string unused)).ToArray(), b.Names().Select(n => (int)b.Get(n, "Port", out string unused)).ToArray() };
@@ -279,7 +265,7 @@ namespace FENREVELService
         /// <summary>
         /// The tags page's editors: TagName and Name, then a tab per parameter and one for the value target
         /// (the page reads tabs 1-7), each property named "Prefix_Name" as the page looks it up. Data type,
-        /// source and driver interface are choice lists; the page's properties that the tag model has no
+        /// source, driver interface and AB data type are choice lists; the page's properties that the tag model has no
         /// place for are kept on the tag by their name. The defaults (item null) carry the tab markers.
         /// </summary>
         private static FENREVEL_Property[] TagProperties(EngineState s, string item, TagRecord t)
@@ -310,7 +296,7 @@ namespace FENREVELService
                         string name = tab + "_" + TagTree.PageName(TagTree.Properties[q]);
                         object v = TagTree.Get(t, p, q);
                         string[] choices = q == TagTree.PropertyIndex("DataType") ? s_DataTypes : q == TagTree.PropertyIndex("DataSource") ? sources
-                            : q == TagTree.PropertyIndex("DriverInterface") ? drivers.Names() : null;
+                            : q == TagTree.PropertyIndex("DriverInterface") ? drivers.Names() : q == TagTree.PropertyIndex("ABLogixDataType") ? s_ABLogixDataTypes : null;
                         list.Add(choices == null ? Prop(name, v) : Choice(name, choices, v));
                     }
                     list.Add(Prop(tab + "_OPCUANamespace", Kept(tab + "_OPCUANamespace", "")));
@@ -328,6 +314,8 @@ namespace FENREVELService
         // The tag data types in the order of the program's data type lists (its write-value dialog reads the index).
         private static readonly string[] s_DataTypes = { "Double", "Single", "SByte", "Byte", "Short", "UShort", "Integer", "UInteger", "Long", "ULong", "Boolean", "String" };
         private static readonly string[] s_OPCUAIdTypes = { "Numeric", "String", "Guid", "Opaque" };
+        // The AB data types of the program's AB address browser (FormBrowseABAddress ComboBoxABDataType).
+        private static readonly string[] s_ABLogixDataTypes = { "Logix", "String" };
 
         /// <summary>A tab marker: its name (an identifier, the TabItem's Name), header and image (a file of graphicsDark and graphicsLight).</summary>
         private static FENREVEL_Property Tab(string marker, string name, string header, string image = "appbar.tag.png")
@@ -346,6 +334,7 @@ namespace FENREVELService
         /// </summary>
         private static readonly Dictionary<string, (string Name, string Header, string Image)> s_Tabs = new Dictionary<string, (string, string, string)>
         {
+            { "System Status", ("SystemStatus", "System Status", "appbar.globe.png") },
         };
 
         /// <summary>The defaults (item null) inside the page's tab, for a page listed in s_Tabs; the properties as they are otherwise.</summary>
