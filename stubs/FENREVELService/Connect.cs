@@ -63,7 +63,8 @@ namespace FENREVELService
 
         /// <summary>
         /// The status of 323 with the quality of every tag and group (the Tags page), as the tags page
-        /// reads it (TagsProgramHandlers.Quality); a group is good when no tag under it is bad.
+        /// reads it (TagsProgramHandlers.Quality); a group is good when no tag under it is bad, the root
+        /// when no tag is.
         /// </summary>
         [Command(401)]
         private static byte[] StatusErrorAndTagNQs(Request r)
@@ -77,7 +78,7 @@ namespace FENREVELService
                 SystemErrorHasOccurredAndNotRead = UnreadError(s),
                 SystemErrorExists = InfoHandlers.CurrentErrors(s).Any(),
                 TagNQs = s.Tags.Keys.Select(t => new TagNQ { FullName = t, ShortName = ShortName(t), Quality = !bad.Contains(t) }).ToArray(),
-                GroupNQs = s.TagGroups.Select(g => GroupQuality(g, bad)).ToArray(),
+                GroupNQs = new[] { RootQuality(bad) }.Concat(s.TagGroups.Select(g => GroupQuality(g, bad))).ToArray(),
             });
         }
 
@@ -85,6 +86,15 @@ namespace FENREVELService
         {
             int bad = badTags.Count(t => TagTree.InGroup(t, group, true));
             return new GroupNQ { FullName = group, ShortName = ShortName(group), Quality = bad == 0, NumberOfBadTags = bad };
+        }
+
+        /// <summary>The tags page's name of the root group (its m_RootNameGroup), under which the page reads the root's entry.</summary>
+        internal const string RootGroup = "!@#*^%gxrzbt*&%Group";
+
+        /// <summary>The root group's entry: the quality of every tag.</summary>
+        internal static GroupNQ RootQuality(string[] badTags)
+        {
+            return new GroupNQ { FullName = RootGroup, ShortName = RootGroup, Quality = badTags.Length == 0, NumberOfBadTags = badTags.Length };
         }
 
         private static string ShortName(string full)

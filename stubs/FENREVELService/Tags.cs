@@ -8,10 +8,11 @@ using System.Linq;
 
 namespace FENREVELService
 {
-    /// <summary>One tag: the parameter.property values set on it, by "Parameter.Property" key.</summary>
+    /// <summary>One tag: the parameter.property values set on it, by "Parameter.Property" key, and when each parameter's Value last changed.</summary>
     internal class TagRecord
     {
         internal readonly Dictionary<string, object> Values = new Dictionary<string, object>(StringComparer.Ordinal);
+        internal readonly DateTime[] ValueChanged = Enumerable.Repeat(DateTime.Now, TagTree.Parameters.Length).ToArray();
     }
 
     internal static class TagTree
@@ -131,6 +132,8 @@ namespace FENREVELService
 
         internal static void Set(TagRecord t, int p, int q, object value)
         {
+            if (q == PropertyIndex("Value") && !Equals(Get(t, p, q), value))
+                t.ValueChanged[p] = DateTime.Now;
             t.Values[Key(p, q)] = value;
         }
 

@@ -29,7 +29,7 @@ namespace FENREVELService
             });
         }
 
-        /// <summary>Service status and the value of one tag (TagName, or TagName.Parameter, under ReferenceGroup).</summary>
+        /// <summary>Service status and the value of one tag (TagName, or TagName.Parameter, under ReferenceGroup), with the time the value last changed.</summary>
         [Command(321)]
         internal static byte[] GetServiceStatusAndTagValue(Request r)
         {
@@ -50,6 +50,7 @@ namespace FENREVELService
                 reply.ValueAsString = Convert.ToString(value, CultureInfo.InvariantCulture);
                 reply.ValueAsFENREVELValue = new FENREVEL_Value(value);
                 reply.Quality = Quality(r.State, t);
+                reply.Timestamp = t.ValueChanged[p].ToString(CultureInfo.InvariantCulture);
             }
             return r.Reply(reply);
         }

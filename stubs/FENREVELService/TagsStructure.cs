@@ -161,7 +161,7 @@ namespace FENREVELService
             return r.Ok();
         }
 
-        /// <summary>GetGroupNames: the groups directly in ReferenceGroup; at Version 3 (the tags page) as GroupNQs with their quality.</summary>
+        /// <summary>GetGroupNames: the groups directly in ReferenceGroup; at Version 3 (the tags page) as GroupNQs with their quality, with the root's entry when ReferenceGroup is the root.</summary>
         [Command((int)FENREVELPacket.CommandNumbers.OP__Get_Group_Names)]
         internal static byte[] GetGroupNames(Request r)
         {
@@ -174,7 +174,10 @@ namespace FENREVELService
             if (!nq)
                 return r.Ok(groups.Select(g => TagTree.Relative(g, req.ReferenceGroup)).ToArray());
             string[] bad = r.State.Tags.Where(t => !TagsProgramHandlers.Quality(r.State, t.Value)).Select(t => t.Key).ToArray();
-            return r.Reply(new Get_GroupNQsResult { Success = true, ErrorString = "", GroupNQs = groups.Select(g => ConnectHandlers.GroupQuality(g, bad)).ToArray() });
+            var entries = groups.Select(g => ConnectHandlers.GroupQuality(g, bad));
+            if (string.IsNullOrEmpty(req.ReferenceGroup))
+                entries = new[] { ConnectHandlers.RootQuality(bad) }.Concat(entries);
+            return r.Reply(new Get_GroupNQsResult { Success = true, ErrorString = "", GroupNQs = entries.ToArray() });
         }
 
         /// <summary>GetTagNamesFromTagID: the full names of the tags whose Value.TagID is the one asked for.</summary>
