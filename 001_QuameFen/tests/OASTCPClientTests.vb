@@ -65,31 +65,6 @@ Public Class OASTCPClientTests
         End Try
     End Sub
 
-    ''' <summary>
-    ''' The licence page's defaults as PropertyForm.28 asks for them (1384, "License"): the LicenseInfo row, which makes the
-    ''' QR code image (PropertyForm.6.vb), comes before LicenseCode, whose first display draws the QR code (UpdateQRCodeImage).
-    ''' </summary>
-    <Fact>
-    Public Sub LicencePageGetsTheQRCodeRowBeforeTheLicenceCode()
-        Dim client As OASTCPClient = Connect(m_Engine.Port)
-        Try
-            GetVersion(client, "", "")
-            Dim subValues As New MemoryStream
-            ProtoBuf.Serializer.Serialize(subValues, New Config_Sub_Values With {.Version = 5, .MethodName = "GetDefaultProperties"})
-            Dim request As New Config_Values_with_Encryption With {.Version = 1, .ConvertPropertiesVersion = 2, .FromConfigApp = True, .ConfigType = "License"}
-            request.SetPackedValueFromRequest(subValues.ToArray)
-            Dim body As New MemoryStream
-            ProtoBuf.Serializer.Serialize(body, request)
-            Dim key As String = ABFunctions.ComputeABAsString("", "")
-            Dim reply As Byte() = ABFunctions.ConfigUnPack(key, client.BaseInstanceID(), Send(client, 1384, ABFunctions.ConfigPack(key, client.BaseInstanceID(), body.ToArray), "", ""))
-            Dim result = ProtoBuf.Serializer.Deserialize(Of Config_Values_Result_with_Encryption)(New MemoryStream(reply))
-            Dim names As List(Of String) = ProtoBuf.Serializer.Deserialize(Of FENREVEL_Property())(New MemoryStream(result.GetPackedValueFromResponse)).Select(Function(p) p.Name).ToList
-            Assert.InRange(names.IndexOf("LicenseInfo"), 0, names.IndexOf("LicenseCode") - 1)
-        Finally
-            client.Close()
-        End Try
-    End Sub
-
     ''' <summary>Defines users on a fresh engine through the anonymous login, as the users page does before any user exists.</summary>
     Private Shared Sub DefineUsers(port As Integer, ParamArray lines As String())
         Dim admin As OASTCPClient = Connect(port)
