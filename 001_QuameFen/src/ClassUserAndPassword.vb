@@ -8,7 +8,7 @@ Public Class ClassUserAndPassword
         ' VB treats Nothing as empty here, so a missing or empty password leaves PasswordEncrypted
         ' empty.
         If NewPassword <> "" Then
-            Dim tmpSecurity As New ClassSecEncrypt("ENCRYPTION_PHRASE_PLACEHOLDER")
+            Dim tmpSecurity As New ClassSecEncrypt("ENCRYPTION_KEY_PLACEHOLDER")
             Dim tmpEncrypted As String = tmpSecurity.EncryptData(NewPassword)
             PasswordEncrypted = tmpEncrypted
         End If

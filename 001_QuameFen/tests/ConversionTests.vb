@@ -19,6 +19,13 @@ Public Class ConversionTests
     End Sub
 
     <Fact>
+    Public Sub StoredLogInDecryptsOnThePageConnect()
+        ' ModuleNetworkConnect.LogIn stores the log-in as this; the page connect (PropertyForm.23.xaml.vb) decrypts it.
+        Dim stored As New ClassUserAndPassword("tester", "pässwörd 1")
+        Assert.Equal("pässwörd 1", New ClassSecEncrypt("ENCRYPTION_KEY_PLACEHOLDER").DecryptData(stored.PasswordEncrypted))
+    End Sub
+
+    <Fact>
     Public Sub ByteConvertGivesBackTheArguments()
         Dim bytes As Byte() = ClassByteConvert.ToByte(1, "SecureCSVImportDriverInterfaces", New Object() {1, "user", "pw", New String() {"a,b"}})
         Dim back As Object() = ClassByteConvert.FromByte(bytes)

@@ -63,8 +63,8 @@ namespace FENREVELService
 
         /// <summary>
         /// The (user, encrypted password) pairs accepted at log in: the users, or only the anonymous pair while there are none.
-        /// The program's senders encrypt with other key phrases too (its stored logins, ClassUserAndPassword; the
-        /// tag browser; the alarm group browser), so each user is accepted with the password in each of those forms.
+        /// The program's senders encrypt with other key phrases too (the tag browser; the alarm group browser), so each
+        /// user is accepted with the password in each of those forms.
         /// </summary>
         internal List<KeyValuePair<string, string>> KnownLogins()
         {
@@ -76,7 +76,7 @@ namespace FENREVELService
                 .Where(u => u.Value != null).ToList();
         }
 
-        private static readonly string[] s_ProgramPhrases = { "ENCRYPTION_PHRASE_PLACEHOLDER", "YOUR_ENCRYPTION_KEY", "<encryption-key>" };
+        private static readonly string[] s_ProgramPhrases = { "YOUR_ENCRYPTION_KEY", "<encryption-key>" };
 
         private static string InProgramPhrase(string encryptedPassword, string phrase)
         {
