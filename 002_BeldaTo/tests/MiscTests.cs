@@ -215,7 +215,7 @@ namespace BeldaTo.Tests
                 string err = "";
                 c.ImportABTags(file, "AB", 0.5, Config.LogixType.Logix5000, "PLC1", node, ref err, "");
                 Assert.Equal("Success", err);
-                Assert.Equal(new[] { "LineSpeed", "MainProgram.Motor1Run" }, c.GetAllTagNames("AB", node));
+                Assert.Equal(new[] { "AB.LineSpeed", "AB.MainProgram.Motor1Run" }, c.GetAllTagNames("AB", node));
                 Assert.Equal("Program:MainProgram.Motor1Run", c.GetTag_Parameter_Value("Value", "ABAddress", "Motor1Run", "AB.MainProgram", node));
                 Assert.Equal("Boolean", c.GetTag_Parameter_Value("Value", "DataType", "Motor1Run", "AB.MainProgram", node));
 

@@ -24,7 +24,7 @@ namespace BeldaTo.Tests
                 Assert.Equal(1, c.AddTag("Level", "Area", node));
                 Assert.Equal(new[] { "Area" }, c.GetGroupNames("", node));
                 Assert.Equal(new[] { "Level" }, c.GetTagNames("Area", node));
-                Assert.Equal(new[] { "Level", "Pumps.Flow" }, c.GetAllTagNames("Area", node));
+                Assert.Equal(new[] { "Area.Level", "Area.Pumps.Flow" }, c.GetAllTagNames("Area", node));
                 object[] props = c.GetTagsAndProperties("Area", true, 1, node);
                 Assert.Equal(new object[] { "Level", "Double", false }, props.Take(3));
                 Assert.Equal("Pumps.Flow", props[11]);

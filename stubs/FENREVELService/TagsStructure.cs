@@ -55,7 +55,7 @@ namespace FENREVELService
             return r.Ok();
         }
 
-        /// <summary>GetTagNames / GetAllTagNames: the tags in ReferenceGroup, or in it and all its subgroups.</summary>
+        /// <summary>GetTagNames / GetAllTagNames: the tags in ReferenceGroup relative to it, or in it and all its subgroups with full names.</summary>
         [Command(48, PackedReply = true)]
         internal static byte[] GetTagNames(Request r)
         {
@@ -63,7 +63,7 @@ namespace FENREVELService
             if (!GroupExists(r.State, req.ReferenceGroup))
                 return r.Error("Group " + req.ReferenceGroup + " does not exist");
             return r.Ok(r.State.Tags.Keys.Where(k => TagTree.InGroup(k, req.ReferenceGroup, req.GetAllTagNames))
-                .Select(k => TagTree.Relative(k, req.ReferenceGroup)).ToArray());
+                .Select(k => req.GetAllTagNames ? k : TagTree.Relative(k, req.ReferenceGroup)).ToArray());
         }
 
         /// <summary>The legacy call of the watch window's group add, {1, user, password, ReferenceGroup}: {"Success", the group's tags...}.</summary>
