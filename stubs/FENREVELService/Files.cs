@@ -1,7 +1,8 @@
 // A stand-in for the engine service: drive, directory and file browsing on the service host
 // (BrowseFile, command 15), over the host's real file system; the configuration files directory the
 // program's Load and Save dialogs list ("ConfigFiles", after "GetBaseAndConfigFilesDir") is
-// ConfigFiles under the stand-in's base directory.
+// ConfigFiles under the stand-in's base directory; a configuration file named without a folder, as the
+// dialogs return it from version 310 on, is saved and loaded there.
 using System;
 using System.IO;
 using System.Linq;
@@ -12,6 +13,12 @@ namespace FENREVELService
     internal static class FileHandlers
     {
         private static readonly string s_ConfigFiles = Path.Combine(AppContext.BaseDirectory, "ConfigFiles");
+
+        /// <summary>The path of a configuration file to save or load: as given, or in the configuration files directory when it names no folder.</summary>
+        internal static string ConfigFile(string path)
+        {
+            return string.IsNullOrEmpty(path) || Path.GetFileName(path) != path ? path : Path.Combine(Directory.CreateDirectory(s_ConfigFiles).FullName, path);
+        }
 
         /// <summary>GetListOfDirectories (drives when the path is empty; the base and configuration files directories for "GetBaseAndConfigFilesDir") and GetListOfFiles.</summary>
         [Command((int)Protobuf_FENREVELComms_Enum.CommandTypes.BrowseFile)]

@@ -2,7 +2,8 @@
 // logging, alarm logging, ... driver interfaces, security groups). A section holds named groups, each
 // a parameter -> value dictionary; "Name" is the first parameter and is the group's name. The CSV
 // form is a header of the parameter names and one line of values per group, arrays joined with ';'.
-// Save writes that CSV to a file on this host, Load reads it back in place of the section.
+// Save writes that CSV to a file on this host (a bare name in the configuration files directory), Load reads it
+// back in place of the section.
 using System;
 using System.Collections.Generic;
 using System.Globalization;
@@ -228,7 +229,7 @@ namespace FENREVELService
                 return "A configuration file path is required";
             try
             {
-                File.WriteAllLines(path, new[] { Header() }.Concat(Export()), Encoding.UTF8);
+                File.WriteAllLines(FileHandlers.ConfigFile(path), new[] { Header() }.Concat(Export()), Encoding.UTF8);
                 return null;
             }
             catch (Exception ex)
@@ -240,12 +241,13 @@ namespace FENREVELService
         /// <summary>Replaces the section by the groups in a file Save wrote. Null when done, else the error text.</summary>
         internal string Load(string path)
         {
-            if (string.IsNullOrEmpty(path) || !File.Exists(path))
+            string file = FileHandlers.ConfigFile(path);
+            if (string.IsNullOrEmpty(path) || !File.Exists(file))
                 return "Configuration file " + path + " does not exist";
             string[] lines;
             try
             {
-                lines = File.ReadAllLines(path, Encoding.UTF8);
+                lines = File.ReadAllLines(file, Encoding.UTF8);
             }
             catch (Exception ex)
             {

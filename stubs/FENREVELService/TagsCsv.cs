@@ -64,7 +64,7 @@ namespace FENREVELService
             file.DriverInterfaces = new[] { drivers.Header() }.Concat(drivers.Export()).ToArray();
             try
             {
-                using (var stream = File.Create(req.StringValue ?? ""))
+                using (var stream = File.Create(FileHandlers.ConfigFile(req.StringValue ?? "")))
                     Serializer.Serialize(stream, file);
             }
             catch (Exception ex)
@@ -83,7 +83,7 @@ namespace FENREVELService
             TagConfigurationFile file;
             try
             {
-                using (var stream = File.OpenRead(req.StringValue ?? ""))
+                using (var stream = File.OpenRead(FileHandlers.ConfigFile(req.StringValue ?? "")))
                     file = Serializer.Deserialize<TagConfigurationFile>(stream);
             }
             catch (Exception ex)
