@@ -1,6 +1,7 @@
 // A stand-in for the engine service: the state of the configuration sections (library jobs L9-L18).
 // Each section is one SectionStore of named groups holding parameter -> value; the parameter lists
-// and their defaults are the stand-in's own (a default's type is the parameter's type).
+// and their defaults are the stand-in's own (a default's type is the parameter's type). Data logging and
+// recipe lines end in Enabled, which every group fills: the program drops a CSV line that ends in an empty cell.
 using System;
 using System.Collections.Generic;
 using System.Linq;
@@ -12,10 +13,10 @@ namespace FENREVELService
         /// <summary>The configuration sections by name.</summary>
         internal readonly Dictionary<string, SectionStore> Sections = new Dictionary<string, SectionStore>
         {
-            { SectionStore.DataLogging, new SectionStore("Enabled", false, "LoggingRate", 1.0, "DBProvider", "SQLite", "DBName", "", "TableName", "", "Fields", new string[0], "TagAliases", new string[0]) { NameColumn = "Logging Group Name" } },
+            { SectionStore.DataLogging, new SectionStore("LoggingRate", 1.0, "DBProvider", "SQLite", "DBName", "", "TableName", "", "Fields", new string[0], "TagAliases", new string[0], "Enabled", false) { NameColumn = "Logging Group Name" } },
             { SectionStore.AlarmLogging, new SectionStore("Enabled", false, "DBProvider", "SQLite", "DBName", "", "TableName", "") },
             { SectionStore.AlarmNotification, new SectionStore("Enabled", false, "NotificationType", "Email", "Recipients", "", "AlarmGroups", new string[0]) },
-            { SectionStore.Recipe, new SectionStore("Enabled", false, "DBProvider", "SQLite", "TableName", "", "Tags", new string[0]) { NameColumn = "Recipe Name" } },
+            { SectionStore.Recipe, new SectionStore("DBProvider", "SQLite", "TableName", "", "Tags", new string[0], "Enabled", false) { NameColumn = "Recipe Name" } },
             { SectionStore.Report, new SectionStore("Enabled", false, "ReportType", "PDF", "FilePath", "", "Tags", new string[0]) },
             { SectionStore.UDPBroadcast, new SectionStore("Enabled", false, "IPAddress", "", "Port", 0, "Tags", new string[0]) },
             { SectionStore.UDPReceive, new SectionStore("Enabled", false, "Port", 0) },
