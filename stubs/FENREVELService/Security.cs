@@ -5,7 +5,9 @@
 using System;
 using System.IO;
 using System.Linq;
+using System.Text;
 using BeldaTo;
+using ProtoBuf;
 
 namespace FENREVELService
 {
@@ -92,13 +94,14 @@ namespace FENREVELService
         /// Users CSV import: a header of any of Name (required), Password (plain, encrypted here),
         /// EncryptedPassword (as exported) and Group (an existing security group); a user that exists is
         /// updated, else added. Nothing is changed when a line is wrong. The program sends it as 385 to
-        /// engines 303-310.
+        /// engines 303-310, its lines packed (UsersCSVWithEncryption).
         /// </summary>
         [Command(147)]
         [Command(385)]
         internal static byte[] SecurityUsersCSVImport(Request r)
         {
-            string[] lines = (r.Read<Ver_User_Pass_Strings>().StringValues ?? new string[0]).Where(l => !string.IsNullOrWhiteSpace(l)).ToArray();
+            string[] sent = r.Packet.CommandNumber % 1000 == 385 ? r.Read<UsersCSVWithEncryption>().GetStrings() : r.Read<Ver_User_Pass_Strings>().StringValues;
+            string[] lines = (sent ?? new string[0]).Where(l => !string.IsNullOrWhiteSpace(l)).ToArray();
             if (lines.Length == 0)
                 return r.Error("No CSV strings to import");
             string[] columns = Csv.Split(lines[0]);
@@ -143,6 +146,30 @@ namespace FENREVELService
         {
             int i = Array.IndexOf(columns, column);
             return i < 0 ? null : cells[i];
+        }
+    }
+
+    /// <summary>
+    /// The users CSV import as the program sends it to engines 303-310 (its Ver_User_Pass_Strings_with_Encryption):
+    /// the lines serialized and packed with AesOperation under a key made from Seed, as that class packs them.
+    /// </summary>
+    [ProtoContract]
+    internal class UsersCSVWithEncryption
+    {
+        [ProtoMember(3)]
+        internal byte[] PackedValueFromRequest { get; set; }
+
+        [ProtoMember(4)]
+        internal int Seed { get; set; }
+
+        internal string[] GetStrings()
+        {
+            if (PackedValueFromRequest == null)
+                return null;
+            string key = (Seed - 3274).ToString();
+            if (key.Length < 32)
+                key += "REPLACE_WITH_32_CHARACTER_KEY___".Substring(0, 32 - key.Length);
+            return Serializer.Deserialize<string[]>(new MemoryStream(AesOperation.DecryptBytes(Encoding.UTF8.GetBytes(key), PackedValueFromRequest)));
         }
     }
 }
