@@ -1084,7 +1084,7 @@ class System_Errors_Result
     internal String ErrorString { get; set; }
 
     [ProtoMember(3)]
-    internal System_Error_Data[] SystemErrors { get; set; }
+    internal System_Error_Data[] SystemErrors { get; set; } = new System_Error_Data[0];
 };
 
 

@@ -107,6 +107,23 @@ namespace BeldaTo.Tests
         }
 
         [Fact]
+        public void SystemErrorsOfAFreshEngineAreNone()
+        {
+            EngineServer server = EngineFixture.Start();
+            try
+            {
+                bool[] inError = null;
+                string error = "";
+                Assert.Empty(new Config().GetSystemErrors("", "", "", ref inError, "localhost:" + server.Port, ref error));
+                Assert.Equal("Success", error);
+            }
+            finally
+            {
+                server.Stop();
+            }
+        }
+
+        [Fact]
         public void LicenceInfoOfAnUnlicensedEngine()
         {
             EngineServer server = EngineFixture.Start();

@@ -346,7 +346,7 @@ namespace BeldaTo
         internal string ErrorString { get; set; }
 
         [ProtoMember(3)]
-        internal Tag_And_Properties[] TagsAndProps { get; set; }
+        internal Tag_And_Properties[] TagsAndProps { get; set; } = new Tag_And_Properties[0];
 
     }
 
