@@ -22,7 +22,6 @@ using System.Net;
 using System.Net.Sockets;
 using System.Reflection;
 using System.Runtime.InteropServices;
-using System.Text;
 using System.Threading;
 using BeldaTo;
 using ProtoBuf;
@@ -484,9 +483,7 @@ namespace FENREVELService
                     }
                     catch (Exception)
                     {
-                        string key = (uep.Seed - 3274).ToString();
-                        key += ProgramUEPBaseKey.Substring(0, Math.Max(0, 32 - key.Length));
-                        User_EncryptedPassword pair = Serializer.Deserialize<User_EncryptedPassword>(new MemoryStream(AesOperation.DecryptBytes(Encoding.UTF8.GetBytes(key), uep.DataAsBytes)));
+                        User_EncryptedPassword pair = Serializer.Deserialize<User_EncryptedPassword>(new MemoryStream(UsersCSVWithEncryption.Unseal(uep.Seed, ProgramUEPBaseKey, uep.DataAsBytes)));
                         user = pair.Username ?? "";
                         encryptedPassword = pair.EncyprtedPassword ?? "";
                     }

@@ -166,10 +166,15 @@ namespace FENREVELService
         {
             if (PackedValueFromRequest == null)
                 return null;
-            string key = (Seed - 3274).ToString();
-            if (key.Length < 32)
-                key += "REPLACE_WITH_32_CHARACTER_KEY___".Substring(0, 32 - key.Length);
-            return Serializer.Deserialize<string[]>(new MemoryStream(AesOperation.DecryptBytes(Encoding.UTF8.GetBytes(key), PackedValueFromRequest)));
+            return Serializer.Deserialize<string[]>(new MemoryStream(Unseal(Seed, "REPLACE_WITH_32_CHARACTER_KEY___", PackedValueFromRequest)));
+        }
+
+        /// <summary>What the program's message classes pack with AesOperation under the key made from their Seed and base key.</summary>
+        internal static byte[] Unseal(int seed, string baseKey, byte[] packed)
+        {
+            string key = (seed - 3274).ToString();
+            key += baseKey.Substring(0, Math.Max(0, 32 - key.Length));
+            return AesOperation.DecryptBytes(Encoding.UTF8.GetBytes(key), packed);
         }
     }
 }
