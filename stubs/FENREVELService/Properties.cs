@@ -174,8 +174,10 @@ namespace FENREVELService
                     if (error != null)
                         return null;
                     // A list goes as its ';'-joined text (the page shows a value in a text box and sends that text back),
-                    // but for the data route's tags, which go to the page's route list as it holds them.
+                    // but for the data route's tags, which go to the page's route list as it holds them, and the lists a page
+                    // shows in a list editor of their own (s_ListEditors), which go as they are.
                     var list = store.Parameters.Select((p, i) => name == SectionStore.DataRoute && p == RouteTags ? Prop(p, RouteView(values[i] as string[] ?? new string[0]), DataRouteList)
+                        : s_ListEditors.TryGetValue((type, p), out int editor) ? Prop(p, values[i], editor)
                         : Prop(p, values[i] is string[] a ? SectionStore.ToText(a) : values[i])).ToList();
                     if (type == OneClick)
                         list[0] = Prop(BaseGroup, values[0]);
@@ -346,6 +348,8 @@ namespace FENREVELService
         /// </summary>
         private static readonly Dictionary<string, (string Name, string Header, string Image)> s_Tabs = new Dictionary<string, (string, string, string)>
         {
+            { "Alarm Logging", ("AlarmLogging", "Alarm Logging", "appbar.sound.3.png") },
+            { "Alarm Notification", ("AlarmNotification", "Alarm Notification", "appbar.iphone.png") },
         };
 
         /// <summary>The defaults (item null) inside the page's tab, for a page listed in s_Tabs; the properties as they are otherwise.</summary>

@@ -1,0 +1,20 @@
+// A stand-in for the engine service: what the property commands (Properties.cs) give the section pages
+// beyond their parameters: the lists a page shows in a list editor of its own.
+using System.Collections.Generic;
+
+namespace FENREVELService
+{
+    internal static partial class PropertiesCommands
+    {
+        // ClassProperty.ePropInputType of the list editors (display types).
+        private const int AlarmGroupList = 89;
+        private const int OPCAEAttributeList = 117;
+
+        /// <summary>(ConfigType, parameter) -> the input type of the list editor that shows the parameter's String().</summary>
+        private static readonly Dictionary<(string, string), int> s_ListEditors = new Dictionary<(string, string), int>
+        {
+            { ("Alarm Notification", "AlarmGroups"), AlarmGroupList },
+            { ("Alarm And Event OPC Servers", "AttributesForComment"), OPCAEAttributeList },
+        };
+    }
+}
