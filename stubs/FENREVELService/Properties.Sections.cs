@@ -1,5 +1,6 @@
 // A stand-in for the engine service: what the property commands (Properties.cs) give the section pages
-// beyond their parameters: the lists a page shows in a list editor of its own.
+// beyond their parameters: the lists a page shows in a list editor of its own, and the pages whose
+// SetProperties is their add, which refuse a name that exists as the section add commands do.
 using System.Collections.Generic;
 
 namespace FENREVELService
@@ -15,6 +16,16 @@ namespace FENREVELService
         {
             { ("Alarm Notification", "AlarmGroups"), AlarmGroupList },
             { ("Alarm And Event OPC Servers", "AttributesForComment"), OPCAEAttributeList },
+        };
+
+        /// <summary>
+        /// The pages that add an item by SetProperties with Adding set (their legacy request carries the flag too,
+        /// PropertyForm.30.vb); the others add by their section's add command first and then set the new item's
+        /// properties with Adding set.
+        /// </summary>
+        private static readonly HashSet<string> s_AddedBySetProperties = new HashSet<string>
+        {
+            "Drivers", "Alarm And Event OPC Servers", "Live Data Cloud Servers",
         };
     }
 }

@@ -249,6 +249,8 @@ namespace FENREVELService
                 values[Array.IndexOf(names, RouteTags)] = RouteEntries(view);
             string key = type == OneClick ? BaseGroup : SectionStore.NameParameter;
             string group = type != OneClick && !string.IsNullOrEmpty(req.Name) ? req.Name : Convert.ToString(Value(key), CultureInfo.InvariantCulture);
+            if (req.Adding && s_AddedBySetProperties.Contains(type) && store.Exists(group))
+                return store.Add(group);
             bool adding = !store.Exists(group);
             string error = adding ? store.Add(group) : null;
             if (error == null)
