@@ -158,7 +158,7 @@ namespace FENREVELService
                     if (error != null)
                         return null;
                     // A list goes as its ';'-joined text (the page shows a value in a text box and sends that text back),
-                    // but for the pages' list editors and choice lists (Properties.Logging.cs).
+                    // but for the pages' list editors and choice lists (PageProp).
                     var list = store.Parameters.Select((p, i) => PageProp(name, p, values[i]) ?? Prop(p, values[i] is string[] a ? SectionStore.ToText(a) : values[i])).ToList();
                     if (type == OneClick)
                         list[0] = Prop(BaseGroup, values[0]);
@@ -229,6 +229,8 @@ namespace FENREVELService
             FromPage(name, names, values);
             string key = type == OneClick ? BaseGroup : SectionStore.NameParameter;
             string group = type != OneClick && !string.IsNullOrEmpty(req.Name) ? req.Name : Convert.ToString(Value(key), CultureInfo.InvariantCulture);
+            if (req.Adding && s_AddedBySetProperties.Contains(type) && store.Exists(group))
+                return store.Add(group);
             bool adding = !store.Exists(group);
             string error = adding ? store.Add(group) : null;
             if (error == null)
@@ -316,6 +318,8 @@ namespace FENREVELService
             { "Data Route", ("DataRoute", "Data Route", "appbar.tag-transfer.png") },
             { "Security", ("Security", "Security", "appbar.lock.png") },
             { "System Status", ("SystemStatus", "System Status", "appbar.globe.png") },
+            { "Alarm Logging", ("AlarmLogging", "Alarm Logging", "appbar.sound.3.png") },
+            { "Alarm Notification", ("AlarmNotification", "Alarm Notification", "appbar.iphone.png") },
         };
 
         /// <summary>The defaults (item null) inside the page's tab, for a page listed in s_Tabs; the properties as they are otherwise.</summary>
