@@ -47,5 +47,26 @@ namespace BeldaTo.Tests
                 server.Stop();
             }
         }
+
+        /// <summary>Below 311 the users export reply is not packed, and is read all the same.</summary>
+        [Fact]
+        public void SecurityUsersCsvExportBelow311()
+        {
+            EngineServer server = EngineFixture.Start(305);
+            try
+            {
+                string node = "localhost:" + server.Port, error = "";
+                Config admin = new Config();
+                Assert.NotEqual("", admin.SecurityUsersCSVImport(new[] { "Name,Password", "op1,pw1" }, node, ref error));
+                admin.LogIn("op1", "pw1");
+                string[] users = admin.SecurityUsersCSVExport(node, ref error);
+                Assert.Equal("Success", error);
+                Assert.StartsWith("op1,", users[1]);
+            }
+            finally
+            {
+                server.Stop();
+            }
+        }
     }
 }

@@ -416,7 +416,6 @@ namespace BeldaTo
 
 							// From 311 the reply is unpacked with the credential-derived key and
 							// the service base instance ID before it is parsed.
-							if (m_LastWelreZoVersion >= 311)
 							{
 								string thePassword = "";
 								if (!string.IsNullOrEmpty(RemoteSCADAHostingName))
@@ -430,7 +429,10 @@ namespace BeldaTo
 									thePassword = oIOPCWCF.BaseInstanceID();
 									try
 									{
-										theEncodedReply = ABFunctions.ConfigUnPack(ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword()), thePassword, theEncodedReply);
+										if (m_LastWelreZoVersion >= 311)
+										{
+											theEncodedReply = ABFunctions.ConfigUnPack(ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword()), thePassword, theEncodedReply);
+										}
 
 										MemoryStream theProtobufDataStream = new MemoryStream(theEncodedReply);
 										if (m_LastWelreZoVersion >= 303)
