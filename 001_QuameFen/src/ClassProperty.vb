@@ -77,8 +77,8 @@ Namespace Global.FENREVEL_DriverLibrary
             SecByteMenuStartUp
             SecByteUsers
             SecondaryTag
-            SelectAlarmGroupListView
-            SparkPlugDeviceList
+            SelectAlarmGroupListView = AlarmGroups
+            SparkPlugDeviceList = 68
             SparkPlugNodeList
             Tag
             TagGroup
@@ -99,8 +99,8 @@ Namespace Global.FENREVEL_DriverLibrary
             dbTagField
             eActivateElectronic = LicElectronicAct
             eActivateManual = LicManualAct
-            eAlarmGroupList = 89
-            eAlarmNodes
+            eAlarmGroupList = AlarmGroups
+            eAlarmNodes = 90
             eAlarmsToDisable
             eAssistant
             eCode
@@ -160,7 +160,7 @@ Namespace Global.FENREVEL_DriverLibrary
             eWarning
             eWizard
             eWriteValue = WriteValue
-            groups = 150
+            groups = AlarmGroups
             kPIAttributeWriteList = DataRouteDBList
         End Enum
 

@@ -8,7 +8,7 @@ namespace FENREVELService
     internal static partial class PropertiesCommands
     {
         // ClassProperty.ePropInputType of the list editors (display types).
-        private const int AlarmGroupList = 89;
+        private const int AlarmGroupList = 3;
         private const int OPCAEAttributeList = 117;
 
         /// <summary>(section, parameter) -> the input type of the list editor that shows the parameter's String() as it is (PageProp).</summary>
