@@ -139,8 +139,8 @@ Namespace Global.FENREVEL_DriverLibrary
             eRemoteScadaHostServerNodes = 126
             eResetStats = ResetModbusStats
             eRunProgram = 128
-            eSaveFile
-            eSavedLog
+            eSaveFile = File
+            eSavedLog = 130
             eScriptLoadFile
             eSecurityTagsList
             eSelectFolder

@@ -30,6 +30,7 @@ namespace FENREVELService
         private const int WriteValue = 83;
         private const int LicActivateDemo = 30, LicCodeCopy = 31, LicElectronicAct = 32, LicKeySave = 33, LicManualAct = 34, LicMoveLic = 35, LicUpdateLic = 36;
         private const int UpdateVersion = 81;
+        private const int FileBrowse = 21;
 
         /// <summary>The buttons of a page (tests, the security page's "Enable All" and "Disable All", the tags page's "Write Value"): properties shown with no value, left out when the page sets its properties.</summary>
         private static readonly Dictionary<string, (string Name, int InputType)[]> s_Buttons = new Dictionary<string, (string, int)[]>
@@ -135,7 +136,7 @@ namespace FENREVELService
                         break;
                     return User(s, item);
                 case "Options":
-                    return s.Options.Select(o => Prop(o.Key, o.Value)).ToArray();
+                    return s.Options.Select(o => Prop(o.Key, o.Value, o.Key.EndsWith("ConfigurationFilePath", StringComparison.Ordinal) ? FileBrowse : ENone)).ToArray();
                 case "System Status":
                     return SystemStatus(r, item);
                 case "License":
