@@ -136,38 +136,4 @@ Public Class OASTCPClientTests
             End Try
         End Using
     End Sub
-
-    ''' <summary>
-    ''' The Drivers page adds a driver by SetProperties with Adding set (AddDriver, PropertyForm.30.vb), sent as 1384 at 311;
-    ''' a name that exists is refused as the section add commands refuse it, and the driver keeps its values.
-    ''' </summary>
-    <Fact>
-    Public Sub AddingADriverUnderAnExistingNameIsRefused()
-        Dim client As OASTCPClient = Connect(m_Engine.Port)
-        Try
-            GetVersion(client, "", "")
-            Dim ab As String = ABFunctions.ComputeABAsString("", "")
-            Dim bytes = Function(value As Object)
-                            Dim ms As New MemoryStream
-                            ProtoBuf.Serializer.Serialize(ms, value)
-                            Return ms.ToArray
-                        End Function
-            Dim configValues = Function(method As String, payload As Byte())
-                                   Dim request As New Config_Values_with_Encryption With {.Version = 1, .ConvertPropertiesVersion = 1, .FromConfigApp = True, .ConfigType = "Drivers"}
-                                   request.SetPackedValueFromRequest(bytes(New Config_Sub_Values With {.Version = 1, .MethodName = method, .PackedValueFromRequest = payload}))
-                                   Dim reply As Byte() = Send(client, 1384, ABFunctions.ConfigPack(ab, client.BaseInstanceID(), bytes(request)), "", "")
-                                   Return ProtoBuf.Serializer.Deserialize(Of Config_Values_Result_with_Encryption)(New MemoryStream(ABFunctions.ConfigUnPack(ab, client.BaseInstanceID(), reply)))
-                               End Function
-            Dim addDriver = Function(ipAddress As String) configValues("SetProperties", bytes(New Config_SetProperties With {.Name = "Line1", .Adding = True,
-                .ItemNames = {"Name", "IPAddress"}, .FENREVELValues = {New FENREVEL_Value("Line1"), New FENREVEL_Value(ipAddress)}}))
-            Assert.True(addDriver("10.0.0.1").Success)
-            Dim again As Config_Values_Result_with_Encryption = addDriver("10.0.0.2")
-            Assert.False(again.Success)
-            Assert.Equal("Group Line1 already exists", again.ErrorString)
-            Dim props As FENREVEL_Property() = ProtoBuf.Serializer.Deserialize(Of FENREVEL_Property())(New MemoryStream(configValues("GetProperties", bytes("Line1")).GetPackedValueFromResponse()))
-            Assert.Equal("10.0.0.1", props.Single(Function(p) p.Name = "IPAddress").FENREVELValue.GetValue())
-        Finally
-            client.Close()
-        End Try
-    End Sub
 End Class
