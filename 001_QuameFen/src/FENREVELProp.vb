@@ -122,7 +122,7 @@ Partial Public Class FENREVELProp
     '*******************
 
     Dim ListAlarmGroupGrid As New System.Windows.Controls.Grid
-    Dim WithEvents AlarmGroupListView As System.Windows.Controls.ListView
+    Dim WithEvents AlarmGroupListView As New System.Windows.Controls.ListView
     Dim WithEvents btnAddAG As Button
     Dim WithEvents btnDeleteAG As Button
     ''' <summary>
@@ -134,32 +134,32 @@ Partial Public Class FENREVELProp
     Dim WithEvents btnCSVExportAG As Button
 
     Dim ListAlarmNodesGrid As New System.Windows.Controls.Grid
-    Dim WithEvents AlarmsNodesListView As System.Windows.Controls.ListView
+    Dim WithEvents AlarmsNodesListView As New System.Windows.Controls.ListView
     Dim WithEvents btnAddNode As Button
     Dim WithEvents btnDeleteNode As Button
     Dim WithEvents btnDeleteAllNodes As Button
     Dim lvColNodeName As New GridViewColumn
 
     Dim ListLDCNodesGrid As New System.Windows.Controls.Grid
-    Dim WithEvents LDCNodesListView As System.Windows.Controls.ListView
+    Dim WithEvents LDCNodesListView As New System.Windows.Controls.ListView
     Dim WithEvents btnAddLDCNode As Button
     Dim WithEvents btnDeleteLDCNode As Button
     Dim WithEvents btnDeleteAllLDCNodes As Button
 
     Dim ListOPCAEAttrb As New System.Windows.Controls.Grid
-    Dim WithEvents OPCAEAttributesListView As System.Windows.Controls.ListView
+    Dim WithEvents OPCAEAttributesListView As New System.Windows.Controls.ListView
     Dim WithEvents btnAddAttrib As Button
     Dim WithEvents btnDeleteAttrib As Button
     Dim WithEvents btnDeleteAllAttrib As Button
 
     Dim ListUDPClientIPGrid As New System.Windows.Controls.Grid
-    Dim WithEvents UDPBroadcastListView As System.Windows.Controls.ListView
+    Dim WithEvents UDPBroadcastListView As New System.Windows.Controls.ListView
     Dim WithEvents btnAddUDPBroadcast As Button
     Dim WithEvents btnDeleteUDPBroadcast As Button
     Dim lvColUDPBroadcastName As GridViewColumn
 
     Dim ListUDPReveivePortNumbersGrid As New System.Windows.Controls.Grid
-    Dim WithEvents UDPReceiveListView As System.Windows.Controls.ListView
+    Dim WithEvents UDPReceiveListView As New System.Windows.Controls.ListView
     Dim WithEvents btnAddUDPReceive As Button
     Dim WithEvents btnDeleteUDPReceive As Button
     Dim lvColUDPReceiveName As GridViewColumn
