@@ -19,9 +19,9 @@ Namespace Global.FENREVEL_DriverLibrary
             Calc
             CalculatedKPI_AnalogTagList = CSVImportDBFields
             DBFields = 8
-            DBFieldsView
-            DataChangeTags
-            DataRouteDBList
+            DBFieldsView = DBFields
+            DataChangeTags = DBFields
+            DataRouteDBList = 11
             DataRouteView = DataRouteDBList
             DeviceDriver = 13
             Directory
@@ -60,12 +60,12 @@ Namespace Global.FENREVEL_DriverLibrary
             OPC_AE
             PasswordClear
             PasswordHash
-            PrimaryTag
-            PrimaryTagList
-            PrimaryTagSignal
-            PropValueTagList
-            ReadOnlyPrimaryTagList
-            ReportFile
+            PrimaryTag = GroupControl
+            PrimaryTagList = GroupEagleTagList
+            PrimaryTagSignal = GroupEagleTagList_Alarms
+            PropValueTagList = DBFields
+            ReadOnlyPrimaryTagList = GroupEagleTagList
+            ReportFile = 55
             ResetModbusStats
             SecByteClass
             SecByteConfig
@@ -78,9 +78,9 @@ Namespace Global.FENREVEL_DriverLibrary
             SecByteUsers
             SecondaryTag
             SelectAlarmGroupListView = AlarmGroups
-            SparkPlugDeviceList = 68
-            SparkPlugNodeList
-            Tag
+            SparkPlugDeviceList = GroupControl
+            SparkPlugNodeList = GroupControl
+            Tag = 70
             TagGroup
             TagLog_AllDefaultValuesList = GridStringCSVExportRecipeCommandHistoryTags
             TestConnectionControl = 73
@@ -89,31 +89,31 @@ Namespace Global.FENREVEL_DriverLibrary
             TestVoice
             TextEntry
             Time
-            TrendHistoryListFile
-            UpdateKey
+            TrendHistoryListFile = SecondaryTag
+            UpdateKey = 80
             UpdateVersion
-            UserGroups
-            WriteValue
-            dbField
-            dbFieldWithCustomField
-            dbTagField
+            UserGroups = SecondaryTag
+            WriteValue = 83
+            dbField = SecondaryTag
+            dbFieldWithCustomField = DBFields
+            dbTagField = 86
             eActivateElectronic = LicElectronicAct
             eActivateManual = LicManualAct
             eAlarmGroupList = AlarmGroups
             eAlarmNodes = 90
-            eAlarmsToDisable
-            eAssistant
+            eAlarmsToDisable = GroupEagleTagList_Alarms
+            eAssistant = 92
             eCode
             eDataRoute = DataRouteDBList
             eDatePicker = 95
             eDescritive
             eDescritive2
             eDisableAll = DisableAllEvents
-            eDisableLoggingList = 99
-            eDistributeServer
+            eDisableLoggingList = GroupControl
+            eDistributeServer = 100
             eEnableAll = EnableAllEvents
-            eEnableLoggingList = 102
-            eEnterCode
+            eEnableLoggingList = SecondaryTag
+            eEnterCode = 103
             eEnterFunction
             eFunction
             eHyperlink
@@ -142,11 +142,11 @@ Namespace Global.FENREVEL_DriverLibrary
             eSaveFile = File
             eSavedLog = 130
             eScriptLoadFile
-            eSecurityTagsList
-            eSelectFolder
+            eSecurityTagsList = GroupEagleTagList
+            eSelectFolder = 133
             eSelectUnits
-            eTagLogging
-            eTagsToDisable
+            eTagLogging = DBFields
+            eTagsToDisable = GroupEagleTagList
             eTestEmail = TestEmail
             eTestSMS = TestSMS
             eTimePicker = 139
