@@ -32,6 +32,8 @@ namespace FENREVELService
             { "LoadDefaultSecurityConfiguration", false }, { "SecurityConfigurationFilePath", "" },
             { "UIEngineUseHttps", false },
             { "UIEnginePort", 58728 },
+            // The MQTT broker's topic aliases: tag and topic in turn (the Options page's key/alias list).
+            { "MQTTBrokerTopicAliases", new string[0] },
         };
 
         /// <summary>Where SaveOptions writes and LoadOptions reads, one file per engine instance.</summary>

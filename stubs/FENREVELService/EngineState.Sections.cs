@@ -22,8 +22,10 @@ namespace FENREVELService
             { SectionStore.UDPReceive, new SectionStore("Enabled", false, "Port", 0) },
             { SectionStore.RemoteSCADAHosting, new SectionStore("EnableHosting", false, "Server", "", "HostingName", "", "Port", 58727) },
             { SectionStore.AEOPCServers, new SectionStore("AttributesForComment", new string[0], "ClassicOPC", false, "OPCClassicServer", "") },
-            { SectionStore.DriverInterface, new SectionStore("Driver", "", "Enabled", false, "IPAddress", "", "OPCUAServer", "", "OPCUAEndPoint", "") },
-            { SectionStore.SecurityGroups, new SectionStore("Description", "", "AllowRead", true, "AllowWrite", true) },
+            { SectionStore.DriverInterface, new SectionStore("Driver", "", "Enabled", false, "IPAddress", "", "OPCUAServer", "", "OPCUAEndPoint", "",
+                "DriversThatStartWithIncludeList", new string[0], "DriversThatStartWithDisableList", new string[0], "SpBFilterGroups", new string[0],
+                "SpBFilterEdgeNodes", new string[0], "SpBFilterDevices", new string[0], "Tags_To_Publish", new string[0]) },
+            { SectionStore.SecurityGroups, new SectionStore("Description", "", "AllowRead", true, "AllowWrite", true, "Tags", new string[0], "TrendHistory", new string[0]) },
             { SectionStore.DataRoute, new SectionStore("Enabled", false, "DBProvider", "SQLite", "Server", "", "Database", "", "TableName", "", "DataRouteTags", new string[0]) },
         };
 

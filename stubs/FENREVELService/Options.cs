@@ -93,7 +93,11 @@ namespace FENREVELService
                     return "Option " + names[i] + " does not exist";
                 try
                 {
-                    converted[i] = Convert.ChangeType(values[i], old.GetType(), CultureInfo.InvariantCulture);
+                    // A list takes the entries sent, or the ';'-joined text the CSV and the options file hold.
+                    if (old is string[])
+                        SectionStore.TryConvert(values[i], old, out converted[i]);
+                    else
+                        converted[i] = Convert.ChangeType(values[i], old.GetType(), CultureInfo.InvariantCulture);
                 }
                 catch (Exception ex) when (ex is FormatException || ex is InvalidCastException || ex is OverflowException)
                 {
@@ -105,6 +109,6 @@ namespace FENREVELService
             return null;
         }
 
-        private static string ToText(object value) => Convert.ToString(value, CultureInfo.InvariantCulture);
+        private static string ToText(object value) => SectionStore.ToText(value);
     }
 }

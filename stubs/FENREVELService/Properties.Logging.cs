@@ -2,7 +2,8 @@
 // set), recipe and data route pages, served by the property commands (Properties.cs). The lists are the section
 // parameters the library edits (data logging Fields, recipe Tags, DataRouteTags: one "a|b|..." entry per row),
 // shown to the page as its list editors hold them and taken back from them; the database providers are the
-// library's DBProviderTypes.
+// library's DBProviderTypes. The data logging tag aliases ("tag|alias") go to the page's key/alias list, tag and alias
+// in turn, under the name the page reads.
 using System;
 using System.Collections;
 using System.Collections.Generic;
@@ -21,6 +22,8 @@ namespace FENREVELService
         private const string RouteTags = "DataRouteTags";
         // The data logging page names its field list DBFields (PropertyForm.10.vb CSV import); the section's Fields.
         private const string FieldsName = "DBFields", Fields = "Fields";
+        // The data logging page names its tag alias list DataChangeTagsWithAlias (PropertyForm.10.xaml.vb CSV import).
+        private const string AliasesName = "DataChangeTagsWithAlias", Aliases = "TagAliases";
 
         /// <summary>The page's editor of a section parameter that is not a plain value; null for a plain one.</summary>
         private static FENREVEL_Property PageProp(string section, string parameter, object value)
@@ -30,6 +33,8 @@ namespace FENREVELService
                 return Prop(parameter, value, editor);
             if (parameter == "DBProvider" && (section == SectionStore.DataLogging || section == SectionStore.Recipe || section == SectionStore.DataRoute))
                 return Choice(parameter, Enum.GetNames(typeof(Config.DBProviderTypes)), value);
+            if (section == SectionStore.DataLogging && parameter == Aliases)
+                return Prop(AliasesName, entries.SelectMany(e => Parts(e, 2).Take(2)).ToArray(), KeyAliasList);
             if (section == SectionStore.DataLogging && parameter == Fields)
             {
                 // "field|tag|type|length", then "|True" for an insert-only field.
@@ -52,11 +57,18 @@ namespace FENREVELService
             return null;
         }
 
-        /// <summary>The page's list values (and the field list's name) as the section keeps them, in place.</summary>
+        /// <summary>The page's list values (and the field and tag alias lists' names) as the section keeps them, in place.</summary>
         private static void FromPage(string section, string[] names, object[] values)
         {
             for (int i = 0; i < names.Length; i++)
             {
+                if (section == SectionStore.DataLogging && names[i] == AliasesName)
+                {
+                    string[] pairs = values[i] as string[] ?? new string[0];
+                    names[i] = Aliases;
+                    values[i] = Enumerable.Range(0, pairs.Length / 2).Select(p => pairs[2 * p] + "|" + pairs[2 * p + 1]).ToArray();
+                    continue;
+                }
                 if (!(values[i] is object[] view) || view.Length < 2)
                     continue;
                 if (section == SectionStore.DataLogging && names[i] == FieldsName)

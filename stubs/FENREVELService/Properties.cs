@@ -136,7 +136,7 @@ namespace FENREVELService
                         break;
                     return User(s, item);
                 case "Options":
-                    return s.Options.Select(o => Prop(o.Key, o.Value, o.Key.EndsWith("ConfigurationFilePath", StringComparison.Ordinal) ? FileBrowse : ENone)).ToArray();
+                    return s.Options.Select(o => Prop(o.Key, o.Value, o.Key == "MQTTBrokerTopicAliases" ? KeyAliasList : o.Key.EndsWith("ConfigurationFilePath", StringComparison.Ordinal) ? FileBrowse : ENone)).ToArray();
                 case "System Status":
                     return SystemStatus(r, item);
                 case "License":
@@ -270,6 +270,8 @@ namespace FENREVELService
                 {
                     if (p == 0)
                         list.AddRange(s_TagViews.Select(n => Prop(n, "")).Concat(s_Buttons["Tags"].Select(b => Prop(b.Name, "", b.InputType))));
+                    if (p == 0)
+                        list.Add(Prop(KeysAndTags, Kept(KeysAndTags, null) ?? new string[0], KeyAliasList));
                     for (int q = 0; q < TagTree.Properties.Length; q++)
                     {
                         string name = tab + "_" + TagTree.PageName(TagTree.Properties[q]);
@@ -290,6 +292,8 @@ namespace FENREVELService
         }
 
         private static readonly string[] s_TagViews = { "Value_ActualValue", "Value_DataQuality", "Value_Timestamp" };
+        // The tags page's key/alias list ("key _:_ tag" entries), kept on the tag.
+        private const string KeysAndTags = "Value_KeysAndTags";
         // The tag data types in the order of the program's data type lists (its write-value dialog reads the index).
         private static readonly string[] s_DataTypes = { "Double", "Single", "SByte", "Byte", "Short", "UShort", "Integer", "UInteger", "Long", "ULong", "Boolean", "String" };
         private static readonly string[] s_OPCUAIdTypes = { "Numeric", "String", "Guid", "Opaque" };

@@ -275,7 +275,7 @@ namespace FENREVELService
         }
 
         /// <summary>Converts a value or its CSV text to the type of the parameter's default.</summary>
-        private static bool TryConvert(object value, object defaultValue, out object converted)
+        internal static bool TryConvert(object value, object defaultValue, out object converted)
         {
             converted = null;
             try
