@@ -156,10 +156,10 @@ namespace BeldaTo.Tests
             Assert.Equal(new[] { "StandIn.AlarmsEvents.1" }, c.GetListOfAEOPCServers(Node));
             Assert.Equal(new[] { "Machine1", "Machine2" }, c.GetOPCBranches(Server, "", Node));
             Assert.Equal(new[] { "Motors", "Machine1.Motors" }, c.GetOPCBranchesWithDisplayNames(Server, "Machine1", Node));
-            Assert.Equal(new[] { "Pressure", "Machine1.Pressure", "Temperature", "Machine1.Temperature" }, c.GetOPCItems(Server, "Machine1", Node));
-            Assert.Equal(new[] { "Machine1.Motors.Running", "Machine1.Motors.Speed", "Machine1.Pressure", "Machine1.Temperature" },
+            Assert.Equal(new[] { "Pressure", Server + ".Machine1.Pressure", "Temperature", Server + ".Machine1.Temperature" }, c.GetOPCItems(Server, "Machine1", Node));
+            Assert.Equal(new[] { Server + ".Machine1.Motors.Running", Server + ".Machine1.Motors.Speed", Server + ".Machine1.Pressure", Server + ".Machine1.Temperature" },
                 c.GetOPCItemsAll(Server, "Machine1", Node));
-            Assert.Equal(new object[] { 5, null, "Machine 1 temperature", "degC", null, "" },
+            Assert.Equal(new object[] { 0, null, "Machine 1 temperature", "degC", null, "" },
                 c.GetOPCItemProperties(Server + "\\Machine1.Temperature", true, false, true, true, false, Node));
 
             Assert.Empty(c.GetOPCBranches("NoSuchServer", "", Node, ref err));

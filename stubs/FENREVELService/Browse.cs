@@ -43,7 +43,7 @@ namespace FENREVELService
             return r.Ok(pairs.ToArray());
         }
 
-        /// <summary>GetOPCItems: (item name, item id) pairs directly under ReferencePath.</summary>
+        /// <summary>GetOPCItems: (item name, item id) pairs directly under ReferencePath; an item id is qualified by the server name ("Server.Branch.Item").</summary>
         [Command(285, PackedReply = true)]
         internal static byte[] GetOPCItems(Request r)
         {
@@ -55,22 +55,22 @@ namespace FENREVELService
             foreach (string id in r.State.OPCItems.Keys.Where(id => id.StartsWith(prefix, StringComparison.Ordinal) && id.IndexOf('.', prefix.Length) < 0))
             {
                 pairs.Add(id.Substring(prefix.Length));
-                pairs.Add(id);
+                pairs.Add(ItemId(req.ServerName, id));
             }
             return r.Ok(pairs.ToArray());
         }
 
-        /// <summary>GetOPCItemsAll (legacy object-array call): args {1, user, pw, node, guid, server, path}; every item id under the path.</summary>
+        /// <summary>GetOPCItemsAll (legacy object-array call): args {1, user, pw, node, guid, server, path}; every item id under the path, qualified as GetOPCItems gives them.</summary>
         [Legacy("SecureGetBrowseOPCItemsAll")]
         internal static object[] GetOPCItemsAll(LegacyRequest r)
         {
             string error = CheckBranch(r.State, r.Args[5] as string, r.Args[6] as string, out string prefix);
             if (error != null)
                 return new string[] { "Error", error };
-            return new[] { "Success" }.Concat(r.State.OPCItems.Keys.Where(id => id.StartsWith(prefix, StringComparison.Ordinal))).ToArray();
+            return new[] { "Success" }.Concat(r.State.OPCItems.Keys.Where(id => id.StartsWith(prefix, StringComparison.Ordinal)).Select(id => ItemId((string)r.Args[5], id))).ToArray();
         }
 
-        /// <summary>GetOPCItemProperties: the asked-for properties of one item.</summary>
+        /// <summary>GetOPCItemProperties: the asked-for properties of one item (FullItemPath without its server name); the data type as its index in the program's OPC data type lists.</summary>
         [Command((int)FENREVELProtobufCommands.FENREVELCommands.GetOPCItemProperties, PackedReply = true)]
         internal static byte[] GetOPCItemProperties(Request r)
         {
@@ -90,7 +90,7 @@ namespace FENREVELService
                     new OPC_Properties
                     {
                         Status = true,
-                        IncludeDataType = Want(0), DataTypeAsInt = item.VarType,
+                        IncludeDataType = Want(0), DataTypeAsInt = item.VarType == 11 ? 10 : item.VarType == 3 ? 6 : 0,
                         IncludeScanRate = Want(1), ScanRate = 1000,
                         IncludeDescription = Want(2), Description = item.Description,
                         IncludeUnits = Want(3), Units = item.Units,
@@ -233,6 +233,9 @@ namespace FENREVELService
                 return "Branch " + path + " not found";
             return null;
         }
+
+        /// <summary>The id of an item of the namespace as the OPC DA server lists it and a tag's OPC item holds it: the server name first.</summary>
+        internal static string ItemId(string server, string id) => server + "." + id;
 
         private static string UANodeId(string id) => "ns=" + UANamespace + ";s=" + id;
 

@@ -174,7 +174,7 @@ namespace FENREVELService
                 if (TagTree.AddTag(s, full))
                     added++;
                 TagTree.Set(s, full, "Value", "DataSource", source);
-                TagTree.Set(s, full, "Value", source == "OPC" ? "OPCItem" : "OPCUANodeID", source == "OPC" ? id : "ns=2;s=" + id);
+                TagTree.Set(s, full, "Value", source == "OPC" ? "OPCItem" : "OPCUANodeID", source == "OPC" ? BrowseHandlers.ItemId(req.ServeName, id) : "ns=2;s=" + id);
                 TagTree.Set(s, full, "Value", "DriverInterface", source == "OPC" ? "" : req.DriverInterface);
                 TagTree.Set(s, full, "Value", "DataType", req.GetDataType ? (item.VarType == 11 ? "Boolean" : item.VarType == 3 ? "Integer" : "Double") : req.DataType ?? "Double");
                 TagTree.Set(s, full, "Value", "PollingRate", req.GetUpdateRate ? 1.0 : req.UpdateRate);
