@@ -420,14 +420,14 @@ Partial Public Class PropertyForm
                     Dim DataTypeWasFound As Boolean = False
                     propertyCtrl = m_controls(Items(x).ToString).Prop
                     ' PropValue is a flat array of triples, with the entry name at y+1 and its
-                    ' selected flag at y+2. Exactly the matching entries get 1, and all others get
-                    ' 0.
+                    ' selected flag at y+2. Exactly the matching entries get "1", and all others get
+                    ' "0": the array holds strings, so the flags go as text.
                     For y = 0 To CType(propertyCtrl.PropValue, Object()).Length - 1 Step 3
                         If CType(propertyCtrl.PropValue, Object())(y + 1).ToString = SelectedItemReformatted Then
-                            CType(propertyCtrl.PropValue, Object())(y + 2) = 1
+                            CType(propertyCtrl.PropValue, Object())(y + 2) = "1"
                             DataTypeWasFound = True
                         Else
-                            CType(propertyCtrl.PropValue, Object())(y + 2) = 0
+                            CType(propertyCtrl.PropValue, Object())(y + 2) = "0"
                         End If
                     Next
                     ' The flags are already rewritten in the shared array even when nothing
