@@ -31,6 +31,7 @@ namespace FENREVELService
         private const int LicActivateDemo = 30, LicCodeCopy = 31, LicElectronicAct = 32, LicKeySave = 33, LicManualAct = 34, LicMoveLic = 35, LicUpdateLic = 36;
         private const int UpdateVersion = 81;
         private const int FileBrowse = 21;
+        private const int ABAddress = 1, Calc = 6, JSONStructure = 28, OPCItem = 42, OPCUAItem = 45;
 
         /// <summary>The buttons of a page (tests, the security page's "Enable All" and "Disable All", the tags page's "Write Value"): properties shown with no value, left out when the page sets its properties.</summary>
         private static readonly Dictionary<string, (string Name, int InputType)[]> s_Buttons = new Dictionary<string, (string, int)[]>
@@ -244,8 +245,9 @@ namespace FENREVELService
         /// <summary>
         /// The tags page's editors: TagName and Name, then a tab per parameter and one for the value target
         /// (the page reads tabs 1-7), each property named "Prefix_Name" as the page looks it up. Data type,
-        /// source, driver interface and AB data type are choice lists; the page's properties that the tag model has no
-        /// place for are kept on the tag by their name. The defaults (item null) carry the tab markers.
+        /// source, driver interface and AB data type are choice lists; the OPC item, OPC UA node and AB address rows
+        /// open the dialogs that browse for them, the calculations and the JSON structure their editors. The page's properties
+        /// that the tag model has no place for are kept on the tag by their name. The defaults (item null) carry the tab markers.
         /// </summary>
         private static FENREVEL_Property[] TagProperties(EngineState s, string item, TagRecord t)
         {
@@ -262,6 +264,8 @@ namespace FENREVELService
                 if (target)
                 {
                     list.Add(Prop("Value_TargetEnable", Kept("Value_TargetEnable", false)));
+                    list.Add(Prop("Value_TargetOPCItem", Kept("Value_TargetOPCItem", ""), OPCItem));
+                    list.Add(Prop("Value_TargetOPCUpdateRate", Kept("Value_TargetOPCUpdateRate", 1.0)));
                     list.Add(Choice("Value_TargetDestinationType", new[] { "Tag" }.Concat(sources.Skip(1)), Kept("Value_TargetDestinationType", "Tag")));
                     foreach (string n in new[] { "Value_TargetMQTTDriverInterface", "Value_TargetAzureIoTDriverInterface" })
                         list.Add(Choice(n, drivers.Names(), Kept(n, "")));
@@ -274,12 +278,22 @@ namespace FENREVELService
                     {
                         string name = tab + "_" + TagTree.PageName(TagTree.Properties[q]);
                         object v = TagTree.Get(t, p, q);
-                        string[] choices = q == TagTree.PropertyIndex("DataType") ? s_DataTypes : q == TagTree.PropertyIndex("DataSource") ? sources
+                        bool dataType = q == TagTree.PropertyIndex("DataType");
+                        string[] choices = dataType ? s_DataTypeNames : q == TagTree.PropertyIndex("DataSource") ? sources
                             : q == TagTree.PropertyIndex("DriverInterface") ? drivers.Names() : q == TagTree.PropertyIndex("ABLogixDataType") ? s_ABLogixDataTypes : null;
-                        list.Add(choices == null ? Prop(name, v) : Choice(name, choices, v));
+                        int input = q == TagTree.PropertyIndex("OPCItem") ? OPCItem : q == TagTree.PropertyIndex("OPCUANodeID") ? OPCUAItem : q == TagTree.PropertyIndex("ABAddress") ? ABAddress : ENone;
+                        list.Add(choices == null ? Prop(name, v, input) : Choice(name, choices, dataType ? DataTypeName(v) : v));
                     }
                     list.Add(Prop(tab + "_OPCUANamespace", Kept(tab + "_OPCUANamespace", "")));
                     list.Add(Choice(tab + "_OPCUAIdType", s_OPCUAIdTypes, Kept(tab + "_OPCUAIdType", "String")));
+                    list.Add(Prop(tab + "_OPCUpdateRate", Kept(tab + "_OPCUpdateRate", 1.0)));
+                    list.Add(Prop(tab + "_Calculation", Kept(tab + "_Calculation", ""), Calc));
+                    if (p == 0)
+                    {
+                        list.Add(Prop("Value_OPCEnumerated", Kept("Value_OPCEnumerated", false)));
+                        list.Add(Prop("Value_OPCEnumeratedValues", Kept("Value_OPCEnumeratedValues", "")));
+                        list.Add(Prop("Value_JSONStructure", Kept("Value_JSONStructure", ""), JSONStructure));
+                    }
                     if (p > 0)
                         list.Add(Prop(tab + "_AlarmEnableWithTag", Kept(tab + "_AlarmEnableWithTag", false)));
                 }
@@ -290,8 +304,18 @@ namespace FENREVELService
         }
 
         private static readonly string[] s_TagViews = { "Value_ActualValue", "Value_DataQuality", "Value_Timestamp" };
-        // The tag data types in the order of the program's data type lists (its write-value dialog reads the index).
+        // The tag data types in the order of the program's data type lists (its write-value dialog reads the index), and the
+        // names the tags page gives them (PropertyForm.Enum_DataTypes; a space goes as "_x_"), which its browse dialogs select by.
         private static readonly string[] s_DataTypes = { "Double", "Single", "SByte", "Byte", "Short", "UShort", "Integer", "UInteger", "Long", "ULong", "Boolean", "String" };
+        private static readonly string[] s_DataTypeNames = { "Double_x_Float", "Single_x_Float", "SByte", "Byte", "Short_x_Integer", "Unsigned_x_Short_x_Integer", "Integer", "Unsigned_x_Integer", "Long_x_Integer", "Unsigned_x_Long_x_Integer", "Boolean", "String" };
+
+        /// <summary>The tags page's name of a tag data type; a name it does not know is kept.</summary>
+        private static string DataTypeName(object dataType)
+        {
+            int i = Array.IndexOf(s_DataTypes, dataType as string);
+            return i < 0 ? dataType as string : s_DataTypeNames[i];
+        }
+
         private static readonly string[] s_OPCUAIdTypes = { "Numeric", "String", "Guid", "Opaque" };
         // The AB data types of the program's AB address browser (FormBrowseABAddress ComboBoxABDataType).
         private static readonly string[] s_ABLogixDataTypes = { "Logix", "String" };
@@ -341,12 +365,12 @@ namespace FENREVELService
             return prop;
         }
 
-        /// <summary>Tag properties are "Parameter_Property" (either name); TagName and Name name the tag, which is added when new.</summary>
+        /// <summary>Tag properties are "Parameter_Property" (either name), the data type by either name; TagName and Name name the tag, which is added when new.</summary>
         private static string SetTag(EngineState s, string full, string[] names, object[] values)
         {
             if (string.IsNullOrEmpty(full))
                 return "The Tag name is blank";
-            var kept = new HashSet<string>(TagProperties(s, "", new TagRecord()).Select(x => x.Name));
+            var kept = TagProperties(s, "", new TagRecord()).ToDictionary(x => x.Name, x => x.FENREVELValue.GetValue());
             var set = new List<Action<TagRecord>>();
             for (int i = 0; i < names.Length; i++)
             {
@@ -356,24 +380,28 @@ namespace FENREVELService
                 int p = TagTree.ParameterIndex(parts[0]);
                 int q = parts.Length < 2 ? -1 : TagTree.PropertyIndex(parts[1]);
                 string n = names[i];
-                object v = values[i];
-                if (p < 0 || q < 0)
-                {
-                    if (!kept.Contains(n ?? ""))
-                        return "Invalid property " + n;
-                    set.Add(t => t.Values[n] = v);
-                    continue;
-                }
-                object value;
+                bool model = p >= 0 && q >= 0;
+                // A property the tag model has no place for is kept by its name, as its default's type (a choice as the text chosen).
+                object def = null;
+                if (!model && !kept.TryGetValue(n ?? "", out def))
+                    return "Invalid property " + n;
+                if (model)
+                    def = TagTree.Get(new TagRecord(), p, q);
+                int named = q == TagTree.PropertyIndex("DataType") ? Array.FindIndex(s_DataTypeNames, x => x.Replace("_x_", " ") == values[i] as string) : -1;
+                object value = named < 0 ? values[i] : s_DataTypes[named];
                 try
                 {
-                    value = Convert.ChangeType(values[i], TagTree.Get(new TagRecord(), p, q).GetType(), CultureInfo.InvariantCulture);
+                    if (!(def is string[]))
+                        value = Convert.ChangeType(value, def.GetType(), CultureInfo.InvariantCulture);
                 }
                 catch (Exception ex) when (ex is FormatException || ex is InvalidCastException || ex is OverflowException)
                 {
                     return "Invalid value for property " + names[i];
                 }
-                set.Add(t => TagTree.Set(t, p, q, value));
+                if (model)
+                    set.Add(t => TagTree.Set(t, p, q, value));
+                else
+                    set.Add(t => t.Values[n] = value);
             }
             TagTree.AddTag(s, full);
             foreach (Action<TagRecord> a in set)
