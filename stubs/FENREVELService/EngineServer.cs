@@ -11,7 +11,8 @@
 // At version >= 311 a connection is identified at CheckAB; below it, each request is identified by
 // the UEP credentials it carries (field 2 of the request body). Requests of a connection that is
 // not identified as a known user get {"Error", ...}, except the version queries (300, 317, 319) that
-// clients send first, before their first CheckAB.
+// clients send first, before their first CheckAB, and the runtime status (310) that the watch window's
+// node clients send with no credentials below 311 and to Live Data Cloud nodes.
 // A packet with LDCMode 1 is relayed to the Live Data Cloud node LDCHost, which the stand-in plays
 // itself: one engine state of its own per hosting name that 27 lists (see Relayed).
 using System;
@@ -316,7 +317,6 @@ namespace FENREVELService
         {
             string p = conn.Challenge;
             conn.Challenge = null;
-            string address = conn.Client.Address.Split(':')[0];
             if (p != null)
             {
                 foreach (KeyValuePair<string, string> login in State.LoginKeys())
@@ -326,17 +326,28 @@ namespace FENREVELService
                         conn.Client.User = login.Key;
                         conn.Client.Key = login.Value;
                         conn.Refused = false;
-                        if (login.Key != "")
-                        {
-                            State.AddSystemError("Security", "Log In", address, "User " + login.Key + " logged in", false);
-                        }
+                        RecordLogIn(conn, login.Key);
                         return new byte[] { 1, 1, 1, 1 };
                     }
                 }
             }
-            State.AddSystemError("Security", "Log In", address, "Log in refused: " + InvalidLogin.ToLowerInvariant(), true);
+            RecordLogIn(conn, null);
             conn.Refused = true;
             return new byte[] { 0, 0, 0, 0 };
+        }
+
+        /// <summary>Records a log-in of the connection as user (none for the anonymous user), or its refusal for null, as a security system error.</summary>
+        private void RecordLogIn(Connection conn, string user)
+        {
+            string address = conn.Client.Address.Split(':')[0];
+            if (user == null)
+            {
+                State.AddSystemError("Security", "Log In", address, "Log in refused: " + InvalidLogin.ToLowerInvariant(), true);
+            }
+            else if (user != "")
+            {
+                State.AddSystemError("Security", "Log In", address, "User " + user + " logged in", false);
+            }
         }
 
         private byte[] Dispatch(Connection conn, FENREVELPacket packet)
@@ -372,15 +383,22 @@ namespace FENREVELService
                 {
                     // Credentials travel in the request body (UEP, field 2) below 311. A request without
                     // them (an empty body: InRuntime, GetAssemblyVersion, ...) runs as the connection's
-                    // last identified user, or as the anonymous user while no user is defined; a wrong
-                    // UEP is refused and clears the connection's identity.
+                    // last identified user, or as the anonymous user while no user has a password (the
+                    // program's Users page adds a user, then sets its password); a wrong UEP is refused
+                    // and clears the connection's identity. A log-in as another user and each refusal
+                    // are recorded as at CheckAB.
+                    bool anonymous = State.Users.Values.All(password => password == "");
                     if (ReadUEP(packet.DataAsBytes, out string uepUser, out string uepPassword))
                     {
-                        bool known = State.IsKnownLogin(uepUser, uepPassword);
+                        bool known = State.IsKnownLogin(uepUser, uepPassword) || (anonymous && uepUser + uepPassword == "");
+                        if (!known || uepUser != conn.Client.User)
+                        {
+                            RecordLogIn(conn, known ? uepUser : null);
+                        }
                         conn.Client.User = user = known ? uepUser : null;
                         conn.Client.Key = key = known ? ABFunctions.ComputeABAsString(uepUser, uepPassword) : null;
                     }
-                    else if (user == null && State.IsKnownLogin("", ""))
+                    else if (user == null && anonymous)
                     {
                         user = "";
                         key = ABFunctions.ComputeABAsString("", "");
@@ -388,7 +406,7 @@ namespace FENREVELService
                 }
             }
 
-            if (state == null || (user == null && number != 300 && number != 317 && number != 319))
+            if (state == null || (user == null && number != 300 && number != 310 && number != 317 && number != 319))
             {
                 string message = state == null ? "Live Data Cloud node " + packet.LDCHost + " is not hosted by this service" : InvalidLogin;
                 // A relayed error is packed as its reply would be, with the key its request carried.
