@@ -54,6 +54,22 @@ namespace BeldaTo.Tests
         }
 
         [Fact]
+        public void TagNamesFromNoTagIDsAreNone()
+        {
+            EngineServer server = EngineFixture.Start();
+            try
+            {
+                string err = "";
+                Assert.Empty(new Config().GetTagNamesFromTagIDs(new string[0], "localhost:" + server.Port, ref err));
+                Assert.Equal("Success", err);
+            }
+            finally
+            {
+                server.Stop();
+            }
+        }
+
+        [Fact]
         public void TagParametersAndValuesAreSetAndReadBack()
         {
             EngineServer server = EngineFixture.Start();

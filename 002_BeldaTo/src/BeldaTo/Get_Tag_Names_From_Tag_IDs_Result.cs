@@ -11,6 +11,6 @@ namespace BeldaTo
         [ProtoMember(2)]
         internal string ErrorString { get; set; }
         [ProtoMember(3)]
-        internal Strings_Array[] ArrayOfStringArrays { get; set; }
+        internal Strings_Array[] ArrayOfStringArrays { get; set; } = new Strings_Array[0];
     }
 }
