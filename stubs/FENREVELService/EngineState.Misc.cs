@@ -30,6 +30,9 @@ namespace FENREVELService
             { "LoadDefaultRemoteSCADAServersConfiguration", false }, { "RemoteSCADAHostServersConfigurationFilePath", "" },
             { "LoadDefaultAEOPCServersConfiguration", false }, { "AEOPCServersConfigurationFilePath", "" },
             { "LoadDefaultSecurityConfiguration", false }, { "SecurityConfigurationFilePath", "" },
+            // The folders of the engine's log files and retained values (empty: its own).
+            { "LogErrorsPath", "" }, { "LogOPCErrorsPath", "" }, { "LogTransactionsPath", "" }, { "LogUDITransactionsPath", "" }, { "LogRecipesPath", "" },
+            { "RetainValuesFilePath", "" }, { "TimeOnAndCountFilePath", "" }, { "TotalsFilePath", "" }, { "RetainTrendsFilePath", "" }, { "RetainAlarmsFilePath", "" },
             { "UIEngineUseHttps", false },
             { "UIEnginePort", 58728 },
         };

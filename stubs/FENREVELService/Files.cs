@@ -20,7 +20,7 @@ namespace FENREVELService
             return string.IsNullOrEmpty(path) || Path.GetFileName(path) != path ? path : Path.Combine(Directory.CreateDirectory(s_ConfigFiles).FullName, path);
         }
 
-        /// <summary>GetListOfDirectories (drives when the path is empty; the base and configuration files directories for "GetBaseAndConfigFilesDir") and GetListOfFiles.</summary>
+        /// <summary>GetListOfDirectories (drives when the path is empty; the base and configuration files directories and the host's separator for "GetBaseAndConfigFilesDir") and GetListOfFiles.</summary>
         [Command((int)Protobuf_FENREVELComms_Enum.CommandTypes.BrowseFile)]
         internal static byte[] BrowseFile(Request r)
         {
@@ -30,7 +30,7 @@ namespace FENREVELService
                 req.DirectoryPath = Directory.CreateDirectory(s_ConfigFiles).FullName;
             var result = new Browse_File_Result { Success = true };
             if (req.GetDrives)
-                result.Drives = config ? new[] { AppContext.BaseDirectory, s_ConfigFiles } : DriveInfo.GetDrives().Where(d => d.IsReady).Select(d => d.Name).ToArray();
+                result.Drives = config ? new[] { AppContext.BaseDirectory, s_ConfigFiles, Path.DirectorySeparatorChar.ToString() } : DriveInfo.GetDrives().Where(d => d.IsReady).Select(d => d.Name).ToArray();
             if (req.GetDirectories || req.GetFiles)
             {
                 if (string.IsNullOrEmpty(req.DirectoryPath) || !Directory.Exists(req.DirectoryPath))

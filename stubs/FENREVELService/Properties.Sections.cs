@@ -1,6 +1,7 @@
 // A stand-in for the engine service: what the property commands (Properties.cs) give the section pages
-// beyond their parameters: the lists a page shows in a list editor of its own, and the pages whose
-// SetProperties is their add, which refuse a name that exists as the section add commands do.
+// beyond their parameters: the lists a page shows in a list editor of its own, the rows whose Browse
+// opens the dialog that picks their value, and the pages whose SetProperties is their add, which refuse
+// a name that exists as the section add commands do.
 using System.Collections.Generic;
 
 namespace FENREVELService
@@ -16,6 +17,26 @@ namespace FENREVELService
         {
             { (SectionStore.AlarmNotification, "AlarmGroups"), AlarmGroupList },
             { (SectionStore.AEOPCServers, "AttributesForComment"), OPCAEAttributeList },
+        };
+
+        // ClassProperty.ePropInputType of the rows whose Browse opens a dialog (FENREVELProp.8.vb btnBrowse_Click).
+        private const int AEServerName = 2, DirectoryBrowse = 14, LiveDataCloud = 40, OPCUAEndPoint = 44, OPCUAServers = 46, ReportFile = 55, TagGroup = 71;
+
+        /// <summary>(section, parameter) -> the input type of the dialog that picks the parameter's value (PageProp); the page sends back what it picked.</summary>
+        private static readonly Dictionary<(string, string), int> s_BrowseRows = new Dictionary<(string, string), int>
+        {
+            { (SectionStore.DriverInterface, "OPCUAServer"), OPCUAServers },
+            { (SectionStore.DriverInterface, "OPCUAEndPoint"), OPCUAEndPoint },
+            { (SectionStore.AEOPCServers, "OPCClassicServer"), AEServerName },
+            { (SectionStore.Report, "FilePath"), ReportFile },
+            { (SectionStore.RemoteSCADAHosting, "Server"), LiveDataCloud },
+        };
+
+        /// <summary>The Options folders that the program's Browse picks as folders (its Directory case): log files and retained values.</summary>
+        private static readonly HashSet<string> s_OptionFolders = new HashSet<string>
+        {
+            "LogErrorsPath", "LogOPCErrorsPath", "LogTransactionsPath", "LogUDITransactionsPath", "LogRecipesPath",
+            "RetainValuesFilePath", "TimeOnAndCountFilePath", "TotalsFilePath", "RetainTrendsFilePath", "RetainAlarmsFilePath",
         };
 
         /// <summary>

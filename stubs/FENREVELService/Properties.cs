@@ -136,7 +136,7 @@ namespace FENREVELService
                         break;
                     return User(s, item);
                 case "Options":
-                    return s.Options.Select(o => Prop(o.Key, o.Value, o.Key.EndsWith("ConfigurationFilePath", StringComparison.Ordinal) ? FileBrowse : ENone)).ToArray();
+                    return s.Options.Select(o => Prop(o.Key, o.Value, o.Key.EndsWith("ConfigurationFilePath", StringComparison.Ordinal) ? FileBrowse : s_OptionFolders.Contains(o.Key) ? DirectoryBrowse : ENone)).ToArray();
                 case "System Status":
                     return SystemStatus(r, item);
                 case "License":
@@ -162,7 +162,7 @@ namespace FENREVELService
                     // but for the pages' list editors and choice lists (PageProp).
                     var list = store.Parameters.Select((p, i) => PageProp(name, p, values[i]) ?? Prop(p, values[i] is string[] a ? SectionStore.ToText(a) : values[i])).ToList();
                     if (type == OneClick)
-                        list[0] = Prop(BaseGroup, values[0]);
+                        list[0] = Prop(BaseGroup, values[0], TagGroup);
                     if (s_Buttons.TryGetValue(type, out var buttons))
                         list.AddRange(buttons.Select(b => Prop(b.Name, "", b.InputType)));
                     return InTab(type, item, list);
