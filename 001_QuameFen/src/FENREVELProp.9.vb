@@ -227,9 +227,13 @@ Partial Public Class FENREVELProp
     Private Function GetGroup() As String
 
         Dim PF As PropertyForm = FindParent(Of PropertyForm)(Me)
-        If PF IsNot Nothing Then
+        ' One Click data logging's window holds no PropertyForm: there the node and host are the window's.
+        Dim OC As WindowOneClickDataLogging = FindParent(Of WindowOneClickDataLogging)(Me)
+        If PF IsNot Nothing OrElse OC IsNot Nothing Then
+            Dim Node As String = If(PF Is Nothing, OC.m_NetworkNode, PF.m_SelectedNetworkNode)
+            Dim Host As String = If(PF Is Nothing, OC.m_RemoteSCADAHost, PF.m_RemoteSCADAHostNameSelected)
 
-            Dim NN As String = PF.m_SelectedNetworkNode & "_+_" & PF.m_RemoteSCADAHostNameSelected
+            Dim NN As String = Node & "_+_" & Host
             Dim TB As TagBrowser
 
             ' Groups use a separate cache from tags, so a group-only browser is never handed to
@@ -241,15 +245,15 @@ Partial Public Class FENREVELProp
                 TB = New TagBrowser
                 TB.Init()
                 TB.BrowseGroupsOnly = True
-                TB.parentMainWindow = PF.parentMainWindow
+                TB.parentMainWindow = If(PF Is Nothing, TryCast(Application.Current.MainWindow, MainWindow), PF.parentMainWindow)
                 TB.EnableAddMultipleTags(False, False)
-                TB.FENREVELEngineNetworkNode = PF.m_SelectedNetworkNode
-                TB.FENREVELEngineRemoteSCADAHost = PF.m_RemoteSCADAHostNameSelected
+                TB.FENREVELEngineNetworkNode = Node
+                TB.FENREVELEngineRemoteSCADAHost = Host
                 If TB.ComboBoxNetworkNodes.Text = "" Then
-                    TB.ComboBoxNetworkNodes.Text = PF.m_SelectedNetworkNode
+                    TB.ComboBoxNetworkNodes.Text = Node
                     TB.SelectNetworkNode()
-                    If PF.m_RemoteSCADAHostNameSelected <> "" Then
-                        TB.ComboBoxRemoteSCADANodes.Text = PF.m_RemoteSCADAHostNameSelected
+                    If Host <> "" Then
+                        TB.ComboBoxRemoteSCADANodes.Text = Host
                         TB.SelectRemoteSCADANode()
                     End If
                 End If
