@@ -1,9 +1,9 @@
 // A stand-in for the engine service: what the property commands (Properties.cs) give the section pages
-// beyond their parameters: the lists a page shows in a list editor of its own, and the pages whose
-// SetProperties is their add, which refuse a name that exists as the section add commands do. A security
-// group's Tags and TrendHistory are the categories of the program's "Security Categories" region
-// (PropertyForm.19.vb SecTagsType): tags picked in the tag browser, "group.field" data logging fields in the
-// field browser.
+// beyond their parameters: the lists a page shows in a list editor of its own, the rows whose Browse
+// opens the dialog that picks their value, and the pages whose SetProperties is their add, which refuse
+// a name that exists as the section add commands do. A security group's Tags and TrendHistory are the
+// categories of the program's "Security Categories" region (PropertyForm.19.vb SecTagsType): tags picked in
+// the tag browser, "group.field" data logging fields in the field browser.
 using System.Collections.Generic;
 
 namespace FENREVELService
@@ -31,6 +31,19 @@ namespace FENREVELService
             { (SectionStore.DriverInterface, "SpBFilterEdgeNodes"), DriverNameList },
             { (SectionStore.DriverInterface, "SpBFilterDevices"), DriverNameList },
             { (SectionStore.DriverInterface, "Tags_To_Publish"), KeyAliasList },
+        };
+
+        // ClassProperty.ePropInputType of the rows whose Browse opens a dialog (FENREVELProp.8.vb btnBrowse_Click).
+        private const int AEServerName = 2, DirectoryBrowse = 14, LiveDataCloud = 40, OPCUAEndPoint = 44, OPCUAServers = 46, ReportFile = 55, TagGroup = 71;
+
+        /// <summary>(section, parameter) -> the input type of the dialog that picks the parameter's value (PageProp); the page sends back what it picked.</summary>
+        private static readonly Dictionary<(string, string), int> s_BrowseRows = new Dictionary<(string, string), int>
+        {
+            { (SectionStore.DriverInterface, "OPCUAServer"), OPCUAServers },
+            { (SectionStore.DriverInterface, "OPCUAEndPoint"), OPCUAEndPoint },
+            { (SectionStore.AEOPCServers, "OPCClassicServer"), AEServerName },
+            { (SectionStore.Report, "FilePath"), ReportFile },
+            { (SectionStore.RemoteSCADAHosting, "Server"), LiveDataCloud },
         };
 
         /// <summary>

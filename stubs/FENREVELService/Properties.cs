@@ -137,7 +137,9 @@ namespace FENREVELService
                         break;
                     return User(s, item);
                 case "Options":
-                    return s.Options.Select(o => Prop(o.Key, o.Value, o.Key == "MQTTBrokerTopicAliases" ? KeyAliasList : o.Key.EndsWith("ConfigurationFilePath", StringComparison.Ordinal) ? FileBrowse : ENone)).ToArray();
+                    // The configuration file paths pick a file, the other paths (log files, retained values) a folder.
+                    return s.Options.Select(o => Prop(o.Key, o.Value, o.Key == "MQTTBrokerTopicAliases" ? KeyAliasList : o.Key.EndsWith("ConfigurationFilePath", StringComparison.Ordinal) ? FileBrowse
+                        : o.Key.EndsWith("Path", StringComparison.Ordinal) ? DirectoryBrowse : ENone)).ToArray();
                 case "System Status":
                     return SystemStatus(r, item);
                 case "License":
@@ -163,7 +165,7 @@ namespace FENREVELService
                     // but for the pages' list editors and choice lists (PageProp).
                     var list = store.Parameters.Select((p, i) => PageProp(name, p, values[i]) ?? Prop(p, values[i] is string[] a ? SectionStore.ToText(a) : values[i])).ToList();
                     if (type == OneClick)
-                        list[0] = Prop(BaseGroup, values[0]);
+                        list[0] = Prop(BaseGroup, values[0], TagGroup);
                     if (s_Buttons.TryGetValue(type, out var buttons))
                         list.AddRange(buttons.Select(b => Prop(b.Name, "", b.InputType)));
                     return InTab(type, item, list);
