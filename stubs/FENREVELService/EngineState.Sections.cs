@@ -1,6 +1,7 @@
 // A stand-in for the engine service: the state of the configuration sections (library jobs L9-L18).
 // Each section is one SectionStore of named groups holding parameter -> value; the parameter lists
-// and their defaults are the stand-in's own (a default's type is the parameter's type). Data logging and
+// and their defaults are the stand-in's own (a default's type is the parameter's type; the alarm notification
+// group's are the settings of its page, Properties.AlarmNotification.cs). Data logging and
 // recipe lines end in Enabled, which every group fills: the program drops a CSV line that ends in an empty cell.
 using System;
 using System.Collections.Generic;
@@ -15,7 +16,7 @@ namespace FENREVELService
         {
             { SectionStore.DataLogging, new SectionStore("LoggingRate", 1.0, "DBProvider", "SQLite", "DBName", "", "TableName", "", "Fields", new string[0], "TagAliases", new string[0], "StoredProcedureLogging", false, "Enabled", false) { NameColumn = "Logging Group Name" } },
             { SectionStore.AlarmLogging, new SectionStore("Enabled", false, "DBProvider", "SQLite", "DBName", "", "TableName", "") },
-            { SectionStore.AlarmNotification, new SectionStore("Enabled", false, "NotificationType", "Email", "Recipients", "", "AlarmGroups", new string[0]) },
+            { SectionStore.AlarmNotification, new SectionStore(PropertiesCommands.NotificationParameters()) },
             { SectionStore.Recipe, new SectionStore("DBProvider", "SQLite", "TableName", "", "Tags", new string[0], "UseStoredProcedure", false, "Enabled", false) { NameColumn = "Recipe Name" } },
             { SectionStore.Report, new SectionStore("Enabled", false, "ReportType", "PDF", "FilePath", "", "Tags", new string[0]) },
             { SectionStore.UDPBroadcast, new SectionStore("Enabled", false, "IPAddress", "", "Port", 0, "Tags", new string[0]) },

@@ -35,7 +35,7 @@ namespace FENREVELService
         /// <summary>The buttons of a page (tests, the security page's "Enable All" and "Disable All", the tags page's "Write Value"): properties shown with no value, left out when the page sets its properties.</summary>
         private static readonly Dictionary<string, (string Name, int InputType)[]> s_Buttons = new Dictionary<string, (string, int)[]>
         {
-            { "Alarm Notification", new[] { ("TestEmail", TestEmail), ("TestSMS", TestSMS) } },
+            { "Alarm Notification", new[] { ("TestEmail", TestEmail), ("TestSMS", TestSMS), ("TestVoice", TestVoice), ("VerifySMSFromNumber", VerifyFromNumber), ("VerifyVoiceFromNumber", VerifyFromNumber) } },
             { "Reports", new[] { ("TestReportEmail", TestEmail) } },
             { "Security", new[] { ("EnableAll", EnableAllEvents), ("DisableAll", DisableAllEvents) } },
             { "Tags", new[] { ("Value_WriteValue", WriteValue) } },
@@ -165,7 +165,7 @@ namespace FENREVELService
                         list[0] = Prop(BaseGroup, values[0]);
                     if (s_Buttons.TryGetValue(type, out var buttons))
                         list.AddRange(buttons.Select(b => Prop(b.Name, "", b.InputType)));
-                    return InTab(type, item, list);
+                    return type == "Alarm Notification" ? NotificationPage(item, list) : InTab(type, item, list);
             }
             error = type + " " + item + " does not exist";
             return null;
@@ -320,7 +320,6 @@ namespace FENREVELService
             { "Security", ("Security", "Security", "appbar.lock.png") },
             { "System Status", ("SystemStatus", "System Status", "appbar.globe.png") },
             { "Alarm Logging", ("AlarmLogging", "Alarm Logging", "appbar.sound.3.png") },
-            { "Alarm Notification", ("AlarmNotification", "Alarm Notification", "appbar.iphone.png") },
         };
 
         /// <summary>The defaults (item null) inside the page's tab, for a page listed in s_Tabs; the properties as they are otherwise.</summary>

@@ -106,43 +106,65 @@ namespace FENREVELService
         [Command(245)]
         internal static byte[] TestEmailAlarmNotification(Request r)
         {
-            return TestNotification(r, "e-mail");
+            return TestNotification(r, "e-mail", "EMailFromAddress", "EMailToAddress", "EMailOutgoingMailServer");
         }
 
         [Command(246)]
         internal static byte[] TestSMSAlarmNotification(Request r)
         {
-            return TestNotification(r, "SMS");
+            return TestNotification(r, "SMS", "SMSFromNumber", "SMSToNumber", "SMSAccountSID");
         }
 
         [Command(247)]
         internal static byte[] TestVoiceAlarmNotification(Request r)
         {
-            return TestNotification(r, "voice call");
+            return TestNotification(r, "voice call", "VoiceFromNumber", "VoiceToNumber", "VoiceAccountSID");
         }
 
-        private static byte[] TestNotification(Request r, string kind)
+        /// <summary>
+        /// A test message of the group in StringValue, from its From setting to its To setting (or to the value of the tag
+        /// named by TagFor..., when UseTagValueFor... is set) through its mail server or account; an error when one is blank.
+        /// </summary>
+        private static byte[] TestNotification(Request r, string kind, string from, string to, string through)
         {
             string group = r.Read<Ver_User_Pass_String>().StringValue;
-            object recipients = Store(r, SectionStore.AlarmNotification).Get(group, "Recipients", out string error);
+            Func<string, string> value = NotificationSettings(r, group, out string error);
             if (error != null)
                 return r.Error(error);
-            if ((string)recipients == "")
-                return r.Error("Alarm notification group " + group + " has no recipients");
-            Console.WriteLine("Test " + kind + " of alarm notification group " + group + " to " + recipients);
+            bool byTag = value("UseTagValueFor" + to) == "True";
+            string receiver = value(byTag ? "TagFor" + to : to);
+            string blank = new[] { from, through }.FirstOrDefault(p => value(p) == "") ?? (receiver == "" ? to : null);
+            if (blank != null)
+                return r.Error("Alarm notification group " + group + " has no " + blank);
+            Console.WriteLine("Test " + kind + " of alarm notification group " + group + " from " + value(from) + " to " + (byTag ? "the value of tag " : "") + receiver + " through " + value(through));
             return r.Ok();
         }
 
-        /// <summary>Verify from number: ServiceType 0 SMS, else voice; {"Success", message}, the program shows the message either way.</summary>
+        /// <summary>The settings of an alarm notification group as text, by name; null with the error when there is no such group.</summary>
+        private static Func<string, string> NotificationSettings(Request r, string group, out string error)
+        {
+            SectionStore s = Store(r, SectionStore.AlarmNotification);
+            object[] values = s.GetAll(group, out error);
+            return values == null ? null : (Func<string, string>)(p => SectionStore.ToText(values[Array.IndexOf(s.Parameters, p)]));
+        }
+
+        /// <summary>
+        /// Verify from number: ServiceType 0 the SMS From number, else the voice one, with its account; {"Success", message},
+        /// the program shows the message either way.
+        /// </summary>
         [Command(248)]
         internal static byte[] VerifyFromNumber(Request r)
         {
             var req = r.Read<Verify_From_Number>();
-            string kind = req.ServiceType == 0 ? "SMS" : "voice";
-            if (!Store(r, SectionStore.AlarmNotification).Exists(req.GroupName))
-                return r.Error(SectionStore.NotFound(req.GroupName));
-            Console.WriteLine("Verify the " + kind + " from number of alarm notification group " + req.GroupName);
-            return r.Ok("Verification of the " + kind + " from number requested for " + req.GroupName);
+            string kind = req.ServiceType == 0 ? "SMS" : "Voice";
+            Func<string, string> value = NotificationSettings(r, req.GroupName, out string error);
+            if (error != null)
+                return r.Error(error);
+            string number = value(kind + "FromNumber"), account = value(kind + "AccountSID");
+            if (number == "" || account == "")
+                return r.Error("Alarm notification group " + req.GroupName + " has no " + kind + (number == "" ? "FromNumber" : "AccountSID"));
+            Console.WriteLine("Verify the " + kind + " from number " + number + " of account " + account + ", alarm notification group " + req.GroupName);
+            return r.Ok("Verification of the " + kind + " from number " + number + " requested for " + req.GroupName);
         }
 
         /// <summary>UDP broadcast targets: each client IP and port is kept as group "IP:Port" of the UDPBroadcast store.</summary>
