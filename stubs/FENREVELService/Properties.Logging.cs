@@ -29,7 +29,7 @@ namespace FENREVELService
         private static FENREVEL_Property PageProp(string section, string parameter, object value)
         {
             string[] entries = value as string[];
-            if (s_ListEditors.TryGetValue((section, parameter), out int editor) || s_BrowseRows.TryGetValue((section, parameter), out editor))
+            if (s_ListEditors.TryGetValue((section, parameter), out int editor))
                 return Prop(parameter, value, editor);
             if (parameter == "DBProvider" && (section == SectionStore.DataLogging || section == SectionStore.Recipe || section == SectionStore.DataRoute))
                 return Choice(parameter, Enum.GetNames(typeof(Config.DBProviderTypes)), value);

@@ -18,7 +18,10 @@ namespace FENREVELService
         // or alias in turn.
         private const int TagNameList = 25, FieldNameList = 66, DriverNameList = 24, KeyAliasList = 8;
 
-        /// <summary>(section, parameter) -> the input type of the list editor that shows the parameter's String() as it is (PageProp).</summary>
+        // ClassProperty.ePropInputType of the rows whose Browse opens a dialog (FENREVELProp.8.vb btnBrowse_Click).
+        private const int AEServerName = 2, DirectoryBrowse = 14, LiveDataCloud = 40, OPCUAEndPoint = 44, OPCUAServers = 46, ReportFile = 55, TagGroup = 71;
+
+        /// <summary>(section, parameter) -> the input type of the list editor that shows the parameter's String() as it is, or of the dialog that picks its value (PageProp); the page sends back what it holds.</summary>
         private static readonly Dictionary<(string, string), int> s_ListEditors = new Dictionary<(string, string), int>
         {
             { (SectionStore.AlarmNotification, "AlarmGroups"), AlarmGroupList },
@@ -31,14 +34,6 @@ namespace FENREVELService
             { (SectionStore.DriverInterface, "SpBFilterEdgeNodes"), DriverNameList },
             { (SectionStore.DriverInterface, "SpBFilterDevices"), DriverNameList },
             { (SectionStore.DriverInterface, "Tags_To_Publish"), KeyAliasList },
-        };
-
-        // ClassProperty.ePropInputType of the rows whose Browse opens a dialog (FENREVELProp.8.vb btnBrowse_Click).
-        private const int AEServerName = 2, DirectoryBrowse = 14, LiveDataCloud = 40, OPCUAEndPoint = 44, OPCUAServers = 46, ReportFile = 55, TagGroup = 71;
-
-        /// <summary>(section, parameter) -> the input type of the dialog that picks the parameter's value (PageProp); the page sends back what it picked.</summary>
-        private static readonly Dictionary<(string, string), int> s_BrowseRows = new Dictionary<(string, string), int>
-        {
             { (SectionStore.DriverInterface, "OPCUAServer"), OPCUAServers },
             { (SectionStore.DriverInterface, "OPCUAEndPoint"), OPCUAEndPoint },
             { (SectionStore.AEOPCServers, "OPCClassicServer"), AEServerName },
