@@ -208,7 +208,7 @@ Partial Public Class PropertyForm
                     If MyFENREVELPropUserControl.Name = "Value_TargetDestinationType" Then AddHandler MyFENREVELPropUserControl.PropValueChanged, AddressOf UpdateTargetDriverInterfaces
                     'Tag gets or sets the driver, address and OPC item when the value is changed on the config form
                     If MyFENREVELPropUserControl.Name = "Value_Desc" Then AddHandler MyFENREVELPropUserControl.TemplateLoaded, AddressOf PropsLoaded
-                    If MyFENREVELPropUserControl.Name.Contains("_OPCItem") Then AddHandler MyFENREVELPropUserControl.TAG_OPCItemSelected, AddressOf UpdateOPCItemParams
+                    If MyFENREVELPropUserControl.Name.Contains("_OPCItem") Or MyFENREVELPropUserControl.Name = "Value_TargetOPCItem" Then AddHandler MyFENREVELPropUserControl.TAG_OPCItemSelected, AddressOf UpdateOPCItemParams
                     ' This control gets both a value-changed handler and a template-loaded
                     ' handler.
                     If MyFENREVELPropUserControl.Name = "Value_ParameterSource" Then

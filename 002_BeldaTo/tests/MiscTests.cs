@@ -183,7 +183,7 @@ namespace BeldaTo.Tests
             object[] variables = (object[])machine1[1];
             Assert.Equal(new[] { "Pressure", "Temperature" }, variables[0]);
             Assert.Equal(new[] { "ns=2;s=Machine1.Pressure", "ns=2;s=Machine1.Temperature" }, variables[1]);
-            Assert.Equal(new[] { "Double", "Double" }, variables[4]);
+            Assert.Equal(new[] { "Double Float", "Double Float" }, variables[4]);
             Assert.Empty(c.OPCUABrowse("http://localhost", "", "", false, false, false, false, "", "", "", true, Node, ref err));
             Assert.Equal("Invalid OPC UA server URL http://localhost", err);
 

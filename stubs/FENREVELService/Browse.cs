@@ -239,6 +239,7 @@ namespace FENREVELService
 
         private static string UANodeId(string id) => "ns=" + UANamespace + ";s=" + id;
 
-        private static string UADataType(int varType) => varType == 11 ? "Boolean" : varType == 3 ? "Int32" : "Double";
+        /// <summary>A variable's data type by the program's tag data type names, which its OPC UA browser reads.</summary>
+        private static string UADataType(int varType) => varType == 11 ? "Boolean" : varType == 3 ? "Integer" : "Double Float";
     }
 }
