@@ -59,7 +59,7 @@ Public Class OASTCPClientTests
         Try
             Dim reply As Object() = ClassByteConvert.FromByte(client.SecureWelreZo(ClassByteConvert.ToByte(1, "GetVersion", New Object() {1})))
             Assert.Equal(311, CInt(reply(0)))
-            Assert.False(client.UseProtobuf())
+            Assert.True(client.UseProtobuf())
         Finally
             client.Close()
         End Try

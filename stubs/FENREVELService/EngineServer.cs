@@ -4,8 +4,8 @@
 // Frames (little-endian, as BitConverter writes them):
 //   client -> [double 1.0][int32 n][Client_Send (n bytes)][body (Client_Send.Length bytes)]
 //             or, legacy, [double bodyLength][BinaryFormatter object[]]
-//   server -> [double 1.0][int32 n][Server_Send (n bytes)][body], written in one buffer;
-//             legacy replies [double bodyLength][body], or [double 0] for "nothing".
+//   server -> [double 1.0][int32 n][Server_Send (n bytes)][body], written in one buffer, with the
+//             engine's version in Server_Send; legacy replies too, or [double 0] for "nothing".
 // Bodies of an options frame: [10] asks for the CheckAB challenge; [1,1,1,1]+32 bytes is its
 // solution; anything else is a FENREVELPacket.
 // At version >= 311 a connection is identified at CheckAB; below it, each request is identified by
@@ -203,8 +203,7 @@ namespace FENREVELService
                         {
                             result = HandleLegacy(conn, body);
                         }
-                        byte[] resultBytes = result == null ? null : ClassByteConvert.ToByte(result);
-                        reply = resultBytes == null ? BitConverter.GetBytes(0.0) : BitConverter.GetBytes((double)resultBytes.Length).Concat(resultBytes).ToArray();
+                        reply = result == null ? BitConverter.GetBytes(0.0) : OptionsFrame(conn, ClassByteConvert.ToByte(result));
                     }
                     stream.Write(reply, 0, reply.Length);
                 }
