@@ -238,6 +238,10 @@ namespace BeldaTo
                                             // is turned into text. Any other shape yields "".
                                             var tmpEUstring = System.Text.Encoding.UTF8.GetString(oscrObj.Properties[0].EUInfoAsBytes);
                                             eup = Newtonsoft.Json.JsonConvert.DeserializeObject<Object>(tmpEUstring);
+                                            if (eup is Newtonsoft.Json.Linq.JArray && ((Newtonsoft.Json.Linq.JArray)eup).All(t => t.Type == Newtonsoft.Json.Linq.JTokenType.String))
+                                            {
+                                                eup = ((Newtonsoft.Json.Linq.JArray)eup).ToObject<string[]>();
+                                            }
                                             if (eup.GetType().IsArray)
                                             {
                                                 if (eup.GetType().GetElementType() == typeof(string))
@@ -430,7 +434,7 @@ namespace BeldaTo
                 m_LastWelreZoVersion = 0;
                 try
                 {
-                    m_colOPCWCF.Remove(NetworkNode);
+                    m_colOPCWCF.Remove(string.IsNullOrEmpty(NetworkNode) ? "localhost" : NetworkNode);
                 }
                 catch
                 {
