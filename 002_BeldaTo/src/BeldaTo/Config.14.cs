@@ -185,9 +185,9 @@ private string[] localGetAllAlarmGroups(string NetworkNode, ref string ErrorStri
 				{
 				}
 
-				// The catch leaves ErrorString at "Success", because it was set to that before the
-				// try. A caller sees an empty array with a success status when the service cannot
-				// be reached.
+				// The catch sets an error text, so a caller can tell an unreachable service from
+				// an empty list of groups.
+				ErrorString = "Could not obtain Alarm Groups";
 				return arrNames;
 			}
 }
@@ -352,8 +352,9 @@ private string[] localGetLiveDataCloudNodesConnected(string NetworkNode, ref str
 				{
 				}
 
-				// As with alarm groups, a failure here returns an empty array while ErrorString
-				// still reads "Success".
+				// As with alarm groups, a failure here returns an empty array with an error text
+				// in ErrorString.
+				ErrorString = "Could not obtain Live Data Cloud Nodes that are connected";
 				return arrNames;
 			}
 }
@@ -700,7 +701,7 @@ private string[] localGetTagNames(string ReferenceGroup, string NetworkNode, ref
 				{
 				}
 
-				// Unlike the alarm-group call, a failure here reports an error text instead of
+				// As with the alarm-group call, a failure here reports an error text instead of
 				// leaving "Success".
 				ErrorString = "Error obtaining Tag Names";
 				return arrNames;
