@@ -33,7 +33,7 @@ namespace BeldaTo
                 if (m_LastWelreZoVersion >= 185)
                 {
                     object[] TagsAndProps = null;
-                    if (m_LastWelreZoVersion != 0)
+                    if (m_LastWelreZoVersion >= 300 && OPCWCF.UseProtobuf())
                     {
                         MemoryStream theDataStream = new MemoryStream();
                         Get_Tags_And_Properties ourGet_Tags_And_Properties = new Get_Tags_And_Properties();
