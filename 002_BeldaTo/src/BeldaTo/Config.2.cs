@@ -3,6 +3,7 @@ using System.Text;
 using System.Net.Sockets;
 using System.IO;
 using System.Reflection;
+using System.Runtime.Serialization;
 using System.Security.Cryptography;
 using System.Data;
 
@@ -570,6 +571,7 @@ namespace BeldaTo
                         if (theResEx.Success == true)
                         {
                             System.Runtime.Serialization.Formatters.Binary.BinaryFormatter bf2 = new System.Runtime.Serialization.Formatters.Binary.BinaryFormatter();
+                            bf2.Binder = new DataTableBinder();
                             MemoryStream ms2 = new MemoryStream(theResEx.DataAsBytes);
                             ms2.Position = 0;
                             return (DataTable)bf2.Deserialize(ms2);
@@ -614,6 +616,21 @@ namespace BeldaTo
             {
                 ErrorString = "Exception: " + excep.Message;
                 return retDataTable;
+            }
+        }
+        private sealed class DataTableBinder : SerializationBinder
+        {
+            private static readonly string[] s_AllowedTypes = { "System.Version", "System.UnitySerializationHolder", "System.DBNull", "System.Guid", "System.DateTimeOffset", "System.TimeSpan", "System.Collections.ArrayList", "System.Collections.Hashtable", "System.Collections.BitArray", "System.Xml.XmlQualifiedName", "System.Numerics.BigInteger" };
+
+            public override Type BindToType(string assemblyName, string typeName)
+            {
+                string baseName = typeName.EndsWith("[]") ? typeName.Substring(0, typeName.Length - 2) : typeName;
+                int dot = baseName.LastIndexOf('.');
+                string ns = dot > 0 ? baseName.Substring(0, dot) : "";
+                bool dataType = (ns == "System.Data" || ns == "System.Data.SqlTypes") && baseName != "System.Data.DataSet" && assemblyName.StartsWith("System.Data,");
+                if (!dataType && Array.IndexOf(s_AllowedTypes, baseName) < 0)
+                    throw new SerializationException("Unexpected type in database data: " + typeName);
+                return null;
             }
         }
         #endregion
