@@ -304,6 +304,10 @@ namespace BeldaTo
 						// The service signals failure with a two-element array of "Error" followed
 						// by the message. Any other first element is taken as the exported lines
 						// themselves, header excluded.
+						if (ReturnString == null || ReturnString.Length == 0)
+						{
+							return functionReturnValue;
+						}
 						if (ReturnString[0] == "Error")
 						{
 							ErrorString = ReturnString[1];
