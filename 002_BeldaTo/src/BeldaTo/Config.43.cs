@@ -619,6 +619,7 @@ namespace BeldaTo
                     {
                         //"Direct" Connect is not available on remote (not supported on this version)
                         m_LastWelreZoVersion = 0;
+                        (theOPCWCF as OASTCP.OASTCPClient)?.Close();
                         return null;
                     }
                 }
@@ -626,6 +627,7 @@ namespace BeldaTo
                 {
                     // We can't connect to this network node
                     m_LastWelreZoVersion = 0;
+                    (theOPCWCF as OASTCP.OASTCPClient)?.Close();
                     theOPCWCF = null;
                     return null;
                 }
