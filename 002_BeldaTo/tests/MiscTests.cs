@@ -259,6 +259,8 @@ namespace BeldaTo.Tests
             c.ClearAllCustomObjectValues(Node);
             c.SetCustomObjectValue("Speed", 12.5, Node);
             c.SetCustomObjectValue("Line", "Line 1", Node);
+            c.SetCustomObjectValue("", 1, Node, ref err);
+            Assert.Equal("The custom object name is blank", err);
             Assert.Equal(new[] { "Line", "Speed" }, c.GetCustomObjectNames(Node));
             Assert.Equal(12.5, c.GetCustomObjectValue("Speed", Node));
 

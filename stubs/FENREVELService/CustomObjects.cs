@@ -32,15 +32,15 @@ namespace FENREVELService
             return r.Reply(new Custom_Object_Value { Success = true, FENREVELValue = new FENREVEL_Value(value) });
         }
 
-        /// <summary>SetCustomObjectValue: adds or replaces the value.</summary>
+        /// <summary>SetCustomObjectValue: adds or replaces the value; the reply is a Result_And_ErrorString.</summary>
         [Command((int)enumSetCustomObjectValue)]
         internal static byte[] SetValue(Request r)
         {
             var req = r.Read<Set_Custom_Object_Value>();
             if (string.IsNullOrEmpty(req.KeyName))
-                return r.Error("The custom object name is blank");
+                return r.Reply(new Result_And_ErrorString { Success = false, ErrorString = "The custom object name is blank" });
             r.State.CustomObjects[req.KeyName] = req.FENREVELValue?.GetValue();
-            return r.Ok();
+            return r.Reply(new Result_And_ErrorString { Success = true, ErrorString = "" });
         }
 
         /// <summary>DeleteCustomObjectValue: the body is the protobuf-serialised name.</summary>

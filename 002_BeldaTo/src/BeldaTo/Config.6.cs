@@ -424,9 +424,15 @@ namespace BeldaTo
                                 theFENREVELPacket.DataAsBytes = theInnerBuffer;
                                 ProtoBuf.Serializer.Serialize(inputStream, theFENREVELPacket);
                                 var theOriginalBuffer = inputStream.ToArray();
-                                // The reply from this call is not read, so on this path only an
-                                // exception changes ErrorString.
-                                theOPCWCF.SecureFENREVELProtobuf(theOriginalBuffer, theUser(), theEncryptedPassword(), !string.IsNullOrEmpty(RemoteSCADAHostingName));
+                                // The reply is a Result_And_ErrorString. Its text is copied only
+                                // when Success is false.
+                                var theResult_And_ErrorString = ProtoBuf.Serializer.Deserialize<Result_And_ErrorString>(new System.IO.MemoryStream(theOPCWCF.SecureFENREVELProtobuf(theOriginalBuffer, theUser(), theEncryptedPassword(), !string.IsNullOrEmpty(RemoteSCADAHostingName))));
+                                if (!theResult_And_ErrorString.Success)
+                                {
+                                    {
+                                        ErrorString = theResult_And_ErrorString.ErrorString;
+                                    }
+                                }
                             }
                         }
                         else
