@@ -148,7 +148,7 @@ namespace BeldaTo
 
                         RunningVersionA = System.Convert.ToInt32(astrRunningVersionSplit[0]);
                         RunningVersionB = System.Convert.ToInt32(astrRunningVersionSplit[1]);
-                        RunningVersionC = System.Convert.ToInt32(astrRunningVersionSplit[3]);
+                        RunningVersionC = System.Convert.ToInt32(astrRunningVersionSplit[2]);
                         if (RunningVersionA == LatestVersionA && RunningVersionB == LatestVersionB && RunningVersionC == LatestVersionC)
                         {
                             // nothing to download, already latest version
