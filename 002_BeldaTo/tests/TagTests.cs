@@ -179,6 +179,8 @@ namespace BeldaTo.Tests
                 c.SetTag_Parameter_Value("Value", "TrendPoint", true, "Flow", "Area.Pumps", node);
                 c.SetTag_Parameter_Value("HighAlarm", "Trend Point", true, "Level", "Area", node);
                 Assert.Equal(new[] { "Area" }, c.GetTrendPointGroupNames("", node));
+                Assert.Empty(c.GetTrendPointGroupNames("Nope", node, ref err));
+                Assert.Equal("Group Nope does not exist", err);
                 Assert.Equal(new[] { "Level" }, c.GetTrendPointTagNames("Area", node));
                 Assert.Equal(new[] { "Level", "Pumps.Flow" }, c.GetAllTrendPointTagNames("Area", node));
                 Assert.Equal(new[] { "HighAlarm" }, c.GetTrendPointParameterNames("Level", "Area", node));

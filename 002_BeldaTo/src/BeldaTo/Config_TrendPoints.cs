@@ -298,7 +298,10 @@ namespace BeldaTo
                     ErrorString = "Unable to access service";
                     return arrGroupNames;
                 }
-                return arrGroupNamesToReturn;
+                if (arrGroupNamesToReturn == null)
+                    return arrGroupNames;
+                else
+                    return arrGroupNamesToReturn;
             }
             catch (Exception e)
             {
