@@ -35,7 +35,7 @@ namespace BeldaTo
                 {
                     // "localhost" is turned into an empty string only after GetOPCWCF has run with
                     // the original name. From here on, an empty NetworkNode means a local call,
-                    // and the catch block removes the entry under this changed name.
+                    // and the catch block removes the entry under "localhost" again.
                     if (NetworkNode == "localhost")
                     {
                         NetworkNode = "";
@@ -203,7 +203,7 @@ namespace BeldaTo
                 m_LastWelreZoVersion = 0;
                 try
                 {
-                    m_colOPCWCF.Remove(NetworkNode);
+                    m_colOPCWCF.Remove(string.IsNullOrEmpty(NetworkNode) ? "localhost" : NetworkNode);
                 }
                 catch
                 {

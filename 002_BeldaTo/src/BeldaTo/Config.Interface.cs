@@ -749,12 +749,11 @@ namespace BeldaTo
 			catch (Exception ex)
 			{
 				// Same recovery as the other listings. NetworkNode may already have been rewritten
-				// from "localhost" to "" by this point, so the key passed to Remove is the
-				// rewritten value.
+				// from "localhost" to "" by this point, so an empty node is removed as "localhost".
 				m_LastWelreZoVersion = 0;
 				try
 				{
-					m_colOPCWCF.Remove((object)NetworkNode);
+					m_colOPCWCF.Remove(string.IsNullOrEmpty(NetworkNode) ? "localhost" : NetworkNode);
 				}
 				catch
 				{
