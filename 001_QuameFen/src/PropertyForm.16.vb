@@ -390,7 +390,7 @@ Exit_ImportCSVLiveDataCloudConfiguration:
                                 ' On this path the reply is either {"Error", message} or the bare
                                 ' list of CSV rows. Anything not starting with "Error" is written
                                 ' out whole, with no status element to strip.
-                                If outputList(0) = "Error" Then
+                                If outputList.Length > 0 AndAlso outputList(0) = "Error" Then
                                     Try
                                         outFile.Close()
                                     Catch ex As Exception

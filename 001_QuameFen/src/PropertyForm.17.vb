@@ -487,7 +487,7 @@ Partial Public Class PropertyForm
                                 End If
 
                                 ' An "Error" reply leaves the file holding only the header line.
-                                If aRecord(0) = "Error" Then
+                                If aRecord.Length > 0 AndAlso aRecord(0) = "Error" Then
                                     Try
                                         aStreamWriter.Close()
                                     Catch ex As Exception

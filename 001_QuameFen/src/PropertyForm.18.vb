@@ -458,7 +458,7 @@ Partial Public Class PropertyForm
                                 ReturnResults = ProtoBuf.Serializer.Deserialize(Of String())(ReturnResults_FENREVEL_Protobuf_MS)
                             End If
                             ' On an error reply, the file is closed holding only the header line.
-                            If ReturnResults(0) = "Error" Then
+                            If ReturnResults.Length > 0 AndAlso ReturnResults(0) = "Error" Then
                                 Try
                                     sw.Close()
                                 Catch ex As Exception

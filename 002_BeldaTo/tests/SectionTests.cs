@@ -185,7 +185,8 @@ namespace BeldaTo.Tests
                 string header = s.Header(node);
                 Assert.StartsWith("Name,", header);
                 string enabled = header.Split(',')[1]; // Enabled, or EnableHosting
-                Assert.Equal(new[] { header }, s.Export(node, ref error));
+                Assert.Empty(s.Export(node, ref error));
+                Assert.Equal("Success", error);
                 Assert.NotEqual("", s.Import(new[] { "Name," + enabled, "First,True" }, node, ref error));
                 string[] saved = s.Export(node, ref error);
                 Assert.Single(saved);

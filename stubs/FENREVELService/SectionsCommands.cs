@@ -172,18 +172,13 @@ namespace FENREVELService
             return r.Reply(new[] { "Success" }.Concat(s.Export()).ToArray());
         }
 
-        /// <summary>
-        /// CSV export of the sections the library reads as the lines themselves (no status word). The
-        /// library reads the first line of the reply, so an empty section answers its header line.
-        /// </summary>
+        /// <summary>CSV export of the sections the callers read as the lines themselves (no status word).</summary>
         [Command(187, PackedReply = true)]
         [Command(188, PackedReply = true)]
         [Command(189, PackedReply = true)]
         internal static byte[] CSVExportLines(Request r)
         {
-            SectionStore s = Section(r);
-            string[] lines = s.Export();
-            return r.Reply(lines.Length == 0 ? new[] { s.Header() } : lines);
+            return r.Reply(Section(r).Export());
         }
 
         /// <summary>CSV import: {"Success", summary}.</summary>

@@ -546,7 +546,7 @@ theEncryptedPassword(),
 							}
 						}
 						if (!ErrorOccurred)	theStringArray = ProtoBuf.Serializer.Deserialize<string[]>(new MemoryStream(theReturnedBytes));
-						if (theStringArray[0] == "Error") {
+						if (theStringArray.Length > 0 && theStringArray[0] == "Error") {
 							ErrorString = theStringArray[1];
 							return ReturnedString;
 						}

@@ -120,7 +120,7 @@ namespace BeldaTo
                         // The reply is a string array. If its first element is "Error", the second
                         // holds the message. Any other reply is the CSV lines themselves and is
                         // returned whole.
-                        if (strRtng[0] == "Error")
+                        if (strRtng.Length > 0 && strRtng[0] == "Error")
                         {
                             ErrorString = strRtng[1];
                             return returnValue;
