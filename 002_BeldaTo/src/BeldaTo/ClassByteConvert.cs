@@ -1,5 +1,6 @@
 using System;
 using System.IO;
+using System.Runtime.Serialization;
 using System.Runtime.Serialization.Formatters.Binary;
 
 namespace BeldaTo
@@ -31,8 +32,8 @@ namespace BeldaTo
             }
         }
 
-        // Convert a byte array to the object array.
-        internal static object[] FromByte(byte[] data)
+        // Convert a byte array to the object array; a binder, where given, limits the types read.
+        internal static object[] FromByte(byte[] data, SerializationBinder binder = null)
         {
             if (data == null)
             {
@@ -42,6 +43,7 @@ namespace BeldaTo
             try
             {
                 BinaryFormatter binaryFormatter = new BinaryFormatter();
+                binaryFormatter.Binder = binder;
                 MemoryStream memoryStream = new MemoryStream(data);
 
                 memoryStream.Position = 0;

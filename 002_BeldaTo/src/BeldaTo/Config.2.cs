@@ -586,10 +586,10 @@ namespace BeldaTo
                     object[] theParams = { 1, theUser(), theEncryptedPassword(), instanceGUID, DBProvider.ToString(), DBServer, Database, TableOrView, MSSQLWindowsAuthentication, DBUser, DBPassword, FieldNames, theFinalQuery, DateTimeFieldName, dtArray };
                     if (!string.IsNullOrEmpty(RemoteSCADAHostingName))
                     {
-                        theRet2 = (object[])ClassByteConvert.FromByte(iOPCWCF.SecureWelreZo(ClassByteConvert.ToByte(new object[] { 2, 1, RemoteSCADAHostingName, "", "GetDatabaseData", theParams })));
+                        theRet2 = (object[])ClassByteConvert.FromByte(iOPCWCF.SecureWelreZo(ClassByteConvert.ToByte(new object[] { 2, 1, RemoteSCADAHostingName, "", "GetDatabaseData", theParams })), new DataTableBinder());
                     }
                     else
-                        theRet2 = (object[])ClassByteConvert.FromByte(iOPCWCF.SecureWelreZo(ClassByteConvert.ToByte(new object[] { 1, "GetDatabaseData", theParams })));
+                        theRet2 = (object[])ClassByteConvert.FromByte(iOPCWCF.SecureWelreZo(ClassByteConvert.ToByte(new object[] { 1, "GetDatabaseData", theParams })), new DataTableBinder());
 
                     if (theRet2 == null)
                     {
