@@ -1526,7 +1526,10 @@ try112:
                                                                     If keyguidPropertiesReturned.Properties(0).EUInfoAsBytes IsNot Nothing Then
                                                                         ' For standard then null string 
                                                                         Dim EUInfoAsObject As Object = Newtonsoft.Json.JsonConvert.DeserializeObject(Of Object)(System.Text.Encoding.UTF8.GetString(keyguidPropertiesReturned.Properties(0).EUInfoAsBytes))
-                                                                        ' EUInfoAsBytes holds UTF-8 JSON. Only a CLR string
+                                                                        If TypeOf EUInfoAsObject Is Newtonsoft.Json.Linq.JArray AndAlso CType(EUInfoAsObject, Newtonsoft.Json.Linq.JArray).All(Function(t) t.Type = Newtonsoft.Json.Linq.JTokenType.String) Then
+                                                                            EUInfoAsObject = CType(EUInfoAsObject, Newtonsoft.Json.Linq.JArray).ToObject(Of String())()
+                                                                        End If
+                                                                        ' EUInfoAsBytes holds UTF-8 JSON. Only a string
                                                                         ' array is kept in LastEUInfoStrings; any other
                                                                         ' shape, or a parse error, clears the text and
                                                                         ' leaves LastEUInfoSet false.
