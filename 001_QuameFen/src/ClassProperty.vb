@@ -1,5 +1,5 @@
 ' A property of a configuration item as the pages show it: name, texts, type, value, how it is edited (PropInputType),
-' the settings name it binds to, and its units. The service sends its properties in this shape (PropertyForm.28), with
+' the settings name it binds to, and its units. The service sends its properties in this shape (PropertyForm.GetDefaultProperties.vb), with
 ' the input type as the number of an ePropInputType member.
 Namespace Global.FENREVEL_DriverLibrary
 

@@ -92,7 +92,7 @@ End Enum
 
 Friend Enum command
     GetConnectedClients = 27                                      ' [lit] library Config.14.cs (Connected_Nodes)
-    GetFENREVELVersion = 300                                      ' [lit] command 300 with inner type 6 (PropertyForm.39.vb)
+    GetFENREVELVersion = 300                                      ' [lit] command 300 with inner type 6 (PropertyForm.VersionUpdate.vb)
     SecureGetAllAlarmGroups = 336                                 ' [lit] library Config.14.cs
     Ver_Vefiry_User_Pass = 383                                    ' [lit] PropertyForm.23.xaml.vb (Ver_User_Pass log-in check)
 End Enum
@@ -108,7 +108,7 @@ End Enum
 
 Friend Enum FENREVELPacketNumbers
     SecureGetTagNames = 48                                        ' [lit] TagBrowser.2.xaml.vb (Get_Tag_Names)
-    SecureGetCSVTagStrings = 66                                   ' [lit] PropertyForm.8.vb (Ver_User_Pass_Strings of columns)
+    SecureGetCSVTagStrings = 66                                   ' [lit] PropertyForm.TagCSVExport.vb (Ver_User_Pass_Strings of columns)
     GetVersionInRuntimeAndLicenseString = 319                     ' [lit] MainWindow.xaml.vb
 End Enum
 
@@ -128,7 +128,7 @@ End Enum
 
 ''' <summary>Alarm-notification CSV commands, and the A&amp;E page's delete.</summary>
 Friend Enum FENREVELCommandCodes
-    ' DeleteAlarmAndEventGroup (PropertyForm.12.vb) sends this to delete an A&E server (legacy "DeleteAEOPCServer"):
+    ' DeleteAlarmAndEventGroup (PropertyForm.AlarmNotificationCSVAndAEGroup.vb) sends this to delete an A&E server (legacy "DeleteAEOPCServer"):
     ' the A&E server removal, 152, as FENREVELCommands.RemoveAEServer.
     DeleteAlarmNotificationGroup = 152                            ' [lit] library Config.30.cs
     SecureCSVImportAlarmNotificationConfiguration = 257           ' [lit] library ConfigStatistics.cs

@@ -33,7 +33,7 @@ Public Class OASTCPClientTests
         Return ProtoBuf.Serializer.Deserialize(Of Response_GetVersion_6)(New MemoryStream(reply))
     End Function
 
-    ''' <summary>Users CSV import as the users page (PropertyForm.20.vb) sends it to a local engine at 311 or later: command 1147, ConfigPack'ed.</summary>
+    ''' <summary>Users CSV import as the users page (PropertyForm.UsersCSVAndDelete.vb) sends it to a local engine at 311 or later: command 1147, ConfigPack'ed.</summary>
     Private Shared Function ImportUsers(client As OASTCPClient, user As String, encryptedPassword As String, ParamArray lines As String()) As String()
         Dim body As New MemoryStream
         ProtoBuf.Serializer.Serialize(body, New Ver_User_Pass_Strings With {.Version = 1, .StringValues = lines})

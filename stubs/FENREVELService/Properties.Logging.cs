@@ -20,7 +20,7 @@ namespace FENREVELService
         // its add, edit and delete).
         private const int FieldList = 5, RecipeList = 23, DataRouteList = 11;
         private const string RouteTags = "DataRouteTags";
-        // The data logging page names its field list DBFields (PropertyForm.10.vb CSV import); the section's Fields.
+        // The data logging page names its field list DBFields (PropertyForm.DataLoggingCSVImport.vb CSV import); the section's Fields.
         private const string FieldsName = "DBFields", Fields = "Fields";
         // The data logging page names its tag alias list DataChangeTagsWithAlias (PropertyForm.10.xaml.vb CSV import).
         private const string AliasesName = "DataChangeTagsWithAlias", Aliases = "TagAliases";

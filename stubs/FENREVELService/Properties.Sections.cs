@@ -2,7 +2,7 @@
 // beyond their parameters: the lists a page shows in a list editor of its own, the rows whose Browse
 // opens the dialog that picks their value, and the pages whose SetProperties is their add, which refuse
 // a name that exists as the section add commands do. A security group's Tags and TrendHistory are the
-// categories of the program's "Security Categories" region (PropertyForm.19.vb SecTagsType): tags picked in
+// categories of the program's "Security Categories" region (PropertyForm.SecurityCSV.vb SecTagsType): tags picked in
 // the tag browser, "group.field" data logging fields in the field browser.
 using System.Collections.Generic;
 
@@ -43,7 +43,7 @@ namespace FENREVELService
 
         /// <summary>
         /// The pages that add an item by SetProperties with Adding set (their legacy request carries the flag too,
-        /// PropertyForm.30.vb); the others add by their section's add command first and then set the new item's
+        /// PropertyForm.SetPropertiesAndButtons.vb); the others add by their section's add command first and then set the new item's
         /// properties with Adding set.
         /// </summary>
         private static readonly HashSet<string> s_AddedBySetProperties = new HashSet<string>

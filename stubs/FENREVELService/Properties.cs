@@ -339,7 +339,7 @@ namespace FENREVELService
         }
 
         /// <summary>
-        /// Pages that get no panel before their first tab (PropertyForm.6.vb SetUpUIProps): ConfigType -> the one tab
+        /// Pages that get no panel before their first tab (PropertyForm.UIProps.vb SetUpUIProps): ConfigType -> the one tab
         /// (name, header, image) that holds their properties.
         /// </summary>
         private static readonly Dictionary<string, (string Name, string Header, string Image)> s_Tabs = new Dictionary<string, (string, string, string)>

@@ -183,7 +183,7 @@ namespace BeldaTo
         internal enum CommandNumbers
         {
             OP__Add_Group = 72,                             // [lit] VB PropertyForm.22.xaml.vb:247
-            OP__Remove_Group = 73,                          // [lit] VB PropertyForm.9.vb:502
+            OP__Remove_Group = 73,                          // [lit] VB PropertyForm.DeleteTag.vb:502
             OP__Rename_Group = 74,                          // [free]
             OP__Get_Group_Names = 76,                       // [lit] VB TagBrowser.2.xaml.vb:229
         }
