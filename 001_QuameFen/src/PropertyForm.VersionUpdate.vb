@@ -207,7 +207,7 @@ Partial Public Class PropertyForm
                     Dim client As New WebClient
                     ' This setting is process-wide, so it also applies to the second WebClient
                     ' below.
-                    ServicePointManager.SecurityProtocol = CType(3072, SecurityProtocolType)
+                    ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
                     client.Headers.Add("User-Agent: FENREVEL-Config-App")
                     Dim fl As String
                     fl = client.DownloadString(s & "fenrevel-versions.txt")
