@@ -40,7 +40,7 @@ Partial Public Class PropertyForm
             Dim bSuccess As Boolean = False
             ' Protobuf is used only for version 300 or later with UseProtobuf set; every other
             ' case falls through to the object-array call further down.
-            If m_LastSelectedWelreZoVersionBaseOrRemoteSCADA >= 300 And CBool(m_OPCWCF.UseProtobuf) Then
+            If m_LastSelectedWelreZoVersionBaseOrRemoteSCADA >= 300 And m_OPCWCF.UseProtobuf Then
                 'We are going to use protobuf to talk over the wire
                 Dim ConfigValues As Config_Values_with_Encryption = Nothing
                 Dim BackConfigValues As Config_Values = Nothing
@@ -257,7 +257,7 @@ Partial Public Class PropertyForm
             Dim bSuccess As Boolean = False
             ' The version branches here must stay the same as in SecureGetAlarmAndEventNames: 300
             ' selects protobuf, 303 the encrypted types, and 311 the wrapped exchange.
-            If m_LastSelectedWelreZoVersionBaseOrRemoteSCADA >= 300 And CBool(m_OPCWCF.UseProtobuf) Then
+            If m_LastSelectedWelreZoVersionBaseOrRemoteSCADA >= 300 And m_OPCWCF.UseProtobuf Then
                 'We are going to use protobuf to talk over the wire
                 Dim ConfigValues As Config_Values_with_Encryption = Nothing
                 Dim BackConfigValues As Config_Values = Nothing
@@ -443,7 +443,7 @@ Partial Public Class PropertyForm
             Dim UserAndPassword As ClassUserAndPassword = GetUserAndPassword(m_SelectedNetworkNode, m_RemoteSCADAHostNameSelected)
             Dim NetworkUserAndPassword As ClassUserAndPassword = GetNetworkUserAndPassword(m_SelectedNetworkNode)
             Dim bSuccess As Boolean = False
-            If m_LastSelectedWelreZoVersionBaseOrRemoteSCADA >= 300 And CBool(m_OPCWCF.UseProtobuf) Then
+            If m_LastSelectedWelreZoVersionBaseOrRemoteSCADA >= 300 And m_OPCWCF.UseProtobuf Then
                 'We are going to use protobuf to talk over the wire
                 Dim ConfigValues As Config_Values_with_Encryption = Nothing
                 Dim BackConfigValues As Config_Values = Nothing

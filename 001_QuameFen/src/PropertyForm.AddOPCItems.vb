@@ -687,7 +687,7 @@ Partial Public Class PropertyForm
                         One_Click_AutomationP.GetUpdateRate = CType(frmBrowseMultipleOPCItems.CheckBoxGetPropertiesScanRate.IsChecked, Boolean)
                         One_Click_AutomationP.Description = frmBrowseMultipleOPCItems.TextBoxGetPropertiesDescription.Text
                         One_Click_AutomationP.GetDescription = CType(frmBrowseMultipleOPCItems.CheckBoxGetPropertiesDescription.IsChecked, Boolean)
-                        One_Click_AutomationP.Units = CType(frmBrowseMultipleOPCItems.TextBoxGetPropertiesUnits.Text, String)
+                        One_Click_AutomationP.Units = frmBrowseMultipleOPCItems.TextBoxGetPropertiesUnits.Text
                         One_Click_AutomationP.GetUnits = CType(frmBrowseMultipleOPCItems.CheckBoxGetPropertiesUnits.IsChecked, Boolean)
                         One_Click_AutomationP.TrendPoint = CType(frmBrowseMultipleOPCItems.CheckBoxTrendPoint.IsChecked, Boolean)
                         Dim Val2 As Double = 100
@@ -893,7 +893,7 @@ Partial Public Class PropertyForm
                         One_Click_AutomationP.UpdateRate = Val1
                         One_Click_AutomationP.Description = frmBrowseMultipleOPCUAItems.TextBoxGetPropertiesDescription.Text
                         One_Click_AutomationP.GetDescription = CType(frmBrowseMultipleOPCUAItems.CheckBoxGetPropertiesDescription.IsChecked, Boolean)
-                        One_Click_AutomationP.Units = CType(frmBrowseMultipleOPCUAItems.TextBoxGetPropertiesUnits.Text, String)
+                        One_Click_AutomationP.Units = frmBrowseMultipleOPCUAItems.TextBoxGetPropertiesUnits.Text
                         One_Click_AutomationP.TrendPoint = CType(frmBrowseMultipleOPCUAItems.CheckBoxTrendPoint.IsChecked, Boolean)
                         Dim OPCUAServerName As String = CType(frmBrowseMultipleOPCUAItems.LabelOPCUAServer.Content, String)
                         If OPCUAServerName.StartsWith("_") Then OPCUAServerName = OPCUAServerName.Remove(0, 1)

@@ -188,32 +188,32 @@ Partial Public Class PropertyForm
                 Dim p(2) As Object
                 If m_RemoteSCADAHostNameSelected <> "" Then
                     ReDim p(5)
-                    p(0) = CInt(2)
-                    p(1) = CInt(1)
+                    p(0) = 2
+                    p(1) = 1
                     p(2) = m_RemoteSCADAHostNameSelected
                     p(3) = ""
                     p(4) = "SecureConfigValues"
                     Dim Config(4) As Object
-                    Config(0) = CInt(1)
+                    Config(0) = 1
                     Config(1) = i.User
                     Config(2) = i.PasswordEncrypted
                     Config(3) = "Alarm Logging"
                     Dim Values(1) As Object
-                    Values(0) = CInt(1)
+                    Values(0) = 1
                     Values(1) = "GetListViewNames"
                     Config(4) = ClassByteConvert.ToByte(Values)
                     p(5) = Config
                 Else
                     ReDim p(2)
-                    p(0) = CInt(1)
+                    p(0) = 1
                     p(1) = "SecureConfigValues"
                     Dim Config(4) As Object
-                    Config(0) = CInt(1)
+                    Config(0) = 1
                     Config(1) = i.User
                     Config(2) = i.PasswordEncrypted
                     Config(3) = "Alarm Logging"
                     Dim Values(1) As Object
-                    Values(0) = CInt(1)
+                    Values(0) = 1
                     Values(1) = "GetListViewNames"
                     Config(4) = ClassByteConvert.ToByte(Values)
                     p(2) = Config
@@ -395,32 +395,32 @@ Partial Public Class PropertyForm
                 Dim p(2) As Object
                 If m_RemoteSCADAHostNameSelected <> "" Then
                     ReDim p(5)
-                    p(0) = CInt(2)
-                    p(1) = CInt(1)
+                    p(0) = 2
+                    p(1) = 1
                     p(2) = m_RemoteSCADAHostNameSelected
                     p(3) = ""
                     p(4) = "SecureConfigValues"
                     Dim Config(4) As Object
-                    Config(0) = CInt(1)
+                    Config(0) = 1
                     Config(1) = i.User
                     Config(2) = i.PasswordEncrypted
                     Config(3) = "Alarm Notification"
                     Dim Values(1) As Object
-                    Values(0) = CInt(1)
+                    Values(0) = 1
                     Values(1) = "GetListViewNames"
                     Config(4) = ClassByteConvert.ToByte(Values)
                     p(5) = Config
                 Else
                     ReDim p(2)
-                    p(0) = CInt(1)
+                    p(0) = 1
                     p(1) = "SecureConfigValues"
                     Dim Config(4) As Object
-                    Config(0) = CInt(1)
+                    Config(0) = 1
                     Config(1) = i.User
                     Config(2) = i.PasswordEncrypted
                     Config(3) = "Alarm Notification"
                     Dim Values(1) As Object
-                    Values(0) = CInt(1)
+                    Values(0) = 1
                     Values(1) = "GetListViewNames"
                     Config(4) = ClassByteConvert.ToByte(Values)
                     p(2) = Config

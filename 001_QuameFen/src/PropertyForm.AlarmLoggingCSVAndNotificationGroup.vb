@@ -142,7 +142,7 @@ Partial Public Class PropertyForm
                             ' while the remote SCADA credentials travel inside the payload. The
                             ' last argument is True only when a remote host is selected.
                             Dim retBts As Byte() = m_OPCWCF.SecureFENREVELProtobuf(datas, UnamePword.User, UnamePword.PasswordEncrypted, (m_RemoteSCADAHostNameSelected <> ""))
-                            ReturnValue = CType(ProtoBuf.Serializer.Deserialize(Of String())(New MemoryStream(retBts)), String())
+                            ReturnValue = ProtoBuf.Serializer.Deserialize(Of String())(New MemoryStream(retBts))
                         Else
                             If m_RemoteSCADAHostNameSelected <> "" Then
                                 ' In the remote form the array begins 2, 1, host, "". The local
@@ -229,7 +229,7 @@ Partial Public Class PropertyForm
                             ProtoBuf.Serializer.Serialize(Of FENREVELPacket)(ms3, FENREVELPack)
                             Dim datas1 As Byte() = ms3.ToArray()
                             Dim retBts As Byte() = m_OPCWCF.SecureFENREVELProtobuf(datas1, UnamePWord.User, UnamePWord.PasswordEncrypted, (m_RemoteSCADAHostNameSelected <> ""))
-                            header = CType(ProtoBuf.Serializer.Deserialize(Of String)(New MemoryStream(retBts)), String)
+                            header = ProtoBuf.Serializer.Deserialize(Of String)(New MemoryStream(retBts))
                         Else
                             If m_RemoteSCADAHostNameSelected <> "" Then
                                 header = CType(ClassByteConvert.FromByte(m_OPCWCF.SecureWelreZo(ClassByteConvert.ToByte(New Object() {2,
@@ -305,7 +305,7 @@ Partial Public Class PropertyForm
                                     rbCommandReturnError = True
                                 End Try
                             End If
-                            If Not rbCommandReturnError Then headers = CType(ProtoBuf.Serializer.Deserialize(Of String())(New MemoryStream(retBts)), String())
+                            If Not rbCommandReturnError Then headers = ProtoBuf.Serializer.Deserialize(Of String())(New MemoryStream(retBts))
                         Else
                             If m_RemoteSCADAHostNameSelected <> "" Then
                                 headers = CType(ClassByteConvert.FromByte(m_OPCWCF.SecureWelreZo(ClassByteConvert.ToByte(New Object() {2,
@@ -403,7 +403,7 @@ Partial Public Class PropertyForm
                         ProtoBuf.Serializer.Serialize(Of FENREVELPacket)(ms, FENREVELPack)
                         Dim datas As Byte() = ms.ToArray()
                         Dim retBts As Byte() = m_OPCWCF.SecureFENREVELProtobuf(datas, UnamePWord.User, UnamePWord.PasswordEncrypted, (m_RemoteSCADAHostNameSelected <> ""))
-                        ReturnValue = CType(ProtoBuf.Serializer.Deserialize(Of String())(New MemoryStream(retBts)), String())
+                        ReturnValue = ProtoBuf.Serializer.Deserialize(Of String())(New MemoryStream(retBts))
                     Else
                         If m_RemoteSCADAHostNameSelected <> "" Then
                             ReturnValue = ClassByteConvert.FromByte(m_OPCWCF.SecureWelreZo(ClassByteConvert.ToByte(New Object() {2,

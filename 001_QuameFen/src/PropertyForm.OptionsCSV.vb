@@ -119,7 +119,7 @@ Partial Public Class PropertyForm
 
                     Try
 
-                        If (CInt(m_LastSelectedWelreZoVersionBaseOrRemoteSCADA) >= 300 And m_OPCWCF.UseProtobuf) Then
+                        If (m_LastSelectedWelreZoVersionBaseOrRemoteSCADA >= 300 And m_OPCWCF.UseProtobuf) Then
                             Dim csv As New CSV_Import
                             csv.Version = 1
                             ' Below 311 the service user name and encrypted password travel in
@@ -282,7 +282,7 @@ Partial Public Class PropertyForm
                     clsUserAndPasswordNet = GetNetworkUserAndPassword(m_SelectedNetworkNode)
 
                     Try
-                        If (CInt(m_LastSelectedWelreZoVersionBaseOrRemoteSCADA) >= 300 And m_OPCWCF.UseProtobuf) Then
+                        If (m_LastSelectedWelreZoVersionBaseOrRemoteSCADA >= 300 And m_OPCWCF.UseProtobuf) Then
                             Dim getopt As New Get_Options
                             getopt.Version = 1
                             If m_LastSelectedWelreZoVersionBaseOrRemoteSCADA < 311 Then

@@ -247,7 +247,7 @@ Partial Public Class PropertyForm
                             Xceed.Wpf.Toolkit.MessageBox.Show(CSVImportDBRecepe.ErrorString, "Error", MessageBoxButton.OK, MessageBoxImage.Error)
                             Exit Sub
                         End If
-                    ElseIf CStr(CSVStringArray(0).ToString) = "Success" Then
+                    ElseIf CSVStringArray(0).ToString = "Success" Then
                         Dim CSVStringArray_0() As String = CType(CSVStringArray(1), String())
                         If CSVStringArray_0(0) = "Success" Then
                             'Add strings at end of export
