@@ -49,8 +49,7 @@ Partial Public Class PropertyForm
             m_UpdateValueTimer.Enabled = True
             Exit Sub
           End If
-          Dim item As ContentControl = New ContentControl()
-          item = TV.SelectedItem
+          Dim item As ContentControl = TV.SelectedItem
           Dim throwaway As Boolean = True
 
           ' also need to Add all Groups to new group and make Group
@@ -115,8 +114,7 @@ Partial Public Class PropertyForm
             If Not throwaway Then
               Try
                 itemnames(j) = kvp.Key
-                Dim prop = New ClassProperty()
-                prop = kvp.Value.Prop
+                Dim prop As ClassProperty = kvp.Value.Prop
                 ' Properties whose PropType is Linq.Enumerable are read through GetProp instead of
                 ' Prop, so the value sent comes from GetProp.
                 If prop.PropType Is GetType(Linq.Enumerable) Then
@@ -648,8 +646,7 @@ Partial Public Class PropertyForm
                 prob = kvp.Key
 
                 hold = 2
-                Dim prop = New ClassProperty()
-                prop = kvp.Value.Prop
+                Dim prop As ClassProperty = kvp.Value.Prop
                 hold = 3
                 Dim propType = prop.PropType
                 hold = 4

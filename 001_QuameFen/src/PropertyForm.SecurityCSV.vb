@@ -511,8 +511,7 @@ Partial Public Class PropertyForm
             Exit Sub
         End If
 
-        Dim i As FENREVELProp = New FENREVELProp
-        i = Sender
+        Dim i As FENREVELProp = Sender
 
         Dim tagIO As OpenFileDialog = New OpenFileDialog()
         tagIO.Filter = "Text documents (.csv)|*.csv"
