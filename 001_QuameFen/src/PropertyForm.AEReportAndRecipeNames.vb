@@ -114,14 +114,14 @@ Partial Public Class PropertyForm
                 ' later otherwise, and 65 for 300 to 302. A remote host at 311 and later therefore
                 ' still sends 384 with unwrapped bytes.
                 If m_LastSelectedWelreZoVersionBaseOrRemoteSCADA >= 311 AndAlso m_RemoteSCADAHostNameSelected = "" Then
-                    FENREVELPacketValue.CommandNumber = 1384
+                    FENREVELPacketValue.CommandNumber = FENREVELCommands.ConfigValuesWithLocalInstance
                     'NOTE: This is now a local saved file so we use the AB and CurrentUserFolderKey
                     StreamBytes = ABFunctions.ConfigPack(ABFunctions.ComputeABAsString(UserAndPassword.User, UserAndPassword.PasswordEncrypted), m_OPCWCF.BaseInstanceID, StreamBytes)
                 Else
                     If m_LastSelectedWelreZoVersionBaseOrRemoteSCADA >= 303 Then
-                        FENREVELPacketValue.CommandNumber = 384
+                        FENREVELPacketValue.CommandNumber = FENREVELCommands.ConfigValuesWithEncrpt
                     Else
-                        FENREVELPacketValue.CommandNumber = 65
+                        FENREVELPacketValue.CommandNumber = FENREVELCommands.ConfigValues
                     End If
                 End If
                 ' Must be assigned after the ConfigPack step above, so the 1384 command carries
@@ -319,14 +319,14 @@ Partial Public Class PropertyForm
                 ' Use 1384 with ConfigPack only for 311 and later without a remote host; the
                 ' unwrap at the 311 check below depends on this choice.
                 If m_LastSelectedWelreZoVersionBaseOrRemoteSCADA >= 311 AndAlso m_RemoteSCADAHostNameSelected = "" Then
-                    FENREVELPacketValue.CommandNumber = 1384
+                    FENREVELPacketValue.CommandNumber = FENREVELCommands.ConfigValuesWithLocalInstance
                     'NOTE: This is now a local saved file so we use the AB and CurrentUserFolderKey
                     StreamBytes = ABFunctions.ConfigPack(ABFunctions.ComputeABAsString(UserAndPassword.User, UserAndPassword.PasswordEncrypted), m_OPCWCF.BaseInstanceID, StreamBytes)
                 Else
                     If m_LastSelectedWelreZoVersionBaseOrRemoteSCADA >= 303 Then
-                        FENREVELPacketValue.CommandNumber = 384
+                        FENREVELPacketValue.CommandNumber = FENREVELCommands.ConfigValuesWithEncrpt
                     Else
-                        FENREVELPacketValue.CommandNumber = 65
+                        FENREVELPacketValue.CommandNumber = FENREVELCommands.ConfigValues
                     End If
                 End If
                 FENREVELPacketValue.DataAsBytes = StreamBytes
@@ -505,14 +505,14 @@ Partial Public Class PropertyForm
                 ' Use 1384 with ConfigPack only for 311 and later without a remote host, otherwise
                 ' 384 or 65, as in the other two methods.
                 If m_LastSelectedWelreZoVersionBaseOrRemoteSCADA >= 311 AndAlso m_RemoteSCADAHostNameSelected = "" Then
-                    FENREVELPacketValue.CommandNumber = 1384
+                    FENREVELPacketValue.CommandNumber = FENREVELCommands.ConfigValuesWithLocalInstance
                     'NOTE: This is now a local saved file so we use the AB and CurrentUserFolderKey
                     StreamBytes = ABFunctions.ConfigPack(ABFunctions.ComputeABAsString(UserAndPassword.User, UserAndPassword.PasswordEncrypted), m_OPCWCF.BaseInstanceID, StreamBytes)
                 Else
                     If m_LastSelectedWelreZoVersionBaseOrRemoteSCADA >= 303 Then
-                        FENREVELPacketValue.CommandNumber = 384
+                        FENREVELPacketValue.CommandNumber = FENREVELCommands.ConfigValuesWithEncrpt
                     Else
-                        FENREVELPacketValue.CommandNumber = 65
+                        FENREVELPacketValue.CommandNumber = FENREVELCommands.ConfigValues
                     End If
                 End If
                 FENREVELPacketValue.DataAsBytes = StreamBytes

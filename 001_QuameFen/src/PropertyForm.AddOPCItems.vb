@@ -307,7 +307,7 @@ Partial Public Class PropertyForm
                         Else
                             FENREVEL_Packet.Version = 1
                         End If
-                        FENREVEL_Packet.CommandNumber = 319
+                        FENREVEL_Packet.CommandNumber = CommandsFromConfigToRuntime.GetVersionInRuntimeAndLicenseString
                         Serializer.Serialize(MS, FENREVEL_Packet)
 
                         fenrevel_bytes = MS.ToArray()

@@ -105,12 +105,12 @@ Partial Public Class PropertyForm
                 ' BaseInstanceID. From 311 on a remote host, and from 303 to 310, command 384 is
                 ' used with no packing. From 300 to 302, command 65 is used.
                 If m_LastSelectedWelreZoVersionBaseOrRemoteSCADA >= 311 AndAlso m_RemoteSCADAHostNameSelected = "" Then
-                    p.CommandNumber = 1384
+                    p.CommandNumber = FENREVELCommands.ConfigValuesWithLocalInstance
                     FinalByteArray = ConfigPack(ComputeABAsString(i.User, i.PasswordEncrypted), m_OPCWCF.BaseInstanceID, FinalByteArray)
                 ElseIf m_LastSelectedWelreZoVersionBaseOrRemoteSCADA >= 303 Then
-                    p.CommandNumber = 384
+                    p.CommandNumber = FENREVELCommands.ConfigValuesWithEncrpt
                 Else
-                    p.CommandNumber = 65
+                    p.CommandNumber = FENREVELCommands.ConfigValues
                 End If
                 p.DataAsBytes = FinalByteArray
                 Serializer.Serialize(Of FENREVELPacket)(p_MS, p)
@@ -324,12 +324,12 @@ Partial Public Class PropertyForm
                     p.Version = 1
                 End If
                 If m_LastSelectedWelreZoVersionBaseOrRemoteSCADA >= 311 AndAlso m_RemoteSCADAHostNameSelected = "" Then
-                    p.CommandNumber = 1384
+                    p.CommandNumber = FENREVELCommands.ConfigValuesWithLocalInstance
                     FinalByteArray = ConfigPack(ComputeABAsString(i.User, i.PasswordEncrypted), m_OPCWCF.BaseInstanceID, FinalByteArray)
                 ElseIf m_LastSelectedWelreZoVersionBaseOrRemoteSCADA >= 303 Then
-                    p.CommandNumber = 384
+                    p.CommandNumber = FENREVELCommands.ConfigValuesWithEncrpt
                 Else
-                    p.CommandNumber = 65
+                    p.CommandNumber = FENREVELCommands.ConfigValues
                 End If
                 p.DataAsBytes = FinalByteArray
                 Serializer.Serialize(Of FENREVELPacket)(p_MS, p)

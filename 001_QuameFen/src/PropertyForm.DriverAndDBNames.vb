@@ -125,16 +125,16 @@ Partial Public Class PropertyForm
                     NetworkRequest.Version = 1
                 End If
                 If m_LastSelectedWelreZoVersionBaseOrRemoteSCADA >= 311 AndAlso Me.m_RemoteSCADAHostNameSelected = "" Then
-                    NetworkRequest.CommandNumber = 1384
+                    NetworkRequest.CommandNumber = FENREVELCommands.ConfigValuesWithLocalInstance
                     ' For version 311 and later on the local server, the whole serialized request
                     ' is replaced by the ConfigPack output before it goes into the packet. The AB
                     ' string and BaseInstanceID are passed as its keys. The user fields of the
                     ' wrapper were left unset for this case.
                     paramByte2 = ABFunctions.ConfigPack(ABFunctions.ComputeABAsString(UserProperty.User, UserProperty.PasswordEncrypted), m_OPCWCF.BaseInstanceID(), paramByte2)
                 ElseIf m_LastSelectedWelreZoVersionBaseOrRemoteSCADA >= 303 Then
-                    NetworkRequest.CommandNumber = 384
+                    NetworkRequest.CommandNumber = FENREVELCommands.ConfigValuesWithEncrpt
                 Else
-                    NetworkRequest.CommandNumber = 65
+                    NetworkRequest.CommandNumber = FENREVELCommands.ConfigValues
                 End If
                 NetworkRequest.DataAsBytes = paramByte2
 
@@ -344,12 +344,12 @@ Partial Public Class PropertyForm
                 ' Same version and host rules as the driver request: only a local 311+ request is
                 ' packed and sent as 1384.
                 If m_LastSelectedWelreZoVersionBaseOrRemoteSCADA >= 311 AndAlso Me.m_RemoteSCADAHostNameSelected = "" Then
-                    NetworkRequest.CommandNumber = 1384
+                    NetworkRequest.CommandNumber = FENREVELCommands.ConfigValuesWithLocalInstance
                     paramByte2 = ABFunctions.ConfigPack(ABFunctions.ComputeABAsString(UserProperty.User, UserProperty.PasswordEncrypted), m_OPCWCF.BaseInstanceID(), paramByte2)
                 ElseIf m_LastSelectedWelreZoVersionBaseOrRemoteSCADA >= 303 Then
-                    NetworkRequest.CommandNumber = 384
+                    NetworkRequest.CommandNumber = FENREVELCommands.ConfigValuesWithEncrpt
                 Else
-                    NetworkRequest.CommandNumber = 65
+                    NetworkRequest.CommandNumber = FENREVELCommands.ConfigValues
                 End If
                 NetworkRequest.DataAsBytes = paramByte2
 

@@ -224,12 +224,12 @@ Partial Public Class PropertyForm
                     ' command 65 is used. A remote 311 request carries its credentials in the
                     ' envelope fields set above instead.
                     If m_LastSelectedWelreZoVersionBaseOrRemoteSCADA >= 311 AndAlso m_RemoteSCADAHostNameSelected = "" Then
-                        pack.CommandNumber = 1384
+                        pack.CommandNumber = FENREVELCommands.ConfigValuesWithLocalInstance
                         ConfigValsBytes = ABFunctions.ConfigPack(ABFunctions.ComputeABAsString(up.User, up.PasswordEncrypted), m_OPCWCF.BaseInstanceID, ConfigValsBytes)
                     ElseIf m_LastSelectedWelreZoVersionBaseOrRemoteSCADA >= 303 Then
-                        pack.CommandNumber = 384
+                        pack.CommandNumber = FENREVELCommands.ConfigValuesWithEncrpt
                     Else
-                        pack.CommandNumber = 65
+                        pack.CommandNumber = FENREVELCommands.ConfigValues
                     End If
                     pack.DataAsBytes = ConfigValsBytes
 
@@ -430,12 +430,12 @@ Partial Public Class PropertyForm
                         End If
 
                         If m_LastSelectedWelreZoVersionBaseOrRemoteSCADA >= 311 AndAlso m_RemoteSCADAHostNameSelected = "" Then
-                            pack.CommandNumber = 1384
+                            pack.CommandNumber = FENREVELCommands.ConfigValuesWithLocalInstance
                             ConfigValsBytes = ABFunctions.ConfigPack(ABFunctions.ComputeABAsString(up.User, up.PasswordEncrypted), m_OPCWCF.BaseInstanceID, ConfigValsBytes)
                         ElseIf m_LastSelectedWelreZoVersionBaseOrRemoteSCADA >= 303 Then
-                            pack.CommandNumber = 384
+                            pack.CommandNumber = FENREVELCommands.ConfigValuesWithEncrpt
                         Else
-                            pack.CommandNumber = 65
+                            pack.CommandNumber = FENREVELCommands.ConfigValues
                         End If
 
                         pack.DataAsBytes = ConfigValsBytes

@@ -174,12 +174,12 @@ Partial Public Class PropertyForm
                 ' no wrapping.
                 If m_LastSelectedWelreZoVersionBaseOrRemoteSCADA >= 311 AndAlso m_RemoteSCADAHostNameSelected = "" Then
                     'this always need to use OEM_Engine password even if GETPropertiies from a Remote SCADA
-                    SendThisPacket.CommandNumber = 1384 'from OEM_Engine.exe to OEM_Engine.exe  384 = from the config app to the engine/server in v312.  1384 is to allow 302 engine to 302 engine
+                    SendThisPacket.CommandNumber = FENREVELCommands.ConfigValuesWithLocalInstance 'from OEM_Engine.exe to OEM_Engine.exe  384 = from the config app to the engine/server in v312.  1384 is to allow 302 engine to 302 engine
                     v3dataBytes = ABFunctions.ConfigPack(ABFunctions.ComputeABAsString(UserAndPassword.User, UserAndPassword.PasswordEncrypted), m_OPCWCF.BaseInstanceID, v3dataBytes)
                 ElseIf m_LastSelectedWelreZoVersionBaseOrRemoteSCADA >= 303 Then
-                    SendThisPacket.CommandNumber = 384 'from config app to engine/server
+                    SendThisPacket.CommandNumber = FENREVELCommands.ConfigValuesWithEncrpt 'from config app to engine/server
                 Else
-                    SendThisPacket.CommandNumber = 65
+                    SendThisPacket.CommandNumber = FENREVELCommands.ConfigValues
                 End If
                 SendThisPacket.DataAsBytes = v3dataBytes
                 Serializer.Serialize(Of FENREVELPacket)(SendThisMs, SendThisPacket)

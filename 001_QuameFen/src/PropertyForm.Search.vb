@@ -70,7 +70,7 @@ Partial Public Class PropertyForm
                     Else
                         packet.Version = 1
                     End If
-                    packet.CommandNumber = 66
+                    packet.CommandNumber = FENREVELPacketNumbers.SecureGetCSVTagStrings
                     packet.DataAsBytes = bytesUToPGetTags
                     'Serialize the data into bytes
                     ProtoBuf.Serializer.Serialize(msProtobuf, packet)

@@ -313,13 +313,13 @@ Partial Public Class PropertyForm
                 ' Command choice: 1384 for a local engine at 311 or later, with the payload packed
                 ' using the AB value and BaseInstanceID; 384 for 303 and later; 65 below that.
                 If m_LastSelectedWelreZoVersionBaseOrRemoteSCADA >= 311 AndAlso m_RemoteSCADAHostNameSelected = "" Then
-                    packetRequestWrapper.CommandNumber = 1384
+                    packetRequestWrapper.CommandNumber = FENREVELCommands.ConfigValuesWithLocalInstance
                     valueBytes = ABFunctions.ConfigPack(ABFunctions.ComputeABAsString(objClassUser.User, objClassUser.PasswordEncrypted), m_OPCWCF.BaseInstanceID, valueBytes)
                 Else
                     If m_LastSelectedWelreZoVersionBaseOrRemoteSCADA >= 303 Then
-                        packetRequestWrapper.CommandNumber = 384
+                        packetRequestWrapper.CommandNumber = FENREVELCommands.ConfigValuesWithEncrpt
                     Else
-                        packetRequestWrapper.CommandNumber = 65
+                        packetRequestWrapper.CommandNumber = FENREVELCommands.ConfigValues
 
                     End If
                     'command number boiler plate

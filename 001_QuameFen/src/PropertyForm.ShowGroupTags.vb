@@ -57,7 +57,7 @@ Partial Public Class PropertyForm
                     Else
                         com.Version = 1
                     End If
-                    com.CommandNumber = 319
+                    com.CommandNumber = CommandsFromConfigToRuntime.GetVersionInRuntimeAndLicenseString
                     ProtoBuf.Serializer.Serialize(ms, com)
                     Dim commandBytes() As Byte = ms.ToArray
                     Dim data() As Byte = m_OPCWCF.SecureFENREVELProtobuf(commandBytes, clientuserandpass.User, clientuserandpass.PasswordEncrypted, m_RemoteSCADAHostNameSelected <> "")
@@ -440,7 +440,7 @@ Partial Public Class PropertyForm
                                 com.Version = 1
                             End If
 
-                            com.CommandNumber = 48
+                            com.CommandNumber = FENREVELPacketNumbers.SecureGetTagNames
                             com.DataAsBytes = commandBytes0
                             ProtoBuf.Serializer.Serialize(ms, com)
                             Dim commandBytes() As Byte = ms.ToArray

@@ -291,7 +291,7 @@ Partial Public Class PropertyForm
                             Else
                                 requestPacket.Version = 1
                             End If
-                            requestPacket.CommandNumber = 66
+                            requestPacket.CommandNumber = FENREVELPacketNumbers.SecureGetCSVTagStrings
                             requestPacket.DataAsBytes = dataBytes
                             ProtoBuf.Serializer.Serialize(Of FENREVELPacket)(requestStream, requestPacket)
                             Dim requestBytes As Byte() = requestStream.ToArray()

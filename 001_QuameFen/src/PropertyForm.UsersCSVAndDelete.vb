@@ -107,10 +107,10 @@ Partial Public Class PropertyForm
                         ' wrapped by ConfigPack using the same AB string and BaseInstanceID().
                         ' Every other case sends 137 with the payload unwrapped.
                         If m_LastSelectedWelreZoVersionBaseOrRemoteSCADA >= 311 AndAlso m_RemoteSCADAHostNameSelected = "" Then
-                            ss.CommandNumber = 1137
+                            ss.CommandNumber = FENREVELCommands.RemoveUserWithLocalInstance
                             SUPToArray = ABFunctions.ConfigPack(ABFunctions.ComputeABAsString(NetworkUserAndPassword.User, NetworkUserAndPassword.PasswordEncrypted), m_OPCWCF.BaseInstanceID(), SUPToArray)
                         Else
-                            ss.CommandNumber = 137
+                            ss.CommandNumber = FENREVELCommands.RemoveUser
                         End If
                         ss.DataAsBytes = SUPToArray
                         Serializer.Serialize(Of FENREVELPacket)(mstream, ss)

@@ -87,7 +87,7 @@ Partial Public Class PropertyForm
                         Else
                             qsend.Version = 1
                         End If
-                        qsend.CommandNumber = 300
+                        qsend.CommandNumber = command.GetFENREVELVersion
                         qsend.DataAsBytes = databuff
                         ProtoBuf.Serializer.Serialize(Of FENREVELPacket)(ms, qsend)
 
