@@ -1,6 +1,6 @@
 // A stand-in for the engine service: the state behind service options, runtime alarms, custom
 // objects and the small fixed OPC DA / OPC UA / AB namespace the stand-in answers browse requests
-// from (library jobs L19-L25). In memory only; SaveOptions/LoadOptions use one file.
+// from. In memory only; SaveOptions/LoadOptions use one file.
 using System;
 using System.Collections.Generic;
 using System.IO;

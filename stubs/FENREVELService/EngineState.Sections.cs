@@ -1,4 +1,4 @@
-// A stand-in for the engine service: the state of the configuration sections (library jobs L9-L18).
+// A stand-in for the engine service: the state of the configuration sections.
 // Each section is one SectionStore of named groups holding parameter -> value; the parameter lists
 // and their defaults are the stand-in's own (a default's type is the parameter's type; the alarm notification
 // group's are the settings of its page, Properties.AlarmNotification.cs). Data logging and

@@ -1,4 +1,4 @@
-// A stand-in for the engine service: the in-memory tag configuration behind library jobs L5-L8.
+// A stand-in for the engine service: the in-memory tag configuration behind the tag handlers.
 // Groups are dotted paths ("Area1.Pumps"); a tag is known by its full dotted name ("Area1.Pumps.Flow")
 // and holds the parameter.property values set on it (the rest read as the defaults in TagTree).
 using System;

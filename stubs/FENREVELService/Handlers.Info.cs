@@ -1,5 +1,5 @@
-// A stand-in for the engine service: service info and diagnostics (library job L1) and licence
-// info (L2). The stand-in answers as an unlicensed engine: not fully licensed, no tags licensed,
+// A stand-in for the engine service: service info, diagnostics and licence
+// info. The stand-in answers as an unlicensed engine: not fully licensed, no tags licensed,
 // no maintenance paid.
 using System;
 using System.Collections.Generic;

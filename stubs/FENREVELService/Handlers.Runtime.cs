@@ -1,5 +1,5 @@
-// A stand-in for the engine service: runtime control and status (library job L3) and buffering
-// status (L4). The runtime is a flag; the stand-in logs no data or alarms to a database, so it never
+// A stand-in for the engine service: runtime control and status, and buffering
+// status. The runtime is a flag; the stand-in logs no data or alarms to a database, so it never
 // buffers them.
 using System;
 using BeldaTo;

@@ -1,5 +1,5 @@
-// A stand-in for the engine service: the commands of the configuration sections (library jobs
-// L9-L17), served from the SectionStores in EngineState.Sections. Sections that share a request
+// A stand-in for the engine service: the commands of the configuration sections,
+// served from the SectionStores in EngineState.Sections. Sections that share a request
 // shape share one handler; the command number picks the section.
 using System.Collections.Generic;
 using System.Linq;

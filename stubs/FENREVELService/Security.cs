@@ -1,4 +1,4 @@
-// A stand-in for the engine service: security groups and users (library job L18). Groups live in
+// A stand-in for the engine service: security groups and users. Groups live in
 // the SecurityGroups section store; users are the core's Users (name -> encrypted password, checked
 // at log-in) with their group in EngineState.UserGroups. Both are defined by CSV import and by the
 // property commands (Properties.cs); 116/117 save and load the groups to a file.

@@ -1,4 +1,4 @@
-// A stand-in for the engine service: the tag model shared by the tag handlers (library jobs L5-L8):
+// A stand-in for the engine service: the tag model shared by the tag handlers:
 // the parameters and properties every tag has, with their defaults, tag and group paths, CSV columns
 // and the row import that TagCSVImport and SetTagProperties share.
 using System;

@@ -1,5 +1,5 @@
-// A stand-in for the engine service: tag CSV export and import and tag configuration files (library
-// job L7). A configuration file is the tag configuration in protobuf, at a path on this host, with the
+// A stand-in for the engine service: tag CSV export and import and tag configuration files.
+// A configuration file is the tag configuration in protobuf, at a path on this host, with the
 // driver interfaces the tags read from (the program's Drivers page saves and loads the same file); and the
 // legacy tag CSV strings of the program's watch window.
 using System;

@@ -1,4 +1,4 @@
-// A stand-in for the engine service: tag parameters, properties and values (library job L6), read
+// A stand-in for the engine service: tag parameters, properties and values, read
 // and written in the in-memory tag configuration.
 using System.Collections.Generic;
 using System.Linq;

@@ -1,4 +1,4 @@
-// A stand-in for the engine service: tags and groups (library job L5) served from the in-memory tag
+// A stand-in for the engine service: tags and groups served from the in-memory tag
 // configuration: add, remove, list and rename, and the lookup of tags by the TagID of their Value;
 // also the legacy tag listing of the program's watch window.
 using System;

@@ -1,4 +1,4 @@
-// A stand-in for the engine service: trend point and history tag lookup (library job L8). Trend
+// A stand-in for the engine service: trend point and history tag lookup. Trend
 // points are the tags with a parameter whose Trend Point is on; history names are the fields of the
 // data logging groups (EngineState.Sections), each kept as "field|tag|type|length".
 using System;
