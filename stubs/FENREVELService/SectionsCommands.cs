@@ -4,6 +4,10 @@
 using System.Collections.Generic;
 using System.Linq;
 using BeldaTo;
+using static BeldaTo.BK_CMD_O;
+using static BeldaTo.CommandList;
+using static BeldaTo.FENREVELFunctions.FENREVELCommandsVer2;
+using static BeldaTo.Function_EnumIndex;
 
 namespace FENREVELService
 {
@@ -14,10 +18,13 @@ namespace FENREVELService
 
         static SectionsCommands()
         {
-            Map(SectionStore.DataLogging, 148, 151, 155, 163, 164, 165, 158, 157, 180, 186, 172, 81, 90, 159, 160, 161, 162);
-            Map(SectionStore.AlarmLogging, 232, 233, 235, 238, 239, 240, 237, 236, 242, 243, 241, 91, 92);
-            Map(SectionStore.AlarmNotification, 244, 249, 251, 250, 254, 255, 253, 252, 258, 259, 257, 93, 94);
-            Map(SectionStore.Recipe, 220, 221, 223, 222, 226, 227, 225, 224, 230, 231, 229, 97, 98);
+            Map(SectionStore.DataLogging, 148, 151, 155, 163, 164, 165, 158, (int)SecureSetDB_Parameter_Values, (int)DataLoggingCSVHeaderString, 186, 172,
+                (int)SecureSaveDBConfiguration, (int)SecureLoadDBConfiguration, 159, 160, 161, (int)SecureAddDataLoggingTagAliases);
+            Map(SectionStore.AlarmLogging, 232, 233, 235, 238, f_Get_Parameter_Value, f_Get_Parameter_Values, f_Set_Parameter_Value, f_Set_Parameter_Values, 242, 243, 241, 91, 92);
+            Map(SectionStore.AlarmNotification, 244, (int)RemoveAlarmNotification, 251, (int)GetAlarmNotification_ParameterType_Strings,
+                (int)GetAlarmNotification_Parameter_Value, (int)GetAlarmNotification_Parameter_Values, 253, 252, 258, 259, 257, 93, 94);
+            Map(SectionStore.Recipe, 220, (int)eCMD_300_Series_Remove_Recipe_Group, 223, (int)eCMD_300_Series_Get_Recipe_Param_Type_Strings,
+                (int)eCMD_300_Series_Get_Recipe_Parameter_Value, (int)eCMD_300_Series_Get_Recipe_Param_Values, 225, 224, 230, 231, 229, 97, 98);
             Map(SectionStore.Report, 260, 261, 267, 268, 265, 264, 270, 269, 95, 96);
             Map(SectionStore.UDPBroadcast, 182, 187, 173, 82, 86);
             Map(SectionStore.UDPReceive, 183, 188, 174, 83, 87);
@@ -53,8 +60,8 @@ namespace FENREVELService
 
         [Command(151)]
         [Command(233)]
-        [Command(249)]
-        [Command(221)]
+        [Command((int)RemoveAlarmNotification)]
+        [Command((int)eCMD_300_Series_Remove_Recipe_Group)]
         [Command(261)]
         [Command(152)]
         [Command(169)]
@@ -81,8 +88,8 @@ namespace FENREVELService
         /// <summary>The parameter names, in the order the values come in: a bare string[].</summary>
         [Command(163)]
         [Command(238)]
-        [Command(250)]
-        [Command(222)]
+        [Command((int)GetAlarmNotification_ParameterType_Strings)]
+        [Command((int)eCMD_300_Series_Get_Recipe_Param_Type_Strings)]
         [Command(168)]
         internal static byte[] ParameterStrings(Request r)
         {
@@ -90,9 +97,9 @@ namespace FENREVELService
         }
 
         [Command(164, PackedReply = true)]
-        [Command(239, PackedReply = true)]
-        [Command(254, PackedReply = true)]
-        [Command(226, PackedReply = true)]
+        [Command(f_Get_Parameter_Value, PackedReply = true)]
+        [Command((int)GetAlarmNotification_Parameter_Value, PackedReply = true)]
+        [Command((int)eCMD_300_Series_Get_Recipe_Parameter_Value, PackedReply = true)]
         [Command(267, PackedReply = true)]
         internal static byte[] GetValue(Request r)
         {
@@ -105,9 +112,9 @@ namespace FENREVELService
         }
 
         [Command(165, PackedReply = true)]
-        [Command(240, PackedReply = true)]
-        [Command(255, PackedReply = true)]
-        [Command(227, PackedReply = true)]
+        [Command(f_Get_Parameter_Values, PackedReply = true)]
+        [Command((int)GetAlarmNotification_Parameter_Values, PackedReply = true)]
+        [Command((int)eCMD_300_Series_Get_Recipe_Param_Values, PackedReply = true)]
         [Command(268, PackedReply = true)]
         internal static byte[] GetValues(Request r)
         {
@@ -120,7 +127,7 @@ namespace FENREVELService
         }
 
         [Command(158)]
-        [Command(237)]
+        [Command(f_Set_Parameter_Value)]
         [Command(253)]
         [Command(225)]
         [Command(265)]
@@ -131,8 +138,8 @@ namespace FENREVELService
             return Done(r, s.Set(req.GroupName, new[] { req.ParameterName }, new[] { req.FENREVELValue?.GetValue() }));
         }
 
-        [Command(157)]
-        [Command(236)]
+        [Command((int)SecureSetDB_Parameter_Values)]
+        [Command(f_Set_Parameter_Values)]
         [Command(252)]
         [Command(224)]
         [Command(264)]
@@ -144,7 +151,7 @@ namespace FENREVELService
         }
 
         /// <summary>The CSV header: a bare string.</summary>
-        [Command(180)]
+        [Command((int)DataLoggingCSVHeaderString)]
         [Command(242)]
         [Command(258)]
         [Command(230)]
@@ -200,7 +207,7 @@ namespace FENREVELService
             return error != null ? r.Error(error) : r.Ok(summary);
         }
 
-        [Command(81)]
+        [Command((int)SecureSaveDBConfiguration)]
         [Command(91)]
         [Command(93)]
         [Command(97)]
@@ -221,7 +228,7 @@ namespace FENREVELService
             return Done(r, error);
         }
 
-        [Command(90)]
+        [Command((int)SecureLoadDBConfiguration)]
         [Command(92)]
         [Command(94)]
         [Command(98)]
@@ -268,7 +275,7 @@ namespace FENREVELService
             return AddEntries(r, req.GroupName, "TagAliases", new[] { req.TagName }, new[] { req.TagName + "|" + req.TagAlias });
         }
 
-        [Command(162)]
+        [Command((int)SecureAddDataLoggingTagAliases)]
         internal static byte[] AddDataLoggingTagAliases(Request r)
         {
             var req = r.Read<Add_Tag_Aliases>();
