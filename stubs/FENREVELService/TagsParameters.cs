@@ -77,8 +77,7 @@ namespace FENREVELService
         {
             var req = r.Read<Set_Tag_Parameter_Value>();
             string full = TagTree.Full(req.ReferenceGroup, req.TagName);
-            string error;
-            error = TagTree.Set(r.State, full, req.ParameterName, req.PropertyName, req.FENREVELValue?.GetValue());
+            string error = TagTree.Set(r.State, full, req.ParameterName, req.PropertyName, req.FENREVELValue?.GetValue());
             return error == null ? r.Ok() : r.Error(error);
         }
 

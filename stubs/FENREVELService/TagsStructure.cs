@@ -92,7 +92,7 @@ namespace FENREVELService
                 .Select(kv => new Tag_And_Properties
                 {
                     TagName = TagTree.Relative(kv.Key, req.ReferenceGroup),
-                    DataType = System.Convert.ToString(TagTree.Get(kv.Value, 0, TagTree.PropertyIndex("DataType"))),
+                    DataType = Convert.ToString(TagTree.Get(kv.Value, 0, TagTree.PropertyIndex("DataType"))),
                     IsTrendPoint = TagTree.IsTrendPoint(kv.Value),
                     IsHighHighAlarmLimit = TagTree.GetBool(kv.Value, "HighHighAlarm", "Enable"),
                     IsHighAlarmLimit = TagTree.GetBool(kv.Value, "HighAlarm", "Enable"),
@@ -100,8 +100,8 @@ namespace FENREVELService
                     IsLowLowAlarmLimit = TagTree.GetBool(kv.Value, "LowLowAlarm", "Enable"),
                     IsDigitalAlarmLimit = TagTree.GetBool(kv.Value, "DigitalAlarm", "Enable"),
                     IsROCAlarmLimit = TagTree.GetBool(kv.Value, "ROCAlarm", "Enable"),
-                    HighRange = System.Convert.ToDouble(TagTree.Get(kv.Value, 0, TagTree.PropertyIndex("HighRange"))),
-                    LowRange = System.Convert.ToDouble(TagTree.Get(kv.Value, 0, TagTree.PropertyIndex("LowRange"))),
+                    HighRange = Convert.ToDouble(TagTree.Get(kv.Value, 0, TagTree.PropertyIndex("HighRange"))),
+                    LowRange = Convert.ToDouble(TagTree.Get(kv.Value, 0, TagTree.PropertyIndex("LowRange"))),
                 }).ToArray();
             reply.Result = "Success";
             return r.Reply(reply);
@@ -201,7 +201,7 @@ namespace FENREVELService
         private static string[] TagsWithID(EngineState s, string id)
         {
             int q = TagTree.PropertyIndex("TagID");
-            return s.Tags.Where(kv => System.Convert.ToString(TagTree.Get(kv.Value, 0, q)) == id).Select(kv => kv.Key).ToArray();
+            return s.Tags.Where(kv => Convert.ToString(TagTree.Get(kv.Value, 0, q)) == id).Select(kv => kv.Key).ToArray();
         }
 
         /// <summary>Whether a group path names the root or a group that exists.</summary>
