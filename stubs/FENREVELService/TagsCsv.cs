@@ -111,7 +111,6 @@ namespace FENREVELService
             return r.Ok();
         }
 
-        /// <summary>The CSV rows of the tags in group and its subgroups, of the columns asked for.</summary>
         /// <summary>The legacy call of the watch window's tag search, {1 or 2, user, password[, columns]}: {"Success", rows...}.</summary>
         [Legacy("SecureGetCSVTagStrings")]
         internal static object[] LegacyTagCSVStrings(LegacyRequest r)
@@ -119,6 +118,7 @@ namespace FENREVELService
             return new[] { "Success" }.Concat(Rows(r.State, "", r.Args.Length > 3 ? r.Args[3] as string[] : null)).ToArray();
         }
 
+        /// <summary>The CSV rows of the tags in group and its subgroups, of the columns asked for.</summary>
         private static string[] Rows(EngineState s, string group, string[] desired)
         {
             string[] cols = TagTree.SelectColumns(desired);
