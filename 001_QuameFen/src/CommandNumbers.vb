@@ -94,7 +94,7 @@ Friend Enum command
     GetConnectedClients = 27                                      ' [lit] library Config.14.cs (Connected_Nodes)
     GetFENREVELVersion = 300                                      ' [lit] command 300 with inner type 6 (PropertyForm.VersionUpdate.vb)
     SecureGetAllAlarmGroups = 336                                 ' [lit] library Config.14.cs
-    Ver_Vefiry_User_Pass = 383                                    ' [lit] PropertyForm.23.xaml.vb (Ver_User_Pass log-in check)
+    Ver_Vefiry_User_Pass = 383                                    ' [lit] PropertyForm.ServiceConnect.xaml.vb (Ver_User_Pass log-in check)
 End Enum
 
 Friend Enum Commands
@@ -107,7 +107,7 @@ Friend Enum CommandsFromConfigToRuntime
 End Enum
 
 Friend Enum FENREVELPacketNumbers
-    SecureGetTagNames = 48                                        ' [lit] TagBrowser.2.xaml.vb (Get_Tag_Names)
+    SecureGetTagNames = 48                                        ' [lit] TagBrowser.ShowTags.xaml.vb (Get_Tag_Names)
     SecureGetCSVTagStrings = 66                                   ' [lit] PropertyForm.TagCSVExport.vb (Ver_User_Pass_Strings of columns)
     GetVersionInRuntimeAndLicenseString = 319                     ' [lit] MainWindow.xaml.vb
 End Enum
@@ -140,7 +140,7 @@ End Enum
 ''' <summary>Commands of PropertyForm.ApplyChanges and the delete buttons.</summary>
 Friend Enum FENREVELCommands
     AddMoveRename = 46                                            ' [lit] library Config.15.cs: removes the old tag (Add_Tag_Group, as SecureRemoveTag)
-    ConfigValues = 65                                             ' [lit] PropertyForm.21.xaml.vb: Config_Values below 303
+    ConfigValues = 65                                             ' [lit] PropertyForm.SecurityNamesUsersAndStatus.xaml.vb: Config_Values below 303
     RemoveSecurity = 104                                          ' [lit] library Config.38.cs
     RemoveUser = 137                                              ' [lit] library Config.38.cs
     RemoveDB = 151                                                ' [lit] library Config.23.cs
@@ -148,11 +148,11 @@ Friend Enum FENREVELCommands
     RemoveDriver = 169                                            ' [lit] library Config.22.cs
     RemoveRecipe = 221                                            ' [free] as the library's recipe remove
     RemoveAlarmDB = 233                                           ' [lit] library Config.28.cs
-    RemoveAlarmNF = 249                                           ' [lit] PropertyForm.13.xaml.vb
+    RemoveAlarmNF = 249                                           ' [lit] PropertyForm.AlarmNotification.xaml.vb
     RemoveReport = 261                                            ' [lit] library Config.35.cs
-    ConfigValuesWithEncrpt = 384                                  ' [lit] PropertyForm.21.xaml.vb: Config_Values_with_Encryption, 303 on
+    ConfigValuesWithEncrpt = 384                                  ' [lit] PropertyForm.SecurityNamesUsersAndStatus.xaml.vb: Config_Values_with_Encryption, 303 on
     RemoveDataRoute = 392                                         ' [free] data route, next to eSecureAddDataRoute 391
     RemoveSecurityWithLocalInstance = 1104                        ' [lit] library Config.38.cs (packed)
     RemoveUserWithLocalInstance = 1137                            ' [lit] library Config.38.cs (packed)
-    ConfigValuesWithLocalInstance = 1384                          ' [lit] PropertyForm.21.xaml.vb: packed, 311 on
+    ConfigValuesWithLocalInstance = 1384                          ' [lit] PropertyForm.SecurityNamesUsersAndStatus.xaml.vb: packed, 311 on
 End Enum

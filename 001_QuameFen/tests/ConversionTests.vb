@@ -20,7 +20,7 @@ Public Class ConversionTests
 
     <Fact>
     Public Sub StoredLogInDecryptsOnThePageConnect()
-        ' ModuleNetworkConnect.LogIn stores the log-in as this; the page connect (PropertyForm.23.xaml.vb) decrypts it.
+        ' ModuleNetworkConnect.LogIn stores the log-in as this; the page connect (PropertyForm.ServiceConnect.xaml.vb) decrypts it.
         Dim stored As New ClassUserAndPassword("tester", "pässwörd 1")
         Assert.Equal("pässwörd 1", New ClassSecEncrypt("ENCRYPTION_KEY_PLACEHOLDER").DecryptData(stored.PasswordEncrypted))
     End Sub

@@ -93,7 +93,7 @@ Public Class OASTCPClientTests
         End Using
     End Sub
 
-    ''' <summary>The connect of a page (PropertyForm.23 GetWelreZoService): 319 before any log-in, then the 383 log-in check, which follows the latest CheckAB of the connection.</summary>
+    ''' <summary>The connect of a page (PropertyForm.ServiceConnect.xaml.vb GetWelreZoService): 319 before any log-in, then the 383 log-in check, which follows the latest CheckAB of the connection.</summary>
     <Fact>
     Public Sub ConnectReadsVersionRuntimeLicenseThenChecksTheLogIn()
         Dim crypt As New ClassSecEncrypt(KeyPhrase)

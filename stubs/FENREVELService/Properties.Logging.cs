@@ -22,7 +22,7 @@ namespace FENREVELService
         private const string RouteTags = "DataRouteTags";
         // The data logging page names its field list DBFields (PropertyForm.DataLoggingCSVImport.vb CSV import); the section's Fields.
         private const string FieldsName = "DBFields", Fields = "Fields";
-        // The data logging page names its tag alias list DataChangeTagsWithAlias (PropertyForm.10.xaml.vb CSV import).
+        // The data logging page names its tag alias list DataChangeTagsWithAlias (PropertyForm.TagListCSV.xaml.vb CSV import).
         private const string AliasesName = "DataChangeTagsWithAlias", Aliases = "TagAliases";
 
         /// <summary>The page's editor of a section parameter that is not a plain value; null for a plain one.</summary>

@@ -18,7 +18,7 @@ namespace FENREVELService
         // or alias in turn.
         private const int TagNameList = 25, FieldNameList = 66, DriverNameList = 24, KeyAliasList = 8;
 
-        // ClassProperty.ePropInputType of the rows whose Browse opens a dialog (FENREVELProp.8.vb btnBrowse_Click).
+        // ClassProperty.ePropInputType of the rows whose Browse opens a dialog (FENREVELProp.Browse.vb btnBrowse_Click).
         private const int AEServerName = 2, DirectoryBrowse = 14, LiveDataCloud = 40, OPCUAEndPoint = 44, OPCUAServers = 46, ReportFile = 55, TagGroup = 71;
 
         /// <summary>(section, parameter) -> the input type of the list editor that shows the parameter's String() as it is, or of the dialog that picks its value (PageProp); the page sends back what it holds.</summary>

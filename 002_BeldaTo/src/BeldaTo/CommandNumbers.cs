@@ -31,7 +31,7 @@ namespace BeldaTo
     /// <summary>Alarm-notification commands (Config.33).</summary>
     internal enum CommandList
     {
-        RemoveAlarmNotification = 249,                      // [lit] VB PropertyForm.13.xaml.vb:112
+        RemoveAlarmNotification = 249,                      // [lit] VB PropertyForm.AlarmNotification.xaml.vb:112
         GetAlarmNotification_ParameterType_Strings = 250,   // [free] alarm notification: 244 add, 245-248 tests, 251 names
         GetAlarmNotification_Parameter_Value = 254,         // [free] alarm notification: 252/253 set value(s)
         GetAlarmNotification_Parameter_Values = 255,        // [free]
@@ -60,11 +60,11 @@ namespace BeldaTo
     {
         internal enum FENREVELCommandsVer2
         {
-            SecureSaveDBConfiguration = 81,                 // [lit] VB PropertyForm.9.xaml.vb:155
+            SecureSaveDBConfiguration = 81,                 // [lit] VB PropertyForm.DataLogging.xaml.vb:155
             SecureLoadDBConfiguration = 90,                 // [lit] VB ConfigurationWindow.xaml.vb:530
             SecureSetDB_Parameter_Values = 157,             // [free] data logging: 158 set value
             SecureAddDataLoggingTagAliases = 162,           // [free] data logging: 159 field, 160 fields, 161 alias
-            DataLoggingCSVHeaderString = 180,               // [lit] VB PropertyForm.11.xaml.vb:66
+            DataLoggingCSVHeaderString = 180,               // [lit] VB PropertyForm.DataLogExportAndAlarmLogAdd.xaml.vb:66
         }
 
         internal enum FENREVELCommandsVer3
@@ -182,10 +182,10 @@ namespace BeldaTo
         /// <summary>Tag group commands (Config.13).</summary>
         internal enum CommandNumbers
         {
-            OP__Add_Group = 72,                             // [lit] VB PropertyForm.22.xaml.vb:247
+            OP__Add_Group = 72,                             // [lit] VB PropertyForm.ServiceAddTagAndGroup.xaml.vb:247
             OP__Remove_Group = 73,                          // [lit] VB PropertyForm.DeleteTag.vb:502
             OP__Rename_Group = 74,                          // [free]
-            OP__Get_Group_Names = 76,                       // [lit] VB TagBrowser.2.xaml.vb:229
+            OP__Get_Group_Names = 76,                       // [lit] VB TagBrowser.ShowTags.xaml.vb:229
         }
 
         /// <summary>LDCMode of a packet relayed to a remote SCADA host (Config.8).</summary>
