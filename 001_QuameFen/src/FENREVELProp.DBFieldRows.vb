@@ -164,7 +164,7 @@ Partial Public Class FENREVELProp
         Dim tagId As String
 
         If Boolean_DataRoute Then
-            Dim drtag As New DataRouteTag
+            Dim drtag As DataRouteTag
             drtag = PropListView.SelectedItem
             tagId = drtag.DestinationTag
             ' The route dialog opens only when the selected route has a destination tag. With
@@ -226,7 +226,7 @@ Partial Public Class FENREVELProp
                 End If
             End If
         Else
-            Dim ItemTag As New TagLoggingParameter
+            Dim ItemTag As TagLoggingParameter
             ' The branch runs only when a row is selected. The selected item is then read as a
             ' TagLoggingParameter.
             If PropListView.SelectedItem IsNot Nothing Then

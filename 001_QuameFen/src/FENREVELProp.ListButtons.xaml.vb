@@ -226,7 +226,7 @@ Partial Public Class FENREVELProp
         'make cb_InsertOnly invisible for Recipe part 
         InputBox.cbInsertOnly.Visibility = Windows.Visibility.Hidden
 
-        Dim LoggingParameter As New TagLoggingParameter
+        Dim LoggingParameter As TagLoggingParameter
         ' Items whose TagParameterName is Nothing cannot be edited. The dialog is not shown for
         ' them.
         If Not RecipeListView.SelectedItem Is Nothing Then
@@ -553,7 +553,7 @@ Partial Public Class FENREVELProp
             Exit Sub
         End If
 
-        Dim UDPBroadcast As New ClassUDPBroadcastList
+        Dim UDPBroadcast As ClassUDPBroadcastList
         UDPBroadcast = CType(UDPBroadcastListView.SelectedItem, ClassUDPBroadcastList)
         Dim ipPort As Object() = UDPBroadcast.UDPBroadcastName.Split(New Char() {"_"c})
         ' A name without an underscore has no second part and throws on ipPort(1). That exception,
@@ -597,7 +597,7 @@ Partial Public Class FENREVELProp
             Exit Sub
         End If
 
-        Dim UDPReceive As New ClassUDPReceiveList
+        Dim UDPReceive As ClassUDPReceiveList
         UDPReceive = CType(UDPReceiveListView.SelectedItem, ClassUDPReceiveList)
         Try
 

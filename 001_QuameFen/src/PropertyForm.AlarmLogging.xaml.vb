@@ -65,7 +65,7 @@ Partial Class PropertyForm
             If m_IsGroupsMode Then
                 str = CType(TV.SelectedItem, TreeViewItem).Tag
             Else
-                Dim lvi As ListViewItem = New ListViewItem
+                Dim lvi As ListViewItem
                 ' Only the first selected row is used. The removal further down uses
                 ' SelectedIndex, which points at the same row, so one name is sent and one row is
                 ' removed.

@@ -56,7 +56,7 @@ Partial Public Class PropertyForm
         If (m_IsGroupsMode) Then
             groupName = CStr(CType(TV.SelectedItem, TreeViewItem).Tag)
         Else
-            Dim MySelectedGroupItem As New ListViewItem
+            Dim MySelectedGroupItem As ListViewItem
             MySelectedGroupItem = LV.SelectedItem
             ' Content is accessed late-bound and must expose a Text property holding the group
             ' name.

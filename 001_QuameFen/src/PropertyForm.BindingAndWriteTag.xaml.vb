@@ -99,9 +99,8 @@ Partial Public Class PropertyForm
     End Function
 
     Private Sub SetBindingControl(Ctrl As Control, SourceProperty As String, ControlName As String, DestinationProperty As String)
-        Dim ctrlBinding As New Binding()
         ' OneWay: the source control drives this property and changes here never flow back.
-        ctrlBinding = New Binding() With {.Mode = BindingMode.OneWay}
+        Dim ctrlBinding As New Binding() With {.Mode = BindingMode.OneWay}
         ' TryGetValue writes the found control straight into Source through the ByRef property
         ' argument.
         If m_controls.TryGetValue(ControlName, ctrlBinding.Source) = False Then
@@ -218,9 +217,8 @@ Partial Public Class PropertyForm
             HelpFlyout.IsOpen = True
 
         End If
-        Dim myCtrl As New FENREVELProp
-        ' The sender must be a FENREVELProp; the new instance above is discarded.
-        myCtrl = sender
+        ' The sender must be a FENREVELProp.
+        Dim myCtrl As FENREVELProp = sender
 
         FlyoutHelp.Text = myCtrl.HelpText
     End Sub
@@ -416,7 +414,7 @@ Partial Public Class PropertyForm
                     ' Spaces become "_x_" and hyphens become "_y_" so the text matches stored
                     ' entry names; for example "Float 32-bit" becomes "Float_x_32_y_bit".
                     Dim SelectedItemReformatted As String = Items(x + 1).ToString.Replace(" ", "_x_").Replace("-", "_y_")
-                    Dim propertyCtrl As New ClassProperty
+                    Dim propertyCtrl As ClassProperty
                     Dim DataTypeWasFound As Boolean = False
                     propertyCtrl = m_controls(Items(x).ToString).Prop
                     ' PropValue is a flat array of triples, with the entry name at y+1 and its

@@ -360,7 +360,6 @@ Partial Public Class PropertyForm
                     ' Content.Text, which is resolved at run time.
                     groupName = CType(TV.SelectedItem, TreeViewItem).Tag
                 Else
-                    Dim oItem As New ListViewItem
                     groupName = CType(LV.SelectedItem, ListViewItem).Content.Text
                 End If
 

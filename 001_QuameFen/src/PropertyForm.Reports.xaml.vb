@@ -62,7 +62,7 @@ Partial Public Class PropertyForm
 		If m_IsGroupsMode Then
 			OPCServerToDelete = DirectCast(TV.SelectedItem, TreeViewItem).Tag
 		Else
-			Dim ListBoxIbj As New ListViewItem
+			Dim ListBoxIbj As ListViewItem
 			ListBoxIbj = DirectCast(LV.SelectedItem, ListViewItem)
 			' Content is read late-bound, so the selected item's Content must expose a Text
 			' property or this throws.

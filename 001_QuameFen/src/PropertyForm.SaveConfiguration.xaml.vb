@@ -82,8 +82,7 @@ Partial Public Class PropertyForm
                     ' last argument marks a Remote SCADA request.
                     rawReturnData = m_OPCWCF.SecureFENREVELProtobuf(rawData, theUserAndPass.User, theUserAndPass.PasswordEncrypted, m_RemoteSCADAHostNameSelected <> "")
 
-                    Dim aaa As Object = ProtoBuf.Serializer.Deserialize(Of String)(New MemoryStream(rawReturnData))
-                    lastFileNameUsed = aaa
+                    lastFileNameUsed = ProtoBuf.Serializer.Deserialize(Of String)(New MemoryStream(rawReturnData))
                 Else
                     If m_RemoteSCADAHostNameSelected <> "" Then
                         lastFileNameUsed = ClassByteConvert.FromByte(m_OPCWCF.SecureWelreZo(ClassByteConvert.ToByte(New Object() {2, 1, m_RemoteSCADAHostNameSelected, "", "GetLastUsedTagConfigurationFilePath", New Object() {1}})))(0)
@@ -194,8 +193,7 @@ Partial Public Class PropertyForm
 
                             ' The save reply is a string array, unlike the single string returned
                             ' for the last-used path.
-                            Dim aaa As Object = ProtoBuf.Serializer.Deserialize(Of String())(New MemoryStream(rawReturnData))
-                            abc = aaa
+                            abc = ProtoBuf.Serializer.Deserialize(Of String())(New MemoryStream(rawReturnData))
                         Else
                             If m_RemoteSCADAHostNameSelected <> "" Then
                                 abc = ClassByteConvert.FromByte(m_OPCWCF.SecureWelreZo(ClassByteConvert.ToByte(New Object() {2, 1, m_RemoteSCADAHostNameSelected, "", "SecureSaveConfiguration", New Object() {2, theUserAndPass2.User, theUserAndPass2.PasswordEncrypted, newFile, forceOverWrite}})))

@@ -28,7 +28,7 @@ Partial Public Class PropertyForm
     ''' Cancelling the dialog writes nothing.
     ''' </summary>
     Private Sub CSVExportSecTags(ByVal Sender As Object, e As RoutedEventArgs) 'FORM CONTEXT MENUS handlers
-        Dim prop As ClassProperty = New ClassProperty
+        Dim prop As ClassProperty
         prop = Sender.GetProp()
         Dim i As New Microsoft.Win32.SaveFileDialog
 

@@ -471,7 +471,7 @@ Partial Public Class PropertyForm
 
 #Region "SystemErrors"
     Private Sub SystemErrorExpanded(sender As Object, e As RoutedEventArgs)
-        Dim SystemErrorsItem As New SystemErrorsTreeViewItem
+        Dim SystemErrorsItem As SystemErrorsTreeViewItem
         SystemErrorsItem = CType(sender, SystemErrorsTreeViewItem)
         SecureGetSystemErrors(SystemErrorsItem)
         ' Expanded bubbles, so marking it handled keeps parent items from loading their contents
@@ -481,7 +481,7 @@ Partial Public Class PropertyForm
 #End Region
 
     Private Sub GroupExpanded(sender As Object, e As RoutedEventArgs)
-        Dim GroupItem As New TreeViewItem
+        Dim GroupItem As TreeViewItem
         GroupItem = CType(sender, TreeViewItem)
         ' The item's Tag holds the group name that is passed to ShowGroupTags.
         ShowGroupTags(CStr(GroupItem.Tag), GroupItem)

@@ -305,7 +305,7 @@ Partial Public Class PropertyForm
     ''' Sender is late bound and must expose GetProp and Prop.PropInputType.
     ''' </summary>
     Private Sub CSVExportDBTags(Sender As Object, e As RoutedEventArgs)
-        Dim p As New ClassProperty
+        Dim p As ClassProperty
         Dim fileexportname As String
 
         p = Sender.GetProp()

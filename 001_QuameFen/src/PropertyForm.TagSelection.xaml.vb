@@ -37,7 +37,7 @@ Partial Public Class PropertyForm
         lblSelectedTag.Text = m_TreeViewLastSelectedTag
         ' set the properties for the selected tag
         Dim SelectedTag As String = m_TreeViewLastSelectedTag
-        Dim tvItem As New ContentControl
+        Dim tvItem As ContentControl
         ' Throws KeyNotFoundException if the selected name has no entry in m_TagTreeViewItems, so
         ' the tree map must hold every full tag path.
         tvItem = m_TagTreeViewItems(SelectedTag)
@@ -57,7 +57,7 @@ Partial Public Class PropertyForm
         ' Set True again after GetProperties, so the TagName edit and the driver interface
         ' refreshes that follow still count as loading, not as user edits.
         m_LoadingProperites = True
-        Dim TagNameProp As New ClassProperty
+        Dim TagNameProp As ClassProperty
         TagNameProp = m_controls("TagName").Prop 'gets the local prop to set
 
         ' Only the last segment of the dotted path is edited as the name; for example,
@@ -130,7 +130,7 @@ Partial Public Class PropertyForm
             m_TagSelected = True
         End If
 
-        Dim TagNameProp As New ClassProperty
+        Dim TagNameProp As ClassProperty
         If Me.m_controls.ContainsKey("TagName") = True Then
             TagNameProp = m_controls("TagName").Prop 'gets the local prop to set
 
@@ -340,7 +340,7 @@ Partial Public Class PropertyForm
     ''' is repeated for each limit below.
     ''' </summary>
     Private Sub UpdateHiHiDriverInterfaces()
-        Dim DriverInterfaceProp As New ClassProperty
+        Dim DriverInterfaceProp As ClassProperty
         ' Driver interface controls exist only in the Tags configuration, so nothing happens for
         ' other types.
         If ConfigurationType = ConfigType.Tags Then
@@ -365,7 +365,7 @@ Partial Public Class PropertyForm
     ''' Same pattern as HiHi, for the Hi limit.
     ''' </summary>
     Private Sub UpdateHiDriverInterfaces()
-        Dim DriverInterfaceProp As New ClassProperty
+        Dim DriverInterfaceProp As ClassProperty
         If ConfigurationType = ConfigType.Tags Then
             m_controls("Hi_DriverInterface").Refresh()
             Dim psItem As String = m_controls("Hi_ParameterSource").SelectedItem
@@ -386,7 +386,7 @@ Partial Public Class PropertyForm
     ''' Same pattern as HiHi, for the Lo limit.
     ''' </summary>
     Private Sub UpdateLoDriverInterfaces()
-        Dim DriverInterfaceProp As New ClassProperty
+        Dim DriverInterfaceProp As ClassProperty
         If ConfigurationType = ConfigType.Tags Then
             m_controls("Lo_DriverInterface").Refresh()
             Dim psItem As String = m_controls("Lo_ParameterSource").SelectedItem
@@ -405,7 +405,7 @@ Partial Public Class PropertyForm
     ''' Same pattern as HiHi, for the LoLo limit.
     ''' </summary>
     Private Sub UpdateLoLoDriverInterfaces()
-        Dim DriverInterfaceProp As New ClassProperty
+        Dim DriverInterfaceProp As ClassProperty
         If ConfigurationType = ConfigType.Tags Then
             m_controls("LoLo_DriverInterface").Refresh()
             Dim psItem As String = m_controls("LoLo_ParameterSource").SelectedItem
@@ -426,7 +426,7 @@ Partial Public Class PropertyForm
     ''' Same pattern as HiHi, for the digital alarm.
     ''' </summary>
     Private Sub UpdateDigDriverInterfaces()
-        Dim DriverInterfaceProp As New ClassProperty
+        Dim DriverInterfaceProp As ClassProperty
         If ConfigurationType = ConfigType.Tags Then
             m_controls("Dig_DriverInterface").Refresh()
 
@@ -447,7 +447,7 @@ Partial Public Class PropertyForm
     ''' Same pattern as HiHi, for the rate-of-change alarm.
     ''' </summary>
     Private Sub UpdateROCDriverInterfaces()
-        Dim DriverInterfaceProp As New ClassProperty
+        Dim DriverInterfaceProp As ClassProperty
         If ConfigurationType = ConfigType.Tags Then
             m_controls("ROC_DriverInterface").Refresh()
             Dim psItem As String = m_controls("ROC_ParameterSource").SelectedItem
@@ -470,7 +470,7 @@ Partial Public Class PropertyForm
     ''' MQTT and the Azure IoT lists from that same type, each keeping its own current selection.
     ''' </summary>
     Private Sub UpdateTargetDriverInterfaces()
-        Dim DriverInterfaceProp As New ClassProperty
+        Dim DriverInterfaceProp As ClassProperty
         If ConfigurationType = ConfigType.Tags Then
             m_controls("Value_TargetAzureIoTDriverInterface").Refresh()
             m_controls("Value_TargetMQTTDriverInterface").Refresh()

@@ -13,7 +13,7 @@ Partial Public Class TagBrowser
         ' Expanded is a bubbling routed event, and every group node has this handler. Marking it
         ' handled keeps the ancestors from reloading their own children.
         e.Handled = True
-        Dim Parentnode As New TreeViewItem
+        Dim Parentnode As TreeViewItem
         Parentnode = sender
         ' The node's Tag holds its full dotted group path, which is the reference group for the
         ' child request.
