@@ -304,11 +304,11 @@ Partial Public Class FENREVELProp
                         ' row. For example, rows (F0,T0),(F1,T1) give {F0,T0,F1,T1}. With no rows
                         ' the upper bound is -1, which gives an empty array.
                         Dim SDGPairArray(iTotalNumberOfTags * 2 - 1) As String
-                        Dim ilp As Integer = 0
+                        Dim iRow As Integer = 0
                         For iPair As Integer = 0 To iTotalNumberOfTags * 2 - 1 Step 2
-                            SDGPairArray(iPair) = Me.PropListView.Items(ilp).FieldName
-                            SDGPairArray(iPair + 1) = Me.PropListView.Items(ilp).TagParameterName
-                            ilp += 1
+                            SDGPairArray(iPair) = Me.PropListView.Items(iRow).FieldName
+                            SDGPairArray(iPair + 1) = Me.PropListView.Items(iRow).TagParameterName
+                            iRow += 1
                         Next
                         Me.Prop.PropValue = SDGPairArray
                     End If
@@ -541,11 +541,11 @@ Partial Public Class FENREVELProp
                             Me.Prop.PropValue = SDGPairKeyTagArray
                         Else
                             Dim SDGPairArray(iTotalNumberOfTags * 2 - 1) As String
-                            Dim ilp As Integer = 0
+                            Dim iRow As Integer = 0
                             For iPair As Integer = 0 To iTotalNumberOfTags * 2 - 1 Step 2
-                                SDGPairArray(iPair) = Me.PropListView.Items(ilp).FieldName
-                                SDGPairArray(iPair + 1) = Me.PropListView.Items(ilp).TagParameterName
-                                ilp += 1
+                                SDGPairArray(iPair) = Me.PropListView.Items(iRow).FieldName
+                                SDGPairArray(iPair + 1) = Me.PropListView.Items(iRow).TagParameterName
+                                iRow += 1
                             Next
                             Me.Prop.PropValue = SDGPairArray
                         End If

@@ -258,9 +258,9 @@ Partial Public Class FENREVELProp
 									aFENREVELCommandJson.GetFiles = False
 									aFENREVELCommandJson.DirectoryPath = "GetBaseAndConfigFilesDir"
 									aFENREVELCommandJson.FileExtension = ""
-									Dim olds As New MemoryStream
-									ProtoBuf.Serializer.Serialize(Of Browse_File)(olds, aFENREVELCommandJson)
-									Dim aCommandBuff As Byte() = olds.ToArray
+									Dim requestStream As New MemoryStream
+									ProtoBuf.Serializer.Serialize(Of Browse_File)(requestStream, aFENREVELCommandJson)
+									Dim aCommandBuff As Byte() = requestStream.ToArray
 									Dim CommandNumberForBaseDir As Integer = 15 'Get a single new, changed, or all file path AND Get New Base Directory
 									Dim oldNewDirCmd As New MemoryStream
 									Dim aFENREVELPacketJson As New FENREVELPacket
@@ -404,14 +404,14 @@ Partial Public Class FENREVELProp
 							aFENREVELCommandJson.EncryptedPassword = ComputeABAsString(aLocalUserPass.User, aLocalUserPass.PasswordEncrypted)
 						End If
 					End If
-					Dim olds As New MemoryStream
+					Dim requestStream As New MemoryStream
 					aFENREVELCommandJson.GetDrives = True
 					aFENREVELCommandJson.GetDirectories = False
 					aFENREVELCommandJson.GetFiles = False
 					aFENREVELCommandJson.DirectoryPath = "GetBaseAndConfigFilesDir"
 					aFENREVELCommandJson.FileExtension = ""
-					ProtoBuf.Serializer.Serialize(Of Browse_File)(olds, aFENREVELCommandJson)
-					Dim aCommandBuff As Byte() = olds.ToArray
+					ProtoBuf.Serializer.Serialize(Of Browse_File)(requestStream, aFENREVELCommandJson)
+					Dim aCommandBuff As Byte() = requestStream.ToArray
 					Dim CommandNumberForBaseDir As Integer = 15 'Get a single new, changed, or all file path AND Get New Base Directory
 					Dim oldNewDirCmd As New MemoryStream
 					Dim aFENREVELPacketJson As New FENREVELPacket
@@ -563,9 +563,9 @@ Partial Public Class FENREVELProp
 								End If
 							End If
 							aGetOPCUAEndPointsJson.StringValue = aOPCUAServerURL
-							Dim olds As New MemoryStream
-							ProtoBuf.Serializer.Serialize(olds, aGetOPCUAEndPointsJson)
-							Dim aCommandBuff As Byte() = olds.ToArray
+							Dim requestStream As New MemoryStream
+							ProtoBuf.Serializer.Serialize(requestStream, aGetOPCUAEndPointsJson)
+							Dim aCommandBuff As Byte() = requestStream.ToArray
 							Dim oldNewCmd As New MemoryStream
 							Dim aFENREVELPacketJson As New FENREVELPacket
 							If aParentInPropertyForm.m_RemoteSCADAHostNameSelected <> "" Then

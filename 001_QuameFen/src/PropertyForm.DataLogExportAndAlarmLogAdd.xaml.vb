@@ -90,12 +90,12 @@ Partial Public Class PropertyForm
 
                 ' This flag marks the protobuf path. The checks below use it to choose between
                 ' DataLoggingDataWithFields and the legacy object array.
-                Dim bTryGroupsAgain As Boolean = False
+                Dim bUsedProtobuf As Boolean = False
                 If (m_LastSelectedWelreZoVersionBaseOrRemoteSCADA >= 164) Then
                     Dim usernameAndPassword As ClassUserAndPassword = GetUserAndPassword(m_SelectedNetworkNode, m_RemoteSCADAHostNameSelected)
                     Try
                         If ((m_LastSelectedWelreZoVersionBaseOrRemoteSCADA >= 300) And m_OPCWCF.UseProtobuf()) Then
-                            bTryGroupsAgain = True
+                            bUsedProtobuf = True
                             Dim streamUserPass As New MemoryStream
                             Dim VerUserPass As New Ver_User_Pass
                             VerUserPass.Version = 1
@@ -126,7 +126,7 @@ Partial Public Class PropertyForm
                             Serializer.Serialize(stream1, fenrevelPacket1)
                             Dim outputBytes1() As Byte = stream1.ToArray
                             Dim outbytesOpcWcf() As Byte = m_OPCWCF.SecureFENREVELProtobuf(outputBytes1, usernameAndPasswordNetwork.User, usernameAndPasswordNetwork.PasswordEncrypted, m_RemoteSCADAHostNameSelected <> "")
-                            Dim bSuccess As Boolean = False
+                            Dim bUnpackFailed As Boolean = False
                             ' From version 311 the reply is packed. The key is the AB string of
                             ' the user and password for a remote host, and the base instance ID
                             ' for the local server.
@@ -140,14 +140,14 @@ Partial Public Class PropertyForm
                                 Try
                                     outbytesOpcWcf = ABFunctions.ConfigUnPack(ABFunctions.ComputeABAsString(usernameAndPassword.User, usernameAndPassword.PasswordEncrypted), Key, outbytesOpcWcf)
                                 Catch ex As Exception
-                                    ' A failed unpack sets bSuccess, which skips the
+                                    ' A failed unpack sets bUnpackFailed, which skips the
                                     ' deserialization below. DataLoggingDataWithFields then stays
                                     ' Nothing, and the check after the fetches reports the export
                                     ' as failed.
-                                    bSuccess = True
+                                    bUnpackFailed = True
                                 End Try
                             End If
-                            If Not bSuccess Then
+                            If Not bUnpackFailed Then
                                 DataLoggingDataWithFields = Serializer.Deserialize(Of CSV_DB_With_Fields_Export)(New MemoryStream(outbytesOpcWcf))
                             End If
                         Else
@@ -176,7 +176,7 @@ Partial Public Class PropertyForm
                 ' Versions below 128 never fetch anything. DataLoggingDataStrings stays Nothing
                 ' for them, so they always end here as failed.
                 Dim bFailed As Boolean = False
-                If bTryGroupsAgain = True Then
+                If bUsedProtobuf = True Then
                     If DataLoggingDataWithFields Is Nothing Then
                         bFailed = True
                     End If
@@ -195,7 +195,7 @@ Partial Public Class PropertyForm
                     Return
                 End If
                 If (m_LastSelectedWelreZoVersionBaseOrRemoteSCADA >= 164) Then
-                    If bTryGroupsAgain Then
+                    If bUsedProtobuf Then
                         If (DataLoggingDataWithFields.Success) Then
                             Dim returnStrings As String() = DataLoggingDataWithFields.CSVDBStrings
                             If returnStrings(0) = "Success" Then
@@ -266,7 +266,7 @@ Partial Public Class PropertyForm
                 End If
                 If (m_LastSelectedWelreZoVersionBaseOrRemoteSCADA >= 164) Then
                     Dim bFailedExport As Boolean = False
-                    If bTryGroupsAgain Then
+                    If bUsedProtobuf Then
                         ' If CSVDBFields is Nothing, NumLoggingGroups stays 0 and no per-group
                         ' files are written.
                         If DataLoggingDataWithFields.Success = True AndAlso DataLoggingDataWithFields.CSVDBFields IsNot Nothing Then
@@ -286,14 +286,14 @@ Partial Public Class PropertyForm
                         FileName2 = FileName2.Replace(".csv", "")
                         FileName2 = FileName2.Replace(".CSV", "")
 
-                        If bTryGroupsAgain Then
+                        If bUsedProtobuf Then
                             FileName2 = FileName2 & "_" & DataLoggingDataWithFields.CSVDBFields(slot).DBName & ".csv"
                         Else
                             FileName2 = CStr(FileName2 & "_" + DataLoggingData(slot * 2 + 2) + ".csv")
                         End If
                         Try
                             Dim Results() As String
-                            If bTryGroupsAgain Then
+                            If bUsedProtobuf Then
                                 Results = DataLoggingDataWithFields.CSVDBFields(slot).CSVStrings
                             Else
                                 Results = CType(DataLoggingData(slot * 2 + 3), String())

@@ -120,9 +120,9 @@ Partial Public Class PropertyForm
                     End If
                     FENREVELPacket.DataAsBytes = configValuesProtobuf
                     ProtoBuf.Serializer.Serialize(Of FENREVELPacket)(StreamFENREVELPacket, FENREVELPacket)
-                    Dim AddTagValuesProtobufBytes As Byte() = StreamFENREVELPacket.ToArray()
+                    Dim configPacketBytes As Byte() = StreamFENREVELPacket.ToArray()
                     ' The last argument is True exactly when a remote host is selected.
-                    Dim responseMessageBytes As Byte() = m_OPCWCF.SecureFENREVELProtobuf(AddTagValuesProtobufBytes, uapNetwork.User, uapNetwork.PasswordEncrypted, If(m_RemoteSCADAHostNameSelected = "", False, True))
+                    Dim responseMessageBytes As Byte() = m_OPCWCF.SecureFENREVELProtobuf(configPacketBytes, uapNetwork.User, uapNetwork.PasswordEncrypted, If(m_RemoteSCADAHostNameSelected = "", False, True))
                     ' From 311 the reply is always unpacked, for both local and remote. The second
                     ' key must match the sending side: BaseInstanceID for local, the
                     ' ComputeABAsString value for remote.
@@ -353,8 +353,8 @@ Partial Public Class PropertyForm
                             End If
                             FENREVELPacket.DataAsBytes = configValuesProtobuf
                             ProtoBuf.Serializer.Serialize(Of FENREVELPacket)(StreamFENREVELPacket, FENREVELPacket)
-                            Dim AddTagValuesProtobufBytes As Byte() = StreamFENREVELPacket.ToArray()
-                            Dim responseMessageBytes As Byte() = m_OPCWCF.SecureFENREVELProtobuf(AddTagValuesProtobufBytes, uapNetwork.User, uapNetwork.PasswordEncrypted, If(m_RemoteSCADAHostNameSelected = "", False, True))
+                            Dim configPacketBytes As Byte() = StreamFENREVELPacket.ToArray()
+                            Dim responseMessageBytes As Byte() = m_OPCWCF.SecureFENREVELProtobuf(configPacketBytes, uapNetwork.User, uapNetwork.PasswordEncrypted, If(m_RemoteSCADAHostNameSelected = "", False, True))
                             ' A failed unpack sets this flag instead of returning, so the result
                             ' parsing below is skipped. Unlike the read path, the value timer is
                             ' not re-enabled here.

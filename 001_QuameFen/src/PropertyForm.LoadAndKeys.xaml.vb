@@ -23,42 +23,42 @@ Partial Public Class PropertyForm
             ' lblTag.
             For Each frmElement In m_LastTabSelected.Header.Children
                 Dim ChildName = frmElement.Name
-                Dim e2 = False
+                Dim tabEnabled = False
 
                 If ChildName = "lblTag" Then
 
                     Select Case ChangedProp.Prop.PropName
                         Case "HiHi_AlarmEnable", "HiHi_AlarmEnableWithTag"
                             If m_controls("HiHi_AlarmEnable").Prop.PropValue Or m_controls("HiHi_AlarmEnableWithTag").Prop.PropValue Then
-                                e2 = True
+                                tabEnabled = True
                             End If
                         Case "Hi_AlarmEnable", "Hi_AlarmEnableWithTag"
                             If m_controls("Hi_AlarmEnable").Prop.PropValue Or m_controls("Hi_AlarmEnableWithTag").Prop.PropValue Then
-                                e2 = True
+                                tabEnabled = True
                             End If
                         Case "Lo_AlarmEnable", "Lo_AlarmEnableWithTag"
                             If m_controls("Lo_AlarmEnable").Prop.PropValue Or m_controls("Lo_AlarmEnableWithTag").Prop.PropValue Then
-                                e2 = True
+                                tabEnabled = True
                             End If
                         Case "LoLo_AlarmEnable", "LoLo_AlarmEnableWithTag"
                             If m_controls("LoLo_AlarmEnable").Prop.PropValue Or m_controls("LoLo_AlarmEnableWithTag").Prop.PropValue Then
-                                e2 = True
+                                tabEnabled = True
                             End If
                         Case "Dig_AlarmEnable", "Dig_AlarmEnableWithTag"
                             If m_controls("Dig_AlarmEnable").Prop.PropValue Or m_controls("Dig_AlarmEnableWithTag").Prop.PropValue Then
-                                e2 = True
+                                tabEnabled = True
                             End If
                         Case "ROC_AlarmEnable", "ROC_AlarmEnableWithTag"
                             If m_controls("ROC_AlarmEnable").Prop.PropValue Or m_controls("ROC_AlarmEnableWithTag").Prop.PropValue Then
-                                e2 = True
+                                tabEnabled = True
                             End If
                         Case "Value_TargetEnable"
                             If m_controls("Value_TargetEnable").Prop.PropValue Then
-                                e2 = True
+                                tabEnabled = True
                             End If
                     End Select
 
-                    If e2 Then
+                    If tabEnabled Then
                         frmElement.Foreground = Brushes.LimeGreen
                     Else
                         frmElement.Foreground = Me.Foreground
@@ -394,8 +394,8 @@ Partial Public Class PropertyForm
                 ' An implicit style keyed by the ToolTip type collapses every tooltip shown inside
                 ' this control.
                 Dim toolTipStyle As New Style(GetType(ToolTip))
-                Dim setterColor = New Setter(UIElement.VisibilityProperty, Visibility.Collapsed)
-                toolTipStyle.Setters.Add(setterColor)
+                Dim setterCollapsed = New Setter(UIElement.VisibilityProperty, Visibility.Collapsed)
+                toolTipStyle.Setters.Add(setterCollapsed)
                 toolTipStyle.Seal()
                 Me.Resources.Add(GetType(ToolTip), toolTipStyle)
             End If

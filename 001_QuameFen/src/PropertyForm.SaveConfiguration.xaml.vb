@@ -123,7 +123,7 @@ Partial Public Class PropertyForm
             End If
         End If
 
-        Dim abc As String() = Nothing
+        Dim saveResult As String() = Nothing
         If gotFilename Then
             If newFile.EndsWith("\") Or newFile.EndsWith("/") Then
                 MessageBox.Show("File Name must be specified after directory name", "Error - File name was blank", System.Windows.MessageBoxButton.OK, System.Windows.MessageBoxImage.Error)
@@ -193,29 +193,29 @@ Partial Public Class PropertyForm
 
                             ' The save reply is a string array, unlike the single string returned
                             ' for the last-used path.
-                            abc = ProtoBuf.Serializer.Deserialize(Of String())(New MemoryStream(rawReturnData))
+                            saveResult = ProtoBuf.Serializer.Deserialize(Of String())(New MemoryStream(rawReturnData))
                         Else
                             If m_RemoteSCADAHostNameSelected <> "" Then
-                                abc = ClassByteConvert.FromByte(m_OPCWCF.SecureWelreZo(ClassByteConvert.ToByte(New Object() {2, 1, m_RemoteSCADAHostNameSelected, "", "SecureSaveConfiguration", New Object() {2, theUserAndPass2.User, theUserAndPass2.PasswordEncrypted, newFile, forceOverWrite}})))
+                                saveResult = ClassByteConvert.FromByte(m_OPCWCF.SecureWelreZo(ClassByteConvert.ToByte(New Object() {2, 1, m_RemoteSCADAHostNameSelected, "", "SecureSaveConfiguration", New Object() {2, theUserAndPass2.User, theUserAndPass2.PasswordEncrypted, newFile, forceOverWrite}})))
                             Else
-                                abc = ClassByteConvert.FromByte(m_OPCWCF.SecureWelreZo(ClassByteConvert.ToByte(New Object() {1, "SecureSaveConfiguration", New Object() {2, theUserAndPass2.User, theUserAndPass2.PasswordEncrypted, newFile, forceOverWrite}})))
+                                saveResult = ClassByteConvert.FromByte(m_OPCWCF.SecureWelreZo(ClassByteConvert.ToByte(New Object() {1, "SecureSaveConfiguration", New Object() {2, theUserAndPass2.User, theUserAndPass2.PasswordEncrypted, newFile, forceOverWrite}})))
                             End If
                         End If
                     Catch ex As Exception
-                        ' On failure the server is marked offline and abc stays Nothing, so the
+                        ' On failure the server is marked offline and saveResult stays Nothing, so the
                         ' generic error below is shown.
                         SetAsOffline()
                     End Try
 
-                    If abc Is Nothing Then
+                    If saveResult Is Nothing Then
                         MessageBox.Show("Error Saving Tag Configuration", "Error", System.Windows.MessageBoxButton.OK, System.Windows.MessageBoxImage.Error)
                         Exit Sub
-                    ElseIf abc(0) = "Success" Then
+                    ElseIf saveResult(0) = "Success" Then
                         PromptForSaveChanges = False
                         CheckDefaultConfiguration("LoadDefaultTagConfiguration", "TagConfigurationFilePath", newFile)
                     Else
                         ' A non-success reply is expected to carry its message at index 1.
-                        MessageBox.Show(abc(1), "Error", System.Windows.MessageBoxButton.OK, System.Windows.MessageBoxImage.Error)
+                        MessageBox.Show(saveResult(1), "Error", System.Windows.MessageBoxButton.OK, System.Windows.MessageBoxImage.Error)
                     End If
                 End If
             End If

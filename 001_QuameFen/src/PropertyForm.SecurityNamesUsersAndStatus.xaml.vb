@@ -31,7 +31,7 @@ Partial Public Class PropertyForm
             Dim OASUP As ClassUserAndPassword = ModuleNetworkConnect.GetUserAndPassword(m_SelectedNetworkNode, m_RemoteSCADAHostNameSelected)
             Dim FENREVELNetworkUP As ClassUserAndPassword = ModuleNetworkConnect.GetNetworkUserAndPassword(m_SelectedNetworkNode)
 
-            Dim PV As Boolean = False
+            Dim namesRead As Boolean = False
 
             ' The protobuf path needs both a version of 300 or more and a service that uses
             ' protobuf. Anything else falls to the object array path.
@@ -125,7 +125,7 @@ Partial Public Class PropertyForm
                 ' The last argument tells the service that the request is for a remote host.
                 Dim resBuf As Byte() = m_OPCWCF.SecureFENREVELProtobuf(data2, FENREVELNetworkUP.User, FENREVELNetworkUP.PasswordEncrypted, m_RemoteSCADAHostNameSelected <> "")
 
-                Dim PE As Boolean = False
+                Dim unpackFailed As Boolean = False
                 ' Every response at 311 or later is unpacked, remote ones too, although only local
                 ' requests were packed. The second key is the AB string for a remote host and the
                 ' base instance ID for the local server.
@@ -142,10 +142,10 @@ Partial Public Class PropertyForm
                         resBuf = ABFunctions.ConfigUnPack(ABFunctions.ComputeABAsString(OASUP.User, OASUP.PasswordEncrypted), tmpID, resBuf)
                     Catch ex As Exception
                         MessageBox.Show("Network Error", "Get Security Names", MessageBoxButton.OK, MessageBoxImage.Information)
-                        PE = True
+                        unpackFailed = True
                     End Try
                 End If
-                If Not PE Then
+                If Not unpackFailed Then
                     Dim ms3 As New MemoryStream(resBuf)
                     If m_LastSelectedWelreZoVersionBaseOrRemoteSCADA >= 303 Then
                         Dim V1 As Config_Values_Result_with_Encryption = ProtoBuf.Serializer.Deserialize(Of Config_Values_Result_with_Encryption)(ms3)
@@ -157,7 +157,7 @@ Partial Public Class PropertyForm
                             For i As Integer = 0 To SV.Length - 1
                                 m_GroupNames(i) = SV(i)
                             Next
-                            PV = True
+                            namesRead = True
                         Else
                             MessageBox.Show("Error: " & V1.ErrorString, "Get Security Names", MessageBoxButton.OK, MessageBoxImage.Error)
                         End If
@@ -169,7 +169,7 @@ Partial Public Class PropertyForm
                             For i As Integer = 0 To SV.Length - 1
                                 m_GroupNames(i) = SV(i)
                             Next
-                            PV = True
+                            namesRead = True
                         Else
                             MessageBox.Show("Error: " & V1.ErrorString, "Get Security Names", MessageBoxButton.OK, MessageBoxImage.Error)
                         End If
@@ -192,14 +192,14 @@ Partial Public Class PropertyForm
                 ' error text otherwise.
                 If ReceivedValue(0).ToString = "Success" Then
                     m_GroupNames = ReceivedValue(1)
-                    PV = True
+                    namesRead = True
                 Else
                     MessageBox.Show("Error: " & ReceivedValue(1).ToString, "Get Security Names", MessageBoxButton.OK, MessageBoxImage.Error)
                 End If
             End If
             ' Only a parsed reply fills the list. ConvertAll calls ToString on each name, so a
             ' Nothing element throws and is reported by the Catch below.
-            If PV Then
+            If namesRead Then
                 SetItemsToList(Array.ConvertAll(Of Object, String)(m_GroupNames, Function(o) o.ToString()))
             End If
         Catch ex As Exception
@@ -224,7 +224,7 @@ Partial Public Class PropertyForm
             Dim OASUP As ClassUserAndPassword = ModuleNetworkConnect.GetUserAndPassword(m_SelectedNetworkNode, m_RemoteSCADAHostNameSelected)
             Dim FENREVELNetworkUP As ClassUserAndPassword = ModuleNetworkConnect.GetNetworkUserAndPassword(m_SelectedNetworkNode)
 
-            Dim PV As Boolean = False
+            Dim namesRead As Boolean = False
 
             If m_LastSelectedWelreZoVersionBaseOrRemoteSCADA >= 300 And m_OPCWCF.UseProtobuf Then
                 Dim v As Config_Values
@@ -300,7 +300,7 @@ Partial Public Class PropertyForm
                 Dim data2 As Byte() = ms2.ToArray
 
                 Dim resBuf As Byte() = m_OPCWCF.SecureFENREVELProtobuf(data2, FENREVELNetworkUP.User, FENREVELNetworkUP.PasswordEncrypted, m_RemoteSCADAHostNameSelected <> "")
-                Dim PE As Boolean = False
+                Dim unpackFailed As Boolean = False
                 ' As for the security names, every reply at 311 or later is unpacked, with the AB
                 ' string as key for a remote host and the base instance ID for the local server.
                 If m_LastSelectedWelreZoVersionBaseOrRemoteSCADA >= 311 Then
@@ -314,11 +314,11 @@ Partial Public Class PropertyForm
                         resBuf = ABFunctions.ConfigUnPack(ABFunctions.ComputeABAsString(OASUP.User, OASUP.PasswordEncrypted), tmpID, resBuf)
                     Catch ex As Exception
                         MessageBox.Show("Network Error", "Get Users", MessageBoxButton.OK, MessageBoxImage.Information)
-                        PE = True
+                        unpackFailed = True
                     End Try
                 End If
 
-                If Not PE Then
+                If Not unpackFailed Then
                     Dim ms3 As New MemoryStream(resBuf)
                     If m_LastSelectedWelreZoVersionBaseOrRemoteSCADA >= 303 Then
                         Dim V1 As Config_Values_Result_with_Encryption = ProtoBuf.Serializer.Deserialize(Of Config_Values_Result_with_Encryption)(ms3)
@@ -328,7 +328,7 @@ Partial Public Class PropertyForm
                             For i As Integer = 0 To SV.Length - 1
                                 m_GroupNames(i) = SV(i)
                             Next
-                            PV = True
+                            namesRead = True
                         Else
                             MessageBox.Show("Error: " & V1.ErrorString, "Get Users", MessageBoxButton.OK, MessageBoxImage.Error)
                         End If
@@ -340,7 +340,7 @@ Partial Public Class PropertyForm
                             For i As Integer = 0 To SV.Length - 1
                                 m_GroupNames(i) = SV(i)
                             Next
-                            PV = True
+                            namesRead = True
                         Else
                             MessageBox.Show("Error: " & V1.ErrorString, "Get Users", MessageBoxButton.OK, MessageBoxImage.Error)
                         End If
@@ -358,12 +358,12 @@ Partial Public Class PropertyForm
                 Dim ReceivedValue() As Object = ClassByteConvert.FromByte(m_OPCWCF.SecureWelreZo(ClassByteConvert.ToByte(ValuesForClient)))
                 If ReceivedValue(0).ToString = "Success" Then
                     m_GroupNames = ReceivedValue(1)
-                    PV = True
+                    namesRead = True
                 Else
                     MessageBox.Show("Error: " & ReceivedValue(1).ToString, "Get Users", MessageBoxButton.OK, MessageBoxImage.Error)
                 End If
             End If
-            If PV Then
+            If namesRead Then
                 SetItemsToList(Array.ConvertAll(Of Object, String)(m_GroupNames, Function(o) o.ToString()))
             End If
         Catch ex As Exception

@@ -74,28 +74,28 @@ Partial Public Class PropertyForm
                     cAddTag.Name = TagName.TrimEnd(" ")
                     cAddTag.ReferenceGroup = ReferenceGroup
                     ProtoBuf.Serializer.Serialize(Of Add_Tag_Group)(m, cAddTag)
-                    Dim arDta As Byte() = m.ToArray
+                    Dim requestBytes As Byte() = m.ToArray
                     Dim mFENREVEL As New MemoryStream
-                    Dim rcMOAS As New FENREVELPacket
+                    Dim packet As New FENREVELPacket
                     ' A remote host needs packet version 2 with LDC mode and the host name. Local
                     ' calls use version 1.
                     If m_RemoteSCADAHostNameSelected <> "" Then
-                        rcMOAS.Version = 2
-                        rcMOAS.LDCMode = 1
-                        rcMOAS.LDCHost = m_RemoteSCADAHostNameSelected
+                        packet.Version = 2
+                        packet.LDCMode = 1
+                        packet.LDCHost = m_RemoteSCADAHostNameSelected
                     Else
-                        rcMOAS.Version = 1
+                        packet.Version = 1
                     End If
                     ' Tag adds use command 45 here; group adds use 72.
-                    rcMOAS.CommandNumber = 45
-                    rcMOAS.DataAsBytes = arDta
-                    ProtoBuf.Serializer.Serialize(Of FENREVELPacket)(mFENREVEL, rcMOAS)
+                    packet.CommandNumber = 45
+                    packet.DataAsBytes = requestBytes
+                    ProtoBuf.Serializer.Serialize(Of FENREVELPacket)(mFENREVEL, packet)
                     Dim arFENREVEL As Byte() = mFENREVEL.ToArray
                     ' The last argument tells the service whether the call targets a remote host.
-                    Dim yyy As Byte() = m_OPCWCF.SecureFENREVELProtobuf(arFENREVEL, NetworkUserAndPassword.User, NetworkUserAndPassword.PasswordEncrypted, m_RemoteSCADAHostNameSelected <> "")
+                    Dim replyBytes As Byte() = m_OPCWCF.SecureFENREVELProtobuf(arFENREVEL, NetworkUserAndPassword.User, NetworkUserAndPassword.PasswordEncrypted, m_RemoteSCADAHostNameSelected <> "")
                     ' Element 0 is "Success" on success. Otherwise element 1 holds the message
                     ' shown below.
-                    response = ProtoBuf.Serializer.Deserialize(Of String())(New MemoryStream(yyy))
+                    response = ProtoBuf.Serializer.Deserialize(Of String())(New MemoryStream(replyBytes))
                 ElseIf m_RemoteSCADAHostNameSelected <> "" Then
                     response = ClassByteConvert.FromByte(m_OPCWCF.SecureWelreZo(ClassByteConvert.ToByte(New Object() {2, 1, m_RemoteSCADAHostNameSelected, "", "SecureAddTag", New Object() {1, UserAndPassword.User, UserAndPassword.PasswordEncrypted, TagName.TrimEnd(" "), ReferenceGroup}})))
                 Else
@@ -233,23 +233,23 @@ Partial Public Class PropertyForm
                     cAdd_Tag_Group.Name = GroupName.TrimEnd(" ")
                     cAdd_Tag_Group.ReferenceGroup = FullPath
                     ProtoBuf.Serializer.Serialize(Of Add_Tag_Group)(m, cAdd_Tag_Group)
-                    Dim arDta As Byte() = m.ToArray
+                    Dim requestBytes As Byte() = m.ToArray
                     Dim mFENREVEL As New MemoryStream
-                    Dim rcMOAS As New FENREVELPacket
+                    Dim packet As New FENREVELPacket
                     If m_RemoteSCADAHostNameSelected <> "" Then
-                        rcMOAS.Version = 2
-                        rcMOAS.LDCMode = 1
-                        rcMOAS.LDCHost = m_RemoteSCADAHostNameSelected
+                        packet.Version = 2
+                        packet.LDCMode = 1
+                        packet.LDCHost = m_RemoteSCADAHostNameSelected
                     Else
-                        rcMOAS.Version = 1
+                        packet.Version = 1
                     End If
                     ' Command 72 is the group add; the payload type is shared with tags.
-                    rcMOAS.CommandNumber = 72
-                    rcMOAS.DataAsBytes = arDta
-                    ProtoBuf.Serializer.Serialize(Of FENREVELPacket)(mFENREVEL, rcMOAS)
+                    packet.CommandNumber = 72
+                    packet.DataAsBytes = requestBytes
+                    ProtoBuf.Serializer.Serialize(Of FENREVELPacket)(mFENREVEL, packet)
                     Dim arFENREVEL As Byte() = mFENREVEL.ToArray
-                    Dim yyy As Byte() = m_OPCWCF.SecureFENREVELProtobuf(arFENREVEL, NetworkUserAndPassword.User, NetworkUserAndPassword.PasswordEncrypted, m_RemoteSCADAHostNameSelected <> "")
-                    response = ProtoBuf.Serializer.Deserialize(Of String())(New MemoryStream(yyy))
+                    Dim replyBytes As Byte() = m_OPCWCF.SecureFENREVELProtobuf(arFENREVEL, NetworkUserAndPassword.User, NetworkUserAndPassword.PasswordEncrypted, m_RemoteSCADAHostNameSelected <> "")
+                    response = ProtoBuf.Serializer.Deserialize(Of String())(New MemoryStream(replyBytes))
                 ElseIf m_RemoteSCADAHostNameSelected <> "" Then
                     response = ClassByteConvert.FromByte(m_OPCWCF.SecureWelreZo(ClassByteConvert.ToByte(New Object() {2, 1, m_RemoteSCADAHostNameSelected, "", "SecureAddGroup", New Object() {1, UserAndPassword.User, UserAndPassword.PasswordEncrypted, GroupName.TrimEnd(" "), FullPath}})))
                 Else

@@ -306,10 +306,10 @@ Partial Public Class PropertyForm
                 If Not childItemsControl Is Nothing Then
                     ExpandAll(childItemsControl, expand)
                 End If
-                Dim aaa = TryCast(childItemsControl, TreeViewItem)
+                Dim childTreeViewItem = TryCast(childItemsControl, TreeViewItem)
 
-                If Not aaa Is Nothing Then
-                    aaa.IsExpanded = True
+                If Not childTreeViewItem Is Nothing Then
+                    childTreeViewItem.IsExpanded = True
                 End If
             Next
         Catch ex As Exception
@@ -326,10 +326,10 @@ Partial Public Class PropertyForm
             If Not childItemsControl Is Nothing Then
                 CollapseAll(childItemsControl, collapse)
             End If
-            Dim aaa = TryCast(childItemsControl, TreeViewItem)
+            Dim childTreeViewItem = TryCast(childItemsControl, TreeViewItem)
 
-            If Not aaa Is Nothing Then
-                aaa.IsExpanded = False
+            If Not childTreeViewItem Is Nothing Then
+                childTreeViewItem.IsExpanded = False
             End If
         Next
     End Sub

@@ -55,7 +55,7 @@ Partial Public Class PropertyForm
         Dim Quality
 
         Try
-            Dim loclUserAndPassword As ClassUserAndPassword = GetNetworkUserAndPassword(m_SelectedNetworkNode)
+            Dim networkUserAndPassword As ClassUserAndPassword = GetNetworkUserAndPassword(m_SelectedNetworkNode)
 
             If m_LastSelectedTagName = "" Then
 
@@ -76,12 +76,12 @@ Partial Public Class PropertyForm
                             Serializer.Serialize(Of FENREVELPacket)(stream, MyPacket)
                             Dim buf As Byte() = stream.ToArray
 
-                            Dim retByte As Byte() = m_OPCWCF.SecureFENREVELProtobuf(buf, loclUserAndPassword.User, loclUserAndPassword.PasswordEncrypted, m_RemoteSCADAHostNameSelected <> "")
-                            Dim SSatVDest = Serializer.Deserialize(Of Service_Status_And_Error_Status)(New MemoryStream(retByte))
-                            Runtime = SSatVDest.Runtime
-                            Dim LicenseString As String = SSatVDest.LicenseString
-                            Dim SystemErrorHasOccurredAndNotRead As Boolean = SSatVDest.SystemErrorHasOccurredAndNotRead
-                            Dim SystemErrorExists As Boolean = SSatVDest.SystemErrorExists
+                            Dim retByte As Byte() = m_OPCWCF.SecureFENREVELProtobuf(buf, networkUserAndPassword.User, networkUserAndPassword.PasswordEncrypted, m_RemoteSCADAHostNameSelected <> "")
+                            Dim statusReply = Serializer.Deserialize(Of Service_Status_And_Error_Status)(New MemoryStream(retByte))
+                            Runtime = statusReply.Runtime
+                            Dim LicenseString As String = statusReply.LicenseString
+                            Dim SystemErrorHasOccurredAndNotRead As Boolean = statusReply.SystemErrorHasOccurredAndNotRead
+                            Dim SystemErrorExists As Boolean = statusReply.SystemErrorExists
                         Else
                             Dim retvals() As Object
 
@@ -153,31 +153,31 @@ Partial Public Class PropertyForm
                             Serializer.Serialize(Of FENREVELPacket)(streamv, MyPacket)
                             Dim bufv As Byte() = streamv.ToArray
 
-                            Dim retByte As Byte() = m_OPCWCF.SecureFENREVELProtobuf(bufv, loclUserAndPassword.User, loclUserAndPassword.PasswordEncrypted, m_RemoteSCADAHostNameSelected <> "")
+                            Dim retByte As Byte() = m_OPCWCF.SecureFENREVELProtobuf(bufv, networkUserAndPassword.User, networkUserAndPassword.PasswordEncrypted, m_RemoteSCADAHostNameSelected <> "")
 
                             Dim streamy As New MemoryStream(retByte)
                             ' Only replies from 306 on carry a timestamp. Older ones leave
                             ' timestamp empty, so the timestamp label keeps its last text.
                             If m_LastSelectedWelreZoVersionBaseOrRemoteSCADA >= 306 Then
-                                Dim tyy = Serializer.Deserialize(Of Service_Status_And_Tag_Value_Timestamp)(streamy)
-                                If tyy.Success Then
-                                    value = tyy.ValueAsString
-                                    Quality = tyy.Quality
-                                    timestamp = tyy.Timestamp
-                                    Runtime = tyy.Runtime
-                                    Dim LicenseString As String = tyy.LicenseString
-                                    Dim SystemErrorHasOccurredAndNotRead As Boolean = tyy.SystemErrorHasOccurredAndNotRead
-                                    Dim SystemErrorExists As Boolean = tyy.SystemErrorExists
+                                Dim tagReply = Serializer.Deserialize(Of Service_Status_And_Tag_Value_Timestamp)(streamy)
+                                If tagReply.Success Then
+                                    value = tagReply.ValueAsString
+                                    Quality = tagReply.Quality
+                                    timestamp = tagReply.Timestamp
+                                    Runtime = tagReply.Runtime
+                                    Dim LicenseString As String = tagReply.LicenseString
+                                    Dim SystemErrorHasOccurredAndNotRead As Boolean = tagReply.SystemErrorHasOccurredAndNotRead
+                                    Dim SystemErrorExists As Boolean = tagReply.SystemErrorExists
                                 End If
                             Else
-                                Dim tyy = Serializer.Deserialize(Of Service_Status_And_Tag_Value)(streamy)
-                                If tyy.Success Then
-                                    value = tyy.ValueAsString
-                                    Quality = tyy.Quality
-                                    Runtime = tyy.Runtime
-                                    Dim LicenseString As String = tyy.LicenseString
-                                    Dim SystemErrorHasOccurredAndNotRead As Boolean = tyy.SystemErrorHasOccurredAndNotRead
-                                    Dim SystemErrorExists As Boolean = tyy.SystemErrorExists
+                                Dim tagReply = Serializer.Deserialize(Of Service_Status_And_Tag_Value)(streamy)
+                                If tagReply.Success Then
+                                    value = tagReply.ValueAsString
+                                    Quality = tagReply.Quality
+                                    Runtime = tagReply.Runtime
+                                    Dim LicenseString As String = tagReply.LicenseString
+                                    Dim SystemErrorHasOccurredAndNotRead As Boolean = tagReply.SystemErrorHasOccurredAndNotRead
+                                    Dim SystemErrorExists As Boolean = tagReply.SystemErrorExists
                                 End If
                             End If
 

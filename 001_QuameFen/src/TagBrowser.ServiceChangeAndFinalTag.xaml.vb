@@ -111,8 +111,8 @@ Partial Public Class TagBrowser
 
                     Try
                         Dim output As New MemoryStream
-                        Dim mmm As Integer = 6
-                        ProtoBuf.Serializer.Serialize(output, mmm)
+                        Dim versionReplyFormat As Integer = 6
+                        ProtoBuf.Serializer.Serialize(output, versionReplyFormat)
                         Dim theparam As Byte() = output.ToArray
 
 
@@ -280,8 +280,8 @@ Partial Public Class TagBrowser
             If m_LastSelectedWelreZoVersionBaseOrRemoteSCADA >= 300 And m_OPCWCF.UseProtobuf = True Then
                 Try
                     Dim output As New MemoryStream
-                    Dim mmm As Integer = 6
-                    ProtoBuf.Serializer.Serialize(output, mmm)
+                    Dim versionReplyFormat As Integer = 6
+                    ProtoBuf.Serializer.Serialize(output, versionReplyFormat)
                     Dim theparam As Byte() = output.ToArray
                     Dim output2 As New MemoryStream
                     Dim myFENREVELPacket As New FENREVELPacket
