@@ -384,7 +384,7 @@ Partial Public Class PropertyForm
         ApplyChanges()
         ' ApplyChanges runs before the save prompt is decided, so the prompt flag never blocks the
         ' apply itself.
-        If (ConfigurationType = ConfigType.License Or 18 Or ConfigurationType = ConfigType.Options _
+        If (ConfigurationType = ConfigType.License Or ConfigType.ContainerHostLicense Or ConfigurationType = ConfigType.Options _
             Or ConfigurationType = ConfigType.SystemErrors Or ConfigurationType = ConfigType.SystemStatus) = 0 _
             AndAlso (Not ConfigurationType = ConfigType.Security And Not ConfigurationType = ConfigType.Users _
             Or m_LastSelectedWelreZoVersionBaseOrRemoteSCADA < 312) Then

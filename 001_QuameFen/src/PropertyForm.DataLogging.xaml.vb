@@ -399,7 +399,7 @@ Partial Public Class PropertyForm
                                     nopPkt.Version = 1
                                 End If
 
-                                nopPkt.CommandNumber = 151
+                                nopPkt.CommandNumber = FENREVELCommands.RemoveDB
                                 nopPkt.DataAsBytes = objArUP
 
                                 Serializer.Serialize(Of FENREVELPacket)(memStream, nopPkt)

@@ -138,7 +138,7 @@ Partial Public Class PropertyForm
 							Packet.Version = 1
 						End If
 						' Command 261 removes the report group named in the criteria.
-						Packet.CommandNumber = 261
+						Packet.CommandNumber = FENREVELCommands.RemoveReport
 						Packet.DataAsBytes = StringCriteria
 						ProtoBuf.Serializer.Serialize(Of FENREVELPacket)(MSProtobufPacket, Packet)
 						Dim ProtobufPacketBytes() As Byte = MSProtobufPacket.ToArray

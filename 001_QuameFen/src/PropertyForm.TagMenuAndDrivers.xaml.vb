@@ -511,7 +511,7 @@ Partial Public Class PropertyForm
                                 Else
                                     pac.Version = 1
                                 End If
-                                pac.CommandNumber = 169
+                                pac.CommandNumber = FENREVELCommands.RemoveDriver
                                 pac.DataAsBytes = ByteData
 
                                 Serializer.Serialize(Of FENREVELPacket)(msp, pac)
