@@ -386,8 +386,8 @@ Partial Public Class PropertyForm
                             End If
                         End If
                     Catch ex As Exception
-                        ' On failure StringResults stays Nothing, which leads to the step 23
-                        ' message.
+                        ' On failure StringResults stays Nothing, which leads to the export error
+                        ' message below.
                         SetAsOffline()
                     End Try
 
