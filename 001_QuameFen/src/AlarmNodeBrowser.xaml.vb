@@ -246,7 +246,7 @@ Public Class NetworkNodesBrowser
 
             Dim PortOption = ModuleNetworkConnect.CheckPreferredNetwork(LastNode, PortToConnect, PortToSave, False)
 
-            If PortOption = 0 Then
+            If PortOption = ENextConnectionType.NextConnectionType_TryNone Then
                 CheckBoxUseTCP.Foreground = New SolidColorBrush(Color.FromArgb(255, 214, 214, 214))
                 CheckBoxUseBackup.Foreground = New SolidColorBrush(Color.FromArgb(255, 214, 214, 214))
 
@@ -257,19 +257,19 @@ Public Class NetworkNodesBrowser
                 Return False
             End If
 
-            If PortOption = 1 Then
+            If PortOption = ENextConnectionType.NextConnectionType_UseTCP Then
                 CheckBoxUseTCP.Foreground = Brushes.LimeGreen
                 CheckBoxUseBackup.Foreground = New SolidColorBrush(Color.FromArgb(255, 214, 214, 214))
                 Dim tcpClient As New OASTCP.OASTCPClient
                 tcpClient.Connect(LastNode, PortToConnect)
                 m_OPCWCF = tcpClient
-            ElseIf PortOption = 2 Then
+            ElseIf PortOption = ENextConnectionType.NextConnectionType_UseBackup Then
                 CheckBoxUseBackup.Foreground = Brushes.LimeGreen
                 CheckBoxUseTCP.Foreground = New SolidColorBrush(Color.FromArgb(255, 214, 214, 214))
                 Dim tcpClient As New OASTCP.OASTCPClient
                 tcpClient.Connect(LastNode, PortToSave)
                 m_OPCWCF = tcpClient
-            ElseIf PortOption = 3 Then
+            ElseIf PortOption = ENextConnectionType.NextConnectionType_UseWCF Then
                 CheckBoxUseTCP.Foreground = New SolidColorBrush(Color.FromArgb(255, 214, 214, 214))
                 CheckBoxUseBackup.Foreground = New SolidColorBrush(Color.FromArgb(255, 214, 214, 214))
                 Dim serviceAddress = LastNode & ":58724"
@@ -345,10 +345,10 @@ Public Class NetworkNodesBrowser
                 Catch ex As Exception
                     'reading failed this time, stay with binary and continue
                     'make sure backup tries as needed
-                    If PortOption = 1 Then
+                    If PortOption = ENextConnectionType.NextConnectionType_UseTCP Then
                         'try backup port here only if first try was tcp and this fails
                         PortOption = ModuleNetworkConnect.CheckPreferredNetwork(LastNode, PortToConnect, PortToSave, True)
-                        If PortOption = 2 Then
+                        If PortOption = ENextConnectionType.NextConnectionType_UseBackup Then
                             'we are communicating with a backup
                             'TCP client connect:
 

@@ -328,7 +328,7 @@ Public Class AlarmNodesBrowser
       Dim NetworkPreference As Integer = 0
 
       NetworkPreference = ModuleNetworkConnect.CheckPreferredNetwork(ActiveNetworkNode, m_UsePort, m_BackupUsePort, False)
-      If NetworkPreference = 0 Then
+      If NetworkPreference = ENextConnectionType.NextConnectionType_TryNone Then
         Me.CheckBoxUseTCP.Foreground = New SolidColorBrush(Color.FromArgb(255, 214, 214, 214))
         Me.CheckBoxUseBackup.Foreground = New SolidColorBrush(Color.FromArgb(255, 214, 214, 214))
         Me.ButtonSelectNode.Background = Brushes.Firebrick
@@ -341,19 +341,19 @@ Public Class AlarmNodesBrowser
       End If
 
       Select Case NetworkPreference
-        Case 1
+        Case ENextConnectionType.NextConnectionType_UseTCP
           Me.CheckBoxUseTCP.Foreground = Brushes.LimeGreen
           Me.CheckBoxUseBackup.Foreground = New SolidColorBrush(Color.FromArgb(255, 214, 214, 214))
           Dim oasclient As New OASTCP.OASTCPClient
           oasclient.Connect(ActiveNetworkNode, m_UsePort)
           Me.m_OPCWCF = oasclient
-        Case 2
+        Case ENextConnectionType.NextConnectionType_UseBackup
           Me.CheckBoxUseBackup.Foreground = Brushes.LimeGreen
           Me.CheckBoxUseTCP.Foreground = New SolidColorBrush(Color.FromArgb(255, 214, 214, 214))
           Dim oasclient As New OASTCP.OASTCPClient
           oasclient.Connect(ActiveNetworkNode, m_BackupUsePort)
           Me.m_OPCWCF = oasclient
-        Case 3
+        Case ENextConnectionType.NextConnectionType_UseWCF
           Me.CheckBoxUseTCP.Foreground = New SolidColorBrush(Color.FromArgb(255, 214, 214, 214))
           Me.CheckBoxUseBackup.Foreground = New SolidColorBrush(Color.FromArgb(255, 214, 214, 214))
           Dim SubAddress As String = ActiveNetworkNode & ":58724"
@@ -417,9 +417,9 @@ Public Class AlarmNodesBrowser
           ServiceNodeRetrieved = NetworkNode
           m_BaseWelreZoVersion = CInt(VersionRetrieved(0))
         Catch ex As Exception
-          If NetworkPreference = 1 Then
+          If NetworkPreference = ENextConnectionType.NextConnectionType_UseTCP Then
             NetworkPreference = ModuleNetworkConnect.CheckPreferredNetwork(ActiveNetworkNode, m_UsePort, m_BackupUsePort, True)
-            If NetworkPreference = 2 Then
+            If NetworkPreference = ENextConnectionType.NextConnectionType_UseBackup Then
               Me.CheckBoxUseBackup.Foreground = Brushes.LimeGreen
               Me.CheckBoxUseTCP.Foreground = New SolidColorBrush(Color.FromArgb(255, 214, 214, 214))
               Dim oasclient As New OASTCP.OASTCPClient

@@ -541,8 +541,8 @@ Public Class DBFieldBrowser
                     Return False
                 End If
 
-                Dim Site As Integer = ModuleNetworkConnect.CheckPreferredNetwork(useNodeName, usePortNumber, useBackupPortNumber, False)
-                If Site = 0 Then
+                Dim PreferredNetwork As Integer = ModuleNetworkConnect.CheckPreferredNetwork(useNodeName, usePortNumber, useBackupPortNumber, False)
+                If PreferredNetwork = ENextConnectionType.NextConnectionType_TryNone Then
                     CheckBoxUseTCP.Foreground = New Windows.Media.SolidColorBrush(Windows.Media.Color.FromArgb(255, 214, 214, 214))
                     CheckBoxUseBackup.Foreground = New Windows.Media.SolidColorBrush(Windows.Media.Color.FromArgb(255, 214, 214, 214))
                     Me.ButtonSelectNode.Background = Windows.Media.Brushes.Firebrick
@@ -550,20 +550,20 @@ Public Class DBFieldBrowser
                     Me.m_RemoteSCADAHostNameSelected = ""
                     Me.m_OPCWCF = Nothing
                     Return False
-                ElseIf Site = 1 Then
+                ElseIf PreferredNetwork = ENextConnectionType.NextConnectionType_UseTCP Then
                     CheckBoxUseTCP.Foreground = Windows.Media.Brushes.LimeGreen
                     CheckBoxUseBackup.Foreground = New Windows.Media.SolidColorBrush(Windows.Media.Color.FromArgb(255, 214, 214, 214))
                     Dim i As New OASTCP.OASTCPClient
                     i.Connect(useNodeName, usePortNumber)
                     Me.m_OPCWCF = i
-                ElseIf Site = 2 Then
+                ElseIf PreferredNetwork = ENextConnectionType.NextConnectionType_UseBackup Then
 
                     CheckBoxUseBackup.Foreground = Windows.Media.Brushes.LimeGreen
                     CheckBoxUseTCP.Foreground = New Windows.Media.SolidColorBrush(Windows.Media.Color.FromArgb(255, 214, 214, 214))
                     Dim i As New OASTCP.OASTCPClient
                     i.Connect(useNodeName, useBackupPortNumber)
                     Me.m_OPCWCF = i
-                ElseIf Site = 3 Then
+                ElseIf PreferredNetwork = ENextConnectionType.NextConnectionType_UseWCF Then
                     CheckBoxUseTCP.Foreground = New Windows.Media.SolidColorBrush(Windows.Media.Color.FromArgb(255, 214, 214, 214))
                     CheckBoxUseBackup.Foreground = New Windows.Media.SolidColorBrush(Windows.Media.Color.FromArgb(255, 214, 214, 214))
 
@@ -639,9 +639,9 @@ Public Class DBFieldBrowser
                         m_LastSelectedWelreZoVersion = Returns(0)
                     Catch ex As Exception
                         ' the primary connection failed, try the backup port
-                        If Site = 1 Then
-                            Site = ModuleNetworkConnect.CheckPreferredNetwork(useNodeName, usePortNumber, useBackupPortNumber, True)
-                            If Site = 2 Then
+                        If PreferredNetwork = ENextConnectionType.NextConnectionType_UseTCP Then
+                            PreferredNetwork = ModuleNetworkConnect.CheckPreferredNetwork(useNodeName, usePortNumber, useBackupPortNumber, True)
+                            If PreferredNetwork = ENextConnectionType.NextConnectionType_UseBackup Then
                                 CheckBoxUseBackup.Foreground = Windows.Media.Brushes.LimeGreen
                                 CheckBoxUseTCP.Foreground = New Windows.Media.SolidColorBrush(Windows.Media.Color.FromArgb(255, 214, 214, 214))
 

@@ -686,7 +686,7 @@ Public Class LDCNodesBrowser
 
             Dim PreferredNetwork As Integer = CheckPreferredNetwork(Host, iPort, iBackUpPort, False)
 
-            If PreferredNetwork = 0 Then
+            If PreferredNetwork = ENextConnectionType.NextConnectionType_TryNone Then
                 CheckBoxUseTCP.Foreground = New SolidColorBrush(Color.FromArgb(255, 214, 214, 214))
                 CheckBoxUseBackup.Foreground = New SolidColorBrush(Color.FromArgb(255, 214, 214, 214))
 
@@ -701,7 +701,7 @@ Public Class LDCNodesBrowser
             End If
 
             Select Case PreferredNetwork
-                Case 1
+                Case ENextConnectionType.NextConnectionType_UseTCP
                     CheckBoxUseTCP.Foreground = Brushes.LimeGreen
                     CheckBoxUseBackup.Foreground = New SolidColorBrush(Color.FromArgb(255, 214, 214, 214))
                     Dim OASTCPClient1 = New OASTCP.OASTCPClient
@@ -709,14 +709,14 @@ Public Class LDCNodesBrowser
                     m_OPCWCF = OASTCPClient1
 
 
-                Case 2
+                Case ENextConnectionType.NextConnectionType_UseBackup
                     CheckBoxUseBackup.Foreground = Brushes.LimeGreen
                     CheckBoxUseTCP.Foreground = New SolidColorBrush(Color.FromArgb(255, 214, 214, 214))
                     Dim OASTCPClient1 = New OASTCP.OASTCPClient
                     OASTCPClient1.Connect(Host, iBackUpPort)
                     m_OPCWCF = OASTCPClient1
 
-                Case 3
+                Case ENextConnectionType.NextConnectionType_UseWCF
                     CheckBoxUseTCP.Foreground = New SolidColorBrush(Color.FromArgb(255, 214, 214, 214))
                     CheckBoxUseBackup.Foreground = New SolidColorBrush(Color.FromArgb(255, 214, 214, 214))
 
@@ -787,11 +787,11 @@ Public Class LDCNodesBrowser
 
                     m_LastSelectedWelreZoVersion = SecEngineValues(0)
                 Catch ex As Exception
-                    If PreferredNetwork = 1 Then
+                    If PreferredNetwork = ENextConnectionType.NextConnectionType_UseTCP Then
 
                         PreferredNetwork = CheckPreferredNetwork(Host, iPort, iBackUpPort, True)
 
-                        If PreferredNetwork = 2 Then
+                        If PreferredNetwork = ENextConnectionType.NextConnectionType_UseBackup Then
                             CheckBoxUseBackup.Foreground = Brushes.LimeGreen
                             CheckBoxUseTCP.Foreground = New SolidColorBrush(Color.FromArgb(255, 214, 214, 214))
                             Dim OASTCPClient1 = New OASTCP.OASTCPClient

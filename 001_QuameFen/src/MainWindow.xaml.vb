@@ -1029,26 +1029,26 @@ Public Class MainWindow
 
                 CheckPreferredNetCode = CheckPreferredNetwork(ServerName, PortIPv4, CheckNetPort, False)
                 Select Case CheckPreferredNetCode
-                    Case 0 ' Window service not running or networking not enabled.
+                    Case ENextConnectionType.NextConnectionType_TryNone ' Window service not running or networking not enabled.
                         Dim FormServiceFail As Window = New FormServiceConnectError
                         FormServiceFail.Owner = Me
                         FormServiceFail.WindowStartupLocation = WindowStartupLocation.CenterOwner
                         FormServiceFail.ShowDialog()
                         Return False
-                    Case 1 ' IPv4
+                    Case ENextConnectionType.NextConnectionType_UseTCP
 
                         Dim test6 As OASTCP.OASTCPClient = New OASTCP.OASTCPClient
                         test6.Connect(ServerName, PortIPv4)
                         m_OPCWCF = test6
                         Dim testv6 As OASTCP.OASTCPClient = New OASTCP.OASTCPClient
                         testv6.Connect(ServerName, PortIPv4)
-                    Case 2 'IPv6
+                    Case ENextConnectionType.NextConnectionType_UseBackup
                         Dim test6 As OASTCP.OASTCPClient = New OASTCP.OASTCPClient
                         test6.Connect(ServerName, CheckNetPort)
                         m_OPCWCF = test6
                         Dim testv6 As OASTCP.OASTCPClient = New OASTCP.OASTCPClient
                         testv6.Connect(ServerName, CheckNetPort)
-                    Case 3 ' Net.tcp
+                    Case ENextConnectionType.NextConnectionType_UseWCF ' Net.tcp
 
                         Dim HttpHostString As String = ServerName & ":58724"
                         Dim baseAddress As String = "net.tcp://" & HttpHostString & "/WelreZoService/OPCWCF/"
@@ -1125,7 +1125,7 @@ Public Class MainWindow
                     Catch ex As Exception
                         ' Http - Switch to Tcp
 
-                        If CheckPreferredNetCode = 1 Then
+                        If CheckPreferredNetCode = ENextConnectionType.NextConnectionType_UseTCP Then
                             PortNetIP = 58737
                             PortIPv4 = 58727
                             Dim CheckNetPort As Integer = PortNetIP ' Set Default Value
@@ -1150,7 +1150,7 @@ Public Class MainWindow
                             End If
 
                             CheckPreferredNetCode = CheckPreferredNetwork(ServerName, PortIPv4, CheckNetPort, True)
-                            If CheckPreferredNetCode = 2 Then
+                            If CheckPreferredNetCode = ENextConnectionType.NextConnectionType_UseBackup Then
                                 Dim test6 As OASTCP.OASTCPClient = New OASTCP.OASTCPClient
                                 test6.Connect(ServerName, CheckNetPort)
                                 m_OPCWCF = test6

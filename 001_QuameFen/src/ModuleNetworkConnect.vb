@@ -513,18 +513,18 @@ Module ModuleNetworkConnect
         If found = False Then  'try backupport
             found = ProcessSocketCheck(NetworkNode, localBackupPortNumber)  'try backuport
             If found = True Then
-                Return 2
+                Return ENextConnectionType.NextConnectionType_UseBackup
             Else
                 If backuponly = True Then
-                    Return 0
+                    Return ENextConnectionType.NextConnectionType_TryNone
                 End If
             End If
             If ProcessSocketCheck(NetworkNode, 58724) = True Then
-                Return 3
+                Return ENextConnectionType.NextConnectionType_UseWCF
             End If
-            Return 0
+            Return ENextConnectionType.NextConnectionType_TryNone
         End If
-        Return 1
+        Return ENextConnectionType.NextConnectionType_UseTCP
     End Function
 
     ''' <summary>
