@@ -321,10 +321,10 @@ Friend Class ClassClientNetworkNode
     End Sub
 
     Private Sub GetWelreZoServiceAsync()
-        Dim iVersion As Integer
+        Dim PreferredNetwork As Integer
         Dim bolIsOld As Boolean = False
         If m_BaseWelreZoVersion < 1 Then bolIsOld = True
-        Dim iStatus As Integer
+        Dim ServiceVersion As Integer
         Dim lngClientPacketRate As Integer = ClientPacketRate
         Dim NetworkUnP As ClassUserAndPassword = GetNetworkUserAndPassword(m_NetworkNode)
         If bolIsOld = True Then
@@ -350,14 +350,14 @@ Friend Class ClassClientNetworkNode
                         End Try
 
                     End If
-                    iVersion = CheckPreferredNetwork(strIP4ToUse, lngTCPPortNumberToUse, lngBackupPortNumberToUse, False)
-                    If iVersion = ConnectionType.NoConnection Then
+                    PreferredNetwork = CheckPreferredNetwork(strIP4ToUse, lngTCPPortNumberToUse, lngBackupPortNumberToUse, False)
+                    If PreferredNetwork = ConnectionType.NoConnection Then
                         m_OPCWCF = Nothing
                         m_BaseWelreZoVersion = 0
                         m_NodeWelreZoVersion = 0
                         m_RuntimeStatus = False
                     Else
-                        Select Case iVersion
+                        Select Case PreferredNetwork
                             Case ConnectionType.TCP
                                 Dim TCPConnection As New OASTCP.OASTCPClient
                                 TCPConnection.Connect(strIP4ToUse, lngTCPPortNumberToUse)
@@ -425,12 +425,12 @@ Friend Class ClassClientNetworkNode
                     If OldWay Then
                         Try
                             Dim results As Object() = ClassByteConvert.FromByte(m_OPCWCF.SecureWelreZo(ClassByteConvert.ToByte({1, "GetVersionAndClientPacketRate", VersionRequest})))
-                            iStatus = results(0)
+                            ServiceVersion = results(0)
                             lngClientPacketRate = results(1)
-                            m_BaseWelreZoVersion = iStatus
+                            m_BaseWelreZoVersion = ServiceVersion
                         Catch ex As Exception
                             Dim lngCheckIndex As Integer
-                            If iVersion = ConnectionType.TCP Then
+                            If PreferredNetwork = ConnectionType.TCP Then
                                 'Our first TCP connection failed so now we simply try to negotiate it again
                                 Dim lngTCPPortNumberToUse As Integer = m_TCPPortNumber
                                 Dim lngBackupPortNumberToUse As Integer = m_BackupPortNumber
@@ -451,8 +451,8 @@ Friend Class ClassClientNetworkNode
 
                                     End Try
                                 End If
-                                iVersion = CheckPreferredNetwork(strIP4ToUse, lngTCPPortNumberToUse, lngBackupPortNumberToUse, True)
-                                If iVersion = ConnectionType.OASTCP Then
+                                PreferredNetwork = CheckPreferredNetwork(strIP4ToUse, lngTCPPortNumberToUse, lngBackupPortNumberToUse, True)
+                                If PreferredNetwork = ConnectionType.OASTCP Then
                                     Dim TCPConnection As New OASTCP.OASTCPClient
                                     TCPConnection.Connect(strIP4ToUse, lngBackupPortNumberToUse)
                                     m_OPCWCF = TCPConnection
@@ -522,9 +522,9 @@ Friend Class ClassClientNetworkNode
                                     If FENREVELMsg.FENREVELVersion < 1 Then
                                         OldWay = True
                                     Else
-                                        iStatus = FENREVELMsg.FENREVELVersion
+                                        ServiceVersion = FENREVELMsg.FENREVELVersion
                                         lngClientPacketRate = FENREVELMsg.ClientPacketRate
-                                        m_NodeWelreZoVersion = iStatus
+                                        m_NodeWelreZoVersion = ServiceVersion
                                     End If
                                 Catch ex As Exception
                                     OldWay = True
@@ -534,9 +534,9 @@ Friend Class ClassClientNetworkNode
                             End If
                             If OldWay Then
                                 Dim results2 As Object() = ClassByteConvert.FromByte(m_OPCWCF.SecureWelreZo(ClassByteConvert.ToByte({2, 1, m_RemoteSCADAHostName, "", "GetVersionAndClientPacketRate", VersionRequest})))
-                                iStatus = results2(0)
+                                ServiceVersion = results2(0)
                                 lngClientPacketRate = results2(1)
-                                m_NodeWelreZoVersion = iStatus
+                                m_NodeWelreZoVersion = ServiceVersion
                             End If
                         Else
                             m_NodeWelreZoVersion = m_BaseWelreZoVersion
@@ -588,9 +588,9 @@ Friend Class ClassClientNetworkNode
                                 If FENREVELMsg.FENREVELVersion < 1 Then
                                     OldWay = True
                                 Else
-                                    iStatus = FENREVELMsg.FENREVELVersion
+                                    ServiceVersion = FENREVELMsg.FENREVELVersion
                                     lngClientPacketRate = FENREVELMsg.ClientPacketRate
-                                    m_NodeWelreZoVersion = iStatus
+                                    m_NodeWelreZoVersion = ServiceVersion
                                 End If
                             Catch ex As Exception
                                 OldWay = True
@@ -601,9 +601,9 @@ Friend Class ClassClientNetworkNode
                         End If
                         If OldWay Then
                             Dim results3 As Object() = ClassByteConvert.FromByte(m_OPCWCF.SecureWelreZo(ClassByteConvert.ToByte({2, 1, m_RemoteSCADAHostName, "", "GetVersionAndClientPacketRate", New Object() {6, ""}})))
-                            iStatus = results3(0)
+                            ServiceVersion = results3(0)
                             lngClientPacketRate = results3(1)
-                            m_NodeWelreZoVersion = iStatus
+                            m_NodeWelreZoVersion = ServiceVersion
                         End If
                     Else
                         m_NodeWelreZoVersion = m_BaseWelreZoVersion
@@ -648,9 +648,9 @@ Friend Class ClassClientNetworkNode
                         End Try
                         If OldWay Then
                             Dim results4 As Object() = ClassByteConvert.FromByte(m_OPCWCF.SecureWelreZo(ClassByteConvert.ToByte({1, "GetVersionAndClientPacketRate", New Object() {6}})))
-                            iStatus = results4(0)
+                            ServiceVersion = results4(0)
                             lngClientPacketRate = results4(1)
-                            m_BaseWelreZoVersion = iStatus
+                            m_BaseWelreZoVersion = ServiceVersion
                         End If
                     Catch ex2 As Exception
                         m_OPCWCF = Nothing

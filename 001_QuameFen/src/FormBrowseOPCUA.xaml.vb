@@ -203,8 +203,8 @@ Public Class FormBrowseOPCUA
 
                 End If
 
-                Dim tempStec As Object() = ClassByteConvert.FromByte(m_OPCWCF.SecureWelreZo(ClassByteConvert.ToByte(outSend)))
-                m_LastSelectedWelreZoVersion = CType(tempStec(0), Integer)
+                Dim VersionReply As Object() = ClassByteConvert.FromByte(m_OPCWCF.SecureWelreZo(ClassByteConvert.ToByte(outSend)))
+                m_LastSelectedWelreZoVersion = CType(VersionReply(0), Integer)
             End If
         Catch ex As Exception
             ' Any failure of the legacy version query ends here without a message. When browsing
@@ -600,8 +600,8 @@ Public Class FormBrowseOPCUA
 
                 End If
 
-                Dim tempStec As Object() = ClassByteConvert.FromByte(m_OPCWCF.SecureWelreZo(ClassByteConvert.ToByte(outSend)))
-                m_LastSelectedWelreZoVersion = CType(tempStec(0), Integer)
+                Dim VersionReply As Object() = ClassByteConvert.FromByte(m_OPCWCF.SecureWelreZo(ClassByteConvert.ToByte(outSend)))
+                m_LastSelectedWelreZoVersion = CType(VersionReply(0), Integer)
             End If
         Catch ex As Exception
             Return
@@ -838,10 +838,10 @@ Public Class FormBrowseOPCUA
     ''' </summary>
     Private Sub UAFolderSelected(sender As Object, e As RoutedEventArgs)
         Try
-            Dim foo As TreeViewItem = CType(sender, TreeViewItem)
-            If Not foo.IsSelected Then Exit Sub
-            If foo.Tag.ToString = m_LastTreeViewItemSelected Then Exit Sub
-            m_LastTreeViewItemSelected = foo.Tag.ToString
+            Dim FolderItem As TreeViewItem = CType(sender, TreeViewItem)
+            If Not FolderItem.IsSelected Then Exit Sub
+            If FolderItem.Tag.ToString = m_LastTreeViewItemSelected Then Exit Sub
+            m_LastTreeViewItemSelected = FolderItem.Tag.ToString
 
         Catch ex As Exception
 

@@ -981,8 +981,8 @@ Public Class MainWindow
 
     Private Function GetWelreZoService(ByVal NetworkNode As String, ByVal ForceConnect As Boolean, ByVal VerifyLogInUser As Boolean, ByVal UserToVerify As String, PasswordToVerify As String, ByVal ShowLogIn As Boolean) As Boolean
         Dim ServerName As String
-        Dim PortNetIP As Integer
-        Dim PortIPv4 As Integer
+        Dim DefaultBackupPort As Integer
+        Dim PrimaryPort As Integer
         Dim version As Integer
         Dim runtime As Boolean
         Dim LicenseString As String
@@ -991,9 +991,9 @@ Public Class MainWindow
         Try
             Dim CheckPreferredNetCode As Integer
             Try
-                PortNetIP = 58737
-                PortIPv4 = 58727
-                Dim CheckNetPort As Integer = PortNetIP ' Set Default Value
+                DefaultBackupPort = 58737
+                PrimaryPort = 58727
+                Dim BackupPort As Integer = DefaultBackupPort ' Set Default Value
                 ServerName = NetworkNode
                 Dim Index As Integer
                 'Split an optional port number off the node name
@@ -1008,7 +1008,7 @@ Public Class MainWindow
                         ServerName = ServerName.Remove(Index)
                     End If
                     Try
-                        PortIPv4 = System.Convert.ToInt32(PortStr)
+                        PrimaryPort = System.Convert.ToInt32(PortStr)
                     Catch
 
                     End Try
@@ -1027,7 +1027,7 @@ Public Class MainWindow
                     Return False
                 End If
 
-                CheckPreferredNetCode = CheckPreferredNetwork(ServerName, PortIPv4, CheckNetPort, False)
+                CheckPreferredNetCode = CheckPreferredNetwork(ServerName, PrimaryPort, BackupPort, False)
                 Select Case CheckPreferredNetCode
                     Case ENextConnectionType.NextConnectionType_TryNone ' Window service not running or networking not enabled.
                         Dim FormServiceFail As Window = New FormServiceConnectError
@@ -1037,17 +1037,17 @@ Public Class MainWindow
                         Return False
                     Case ENextConnectionType.NextConnectionType_UseTCP
 
-                        Dim test6 As OASTCP.OASTCPClient = New OASTCP.OASTCPClient
-                        test6.Connect(ServerName, PortIPv4)
-                        m_OPCWCF = test6
-                        Dim testv6 As OASTCP.OASTCPClient = New OASTCP.OASTCPClient
-                        testv6.Connect(ServerName, PortIPv4)
+                        Dim tcpClient As OASTCP.OASTCPClient = New OASTCP.OASTCPClient
+                        tcpClient.Connect(ServerName, PrimaryPort)
+                        m_OPCWCF = tcpClient
+                        Dim secondClient As OASTCP.OASTCPClient = New OASTCP.OASTCPClient
+                        secondClient.Connect(ServerName, PrimaryPort)
                     Case ENextConnectionType.NextConnectionType_UseBackup
-                        Dim test6 As OASTCP.OASTCPClient = New OASTCP.OASTCPClient
-                        test6.Connect(ServerName, CheckNetPort)
-                        m_OPCWCF = test6
-                        Dim testv6 As OASTCP.OASTCPClient = New OASTCP.OASTCPClient
-                        testv6.Connect(ServerName, CheckNetPort)
+                        Dim tcpClient As OASTCP.OASTCPClient = New OASTCP.OASTCPClient
+                        tcpClient.Connect(ServerName, BackupPort)
+                        m_OPCWCF = tcpClient
+                        Dim secondClient As OASTCP.OASTCPClient = New OASTCP.OASTCPClient
+                        secondClient.Connect(ServerName, BackupPort)
                     Case ENextConnectionType.NextConnectionType_UseWCF ' Net.tcp
 
                         Dim HttpHostString As String = ServerName & ":58724"
@@ -1068,7 +1068,7 @@ Public Class MainWindow
                         If Factory.State = ServiceModel.CommunicationState.Opened Then
                             DirectCast(m_OPCWCF, ServiceModel.IContextChannel).OperationTimeout = New TimeSpan(1, 0, 0)
                         End If
-                        Dim testv6 As System.ServiceModel.ChannelFactory(Of IOPCWCF) = New System.ServiceModel.ChannelFactory(Of IOPCWCF)(binaryTCP, factoryAddress)
+                        Dim secondFactory As System.ServiceModel.ChannelFactory(Of IOPCWCF) = New System.ServiceModel.ChannelFactory(Of IOPCWCF)(binaryTCP, factoryAddress)
                 End Select
             Catch
 
@@ -1126,9 +1126,9 @@ Public Class MainWindow
                         ' Http - Switch to Tcp
 
                         If CheckPreferredNetCode = ENextConnectionType.NextConnectionType_UseTCP Then
-                            PortNetIP = 58737
-                            PortIPv4 = 58727
-                            Dim CheckNetPort As Integer = PortNetIP ' Set Default Value
+                            DefaultBackupPort = 58737
+                            PrimaryPort = 58727
+                            Dim BackupPort As Integer = DefaultBackupPort ' Set Default Value
                             ServerName = NetworkNode
                             Dim Index As Integer
                             'Split an optional port number off the node name
@@ -1143,19 +1143,19 @@ Public Class MainWindow
                                     ServerName = ServerName.Remove(Index)
                                 End If
                                 Try
-                                    PortIPv4 = System.Convert.ToInt32(PortStr)
+                                    PrimaryPort = System.Convert.ToInt32(PortStr)
                                 Catch
 
                                 End Try
                             End If
 
-                            CheckPreferredNetCode = CheckPreferredNetwork(ServerName, PortIPv4, CheckNetPort, True)
+                            CheckPreferredNetCode = CheckPreferredNetwork(ServerName, PrimaryPort, BackupPort, True)
                             If CheckPreferredNetCode = ENextConnectionType.NextConnectionType_UseBackup Then
-                                Dim test6 As OASTCP.OASTCPClient = New OASTCP.OASTCPClient
-                                test6.Connect(ServerName, CheckNetPort)
-                                m_OPCWCF = test6
-                                Dim testv6 As OASTCP.OASTCPClient = New OASTCP.OASTCPClient
-                                testv6.Connect(ServerName, CheckNetPort)
+                                Dim tcpClient As OASTCP.OASTCPClient = New OASTCP.OASTCPClient
+                                tcpClient.Connect(ServerName, BackupPort)
+                                m_OPCWCF = tcpClient
+                                Dim secondClient As OASTCP.OASTCPClient = New OASTCP.OASTCPClient
+                                secondClient.Connect(ServerName, BackupPort)
 
                                 Dim CommandInfo As New MemoryStream
                                 Dim FENREVELPacket As New FENREVELPacket

@@ -203,12 +203,12 @@ Partial Public Class TagBrowser
                         Encryptedpassword = encrypt.EncryptData(Password)
                     End If
 
-                    Dim collectiontabit As Boolean = True
-                    Dim tabcount As Integer = 0
-                    ' Attempt count: a failure prompts again while tabcount is 0 to 5, so there
+                    Dim RetryLogIn As Boolean = True
+                    Dim FailedAttempts As Integer = 0
+                    ' Attempt count: a failure prompts again while FailedAttempts is 0 to 5, so there
                     ' are at most 7 tries, the first plus 6 re-entries. Cancelling any prompt ends
                     ' the loop with no message.
-                    While collectiontabit
+                    While RetryLogIn
 
                         Dim Ver_User_PassData As New Ver_User_Pass
                         Ver_User_PassData.Version = 1
@@ -222,30 +222,30 @@ Partial Public Class TagBrowser
 
                         ' The payload is nested. Ver_User_Pass is serialized into DataAsBytes of a
                         ' FENREVELPacket, and the packet is serialized again before sending.
-                        Dim fs43 As New MemoryStream()
-                        ProtoBuf.Serializer.Serialize(fs43, Ver_User_PassData)
-                        Dim protodata2() As Byte = fs43.ToArray
+                        Dim VerUserPassStream As New MemoryStream()
+                        ProtoBuf.Serializer.Serialize(VerUserPassStream, Ver_User_PassData)
+                        Dim protodata2() As Byte = VerUserPassStream.ToArray
 
-                        Dim OPSecurityFileTransfer As New MemoryStream()
+                        Dim PacketStream As New MemoryStream()
                         Dim tOP As New FENREVELPacket
                         tOP.Version = 1
                         tOP.CommandNumber = Commands.SecurityLogon
                         tOP.DataAsBytes = protodata2
-                        ProtoBuf.Serializer.Serialize(OPSecurityFileTransfer, tOP)
-                        Dim Secureprotodata() As Byte = OPSecurityFileTransfer.ToArray
+                        ProtoBuf.Serializer.Serialize(PacketStream, tOP)
+                        Dim Secureprotodata() As Byte = PacketStream.ToArray
 
-                        Dim decryptedString() As Byte
-                        decryptedString = Me.m_OPCWCF.SecureFENREVELProtobuf(Secureprotodata, UserName, Encryptedpassword, False)
+                        Dim ReplyBytes() As Byte
+                        ReplyBytes = Me.m_OPCWCF.SecureFENREVELProtobuf(Secureprotodata, UserName, Encryptedpassword, False)
 
-                        Dim ms3 As New MemoryStream(decryptedString)
+                        Dim ms3 As New MemoryStream(ReplyBytes)
                         ' The reply is a string array. Element 0 is "Success" or not, and on
                         ' failure element 1 holds the text shown to the user, so a failure reply
                         ' needs at least two elements.
                         Dim value() As String = ProtoBuf.Serializer.Deserialize(Of String())(ms3)
 
                         If value(0) <> "Success" Then
-                            If tabcount > 5 Then
-                                collectiontabit = False
+                            If FailedAttempts > 5 Then
+                                RetryLogIn = False
                                 Xceed.Wpf.Toolkit.MessageBox.Show(value(1), "Too many attemps", MessageBoxButton.OK, MessageBoxImage.Error)
                             Else
 
@@ -271,16 +271,16 @@ Partial Public Class TagBrowser
                                         Encryptedpassword = ""
                                     End If
                                 Else
-                                    collectiontabit = False
+                                    RetryLogIn = False
                                 End If
-                                tabcount += 1
+                                FailedAttempts += 1
                             End If
                         Else
                             ' The session is recorded only after the server reports success.
                             ' parentMainWindow must be set by this point.
                             LogIn(UserName, Password, m_NetworkNode)
                             parentMainWindow.lblLogin.Content = "Log Off - " & ModuleNetworkConnect.GetLogOffName()
-                            collectiontabit = False
+                            RetryLogIn = False
                         End If
 
                     End While
