@@ -87,7 +87,7 @@ Public Class AlarmGroupBrowser
                 W.row2.Height = New GridLength(0)
                 W.Title = "Log Into Network Node"
                 If W.ShowDialog Then
-                    If m_LastSelectedWelreZoVersion >= 302 And CBool(m_OPCWCF.UseProtobuf) Then
+                    If m_LastSelectedWelreZoVersion >= 302 And m_OPCWCF.UseProtobuf Then
                         Dim Username As String = W.tbUser.Text
                         Dim Password As String = W.tbPassword.Password
                         Dim EncryptedPass As String = ""
@@ -117,7 +117,7 @@ Public Class AlarmGroupBrowser
                             OP.DataAsBytes = bytesvup
                             ProtoBuf.Serializer.Serialize(protostreamOP, OP)
                             Dim bytesOP() As Byte = protostreamOP.ToArray
-                            Dim bytesOPsecure() As Byte = CType(m_OPCWCF, IOPCWCF).SecureFENREVELProtobuf(bytesOP, Username, EncryptedPass, False)
+                            Dim bytesOPsecure() As Byte = m_OPCWCF.SecureFENREVELProtobuf(bytesOP, Username, EncryptedPass, False)
                             Dim serStream As New IO.MemoryStream(bytesOPsecure)
                             Dim ResponseParams() As String = ProtoBuf.Serializer.Deserialize(Of String())(serStream)
                             If ResponseParams(0) <> "Success" Then
@@ -802,7 +802,7 @@ Public Class AlarmGroupBrowser
                     W.row2.Height = New GridLength(0)
                     W.Title = "Log Into LDC Node"
                     If W.ShowDialog Then
-                        If m_LastSelectedWelreZoVersion >= 302 And CBool(m_OPCWCF.UseProtobuf) Then
+                        If m_LastSelectedWelreZoVersion >= 302 And m_OPCWCF.UseProtobuf Then
 
 
                             Dim Username As String = W.tbUser.Text
@@ -844,7 +844,7 @@ Public Class AlarmGroupBrowser
                                 OP.DataAsBytes = bytesvup
                                 ProtoBuf.Serializer.Serialize(protostreamOP, OP)
                                 Dim bytesOP() As Byte = protostreamOP.ToArray
-                                Dim bytesOPsecure() As Byte = CType(m_OPCWCF, IOPCWCF).SecureFENREVELProtobuf(bytesOP, cred.User, cred.PasswordEncrypted, (tempRSCADAstr <> ""))
+                                Dim bytesOPsecure() As Byte = m_OPCWCF.SecureFENREVELProtobuf(bytesOP, cred.User, cred.PasswordEncrypted, (tempRSCADAstr <> ""))
                                 Dim serStream As New IO.MemoryStream(bytesOPsecure)
                                 Dim ResponseParams() As String = ProtoBuf.Serializer.Deserialize(Of String())(serStream)
                                 If ResponseParams(0) <> "Success" Then

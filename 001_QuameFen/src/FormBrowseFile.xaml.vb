@@ -830,11 +830,11 @@ Public Class FormBrowseFile
                 GetFilesAndFolder(tn, tn.Tag)
                 m_lastSelectedNode = tn
                 If (m_PreExpandFilePath = "") And (m_Ready) Then
-                    Dim TagString As String = CType(tn, System.Windows.Controls.TreeViewItem).Tag
-                    If (CType(tn, System.Windows.Controls.TreeViewItem).Parent IsNot Nothing) Or (m_OSSepChar = "/") Then
+                    Dim TagString As String = tn.Tag
+                    If (tn.Parent IsNot Nothing) Or (m_OSSepChar = "/") Then
                         Try
                             Dim ParentItem As System.Windows.Controls.TreeViewItem
-                            ParentItem = CType(tn, System.Windows.Controls.TreeViewItem).Parent
+                            ParentItem = tn.Parent
                             If (e.OriginalSource.Tag IsNot Nothing) _
                                 Or (m_OSSepChar = "/") Then
                                 TagString = TagString & m_OSSepChar

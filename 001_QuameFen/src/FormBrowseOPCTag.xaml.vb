@@ -914,7 +914,6 @@ try112:
                         iterm = iterm + 1
                         Dim ResultOPCItemType As String = OPCBranchServers(iterm)
                         iterm = iterm + 1
-                        Dim ResultOPCTag As String = DirectCast(ResultOPCItemType, String)
                         mTreeViewItem = New TreeViewItem
                         Dim label = New Label With {
                                 .Style = FindResource("LabelStyleFolder")
@@ -928,7 +927,7 @@ try112:
                         AddHandler mTreeViewItem.Selected, Sub()
                                                                BranchSelected()
                                                            End Sub
-                        mTreeViewItem.Tag = "Folder!" + ResultOPCTag
+                        mTreeViewItem.Tag = "Folder!" + ResultOPCItemType
                         SelectedNode.Items.Add(mTreeViewItem)
                     End While
                 End If

@@ -635,7 +635,7 @@ Module ModuleNetworkConnect
             If Index > 0 Then
                 returnstring &= "|"
             End If
-            returnstring &= CType(ArrayOfStrings(Index), String)
+            returnstring &= ArrayOfStrings(Index)
         Next
         Return returnstring
     End Function
@@ -653,7 +653,7 @@ Module ModuleNetworkConnect
             If Index > 0 Then
                 returnstring &= "|"
             End If
-            returnstring &= CType(ArrayOfInts(Index), Integer).ToString
+            returnstring &= ArrayOfInts(Index).ToString
         Next
         Return returnstring
     End Function

@@ -124,7 +124,7 @@ Partial Public Class PropertyForm
                             Dim RetValHeader As Byte() = m_OPCWCF.SecureFENREVELProtobuf(PacketDigestBytes, UserAndPassword.User, UserAndPassword.PasswordEncrypted, m_RemoteSCADAHostNameSelected <> "")
                             Dim MSBack As New MemoryStream(RetValHeader)
 
-                            HeaderString = CType(Serializer.Deserialize(Of String)(MSBack), String)
+                            HeaderString = Serializer.Deserialize(Of String)(MSBack)
 
                         ElseIf m_RemoteSCADAHostNameSelected <> "" Then
                             ' The legacy call through a remote host is framed as {2, 1, host, "",
@@ -228,7 +228,7 @@ Partial Public Class PropertyForm
                                 End Try
                             End If
                             Dim MSBack As New MemoryStream(RetVal2)
-                            CSVReturnDB = CType(Serializer.Deserialize(Of CSV_DB_With_Fields_Export)(MSBack), CSV_DB_With_Fields_Export)
+                            CSVReturnDB = Serializer.Deserialize(Of CSV_DB_With_Fields_Export)(MSBack)
 
                         ElseIf m_RemoteSCADAHostNameSelected <> "" Then
 
@@ -515,7 +515,7 @@ Partial Public Class PropertyForm
                         Dim RetVal As Byte() = m_OPCWCF.SecureFENREVELProtobuf(PacketDigestBytes, UserAndPassword.User, UserAndPassword.PasswordEncrypted, m_RemoteSCADAHostNameSelected <> "")
                         Dim MSBack As New MemoryStream(RetVal)
 
-                        RetValA = CType(Serializer.Deserialize(Of String())(MSBack), String())
+                        RetValA = Serializer.Deserialize(Of String())(MSBack)
 
                     Else
 
