@@ -314,7 +314,7 @@ Public Class NetworkNodesBrowser
                 Dim OP As New FENREVELPacket()
                 OP.Version = 1
                 OP.LDCMode = 0
-                OP.CommandNumber = 300 'get FENREVEL version
+                OP.CommandNumber = command.GetFENREVELVersion 'get FENREVEL version
                 OP.DataAsBytes = SharedGetFENREVELVersionRequest
                 Serializer.Serialize(Of FENREVELPacket)(ms2, OP)
                 Dim SharedGetVersionData As Byte() = ms2.ToArray()
@@ -367,7 +367,7 @@ Public Class NetworkNodesBrowser
                             Dim OP6 As New FENREVELPacket()
                             OP6.Version = 1
                             OP6.LDCMode = 0
-                            OP6.CommandNumber = 300 'get version
+                            OP6.CommandNumber = command.GetFENREVELVersion 'get version
                             OP6.DataAsBytes = SharedGetVersion6
                             Serializer.Serialize(Of FENREVELPacket)(ms2_v6, OP6)
                             Dim SharedGetVersionData As Byte() = ms2_v6.ToArray()

@@ -115,7 +115,7 @@ Public Class AlarmNodesBrowser
 
           Dim pb_ByteStream As New IO.MemoryStream
           Dim fenrevel_packet As New FENREVELPacket With {.Version = 1,
-            .CommandNumber = 27,
+            .CommandNumber = command.GetConnectedClients,
             .DataAsBytes = verUserPassBytes}
           ProtoBuf.Serializer.Serialize(pb_ByteStream, fenrevel_packet)
           Dim pb_verUserPassBytes() As Byte = pb_ByteStream.ToArray
@@ -384,12 +384,12 @@ Public Class AlarmNodesBrowser
       Try
         Dim ByteStream As New IO.MemoryStream
 
-        Dim command As Integer = 6
-        ProtoBuf.Serializer.Serialize(ByteStream, command)
+        Dim VersionRequest As Integer = 6
+        ProtoBuf.Serializer.Serialize(ByteStream, VersionRequest)
         Dim helloBytes() As Byte = ByteStream.ToArray
 
         Dim fenrevelByteStream As New IO.MemoryStream
-        Dim fenrevel_packet As New FENREVELPacket With {.Version = 1, .LDCMode = 0, .CommandNumber = 300,
+        Dim fenrevel_packet As New FENREVELPacket With {.Version = 1, .LDCMode = 0, .CommandNumber = command.GetFENREVELVersion,
                                               .DataAsBytes = helloBytes}
 
         ProtoBuf.Serializer.Serialize(fenrevelByteStream, fenrevel_packet)
@@ -427,12 +427,12 @@ Public Class AlarmNodesBrowser
               Me.m_OPCWCF = oasclient
               Dim ByteStream As New IO.MemoryStream
 
-              Dim command As Integer = 6
-              ProtoBuf.Serializer.Serialize(ByteStream, command)
+              Dim VersionRequest As Integer = 6
+              ProtoBuf.Serializer.Serialize(ByteStream, VersionRequest)
               Dim helloBytes() As Byte = ByteStream.ToArray
 
               Dim fenrevelByteStream As New IO.MemoryStream
-              Dim fenrevel_packet As New FENREVELPacket With {.Version = 1, .LDCMode = 0, .CommandNumber = 300,
+              Dim fenrevel_packet As New FENREVELPacket With {.Version = 1, .LDCMode = 0, .CommandNumber = command.GetFENREVELVersion,
                                                     .DataAsBytes = helloBytes}
 
               ProtoBuf.Serializer.Serialize(fenrevelByteStream, fenrevel_packet)

@@ -108,7 +108,7 @@ Public Class DBFieldBrowser
                         Dim s11 As New MemoryStream
                         Dim FENREVELPacket As New FENREVELPacket
                         FENREVELPacket.Version = 1
-                        FENREVELPacket.CommandNumber = 383
+                        FENREVELPacket.CommandNumber = command.Ver_Vefiry_User_Pass
                         FENREVELPacket.DataAsBytes = bytearray11
                         ProtoBuf.Serializer.Serialize(Of FENREVELPacket)(s11, FENREVELPacket)
                         Dim bytearray11a As Byte() = s11.ToArray()
@@ -229,7 +229,7 @@ Public Class DBFieldBrowser
                         FENREVELPacket.Version = 1
                     End If
 
-                    FENREVELPacket.CommandNumber = 300
+                    FENREVELPacket.CommandNumber = command.GetFENREVELVersion
                     FENREVELPacket.DataAsBytes = bytearray1
                     ProtoBuf.Serializer.Serialize(Of FENREVELPacket)(s2, FENREVELPacket)
                     Dim bytearray2 As Byte() = s2.ToArray()
@@ -314,7 +314,7 @@ Public Class DBFieldBrowser
                             Dim s1 As New MemoryStream
                             Dim FENREVELPacket As New FENREVELPacket
                             FENREVELPacket.Version = 1
-                            FENREVELPacket.CommandNumber = 27
+                            FENREVELPacket.CommandNumber = command.GetConnectedClients
                             FENREVELPacket.DataAsBytes = bytearray1a
                             ProtoBuf.Serializer.Serialize(Of FENREVELPacket)(s1, FENREVELPacket)
                             Dim bytearray1 As Byte() = s1.ToArray()
@@ -609,7 +609,7 @@ Public Class DBFieldBrowser
                     Dim FENREVELPacket As New FENREVELPacket
                     FENREVELPacket.Version = 1
                     FENREVELPacket.LDCMode = 0
-                    FENREVELPacket.CommandNumber = 300
+                    FENREVELPacket.CommandNumber = command.GetFENREVELVersion
                     FENREVELPacket.DataAsBytes = bytearray1
                     ProtoBuf.Serializer.Serialize(Of FENREVELPacket)(s2, FENREVELPacket)
                     Dim bytearray2 As Byte() = s2.ToArray()
@@ -658,7 +658,7 @@ Public Class DBFieldBrowser
                                 Dim FENREVELPacket As New FENREVELPacket
                                 FENREVELPacket.Version = 1
                                 FENREVELPacket.LDCMode = 0
-                                FENREVELPacket.CommandNumber = 300
+                                FENREVELPacket.CommandNumber = command.GetFENREVELVersion
                                 FENREVELPacket.DataAsBytes = bytearray1
                                 ProtoBuf.Serializer.Serialize(Of FENREVELPacket)(s2, FENREVELPacket)
                                 Dim bytearray2 As Byte() = s2.ToArray()
@@ -770,7 +770,7 @@ Public Class DBFieldBrowser
                                     FENREVELPacket.Version = 1
                                 End If
 
-                                FENREVELPacket.CommandNumber = 383
+                                FENREVELPacket.CommandNumber = command.Ver_Vefiry_User_Pass
                                 FENREVELPacket.DataAsBytes = bytearray11
                                 ProtoBuf.Serializer.Serialize(Of FENREVELPacket)(s11, FENREVELPacket)
                                 Dim bytearray11a As Byte() = s11.ToArray()
@@ -835,7 +835,7 @@ Public Class DBFieldBrowser
                     Else
                         FENREVELPacket.Version = 1
                     End If
-                    FENREVELPacket.CommandNumber = 300
+                    FENREVELPacket.CommandNumber = command.GetFENREVELVersion
                     FENREVELPacket.DataAsBytes = bytearray1
                     ProtoBuf.Serializer.Serialize(Of FENREVELPacket)(s2, FENREVELPacket)
                     Dim bytearray2 As Byte() = s2.ToArray()

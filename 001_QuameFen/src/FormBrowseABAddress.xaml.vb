@@ -206,8 +206,8 @@ Public Class FormBrowseABAddress
                     Dim memStream1 As New MemoryStream()
                     ' GetVersion takes the argument 6 on both paths: here as a bare serialized int
                     ' inside command 300, and below as Param(0).
-                    Dim Command As Integer = 6
-                    ProtoBuf.Serializer.Serialize(Of Integer)(memStream1, Command)
+                    Dim VersionRequest As Integer = 6
+                    ProtoBuf.Serializer.Serialize(Of Integer)(memStream1, VersionRequest)
                     Dim ByteArray As Byte() = memStream1.ToArray
 
 
@@ -224,7 +224,7 @@ Public Class FormBrowseABAddress
                         NewOASPacket.Version = 1
                     End If
 
-                    NewOASPacket.CommandNumber = 300 'get Version
+                    NewOASPacket.CommandNumber = command.GetFENREVELVersion 'get Version
                     NewOASPacket.DataAsBytes = ByteArray
 
                     Serializer.Serialize(Of OASPacket)(memstream2, NewOASPacket)
@@ -422,8 +422,8 @@ Public Class FormBrowseABAddress
                 Try ' if not able to use protobuf, 
                     ' Convert Data to Serialized Byte
                     Dim memStream1 As New MemoryStream()
-                    Dim Command As Integer = 6
-                    ProtoBuf.Serializer.Serialize(Of Integer)(memStream1, Command)
+                    Dim VersionRequest As Integer = 6
+                    ProtoBuf.Serializer.Serialize(Of Integer)(memStream1, VersionRequest)
                     Dim ByteArray As Byte() = memStream1.ToArray
 
 
@@ -437,7 +437,7 @@ Public Class FormBrowseABAddress
                         NewOASPacket.Version = 1
                     End If
 
-                    NewOASPacket.CommandNumber = 300 'get Version
+                    NewOASPacket.CommandNumber = command.GetFENREVELVersion 'get Version
                     NewOASPacket.DataAsBytes = ByteArray
 
                     Serializer.Serialize(Of OASPacket)(memstream2, NewOASPacket)

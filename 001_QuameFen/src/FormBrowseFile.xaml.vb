@@ -162,7 +162,7 @@ Public Class FormBrowseFile
                     Else
                         FENREVELPacket.Version = 1
                     End If
-                    FENREVELPacket.CommandNumber = 300
+                    FENREVELPacket.CommandNumber = command.GetFENREVELVersion
                     FENREVELPacket.DataAsBytes = TempParameters
                     ProtoBuf.Serializer.Serialize(ReturnMemoryStream, FENREVELPacket)
                     Dim ByteResults() As Byte = ReturnMemoryStream.ToArray

@@ -187,7 +187,7 @@ Public Class FormBrowseMultipleOPCItems
             SendStruct.Version = 1
           End If
 
-          SendStruct.CommandNumber = 300
+          SendStruct.CommandNumber = command.GetFENREVELVersion
           SendStruct.DataAsBytes = CommandData
           ProtoBuf.Serializer.Serialize(Of FENREVELPacket)(ProtobufStream2, SendStruct) 'Put the request into the structure
           Dim CommandForSending As Byte() = ProtobufStream2.ToArray
@@ -399,7 +399,7 @@ Public Class FormBrowseMultipleOPCItems
               SendStruct.Version = 1
             End If
 
-            SendStruct.CommandNumber = 300
+            SendStruct.CommandNumber = command.GetFENREVELVersion
             SendStruct.DataAsBytes = CommandData
             ProtoBuf.Serializer.Serialize(Of FENREVELPacket)(ProtobufStream2, SendStruct) 'Put the request into the structure
             Dim CommandForSending As Byte() = ProtobufStream2.ToArray
@@ -979,7 +979,7 @@ Public Class FormBrowseMultipleOPCItems
                   SendStruct.Version = 1
                 End If
 
-                SendStruct.CommandNumber = 300
+                SendStruct.CommandNumber = command.GetFENREVELVersion
                 SendStruct.DataAsBytes = CommandData
                 ProtoBuf.Serializer.Serialize(Of FENREVELPacket)(ProtobufStream2, SendStruct) 'Put the request into the structure
                 Dim CommandForSending As Byte() = ProtobufStream2.ToArray
@@ -1169,7 +1169,7 @@ Public Class FormBrowseMultipleOPCItems
                 SendStruct.Version = 1
               End If
 
-              SendStruct.CommandNumber = 300
+              SendStruct.CommandNumber = command.GetFENREVELVersion
               SendStruct.DataAsBytes = CommandData
               ProtoBuf.Serializer.Serialize(Of FENREVELPacket)(ProtobufStream2, SendStruct) 'Put the request into the structure
               Dim CommandForSending As Byte() = ProtobufStream2.ToArray
@@ -1492,7 +1492,7 @@ Public Class FormBrowseMultipleOPCItems
                 SendStruct.Version = 1
               End If
 
-              SendStruct.CommandNumber = 300
+              SendStruct.CommandNumber = command.GetFENREVELVersion
               SendStruct.DataAsBytes = CommandData
               ProtoBuf.Serializer.Serialize(Of FENREVELPacket)(ProtobufStream2, SendStruct) 'Put the request into the structure
               Dim CommandForSending As Byte() = ProtobufStream2.ToArray

@@ -246,7 +246,7 @@ Public Class FormBrowseOPCTag
                     Else
                         serverdata.Version = 1
                     End If
-                    serverdata.CommandNumber = 300
+                    serverdata.CommandNumber = command.GetFENREVELVersion
                     serverdata.DataAsBytes = versionbytes
                     Protobuf.Serializer.Serialize(Of FENREVELPacket)(serverStream, serverdata)
                     bytes = serverStream.ToArray
@@ -653,7 +653,7 @@ try112:
                     Else
                         serverdata.Version = 1
                     End If
-                    serverdata.CommandNumber = 300
+                    serverdata.CommandNumber = command.GetFENREVELVersion
                     serverdata.DataAsBytes = versionbytes
                     Protobuf.Serializer.Serialize(Of FENREVELPacket)(serverStream, serverdata)
                     bytes = serverStream.ToArray
@@ -1047,7 +1047,7 @@ try112:
                     Else
                         serverdata.Version = 1
                     End If
-                    serverdata.CommandNumber = 300
+                    serverdata.CommandNumber = command.GetFENREVELVersion
                     serverdata.DataAsBytes = versionbytes
                     Protobuf.Serializer.Serialize(Of FENREVELPacket)(serverStream, serverdata)
                     bytes = serverStream.ToArray
@@ -1973,7 +1973,7 @@ try112:
                     Else
                         serverdata.Version = 1
                     End If
-                    serverdata.CommandNumber = 300
+                    serverdata.CommandNumber = command.GetFENREVELVersion
                     serverdata.DataAsBytes = versionbytes
                     Protobuf.Serializer.Serialize(Of FENREVELPacket)(serverStream, serverdata)
                     bytes = serverStream.ToArray
@@ -2086,7 +2086,7 @@ try112:
                             Else
                                 serverdata.Version = 1
                             End If
-                            serverdata.CommandNumber = 300
+                            serverdata.CommandNumber = command.GetFENREVELVersion
                             serverdata.DataAsBytes = versionbytes
                             Protobuf.Serializer.Serialize(Of FENREVELPacket)(serverStream, serverdata)
                             bytes = serverStream.ToArray

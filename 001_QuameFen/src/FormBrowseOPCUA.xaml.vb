@@ -156,7 +156,7 @@ Public Class FormBrowseOPCUA
                     Else
                         packet.Version = 1
                     End If
-                    packet.CommandNumber = 300
+                    packet.CommandNumber = command.GetFENREVELVersion
                     packet.DataAsBytes = dataProtobuf_GetVersion
                     ProtoBuf.Serializer.Serialize(outputStream, packet)
                     Dim data As Byte() = outputStream.ToArray
@@ -556,7 +556,7 @@ Public Class FormBrowseOPCUA
                     Else
                         packet.Version = 1
                     End If
-                    packet.CommandNumber = 300
+                    packet.CommandNumber = command.GetFENREVELVersion
                     packet.DataAsBytes = dataProtobuf_GetVersion
                     ProtoBuf.Serializer.Serialize(outputStream, packet)
                     Dim data As Byte() = outputStream.ToArray

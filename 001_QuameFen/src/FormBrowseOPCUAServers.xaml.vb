@@ -99,7 +99,7 @@ Partial Public Class FormBrowseOPCUAServers
                         v.Version = 1
                     End If
 
-                    v.CommandNumber = 300
+                    v.CommandNumber = command.GetFENREVELVersion
                     v.DataAsBytes = ms2bytes
 
                     ProtoBuf.Serializer.Serialize(Of FENREVELPacket)(msFENREVEL, v)
@@ -341,7 +341,7 @@ Partial Public Class FormBrowseOPCUAServers
                                 v.Version = 1
                             End If
 
-                            v.CommandNumber = 300
+                            v.CommandNumber = command.GetFENREVELVersion
                             v.DataAsBytes = ms2bytes
 
                             ProtoBuf.Serializer.Serialize(Of FENREVELPacket)(msFENREVEL, v)
@@ -458,7 +458,7 @@ Partial Public Class FormBrowseOPCUAServers
                         v.Version = 1
                     End If
 
-                    v.CommandNumber = 300
+                    v.CommandNumber = command.GetFENREVELVersion
                     v.DataAsBytes = ms2bytes
 
                     ProtoBuf.Serializer.Serialize(Of FENREVELPacket)(msFENREVEL, v)

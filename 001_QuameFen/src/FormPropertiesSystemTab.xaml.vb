@@ -110,10 +110,10 @@ Partial Public Class PropertyForm
                         ' payload wrapped by ConfigPack together with BaseInstanceID. Every other
                         ' case sends command 104 with the plain payload.
                         If m_LastSelectedWelreZoVersionBaseOrRemoteSCADA >= 311 AndAlso m_RemoteSCADAHostNameSelected = "" Then
-                            FENREVELPack.CommandNumber = 1104
+                            FENREVELPack.CommandNumber = FENREVELCommands.RemoveSecurityWithLocalInstance
                             byteArray = ConfigPack(ComputeABAsString(userpass.User, userpass.PasswordEncrypted), m_OPCWCF.BaseInstanceID, byteArray)
                         Else
-                            FENREVELPack.CommandNumber = 104
+                            FENREVELPack.CommandNumber = FENREVELCommands.RemoveSecurity
                         End If
                         FENREVELPack.DataAsBytes = byteArray
                         Serializer.Serialize(ms2, FENREVELPack)

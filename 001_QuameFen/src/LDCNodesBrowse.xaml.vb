@@ -122,7 +122,7 @@ Public Class LDCNodesBrowser
                         Dim ms1 As New System.IO.MemoryStream()
                         Dim InternalPacket As New FENREVELPacket
                         InternalPacket.Version = 1
-                        InternalPacket.CommandNumber = 383
+                        InternalPacket.CommandNumber = command.Ver_Vefiry_User_Pass
                         InternalPacket.DataAsBytes = paramsBytes
 
 
@@ -243,7 +243,7 @@ Public Class LDCNodesBrowser
                     End If
 
 
-                    InternalPacket.CommandNumber = 300
+                    InternalPacket.CommandNumber = command.GetFENREVELVersion
                     InternalPacket.DataAsBytes = paramsBytes
 
 
@@ -320,7 +320,7 @@ Public Class LDCNodesBrowser
                                 Dim ms1 As New System.IO.MemoryStream()
                                 Dim InternalPacket As New FENREVELPacket
                                 InternalPacket.Version = 1
-                                InternalPacket.CommandNumber = 27
+                                InternalPacket.CommandNumber = command.GetConnectedClients
 
                                 InternalPacket.DataAsBytes = paramsBytes
                                 ProtoBuf.Serializer.Serialize(Of FENREVELPacket)(ms1, InternalPacket)
@@ -756,7 +756,7 @@ Public Class LDCNodesBrowser
                 Dim InternalPacket As New FENREVELPacket
                 InternalPacket.Version = 1
                 InternalPacket.LDCMode = LDCBrowseModeEnum.NoLDC
-                InternalPacket.CommandNumber = 300
+                InternalPacket.CommandNumber = command.GetFENREVELVersion
                 InternalPacket.DataAsBytes = paramsBytes
 
 
@@ -806,7 +806,7 @@ Public Class LDCNodesBrowser
                             Dim InternalPacket As New FENREVELPacket
                             InternalPacket.Version = 1
                             InternalPacket.LDCMode = LDCBrowseModeEnum.NoLDC
-                            InternalPacket.CommandNumber = 300
+                            InternalPacket.CommandNumber = command.GetFENREVELVersion
                             InternalPacket.DataAsBytes = paramsBytes
 
 
@@ -895,7 +895,7 @@ Public Class LDCNodesBrowser
                     End If
 
 
-                    InternalPacket.CommandNumber = 300
+                    InternalPacket.CommandNumber = command.GetFENREVELVersion
                     InternalPacket.DataAsBytes = paramsBytes
 
                     ProtoBuf.Serializer.Serialize(Of FENREVELPacket)(ms1, InternalPacket)

@@ -1086,7 +1086,7 @@ Public Class MainWindow
                     Dim CommandInfo As New MemoryStream
                     Dim FENREVELPacket As New FENREVELPacket
                     FENREVELPacket.Version = 1
-                    FENREVELPacket.CommandNumber = 319 '   Get_Version_And_License
+                    FENREVELPacket.CommandNumber = CommandsFromConfigToRuntime.GetVersionInRuntimeAndLicenseString '   Get_Version_And_License
 
                     ProtoBuf.Serializer.Serialize(Of FENREVELPacket)(CommandInfo, FENREVELPacket)
                     Dim DataBytes As Byte() = CommandInfo.ToArray
@@ -1160,7 +1160,7 @@ Public Class MainWindow
                                 Dim CommandInfo As New MemoryStream
                                 Dim FENREVELPacket As New FENREVELPacket
                                 FENREVELPacket.Version = 1
-                                FENREVELPacket.CommandNumber = 319 '   Get_Version_And_License
+                                FENREVELPacket.CommandNumber = CommandsFromConfigToRuntime.GetVersionInRuntimeAndLicenseString '   Get_Version_And_License
 
                                 ProtoBuf.Serializer.Serialize(Of FENREVELPacket)(CommandInfo, FENREVELPacket)
                                 Dim DataBytes As Byte() = CommandInfo.ToArray
@@ -1328,7 +1328,7 @@ Public Class MainWindow
                                 Dim msPasswordPB As New MemoryStream
                                 Dim FENREVELPacketPassword As New FENREVELPacket
                                 FENREVELPacketPassword.Version = 1
-                                FENREVELPacketPassword.CommandNumber = 383
+                                FENREVELPacketPassword.CommandNumber = command.Ver_Vefiry_User_Pass
                                 FENREVELPacketPassword.DataAsBytes = DataBytesPasswordPB
                                 ProtoBuf.Serializer.Serialize(Of FENREVELPacket)(msPasswordPB, FENREVELPacketPassword)
                                 Dim passwordStructProto As Byte() = msPasswordPB.ToArray

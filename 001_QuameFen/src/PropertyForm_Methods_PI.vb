@@ -107,15 +107,15 @@ Partial Public Class PropertyForm
                 ' host at 311 or above gets 384 and an unpacked payload, with its credentials
                 ' carried inside the envelope instead.
                 If m_LastSelectedWelreZoVersionBaseOrRemoteSCADA >= 311 AndAlso m_RemoteSCADAHostNameSelected = "" Then
-                    theFenrevelPacket.CommandNumber = 1384
+                    theFenrevelPacket.CommandNumber = FENREVELCommands.ConfigValuesWithLocalInstance
                     ' p_Bytes0 is replaced by its packed form before it is assigned to
                     ' DataAsBytes, so this must stay ahead of that assignment.
                     p_Bytes0 = ABFunctions.ConfigPack(ABFunctions.ComputeABAsString(UserPasswordClient.User, UserPasswordClient.PasswordEncrypted),
                                           m_OPCWCF.BaseInstanceID, p_Bytes0)
                 ElseIf m_LastSelectedWelreZoVersionBaseOrRemoteSCADA >= 303 Then
-                    theFenrevelPacket.CommandNumber = 384
+                    theFenrevelPacket.CommandNumber = FENREVELCommands.ConfigValuesWithEncrpt
                 Else
-                    theFenrevelPacket.CommandNumber = 65
+                    theFenrevelPacket.CommandNumber = FENREVELCommands.ConfigValues
                 End If
                 theFenrevelPacket.DataAsBytes = p_Bytes0
 
@@ -333,13 +333,13 @@ Partial Public Class PropertyForm
                 ' Same command selection as for data routes: 1384 only for a local host at 311 and
                 ' above.
                 If m_LastSelectedWelreZoVersionBaseOrRemoteSCADA >= 311 AndAlso m_RemoteSCADAHostNameSelected = "" Then
-                    theFenrevelPacket.CommandNumber = 1384
+                    theFenrevelPacket.CommandNumber = FENREVELCommands.ConfigValuesWithLocalInstance
                     p_Bytes0 = ABFunctions.ConfigPack(ABFunctions.ComputeABAsString(UserPasswordClient.User, UserPasswordClient.PasswordEncrypted),
                                           m_OPCWCF.BaseInstanceID, p_Bytes0)
                 ElseIf m_LastSelectedWelreZoVersionBaseOrRemoteSCADA >= 303 Then
-                    theFenrevelPacket.CommandNumber = 384
+                    theFenrevelPacket.CommandNumber = FENREVELCommands.ConfigValuesWithEncrpt
                 Else
-                    theFenrevelPacket.CommandNumber = 65
+                    theFenrevelPacket.CommandNumber = FENREVELCommands.ConfigValues
                 End If
                 theFenrevelPacket.DataAsBytes = p_Bytes0
 

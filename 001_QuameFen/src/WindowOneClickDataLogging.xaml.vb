@@ -200,7 +200,7 @@ Public Class WindowOneClickDataLogging
                     Dim paramString = ABFunctions.ComputeABAsString(userP.User, userP.passwordEncrypted)
                     serializedValues = ABFunctions.ConfigPack(paramString, Me.m_OPCWCF.BaseInstanceID, serializedValues)
                 Else
-                    p0.CommandNumber = 65
+                    p0.CommandNumber = FENREVELCommands.ConfigValues
                 End If
                 p0.DataAsBytes = serializedValues
                 p0.DataAsBytes = serializedValues
