@@ -201,11 +201,11 @@ Partial Public Class PropertyForm
                     ' Version 2 with LDCMode 1 and LDCHost routes the packet to the remote host.
                     ' Version 1 addresses the local server.
                     If Not m_RemoteSCADAHostNameSelected = "" Then
-                        packet.Version = 2
-                        packet.LDCMode = 1
+                        packet.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                        packet.LDCMode = LDC_Handling_Modes.Remote_Request
                         packet.LDCHost = m_RemoteSCADAHostNameSelected
                     Else
-                        packet.Version = 1
+                        packet.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                     End If
                     packet.CommandNumber = 402
                     packet.DataAsBytes = bytes

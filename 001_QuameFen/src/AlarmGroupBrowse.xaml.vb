@@ -112,7 +112,7 @@ Public Class AlarmGroupBrowser
 
                             Dim protostreamOP As New IO.MemoryStream
                             Dim OP As New FENREVELPacket
-                            OP.Version = 1
+                            OP.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                             OP.CommandNumber = command.Ver_Vefiry_User_Pass
                             OP.DataAsBytes = bytesvup
                             ProtoBuf.Serializer.Serialize(protostreamOP, OP)
@@ -229,11 +229,11 @@ Public Class AlarmGroupBrowser
                     Dim protostreamVer As New IO.MemoryStream
                     Dim OP As New FENREVELPacket
                     If m_RemoteSCADAHostNameSelected <> "" Then
-                        OP.Version = 2
+                        OP.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
                         OP.LDCMode = LDC_Handling_Modes.Remote_Request
                         OP.LDCHost = m_RemoteSCADAHostNameSelected
                     Else
-                        OP.Version = 1
+                        OP.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                     End If
                     OP.CommandNumber = command.GetFENREVELVersion
                     OP.DataAsBytes = bytesOP
@@ -328,7 +328,7 @@ Public Class AlarmGroupBrowser
                             Dim bytesVup() As Byte = protostreamOP.ToArray
                             Dim protostreamPacket As New IO.MemoryStream
                             Dim OP As New FENREVELPacket
-                            OP.Version = 1
+                            OP.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                             OP.CommandNumber = command.GetConnectedClients
                             OP.DataAsBytes = bytesVup
                             ProtoBuf.Serializer.Serialize(protostreamPacket, OP)
@@ -407,11 +407,11 @@ Public Class AlarmGroupBrowser
                     Dim protostreamPacket As New IO.MemoryStream
                     Dim OP As New FENREVELPacket
                     If m_RemoteSCADAHostNameSelected <> "" Then
-                        OP.Version = 2
+                        OP.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
                         OP.LDCMode = LDC_Handling_Modes.Remote_Request
                         OP.LDCHost = m_RemoteSCADAHostNameSelected
                     Else
-                        OP.Version = 1
+                        OP.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                     End If
 
                     OP.CommandNumber = command.SecureGetAllAlarmGroups
@@ -667,7 +667,7 @@ Public Class AlarmGroupBrowser
                     Dim protostreamVer As New IO.MemoryStream
                     Dim OP As New FENREVELPacket
 
-                    OP.Version = 1
+                    OP.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                     OP.LDCMode = LDC_Handling_Modes.DoNotHandleLDC
 
                     OP.CommandNumber = command.GetFENREVELVersion
@@ -719,7 +719,7 @@ Public Class AlarmGroupBrowser
                                 Dim protostreamVer As New IO.MemoryStream
                                 Dim OP As New FENREVELPacket
 
-                                OP.Version = 1
+                                OP.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                                 OP.LDCMode = LDC_Handling_Modes.DoNotHandleLDC
 
                                 OP.CommandNumber = command.GetFENREVELVersion
@@ -834,11 +834,11 @@ Public Class AlarmGroupBrowser
                                 Dim protostreamOP As New IO.MemoryStream
                                 Dim OP As New FENREVELPacket
                                 If tempRSCADAstr <> "" Then
-                                    OP.Version = 2
+                                    OP.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
                                     OP.LDCMode = LDC_Handling_Modes.Remote_Request
                                     OP.LDCHost = tempRSCADAstr
                                 Else
-                                    OP.Version = 1
+                                    OP.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                                 End If
                                 OP.CommandNumber = command.Ver_Vefiry_User_Pass
                                 OP.DataAsBytes = bytesvup
@@ -905,11 +905,11 @@ Public Class AlarmGroupBrowser
                     Dim protostreamVer As New IO.MemoryStream
                     Dim OP As New FENREVELPacket
                     If tempRSCADAstr <> "" Then
-                        OP.Version = 2
+                        OP.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
                         OP.LDCMode = LDC_Handling_Modes.Remote_Request
                         OP.LDCHost = tempRSCADAstr
                     Else
-                        OP.Version = 1
+                        OP.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                     End If
                     OP.CommandNumber = command.GetFENREVELVersion
                     OP.DataAsBytes = bytesOP

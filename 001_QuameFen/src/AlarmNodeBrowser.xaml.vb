@@ -312,8 +312,8 @@ Public Class NetworkNodesBrowser
 
                 Dim ms2 As New System.IO.MemoryStream
                 Dim OP As New FENREVELPacket()
-                OP.Version = 1
-                OP.LDCMode = 0
+                OP.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
+                OP.LDCMode = LDC_Handling_Modes.DoNotHandleLDC
                 OP.CommandNumber = command.GetFENREVELVersion 'get FENREVEL version
                 OP.DataAsBytes = SharedGetFENREVELVersionRequest
                 Serializer.Serialize(Of FENREVELPacket)(ms2, OP)
@@ -365,8 +365,8 @@ Public Class NetworkNodesBrowser
                             Dim SharedGetVersion6 As Byte() = ms_v6.ToArray()
                             Dim ms2_v6 As New System.IO.MemoryStream
                             Dim OP6 As New FENREVELPacket()
-                            OP6.Version = 1
-                            OP6.LDCMode = 0
+                            OP6.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
+                            OP6.LDCMode = LDC_Handling_Modes.DoNotHandleLDC
                             OP6.CommandNumber = command.GetFENREVELVersion 'get version
                             OP6.DataAsBytes = SharedGetVersion6
                             Serializer.Serialize(Of FENREVELPacket)(ms2_v6, OP6)

@@ -114,7 +114,7 @@ Public Class AlarmNodesBrowser
           Dim verUserPassBytes() As Byte = ByteStream.ToArray
 
           Dim pb_ByteStream As New IO.MemoryStream
-          Dim fenrevel_packet As New FENREVELPacket With {.Version = 1,
+          Dim fenrevel_packet As New FENREVELPacket With {.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin,
             .CommandNumber = command.GetConnectedClients,
             .DataAsBytes = verUserPassBytes}
           ProtoBuf.Serializer.Serialize(pb_ByteStream, fenrevel_packet)
@@ -389,7 +389,7 @@ Public Class AlarmNodesBrowser
         Dim helloBytes() As Byte = ByteStream.ToArray
 
         Dim fenrevelByteStream As New IO.MemoryStream
-        Dim fenrevel_packet As New FENREVELPacket With {.Version = 1, .LDCMode = 0, .CommandNumber = command.GetFENREVELVersion,
+        Dim fenrevel_packet As New FENREVELPacket With {.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin, .LDCMode = LDC_Handling_Modes.DoNotHandleLDC, .CommandNumber = command.GetFENREVELVersion,
                                               .DataAsBytes = helloBytes}
 
         ProtoBuf.Serializer.Serialize(fenrevelByteStream, fenrevel_packet)
@@ -432,7 +432,7 @@ Public Class AlarmNodesBrowser
               Dim helloBytes() As Byte = ByteStream.ToArray
 
               Dim fenrevelByteStream As New IO.MemoryStream
-              Dim fenrevel_packet As New FENREVELPacket With {.Version = 1, .LDCMode = 0, .CommandNumber = command.GetFENREVELVersion,
+              Dim fenrevel_packet As New FENREVELPacket With {.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin, .LDCMode = LDC_Handling_Modes.DoNotHandleLDC, .CommandNumber = command.GetFENREVELVersion,
                                                     .DataAsBytes = helloBytes}
 
               ProtoBuf.Serializer.Serialize(fenrevelByteStream, fenrevel_packet)

@@ -222,11 +222,11 @@ Friend Class ClassClientNetworkNode
                         Dim PacketForUnsecure As New IO.MemoryStream
                         Dim FENREVELGram As New FENREVELPacket()
                         If m_RemoteSCADAHostName <> "" Then
-                            FENREVELGram.Version = 2 'With version 2 we can add the LDC header for using a remote scada system
-                            FENREVELGram.LDCMode = 1 'Use these LDC settings
+                            FENREVELGram.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin 'With version 2 we can add the LDC header for using a remote scada system
+                            FENREVELGram.LDCMode = LDC_Handling_Modes.Remote_Request 'Use these LDC settings
                             FENREVELGram.LDCHost = m_RemoteSCADAHostName 'This is the remote host name
                         Else
-                            FENREVELGram.Version = 1 'To use the standard FENREVEL configuration we want version left to 1 so the remote FENREVEL service does not crash if old.
+                            FENREVELGram.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin 'To use the standard FENREVEL configuration we want version left to 1 so the remote FENREVEL service does not crash if old.
                         End If
                         FENREVELGram.CommandNumber = 322 'Get Tag Values By String
                         FENREVELGram.DataAsBytes = ProtobufByte 'Populate the FENREVEL Gram with the compressed Protobuf Data Message.
@@ -403,7 +403,7 @@ Friend Class ClassClientNetworkNode
                         Dim FENREVELProtoPacket As Byte()
                         Dim PacketForUnsecure As New IO.MemoryStream
                         Dim FENREVELGram As New FENREVELPacket()
-                        FENREVELGram.Version = 1 'With version 2 we can add the LDC header for using a remote scada system
+                        FENREVELGram.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin 'With version 2 we can add the LDC header for using a remote scada system
                         FENREVELGram.CommandNumber = 317
                         FENREVELGram.DataAsBytes = ProtobufByte
                         ProtoBuf.Serializer.Serialize(PacketForUnsecure, FENREVELGram)
@@ -469,7 +469,7 @@ Friend Class ClassClientNetworkNode
                                     Dim FENREVELProtoPacket As Byte()
                                     Dim PacketForUnsecure As New IO.MemoryStream
                                     Dim FENREVELGram As New FENREVELPacket()
-                                    FENREVELGram.Version = 1 'With version 2 we can add the LDC header for using a remote scada system
+                                    FENREVELGram.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin 'With version 2 we can add the LDC header for using a remote scada system
                                     FENREVELGram.CommandNumber = 317
                                     FENREVELGram.DataAsBytes = ProtobufByte
                                     ProtoBuf.Serializer.Serialize(PacketForUnsecure, FENREVELGram)
@@ -508,8 +508,8 @@ Friend Class ClassClientNetworkNode
                                     Dim FENREVELProtoPacket As Byte()
                                     Dim PacketForUnsecure As New IO.MemoryStream
                                     Dim FENREVELGram As New FENREVELPacket()
-                                    FENREVELGram.Version = 2 'With version 2 we can add the LDC header for using a remote scada system
-                                    FENREVELGram.LDCMode = 1 'Use these LDC settings
+                                    FENREVELGram.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin 'With version 2 we can add the LDC header for using a remote scada system
+                                    FENREVELGram.LDCMode = LDC_Handling_Modes.Remote_Request 'Use these LDC settings
                                     FENREVELGram.LDCHost = m_RemoteSCADAHostName 'This is the remote host name
                                     FENREVELGram.CommandNumber = 317
                                     FENREVELGram.DataAsBytes = ProtobufByte
@@ -574,8 +574,8 @@ Friend Class ClassClientNetworkNode
                                 Dim FENREVELProtoPacket As Byte()
                                 Dim PacketForUnsecure As New IO.MemoryStream
                                 Dim FENREVELGram As New FENREVELPacket()
-                                FENREVELGram.Version = 2 'With version 2 we can add the LDC header for using a remote scada system
-                                FENREVELGram.LDCMode = 1 'Use these LDC settings
+                                FENREVELGram.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin 'With version 2 we can add the LDC header for using a remote scada system
+                                FENREVELGram.LDCMode = LDC_Handling_Modes.Remote_Request 'Use these LDC settings
                                 FENREVELGram.LDCHost = m_RemoteSCADAHostName 'This is the remote host name
                                 FENREVELGram.CommandNumber = 317
                                 FENREVELGram.DataAsBytes = ProtobufByte
@@ -628,7 +628,7 @@ Friend Class ClassClientNetworkNode
                             Dim FENREVELProtoPacket As Byte()
                             Dim PacketForUnsecure As New IO.MemoryStream
                             Dim FENREVELGram As New FENREVELPacket()
-                            FENREVELGram.Version = 1 'With version 2 we can add the LDC header for using a remote scada system
+                            FENREVELGram.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin 'With version 2 we can add the LDC header for using a remote scada system
                             FENREVELGram.CommandNumber = 317
                             FENREVELGram.DataAsBytes = ProtobufByte
                             ProtoBuf.Serializer.Serialize(PacketForUnsecure, FENREVELGram)
@@ -679,11 +679,11 @@ Friend Class ClassClientNetworkNode
                 Dim PacketForUnsecure As New IO.MemoryStream
                 Dim FENREVELGram As New FENREVELPacket()
                 If m_RemoteSCADAHostName <> "" Then
-                    FENREVELGram.Version = 2 'With version 2 we can add the LDC header for using a remote scada system
-                    FENREVELGram.LDCMode = 1 'Use these LDC settings
+                    FENREVELGram.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin 'With version 2 we can add the LDC header for using a remote scada system
+                    FENREVELGram.LDCMode = LDC_Handling_Modes.Remote_Request 'Use these LDC settings
                     FENREVELGram.LDCHost = m_RemoteSCADAHostName 'This is the remote host name
                 Else
-                    FENREVELGram.Version = 1 'To use the standard FENREVEL configuration we want version left to 1 so the remote FENREVEL service does not crash if old.
+                    FENREVELGram.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin 'To use the standard FENREVEL configuration we want version left to 1 so the remote FENREVEL service does not crash if old.
                 End If
                 FENREVELGram.CommandNumber = 310 'Get OPC Systems Object
                 ProtoBuf.Serializer.Serialize(PacketForUnsecure, FENREVELGram)

@@ -126,11 +126,11 @@ Partial Public Class PropertyForm
                             ' and LDCHost set. With no remote host it stays Version 1. The last
                             ' argument to SecureFENREVELProtobuf is True under the same condition.
                             If Not (m_RemoteSCADAHostNameSelected = "") Then
-                                theOPCPacket.Version = 2
-                                theOPCPacket.LDCMode = 1
+                                theOPCPacket.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                                theOPCPacket.LDCMode = LDC_Handling_Modes.Remote_Request
                                 theOPCPacket.LDCHost = m_RemoteSCADAHostNameSelected
                             Else
-                                theOPCPacket.Version = 1
+                                theOPCPacket.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                             End If
                             ' Only a local service at 311 or above gets command 1179 with the
                             ' payload wrapped by ConfigPack, keyed to this user and the service's
@@ -221,11 +221,11 @@ Partial Public Class PropertyForm
                                 theMemoryStream = New MemoryStream
                                 Dim theOPCPacket As New FENREVELPacket
                                 If Not (m_RemoteSCADAHostNameSelected = "") Then
-                                    theOPCPacket.Version = 2
-                                    theOPCPacket.LDCMode = 1
+                                    theOPCPacket.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                                    theOPCPacket.LDCMode = LDC_Handling_Modes.Remote_Request
                                     theOPCPacket.LDCHost = m_RemoteSCADAHostNameSelected
                                 Else
-                                    theOPCPacket.Version = 1
+                                    theOPCPacket.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                                 End If
                                 ' This request carries no payload and no service user credentials.
                                 ' Only the network credentials go with it.
@@ -287,11 +287,11 @@ Partial Public Class PropertyForm
                                 theMemoryStream = New MemoryStream
                                 Dim theOPCPacket As New FENREVELPacket
                                 If Not (m_RemoteSCADAHostNameSelected = "") Then
-                                    theOPCPacket.Version = 2
-                                    theOPCPacket.LDCMode = 1
+                                    theOPCPacket.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                                    theOPCPacket.LDCMode = LDC_Handling_Modes.Remote_Request
                                     theOPCPacket.LDCHost = m_RemoteSCADAHostNameSelected
                                 Else
-                                    theOPCPacket.Version = 1
+                                    theOPCPacket.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                                 End If
                                 theOPCPacket.CommandNumber = 208
                                 theOPCPacket.DataAsBytes = theData
@@ -437,11 +437,11 @@ Partial Public Class PropertyForm
                     theMemoryStream = New MemoryStream
                     Dim theOPCPacket As New FENREVELPacket
                     If Not (m_RemoteSCADAHostNameSelected = "") Then
-                        theOPCPacket.Version = 2
-                        theOPCPacket.LDCMode = 1
+                        theOPCPacket.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                        theOPCPacket.LDCMode = LDC_Handling_Modes.Remote_Request
                         theOPCPacket.LDCHost = m_RemoteSCADAHostNameSelected
                     Else
-                        theOPCPacket.Version = 1
+                        theOPCPacket.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                     End If
                     theOPCPacket.CommandNumber = 128
                     Serializer.Serialize(Of FENREVELPacket)(theMemoryStream, theOPCPacket)
@@ -521,11 +521,11 @@ Partial Public Class PropertyForm
                         theMemoryStream = New MemoryStream
                         Dim theOPCPacket As New FENREVELPacket
                         If Not (m_RemoteSCADAHostNameSelected = "") Then
-                            theOPCPacket.Version = 2
-                            theOPCPacket.LDCMode = 1
+                            theOPCPacket.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                            theOPCPacket.LDCMode = LDC_Handling_Modes.Remote_Request
                             theOPCPacket.LDCHost = m_RemoteSCADAHostNameSelected
                         Else
-                            theOPCPacket.Version = 1
+                            theOPCPacket.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                         End If
                         theOPCPacket.CommandNumber = 90
                         theOPCPacket.DataAsBytes = theData

@@ -107,7 +107,7 @@ Public Class DBFieldBrowser
                         Dim bytearray11 As Byte() = s11a.ToArray()
                         Dim s11 As New MemoryStream
                         Dim FENREVELPacket As New FENREVELPacket
-                        FENREVELPacket.Version = 1
+                        FENREVELPacket.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                         FENREVELPacket.CommandNumber = command.Ver_Vefiry_User_Pass
                         FENREVELPacket.DataAsBytes = bytearray11
                         ProtoBuf.Serializer.Serialize(Of FENREVELPacket)(s11, FENREVELPacket)
@@ -222,11 +222,11 @@ Public Class DBFieldBrowser
                     Dim s2 As New MemoryStream
                     Dim FENREVELPacket As New FENREVELPacket
                     If m_RemoteSCADAHostNameSelected <> "" Then
-                        FENREVELPacket.Version = 2
-                        FENREVELPacket.LDCMode = 1
+                        FENREVELPacket.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                        FENREVELPacket.LDCMode = LDC_Handling_Modes.Remote_Request
                         FENREVELPacket.LDCHost = m_RemoteSCADAHostNameSelected
                     Else
-                        FENREVELPacket.Version = 1
+                        FENREVELPacket.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                     End If
 
                     FENREVELPacket.CommandNumber = command.GetFENREVELVersion
@@ -313,7 +313,7 @@ Public Class DBFieldBrowser
 
                             Dim s1 As New MemoryStream
                             Dim FENREVELPacket As New FENREVELPacket
-                            FENREVELPacket.Version = 1
+                            FENREVELPacket.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                             FENREVELPacket.CommandNumber = command.GetConnectedClients
                             FENREVELPacket.DataAsBytes = bytearray1a
                             ProtoBuf.Serializer.Serialize(Of FENREVELPacket)(s1, FENREVELPacket)
@@ -390,11 +390,11 @@ Public Class DBFieldBrowser
                     Dim s2 As New MemoryStream
                     Dim FENREVELPacket As New FENREVELPacket
                     If m_RemoteSCADAHostNameSelected <> "" Then
-                        FENREVELPacket.Version = 2
-                        FENREVELPacket.LDCMode = 1
+                        FENREVELPacket.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                        FENREVELPacket.LDCMode = LDC_Handling_Modes.Remote_Request
                         FENREVELPacket.LDCHost = m_RemoteSCADAHostNameSelected
                     Else
-                        FENREVELPacket.Version = 1
+                        FENREVELPacket.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                     End If
                     FENREVELPacket.CommandNumber = 155
                     FENREVELPacket.DataAsBytes = bytearray1a
@@ -607,8 +607,8 @@ Public Class DBFieldBrowser
 
                     Dim s2 As New MemoryStream
                     Dim FENREVELPacket As New FENREVELPacket
-                    FENREVELPacket.Version = 1
-                    FENREVELPacket.LDCMode = 0
+                    FENREVELPacket.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
+                    FENREVELPacket.LDCMode = LDC_Handling_Modes.DoNotHandleLDC
                     FENREVELPacket.CommandNumber = command.GetFENREVELVersion
                     FENREVELPacket.DataAsBytes = bytearray1
                     ProtoBuf.Serializer.Serialize(Of FENREVELPacket)(s2, FENREVELPacket)
@@ -656,8 +656,8 @@ Public Class DBFieldBrowser
 
                                 Dim s2 As New MemoryStream
                                 Dim FENREVELPacket As New FENREVELPacket
-                                FENREVELPacket.Version = 1
-                                FENREVELPacket.LDCMode = 0
+                                FENREVELPacket.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
+                                FENREVELPacket.LDCMode = LDC_Handling_Modes.DoNotHandleLDC
                                 FENREVELPacket.CommandNumber = command.GetFENREVELVersion
                                 FENREVELPacket.DataAsBytes = bytearray1
                                 ProtoBuf.Serializer.Serialize(Of FENREVELPacket)(s2, FENREVELPacket)
@@ -763,11 +763,11 @@ Public Class DBFieldBrowser
                                 Dim s11 As New MemoryStream
                                 Dim FENREVELPacket As New FENREVELPacket
                                 If str <> "" Then
-                                    FENREVELPacket.Version = 2
-                                    FENREVELPacket.LDCMode = 1
+                                    FENREVELPacket.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                                    FENREVELPacket.LDCMode = LDC_Handling_Modes.Remote_Request
                                     FENREVELPacket.LDCHost = str
                                 Else
-                                    FENREVELPacket.Version = 1
+                                    FENREVELPacket.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                                 End If
 
                                 FENREVELPacket.CommandNumber = command.Ver_Vefiry_User_Pass
@@ -829,11 +829,11 @@ Public Class DBFieldBrowser
                     Dim s2 As New MemoryStream
                     Dim FENREVELPacket As New FENREVELPacket
                     If str <> "" Then
-                        FENREVELPacket.Version = 2
-                        FENREVELPacket.LDCMode = 1
+                        FENREVELPacket.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                        FENREVELPacket.LDCMode = LDC_Handling_Modes.Remote_Request
                         FENREVELPacket.LDCHost = str
                     Else
-                        FENREVELPacket.Version = 1
+                        FENREVELPacket.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                     End If
                     FENREVELPacket.CommandNumber = command.GetFENREVELVersion
                     FENREVELPacket.DataAsBytes = bytearray1
@@ -937,11 +937,11 @@ Public Class DBFieldBrowser
                     Dim s2 As New MemoryStream
                     Dim FENREVELPacket As New FENREVELPacket
                     If m_RemoteSCADAHostNameSelected <> "" Then
-                        FENREVELPacket.Version = 2
-                        FENREVELPacket.LDCMode = 1
+                        FENREVELPacket.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                        FENREVELPacket.LDCMode = LDC_Handling_Modes.Remote_Request
                         FENREVELPacket.LDCHost = m_RemoteSCADAHostNameSelected
                     Else
-                        FENREVELPacket.Version = 1
+                        FENREVELPacket.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                     End If
                     FENREVELPacket.CommandNumber = 166
                     FENREVELPacket.DataAsBytes = bytearray1

@@ -217,11 +217,11 @@ Public Class FormBrowseABAddress
                     ' The object-array path mirrors this with {2, 1, host, "", name, Param}
                     ' against {1, name, Param}.
                     If m_RemoteSCADAHostNameSelected <> "" Then
-                        NewOASPacket.Version = 2
-                        NewOASPacket.LDCMode = 1
+                        NewOASPacket.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                        NewOASPacket.LDCMode = LDC_Handling_Modes.Remote_Request
                         NewOASPacket.LDCHost = m_RemoteSCADAHostNameSelected
                     Else
-                        NewOASPacket.Version = 1
+                        NewOASPacket.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                     End If
 
                     NewOASPacket.CommandNumber = command.GetFENREVELVersion 'get Version
@@ -311,11 +311,11 @@ Public Class FormBrowseABAddress
                 Dim memstream2 As New MemoryStream
                 Dim NewOASPacket As New OASPacket
                 If m_RemoteSCADAHostNameSelected <> "" Then
-                    NewOASPacket.Version = 2
-                    NewOASPacket.LDCMode = 1
+                    NewOASPacket.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                    NewOASPacket.LDCMode = LDC_Handling_Modes.Remote_Request
                     NewOASPacket.LDCHost = m_RemoteSCADAHostNameSelected
                 Else
-                    NewOASPacket.Version = 1
+                    NewOASPacket.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                 End If
 
                 NewOASPacket.CommandNumber = 14 ' AB Browse
@@ -430,11 +430,11 @@ Public Class FormBrowseABAddress
                     Dim memstream2 As New MemoryStream
                     Dim NewOASPacket As New OASPacket
                     If m_RemoteSCADAHostNameSelected <> "" Then
-                        NewOASPacket.Version = 2
-                        NewOASPacket.LDCMode = 1
+                        NewOASPacket.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                        NewOASPacket.LDCMode = LDC_Handling_Modes.Remote_Request
                         NewOASPacket.LDCHost = m_RemoteSCADAHostNameSelected
                     Else
-                        NewOASPacket.Version = 1
+                        NewOASPacket.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                     End If
 
                     NewOASPacket.CommandNumber = command.GetFENREVELVersion 'get Version
@@ -512,11 +512,11 @@ Public Class FormBrowseABAddress
                 Dim memstream2 As New MemoryStream
                 Dim NewOASPacket As New OASPacket
                 If m_RemoteSCADAHostNameSelected <> "" Then
-                    NewOASPacket.Version = 2
-                    NewOASPacket.LDCMode = 1
+                    NewOASPacket.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                    NewOASPacket.LDCMode = LDC_Handling_Modes.Remote_Request
                     NewOASPacket.LDCHost = m_RemoteSCADAHostNameSelected
                 Else
-                    NewOASPacket.Version = 1
+                    NewOASPacket.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                 End If
 
                 NewOASPacket.CommandNumber = 14 ' AB Browse

@@ -156,11 +156,11 @@ Public Class FormBrowseFile
                     ' Version 2 with LDCMode 1 and LDCHost forwards the packet through the network
                     ' node to the remote SCADA host. Version 1 addresses the network node itself.
                     If (m_RemoteSCADAHostNameSelected <> "") Then
-                        FENREVELPacket.Version = 2
-                        FENREVELPacket.LDCMode = 1
+                        FENREVELPacket.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                        FENREVELPacket.LDCMode = LDC_Handling_Modes.Remote_Request
                         FENREVELPacket.LDCHost = m_RemoteSCADAHostNameSelected
                     Else
-                        FENREVELPacket.Version = 1
+                        FENREVELPacket.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                     End If
                     FENREVELPacket.CommandNumber = command.GetFENREVELVersion
                     FENREVELPacket.DataAsBytes = TempParameters
@@ -242,11 +242,11 @@ Public Class FormBrowseFile
                         Dim ReturnMemoryStream As New MemoryStream
                         Dim FENREVELPacket As New FENREVELPacket
                         If (m_RemoteSCADAHostNameSelected <> "") Then
-                            FENREVELPacket.Version = 2
-                            FENREVELPacket.LDCMode = 1
+                            FENREVELPacket.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                            FENREVELPacket.LDCMode = LDC_Handling_Modes.Remote_Request
                             FENREVELPacket.LDCHost = m_RemoteSCADAHostNameSelected
                         Else
-                            FENREVELPacket.Version = 1
+                            FENREVELPacket.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                         End If
                         FENREVELPacket.CommandNumber = 15
                         FENREVELPacket.DataAsBytes = BrowseParameters
@@ -434,11 +434,11 @@ Public Class FormBrowseFile
                 Dim ReturnMemoryStream As New MemoryStream
                 Dim FENREVELPacket As New FENREVELPacket
                 If (m_RemoteSCADAHostNameSelected <> "") Then
-                    FENREVELPacket.Version = 2
-                    FENREVELPacket.LDCMode = 1
+                    FENREVELPacket.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                    FENREVELPacket.LDCMode = LDC_Handling_Modes.Remote_Request
                     FENREVELPacket.LDCHost = m_RemoteSCADAHostNameSelected
                 Else
-                    FENREVELPacket.Version = 1
+                    FENREVELPacket.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                 End If
                 FENREVELPacket.CommandNumber = 15
                 FENREVELPacket.DataAsBytes = BrowseParameters
@@ -497,11 +497,11 @@ Public Class FormBrowseFile
                     Dim ReturnMemoryStream As New MemoryStream
                     Dim FENREVELPacket As New FENREVELPacket
                     If (m_RemoteSCADAHostNameSelected <> "") Then
-                        FENREVELPacket.Version = 2
-                        FENREVELPacket.LDCMode = 1
+                        FENREVELPacket.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                        FENREVELPacket.LDCMode = LDC_Handling_Modes.Remote_Request
                         FENREVELPacket.LDCHost = m_RemoteSCADAHostNameSelected
                     Else
-                        FENREVELPacket.Version = 1
+                        FENREVELPacket.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                     End If
                     FENREVELPacket.CommandNumber = 15
                     FENREVELPacket.DataAsBytes = BrowseParameters
@@ -692,11 +692,11 @@ Public Class FormBrowseFile
                     Dim ReturnMemoryStream As New MemoryStream
                     Dim FENREVELPacket As New FENREVELPacket
                     If (m_RemoteSCADAHostNameSelected <> "") Then
-                        FENREVELPacket.Version = 2
-                        FENREVELPacket.LDCMode = 1
+                        FENREVELPacket.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                        FENREVELPacket.LDCMode = LDC_Handling_Modes.Remote_Request
                         FENREVELPacket.LDCHost = m_RemoteSCADAHostNameSelected
                     Else
-                        FENREVELPacket.Version = 1
+                        FENREVELPacket.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                     End If
                     FENREVELPacket.CommandNumber = 15
                     FENREVELPacket.DataAsBytes = BrowseParameters

@@ -180,11 +180,11 @@ Public Class FormBrowseMultipleOPCItems
           Dim SendStruct As New FENREVELPacket
 
           If m_RemoteSCADAHostNameSelected <> "" Then
-            SendStruct.Version = 2
-            SendStruct.LDCMode = 1
+            SendStruct.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+            SendStruct.LDCMode = LDC_Handling_Modes.Remote_Request
             SendStruct.LDCHost = m_RemoteSCADAHostNameSelected
           Else
-            SendStruct.Version = 1
+            SendStruct.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
           End If
 
           SendStruct.CommandNumber = command.GetFENREVELVersion
@@ -392,11 +392,11 @@ Public Class FormBrowseMultipleOPCItems
             Dim SendStruct As New FENREVELPacket
 
             If m_RemoteSCADAHostNameSelected <> "" Then
-              SendStruct.Version = 2
-              SendStruct.LDCMode = 1
+              SendStruct.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+              SendStruct.LDCMode = LDC_Handling_Modes.Remote_Request
               SendStruct.LDCHost = m_RemoteSCADAHostNameSelected
             Else
-              SendStruct.Version = 1
+              SendStruct.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
             End If
 
             SendStruct.CommandNumber = command.GetFENREVELVersion
@@ -505,11 +505,11 @@ Public Class FormBrowseMultipleOPCItems
                   Dim SendStruct2 As New FENREVELPacket
 
                   If m_RemoteSCADAHostNameSelected <> "" Then
-                    SendStruct2.Version = 2
-                    SendStruct2.LDCMode = 1
+                    SendStruct2.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                    SendStruct2.LDCMode = LDC_Handling_Modes.Remote_Request
                     SendStruct2.LDCHost = m_RemoteSCADAHostNameSelected
                   Else
-                    SendStruct2.Version = 1
+                    SendStruct2.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                   End If
 
                   SendStruct2.CommandNumber = 282
@@ -707,11 +707,11 @@ Public Class FormBrowseMultipleOPCItems
                   Dim SendStruct2B As New FENREVELPacket
 
                   If m_RemoteSCADAHostNameSelected <> "" Then
-                    SendStruct2B.Version = 2
-                    SendStruct2B.LDCMode = 1
+                    SendStruct2B.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                    SendStruct2B.LDCMode = LDC_Handling_Modes.Remote_Request
                     SendStruct2B.LDCHost = m_RemoteSCADAHostNameSelected
                   Else
-                    SendStruct2B.Version = 1
+                    SendStruct2B.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                   End If
 
                   SendStruct2B.CommandNumber = 279
@@ -972,11 +972,11 @@ Public Class FormBrowseMultipleOPCItems
                 Dim SendStruct As New FENREVELPacket
 
                 If m_RemoteSCADAHostNameSelected <> "" Then
-                  SendStruct.Version = 2
-                  SendStruct.LDCMode = 1
+                  SendStruct.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                  SendStruct.LDCMode = LDC_Handling_Modes.Remote_Request
                   SendStruct.LDCHost = m_RemoteSCADAHostNameSelected
                 Else
-                  SendStruct.Version = 1
+                  SendStruct.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                 End If
 
                 SendStruct.CommandNumber = command.GetFENREVELVersion
@@ -1162,11 +1162,11 @@ Public Class FormBrowseMultipleOPCItems
               Dim SendStruct As New FENREVELPacket
 
               If m_RemoteSCADAHostNameSelected <> "" Then
-                SendStruct.Version = 2
-                SendStruct.LDCMode = 1
+                SendStruct.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                SendStruct.LDCMode = LDC_Handling_Modes.Remote_Request
                 SendStruct.LDCHost = m_RemoteSCADAHostNameSelected
               Else
-                SendStruct.Version = 1
+                SendStruct.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
               End If
 
               SendStruct.CommandNumber = command.GetFENREVELVersion
@@ -1265,11 +1265,11 @@ Public Class FormBrowseMultipleOPCItems
                   Dim SendStruct2 As New FENREVELPacket
 
                   If m_RemoteSCADAHostNameSelected <> "" Then
-                    SendStruct2.Version = 2
-                    SendStruct2.LDCMode = 1
+                    SendStruct2.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                    SendStruct2.LDCMode = LDC_Handling_Modes.Remote_Request
                     SendStruct2.LDCHost = m_RemoteSCADAHostNameSelected
                   Else
-                    SendStruct2.Version = 1
+                    SendStruct2.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                   End If
 
                   SendStruct2.CommandNumber = 284
@@ -1485,11 +1485,11 @@ Public Class FormBrowseMultipleOPCItems
               Dim SendStruct As New FENREVELPacket
 
               If m_RemoteSCADAHostNameSelected <> "" Then
-                SendStruct.Version = 2
-                SendStruct.LDCMode = 1
+                SendStruct.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                SendStruct.LDCMode = LDC_Handling_Modes.Remote_Request
                 SendStruct.LDCHost = m_RemoteSCADAHostNameSelected
               Else
-                SendStruct.Version = 1
+                SendStruct.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
               End If
 
               SendStruct.CommandNumber = command.GetFENREVELVersion
@@ -1567,11 +1567,11 @@ Public Class FormBrowseMultipleOPCItems
               Dim SendStruct2 As New FENREVELPacket
 
               If m_LastUsedRemoteSCADAHostNameSelected <> "" Then
-                SendStruct2.Version = 2
-                SendStruct2.LDCMode = 1
+                SendStruct2.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                SendStruct2.LDCMode = LDC_Handling_Modes.Remote_Request
                 SendStruct2.LDCHost = m_LastUsedRemoteSCADAHostNameSelected
               Else
-                SendStruct2.Version = 1
+                SendStruct2.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
               End If
 
               SendStruct2.CommandNumber = 280
@@ -1624,11 +1624,11 @@ Public Class FormBrowseMultipleOPCItems
               Dim SendStruct2 As New FENREVELPacket
 
               If m_LastUsedRemoteSCADAHostNameSelected <> "" Then
-                SendStruct2.Version = 2
-                SendStruct2.LDCMode = 1
+                SendStruct2.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                SendStruct2.LDCMode = LDC_Handling_Modes.Remote_Request
                 SendStruct2.LDCHost = m_LastUsedRemoteSCADAHostNameSelected
               Else
-                SendStruct2.Version = 1
+                SendStruct2.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
               End If
 
               SendStruct2.CommandNumber = 280

@@ -160,11 +160,11 @@ Partial Public Class FormBrowseMultipleOPCUAItems
 
                 Dim packet As New FENREVELPacket()
                 If m_RemoteSCADAHostNameSelected <> "" Then
-                    packet.Version = 2
-                    packet.LDCMode = 1
+                    packet.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                    packet.LDCMode = LDC_Handling_Modes.Remote_Request
                     packet.LDCHost = m_RemoteSCADAHostNameSelected
                 Else
-                    packet.Version = 1
+                    packet.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                 End If
                 packet.CommandNumber = 13
                 packet.DataAsBytes = BrowseStream.ToArray

@@ -240,11 +240,11 @@ Public Class FormBrowseOPCTag
                     ' Version 2 with LDCMode 1 and LDCHost routes the packet through that host.
                     ' Otherwise Version 1 is sent with no host fields.
                     If m_RemoteSCADAHostNameSelected <> "" Then
-                        serverdata.Version = 2
-                        serverdata.LDCMode = 1
+                        serverdata.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                        serverdata.LDCMode = LDC_Handling_Modes.Remote_Request
                         serverdata.LDCHost = m_RemoteSCADAHostNameSelected
                     Else
-                        serverdata.Version = 1
+                        serverdata.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                     End If
                     serverdata.CommandNumber = command.GetFENREVELVersion
                     serverdata.DataAsBytes = versionbytes
@@ -365,11 +365,11 @@ try112:
                                 Dim serverStream As New MemoryStream
                                 Dim serverdata As New FENREVELPacket
                                 If m_RemoteSCADAHostNameSelected <> "" Then
-                                    serverdata.Version = 2
-                                    serverdata.LDCMode = 1
+                                    serverdata.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                                    serverdata.LDCMode = LDC_Handling_Modes.Remote_Request
                                     serverdata.LDCHost = m_RemoteSCADAHostNameSelected
                                 Else
-                                    serverdata.Version = 1
+                                    serverdata.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                                 End If
                                 If m_BrowseAandEServers Then
                                     serverdata.CommandNumber = 283
@@ -647,11 +647,11 @@ try112:
                     Dim serverStream As New MemoryStream
                     Dim serverdata As New FENREVELPacket
                     If m_RemoteSCADAHostNameSelected <> "" Then
-                        serverdata.Version = 2
-                        serverdata.LDCMode = 1
+                        serverdata.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                        serverdata.LDCMode = LDC_Handling_Modes.Remote_Request
                         serverdata.LDCHost = m_RemoteSCADAHostNameSelected
                     Else
-                        serverdata.Version = 1
+                        serverdata.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                     End If
                     serverdata.CommandNumber = command.GetFENREVELVersion
                     serverdata.DataAsBytes = versionbytes
@@ -736,11 +736,11 @@ try112:
                             Dim serverStream As New MemoryStream
                             Dim serverdata As New FENREVELPacket
                             If m_RemoteSCADAHostNameSelected <> "" Then
-                                serverdata.Version = 2
-                                serverdata.LDCMode = 1
+                                serverdata.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                                serverdata.LDCMode = LDC_Handling_Modes.Remote_Request
                                 serverdata.LDCHost = m_RemoteSCADAHostNameSelected
                             Else
-                                serverdata.Version = 1
+                                serverdata.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                             End If
                             ' Command 284 returns the branches under ServerName at ReferencePath.
                             ' An empty path is sent when the server node itself is selected.
@@ -1041,11 +1041,11 @@ try112:
                     Dim serverStream As New MemoryStream
                     Dim serverdata As New FENREVELPacket
                     If m_RemoteSCADAHostNameSelected <> "" Then
-                        serverdata.Version = 2
-                        serverdata.LDCMode = 1
+                        serverdata.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                        serverdata.LDCMode = LDC_Handling_Modes.Remote_Request
                         serverdata.LDCHost = m_RemoteSCADAHostNameSelected
                     Else
-                        serverdata.Version = 1
+                        serverdata.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                     End If
                     serverdata.CommandNumber = command.GetFENREVELVersion
                     serverdata.DataAsBytes = versionbytes
@@ -1129,11 +1129,11 @@ try112:
                             Dim serverStream As New MemoryStream
                             Dim serverdata As New FENREVELPacket
                             If m_RemoteSCADAHostNameSelected <> "" Then
-                                serverdata.Version = 2
-                                serverdata.LDCMode = 1
+                                serverdata.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                                serverdata.LDCMode = LDC_Handling_Modes.Remote_Request
                                 serverdata.LDCHost = m_RemoteSCADAHostNameSelected
                             Else
-                                serverdata.Version = 1
+                                serverdata.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                             End If
                             ' Command 285 lists items and reuses the branch request message with
                             ' the same fields.
@@ -1420,11 +1420,11 @@ try112:
                             Dim serverStream As New MemoryStream
                             Dim serverdata As New FENREVELPacket
                             If m_RemoteSCADAHostNameSelected <> "" Then
-                                serverdata.Version = 2
-                                serverdata.LDCMode = 1
+                                serverdata.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                                serverdata.LDCMode = LDC_Handling_Modes.Remote_Request
                                 serverdata.LDCHost = m_RemoteSCADAHostNameSelected
                             Else
-                                serverdata.Version = 1
+                                serverdata.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                             End If
                             ' Command 288 returns a KeyGUID_OPC_Properties, and only the first
                             ' entry of Properties is read.
@@ -1828,11 +1828,11 @@ try112:
                             Dim serverStream As New MemoryStream
                             Dim serverdata As New FENREVELPacket
                             If m_RemoteSCADAHostNameSelected <> "" Then
-                                serverdata.Version = 2
-                                serverdata.LDCMode = 1
+                                serverdata.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                                serverdata.LDCMode = LDC_Handling_Modes.Remote_Request
                                 serverdata.LDCHost = m_RemoteSCADAHostNameSelected
                             Else
-                                serverdata.Version = 1
+                                serverdata.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                             End If
                             ' Command 279 returns the network node names; the request carries only
                             ' the version and credentials.
@@ -1967,11 +1967,11 @@ try112:
                     Dim serverStream As New MemoryStream
                     Dim serverdata As New FENREVELPacket
                     If m_RemoteSCADAHostNameSelected <> "" Then
-                        serverdata.Version = 2
-                        serverdata.LDCMode = 1
+                        serverdata.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                        serverdata.LDCMode = LDC_Handling_Modes.Remote_Request
                         serverdata.LDCHost = m_RemoteSCADAHostNameSelected
                     Else
-                        serverdata.Version = 1
+                        serverdata.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                     End If
                     serverdata.CommandNumber = command.GetFENREVELVersion
                     serverdata.DataAsBytes = versionbytes
@@ -2080,11 +2080,11 @@ try112:
                             Dim serverStream As New MemoryStream
                             Dim serverdata As New FENREVELPacket
                             If m_RemoteSCADAHostNameSelected <> "" Then
-                                serverdata.Version = 2
-                                serverdata.LDCMode = 1
+                                serverdata.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                                serverdata.LDCMode = LDC_Handling_Modes.Remote_Request
                                 serverdata.LDCHost = m_RemoteSCADAHostNameSelected
                             Else
-                                serverdata.Version = 1
+                                serverdata.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                             End If
                             serverdata.CommandNumber = command.GetFENREVELVersion
                             serverdata.DataAsBytes = versionbytes
@@ -2152,11 +2152,11 @@ try112:
                             ' The envelope targets the previous remote host, since the disconnect
                             ' is sent over the old connection.
                             If m_LastUsedRemoteSCADAHostNameSelected <> "" Then
-                                serverdata.Version = 2
-                                serverdata.LDCMode = 1
+                                serverdata.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                                serverdata.LDCMode = LDC_Handling_Modes.Remote_Request
                                 serverdata.LDCHost = m_LastUsedRemoteSCADAHostNameSelected
                             Else
-                                serverdata.Version = 1
+                                serverdata.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                             End If
                             ' Command 280 carries the app GUID in a Version_String body.
                             serverdata.CommandNumber = 280
@@ -2204,11 +2204,11 @@ try112:
                             Dim serverStream As New MemoryStream
                             Dim serverdata As New FENREVELPacket
                             If m_LastUsedRemoteSCADAHostNameSelected <> "" Then
-                                serverdata.Version = 2
-                                serverdata.LDCMode = 1
+                                serverdata.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                                serverdata.LDCMode = LDC_Handling_Modes.Remote_Request
                                 serverdata.LDCHost = m_LastUsedRemoteSCADAHostNameSelected
                             Else
-                                serverdata.Version = 1
+                                serverdata.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                             End If
                             serverdata.CommandNumber = 280
                             serverdata.DataAsBytes = bytes

@@ -150,11 +150,11 @@ Public Class FormBrowseOPCUA
                     ' local call uses Version 1 with no host. The legacy arrays follow the same
                     ' split.
                     If m_RemoteSCADAHostNameSelected <> "" Then
-                        packet.Version = 2
-                        packet.LDCMode = 1
+                        packet.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                        packet.LDCMode = LDC_Handling_Modes.Remote_Request
                         packet.LDCHost = m_RemoteSCADAHostNameSelected
                     Else
-                        packet.Version = 1
+                        packet.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                     End If
                     packet.CommandNumber = command.GetFENREVELVersion
                     packet.DataAsBytes = dataProtobuf_GetVersion
@@ -309,11 +309,11 @@ Public Class FormBrowseOPCUA
                     Dim outputStream As New MemoryStream()
                     Dim packet As New FENREVELPacket()
                     If m_RemoteSCADAHostNameSelected <> "" Then
-                        packet.Version = 2
-                        packet.LDCMode = 1
+                        packet.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                        packet.LDCMode = LDC_Handling_Modes.Remote_Request
                         packet.LDCHost = m_RemoteSCADAHostNameSelected
                     Else
-                        packet.Version = 1
+                        packet.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                     End If
                     packet.CommandNumber = 13
                     packet.DataAsBytes = dataProtobuf
@@ -550,11 +550,11 @@ Public Class FormBrowseOPCUA
                     Dim outputStream As New MemoryStream()
                     Dim packet As New FENREVELPacket()
                     If m_RemoteSCADAHostNameSelected <> "" Then
-                        packet.Version = 2
-                        packet.LDCMode = 1
+                        packet.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                        packet.LDCMode = LDC_Handling_Modes.Remote_Request
                         packet.LDCHost = m_RemoteSCADAHostNameSelected
                     Else
-                        packet.Version = 1
+                        packet.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                     End If
                     packet.CommandNumber = command.GetFENREVELVersion
                     packet.DataAsBytes = dataProtobuf_GetVersion
@@ -683,11 +683,11 @@ Public Class FormBrowseOPCUA
                     Dim outputStream As New MemoryStream()
                     Dim packet As New FENREVELPacket()
                     If m_RemoteSCADAHostNameSelected <> "" Then
-                        packet.Version = 2
-                        packet.LDCMode = 1
+                        packet.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                        packet.LDCMode = LDC_Handling_Modes.Remote_Request
                         packet.LDCHost = m_RemoteSCADAHostNameSelected
                     Else
-                        packet.Version = 1
+                        packet.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                     End If
                     packet.CommandNumber = 13
                     packet.DataAsBytes = dataProtobuf
@@ -915,11 +915,11 @@ Public Class FormBrowseOPCUA
                     Dim outputStream As New MemoryStream()
                     Dim packet As New FENREVELPacket()
                     If m_RemoteSCADAHostNameSelected <> "" Then
-                        packet.Version = 2
-                        packet.LDCMode = 1
+                        packet.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                        packet.LDCMode = LDC_Handling_Modes.Remote_Request
                         packet.LDCHost = m_RemoteSCADAHostNameSelected
                     Else
-                        packet.Version = 1
+                        packet.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                     End If
                     packet.CommandNumber = 13
                     packet.DataAsBytes = dataProtobuf

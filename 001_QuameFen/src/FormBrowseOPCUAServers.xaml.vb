@@ -92,11 +92,11 @@ Partial Public Class FormBrowseOPCUAServers
                     ' With a remote SCADA host the envelope uses version 2 with LDCMode 1 and
                     ' LDCHost set; otherwise it uses version 1 and the LDC fields are left unset.
                     If m_RemoteSCADAHostNameSelected <> "" Then
-                        v.Version = 2
-                        v.LDCMode = 1
+                        v.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                        v.LDCMode = LDC_Handling_Modes.Remote_Request
                         v.LDCHost = m_RemoteSCADAHostNameSelected
                     Else
-                        v.Version = 1
+                        v.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                     End If
 
                     v.CommandNumber = command.GetFENREVELVersion
@@ -214,11 +214,11 @@ Partial Public Class FormBrowseOPCUAServers
                             Dim px_FENREVEL As New FENREVELPacket()
 
                             If m_RemoteSCADAHostNameSelected <> "" Then
-                                px_FENREVEL.Version = 2
-                                px_FENREVEL.LDCMode = 1
+                                px_FENREVEL.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                                px_FENREVEL.LDCMode = LDC_Handling_Modes.Remote_Request
                                 px_FENREVEL.LDCHost = m_RemoteSCADAHostNameSelected
                             Else
-                                px_FENREVEL.Version = 1
+                                px_FENREVEL.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                             End If
 
                             px_FENREVEL.CommandNumber = 11
@@ -334,11 +334,11 @@ Partial Public Class FormBrowseOPCUAServers
                             Dim v As New FENREVELPacket()
 
                             If m_RemoteSCADAHostNameSelected <> "" Then
-                                v.Version = 2
-                                v.LDCMode = 1
+                                v.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                                v.LDCMode = LDC_Handling_Modes.Remote_Request
                                 v.LDCHost = m_RemoteSCADAHostNameSelected
                             Else
-                                v.Version = 1
+                                v.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                             End If
 
                             v.CommandNumber = command.GetFENREVELVersion
@@ -451,11 +451,11 @@ Partial Public Class FormBrowseOPCUAServers
                     Dim v As New FENREVELPacket()
 
                     If m_RemoteSCADAHostNameSelected <> "" Then
-                        v.Version = 2
-                        v.LDCMode = 1
+                        v.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                        v.LDCMode = LDC_Handling_Modes.Remote_Request
                         v.LDCHost = m_RemoteSCADAHostNameSelected
                     Else
-                        v.Version = 1
+                        v.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                     End If
 
                     v.CommandNumber = command.GetFENREVELVersion

@@ -100,11 +100,11 @@ Partial Public Class PropertyForm
                         ' A selected remote host needs packet version 2 with the LDC fields set. A
                         ' local request uses version 1.
                         If m_RemoteSCADAHostNameSelected <> "" Then
-                            FENREVELPack.Version = 2
-                            FENREVELPack.LDCMode = 1
+                            FENREVELPack.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                            FENREVELPack.LDCMode = LDC_Handling_Modes.Remote_Request
                             FENREVELPack.LDCHost = m_RemoteSCADAHostNameSelected
                         Else
-                            FENREVELPack.Version = 1
+                            FENREVELPack.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                         End If
                         ' Only version 311 or later on a local host uses command 1104, with the
                         ' payload wrapped by ConfigPack together with BaseInstanceID. Every other
@@ -232,11 +232,11 @@ Partial Public Class PropertyForm
                     Dim ms As New System.IO.MemoryStream()
                     Dim FENREVELPack As New FENREVELPacket
                     If m_RemoteSCADAHostNameSelected <> "" Then
-                        FENREVELPack.Version = 2
-                        FENREVELPack.LDCMode = 1
+                        FENREVELPack.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                        FENREVELPack.LDCMode = LDC_Handling_Modes.Remote_Request
                         FENREVELPack.LDCHost = m_RemoteSCADAHostNameSelected
                     Else
-                        FENREVELPack.Version = 1
+                        FENREVELPack.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                     End If
                     ' Command 122 has no payload. It returns one string, the last-used
                     ' configuration path, which becomes the dialog's initial file name.
@@ -314,11 +314,11 @@ Partial Public Class PropertyForm
                         Dim ms2 As New System.IO.MemoryStream()
                         Dim FENREVELPack As New FENREVELPacket
                         If m_RemoteSCADAHostNameSelected <> "" Then
-                            FENREVELPack.Version = 2
-                            FENREVELPack.LDCMode = 1
+                            FENREVELPack.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                            FENREVELPack.LDCMode = LDC_Handling_Modes.Remote_Request
                             FENREVELPack.LDCHost = m_RemoteSCADAHostNameSelected
                         Else
-                            FENREVELPack.Version = 1
+                            FENREVELPack.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                         End If
                         ' Command 117 loads a configuration. Save uses 116.
                         FENREVELPack.CommandNumber = 117
@@ -390,11 +390,11 @@ Partial Public Class PropertyForm
                     Dim ms As New System.IO.MemoryStream()
                     Dim FENREVELPack As New FENREVELPacket
                     If m_RemoteSCADAHostNameSelected <> "" Then
-                        FENREVELPack.Version = 2
-                        FENREVELPack.LDCMode = 1
+                        FENREVELPack.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                        FENREVELPack.LDCMode = LDC_Handling_Modes.Remote_Request
                         FENREVELPack.LDCHost = m_RemoteSCADAHostNameSelected
                     Else
-                        FENREVELPack.Version = 1
+                        FENREVELPack.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                     End If
                     FENREVELPack.CommandNumber = 122
                     Serializer.Serialize(ms, FENREVELPack)
@@ -481,11 +481,11 @@ Partial Public Class PropertyForm
                         Dim ms2 As New System.IO.MemoryStream()
                         Dim FENREVELPack As New FENREVELPacket
                         If m_RemoteSCADAHostNameSelected <> "" Then
-                            FENREVELPack.Version = 2
-                            FENREVELPack.LDCMode = 1
+                            FENREVELPack.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                            FENREVELPack.LDCMode = LDC_Handling_Modes.Remote_Request
                             FENREVELPack.LDCHost = m_RemoteSCADAHostNameSelected
                         Else
-                            FENREVELPack.Version = 1
+                            FENREVELPack.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                         End If
                         ' Command 116 saves to the path in StringValue.
                         FENREVELPack.CommandNumber = 116

@@ -121,7 +121,7 @@ Public Class LDCNodesBrowser
                         Dim paramsBytes = ms0.ToArray
                         Dim ms1 As New System.IO.MemoryStream()
                         Dim InternalPacket As New FENREVELPacket
-                        InternalPacket.Version = 1
+                        InternalPacket.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                         InternalPacket.CommandNumber = command.Ver_Vefiry_User_Pass
                         InternalPacket.DataAsBytes = paramsBytes
 
@@ -234,11 +234,11 @@ Public Class LDCNodesBrowser
                     Dim ms1 As New System.IO.MemoryStream()
                     Dim InternalPacket As New FENREVELPacket
                     If m_RemoteSCADAHostNameSelected <> "" Then
-                        InternalPacket.Version = 2
+                        InternalPacket.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
                         InternalPacket.LDCMode = LDCBrowseModeEnum.LDCMode
                         InternalPacket.LDCHost = m_RemoteSCADAHostNameSelected
                     Else
-                        InternalPacket.Version = 1
+                        InternalPacket.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
 
                     End If
 
@@ -319,7 +319,7 @@ Public Class LDCNodesBrowser
 
                                 Dim ms1 As New System.IO.MemoryStream()
                                 Dim InternalPacket As New FENREVELPacket
-                                InternalPacket.Version = 1
+                                InternalPacket.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                                 InternalPacket.CommandNumber = command.GetConnectedClients
 
                                 InternalPacket.DataAsBytes = paramsBytes
@@ -399,7 +399,7 @@ Public Class LDCNodesBrowser
 
                         Dim ms1 As New System.IO.MemoryStream()
                         Dim InternalPacket As New FENREVELPacket
-                        InternalPacket.Version = 1
+                        InternalPacket.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                         InternalPacket.CommandNumber = 28
 
                         InternalPacket.DataAsBytes = paramsBytes
@@ -754,7 +754,7 @@ Public Class LDCNodesBrowser
 
                 Dim ms1 As New System.IO.MemoryStream()
                 Dim InternalPacket As New FENREVELPacket
-                InternalPacket.Version = 1
+                InternalPacket.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                 InternalPacket.LDCMode = LDCBrowseModeEnum.NoLDC
                 InternalPacket.CommandNumber = command.GetFENREVELVersion
                 InternalPacket.DataAsBytes = paramsBytes
@@ -804,7 +804,7 @@ Public Class LDCNodesBrowser
 
                             Dim ms1 As New System.IO.MemoryStream()
                             Dim InternalPacket As New FENREVELPacket
-                            InternalPacket.Version = 1
+                            InternalPacket.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                             InternalPacket.LDCMode = LDCBrowseModeEnum.NoLDC
                             InternalPacket.CommandNumber = command.GetFENREVELVersion
                             InternalPacket.DataAsBytes = paramsBytes
@@ -886,11 +886,11 @@ Public Class LDCNodesBrowser
                     Dim ms1 As New System.IO.MemoryStream()
                     Dim InternalPacket As New FENREVELPacket
                     If RemoteSCADAHostName <> "" Then
-                        InternalPacket.Version = 2
+                        InternalPacket.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
                         InternalPacket.LDCMode = LDCBrowseModeEnum.LDCMode
                         InternalPacket.LDCHost = RemoteSCADAHostName
                     Else
-                        InternalPacket.Version = 1
+                        InternalPacket.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
 
                     End If
 

@@ -235,7 +235,7 @@ Public Class MainWindow
 
                 Dim msSendDataPB As New MemoryStream
                 Dim FENREVELPacketPB As New FENREVELPacket
-                FENREVELPacketPB.Version = 1
+                FENREVELPacketPB.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                 FENREVELPacketPB.CommandNumber = 405
                 ' https host and port
                 FENREVELPacketPB.DataAsBytes = DataBytesPB
@@ -1085,7 +1085,7 @@ Public Class MainWindow
                 Try
                     Dim CommandInfo As New MemoryStream
                     Dim FENREVELPacket As New FENREVELPacket
-                    FENREVELPacket.Version = 1
+                    FENREVELPacket.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                     FENREVELPacket.CommandNumber = CommandsFromConfigToRuntime.GetVersionInRuntimeAndLicenseString '   Get_Version_And_License
 
                     ProtoBuf.Serializer.Serialize(Of FENREVELPacket)(CommandInfo, FENREVELPacket)
@@ -1159,7 +1159,7 @@ Public Class MainWindow
 
                                 Dim CommandInfo As New MemoryStream
                                 Dim FENREVELPacket As New FENREVELPacket
-                                FENREVELPacket.Version = 1
+                                FENREVELPacket.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                                 FENREVELPacket.CommandNumber = CommandsFromConfigToRuntime.GetVersionInRuntimeAndLicenseString '   Get_Version_And_License
 
                                 ProtoBuf.Serializer.Serialize(Of FENREVELPacket)(CommandInfo, FENREVELPacket)
@@ -1327,7 +1327,7 @@ Public Class MainWindow
 
                                 Dim msPasswordPB As New MemoryStream
                                 Dim FENREVELPacketPassword As New FENREVELPacket
-                                FENREVELPacketPassword.Version = 1
+                                FENREVELPacketPassword.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                                 FENREVELPacketPassword.CommandNumber = command.Ver_Vefiry_User_Pass
                                 FENREVELPacketPassword.DataAsBytes = DataBytesPasswordPB
                                 ProtoBuf.Serializer.Serialize(Of FENREVELPacket)(msPasswordPB, FENREVELPacketPassword)

@@ -48,11 +48,11 @@ Partial Public Class PropertyForm
                                 ' version 1 packet to the local server. The same split repeats
                                 ' in each request below.
                                 If m_RemoteSCADAHostNameSelected <> "" Then
-                                    sendPacket.Version = 2
-                                    sendPacket.LDCMode = 1
+                                    sendPacket.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                                    sendPacket.LDCMode = LDC_Handling_Modes.Remote_Request
                                     sendPacket.LDCHost = m_RemoteSCADAHostNameSelected
                                 Else
-                                    sendPacket.Version = 1
+                                    sendPacket.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                                 End If
                                 sendPacket.CommandNumber = &HB8
                                 ProtoBuf.Serializer.Serialize(ser, sendPacket)
@@ -134,11 +134,11 @@ Partial Public Class PropertyForm
                                 Dim SerPackageWithPWIP As New System.IO.MemoryStream()
                                 Dim sendPacket As FENREVELPacket = New FENREVELPacket
                                 If m_RemoteSCADAHostNameSelected <> "" Then
-                                    sendPacket.Version = 2
-                                    sendPacket.LDCMode = 1
+                                    sendPacket.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                                    sendPacket.LDCMode = LDC_Handling_Modes.Remote_Request
                                     sendPacket.LDCHost = m_RemoteSCADAHostNameSelected
                                 Else
-                                    sendPacket.Version = 1
+                                    sendPacket.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                                 End If
                                 sendPacket.CommandNumber = &HC2
                                 sendPacket.DataAsBytes = PWIPBytes
@@ -317,11 +317,11 @@ Partial Public Class PropertyForm
                         Dim SerPackageWithPWIP As New System.IO.MemoryStream()
                         Dim sendPacket As FENREVELPacket = New FENREVELPacket
                         If m_RemoteSCADAHostNameSelected <> "" Then
-                            sendPacket.Version = 2
-                            sendPacket.LDCMode = 1
+                            sendPacket.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                            sendPacket.LDCMode = LDC_Handling_Modes.Remote_Request
                             sendPacket.LDCHost = m_RemoteSCADAHostNameSelected
                         Else
-                            sendPacket.Version = 1
+                            sendPacket.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                         End If
                         sendPacket.CommandNumber = &H104
                         sendPacket.DataAsBytes = PWIPBytes

@@ -37,11 +37,11 @@ Partial Public Class PropertyForm
                     ' With a remote host selected, the packet uses version 2 and carries the host
                     ' name. Otherwise it is version 1 with no host.
                     If m_RemoteSCADAHostNameSelected <> "" Then
-                        obj1.Version = 2
-                        obj1.LDCMode = 1
+                        obj1.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                        obj1.LDCMode = LDC_Handling_Modes.Remote_Request
                         obj1.LDCHost = m_RemoteSCADAHostNameSelected
                     Else
-                        obj1.Version = 1
+                        obj1.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                     End If
                     obj1.CommandNumber = 120
                     ProtoBuf.Serializer.Serialize(memoryStream, obj1)
@@ -164,11 +164,11 @@ Partial Public Class PropertyForm
                             Dim memoryStream2 As New MemoryStream
                             Dim obj1 As New OASPacket
                             If m_RemoteSCADAHostNameSelected <> "" Then
-                                obj1.Version = 2
-                                obj1.LDCMode = 1
+                                obj1.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                                obj1.LDCMode = LDC_Handling_Modes.Remote_Request
                                 obj1.LDCHost = m_RemoteSCADAHostNameSelected
                             Else
-                                obj1.Version = 1
+                                obj1.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                             End If
                             obj1.CommandNumber = 95
                             obj1.DataAsBytes = bytesData
@@ -322,11 +322,11 @@ Partial Public Class PropertyForm
                             Dim memoryStream2 As New MemoryStream
                             Dim obj1 As New OASPacket
                             If m_RemoteSCADAHostNameSelected <> "" Then
-                                obj1.Version = 2
-                                obj1.LDCMode = 1
+                                obj1.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                                obj1.LDCMode = LDC_Handling_Modes.Remote_Request
                                 obj1.LDCHost = m_RemoteSCADAHostNameSelected
                             Else
-                                obj1.Version = 1
+                                obj1.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                             End If
                             ' Only a local server at 311 or later gets command 1269, with the
                             ' payload wrapped by ConfigPack using the combined credentials and

@@ -107,11 +107,11 @@ Partial Public Class PropertyForm
                             ' 1 and the host name. Otherwise the packet is sent as version 1 to
                             ' the connected engine.
                             If m_RemoteSCADAHostNameSelected <> "" Then
-                                NewPacketDigest.Version = 2
-                                NewPacketDigest.LDCMode = 1
+                                NewPacketDigest.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                                NewPacketDigest.LDCMode = LDC_Handling_Modes.Remote_Request
                                 NewPacketDigest.LDCHost = m_RemoteSCADAHostNameSelected
                             Else
-                                NewPacketDigest.Version = 1
+                                NewPacketDigest.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                             End If
 
                             NewPacketDigest.CommandNumber = 395 'GetCSVDataRouteStringsHeader
@@ -190,11 +190,11 @@ Partial Public Class PropertyForm
                             Dim MS2 As New MemoryStream
                             Dim NewPacketDigest As New FENREVELPacket
                             If m_RemoteSCADAHostNameSelected <> "" Then
-                                NewPacketDigest.Version = 2
-                                NewPacketDigest.LDCMode = 1
+                                NewPacketDigest.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                                NewPacketDigest.LDCMode = LDC_Handling_Modes.Remote_Request
                                 NewPacketDigest.LDCHost = m_RemoteSCADAHostNameSelected
                             Else
-                                NewPacketDigest.Version = 1
+                                NewPacketDigest.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                             End If
 
 
@@ -498,11 +498,11 @@ Partial Public Class PropertyForm
                         Dim MS2 As New MemoryStream
                         Dim NewPacketDigest As New FENREVELPacket
                         If m_RemoteSCADAHostNameSelected <> "" Then
-                            NewPacketDigest.Version = 2
-                            NewPacketDigest.LDCMode = 1
+                            NewPacketDigest.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                            NewPacketDigest.LDCMode = LDC_Handling_Modes.Remote_Request
                             NewPacketDigest.LDCHost = m_RemoteSCADAHostNameSelected
                         Else
-                            NewPacketDigest.Version = 1
+                            NewPacketDigest.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                         End If
 
                         ' The Remote_SCADA_Host_Server bytes must be serialized before this

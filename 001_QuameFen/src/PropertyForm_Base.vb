@@ -58,11 +58,11 @@ Partial Public Class PropertyForm
                     ' A remote host needs packet Version 2 with LDCMode 1 and LDCHost set. A local
                     ' request uses Version 1 with no host.
                     If m_RemoteSCADAHostNameSelected <> "" Then
-                        sp.Version = 2
-                        sp.LDCMode = 1
+                        sp.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                        sp.LDCMode = LDC_Handling_Modes.Remote_Request
                         sp.LDCHost = m_RemoteSCADAHostNameSelected
                     Else
-                        sp.Version = 1
+                        sp.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                     End If
                     sp.CommandNumber = 133
                     Serializer.Serialize(p, sp)
@@ -146,11 +146,11 @@ Partial Public Class PropertyForm
                         Dim p = New System.IO.MemoryStream
                         Dim sp = New FENREVELPacket
                         If m_RemoteSCADAHostNameSelected <> "" Then
-                            sp.Version = 2
-                            sp.LDCMode = 1
+                            sp.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                            sp.LDCMode = LDC_Handling_Modes.Remote_Request
                             sp.LDCHost = m_RemoteSCADAHostNameSelected
                         Else
-                            sp.Version = 1
+                            sp.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                         End If
                         sp.CommandNumber = 87
                         sp.DataAsBytes = g1
@@ -212,11 +212,11 @@ Partial Public Class PropertyForm
                     Dim p = New System.IO.MemoryStream
                     Dim sp = New FENREVELPacket
                     If m_RemoteSCADAHostNameSelected <> "" Then
-                        sp.Version = 2
-                        sp.LDCMode = 1
+                        sp.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                        sp.LDCMode = LDC_Handling_Modes.Remote_Request
                         sp.LDCHost = m_RemoteSCADAHostNameSelected
                     Else
-                        sp.Version = 1
+                        sp.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                     End If
                     sp.CommandNumber = 133
                     Serializer.Serialize(p, sp)
@@ -297,11 +297,11 @@ Partial Public Class PropertyForm
                         Dim p = New System.IO.MemoryStream
                         Dim sp = New FENREVELPacket
                         If m_RemoteSCADAHostNameSelected <> "" Then
-                            sp.Version = 2
-                            sp.LDCMode = 1
+                            sp.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                            sp.LDCMode = LDC_Handling_Modes.Remote_Request
                             sp.LDCHost = m_RemoteSCADAHostNameSelected
                         Else
-                            sp.Version = 1
+                            sp.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                         End If
                         sp.CommandNumber = 83
                         sp.DataAsBytes = g1
@@ -385,11 +385,11 @@ Partial Public Class PropertyForm
                         Dim p = New System.IO.MemoryStream
                         Dim sp = New FENREVELPacket
                         If m_RemoteSCADAHostNameSelected <> "" Then
-                            sp.Version = 2
-                            sp.LDCMode = 1
+                            sp.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                            sp.LDCMode = LDC_Handling_Modes.Remote_Request
                             sp.LDCHost = m_RemoteSCADAHostNameSelected
                         Else
-                            sp.Version = 1
+                            sp.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                         End If
                         ' From 311 with no remote host, command 1103 is sent and the payload is
                         ' wrapped by ConfigPack with the combined credential and BaseInstanceID.

@@ -46,11 +46,11 @@ Partial Public Class PropertyForm
                             ' With a remote host selected, the packet is Version 2 with LDCMode 1
                             ' and LDCHost set to that host. A local request stays at Version 1.
                             If m_RemoteSCADAHostNameSelected <> "" Then
-                                fenreVelPacket.Version = 2
-                                fenreVelPacket.LDCMode = 1
+                                fenreVelPacket.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                                fenreVelPacket.LDCMode = LDC_Handling_Modes.Remote_Request
                                 fenreVelPacket.LDCHost = m_RemoteSCADAHostNameSelected
                             Else
-                                fenreVelPacket.Version = 1
+                                fenreVelPacket.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                             End If
                             fenreVelPacket.CommandNumber = FENREVELPacket.FENREVELCommand.eSecureGetCSVReportConfiguration
                             Serializer.Serialize(ms, fenreVelPacket)
@@ -129,11 +129,11 @@ Partial Public Class PropertyForm
                             ms = New MemoryStream()
                             Dim fenreVelPacket As FENREVELPacket = New FENREVELPacket()
                             If m_RemoteSCADAHostNameSelected <> "" Then
-                                fenreVelPacket.Version = 2
-                                fenreVelPacket.LDCMode = 1
+                                fenreVelPacket.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                                fenreVelPacket.LDCMode = LDC_Handling_Modes.Remote_Request
                                 fenreVelPacket.LDCHost = m_RemoteSCADAHostNameSelected
                             Else
-                                fenreVelPacket.Version = 1
+                                fenreVelPacket.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                             End If
                             fenreVelPacket.CommandNumber = FENREVELPacket.FENREVELCommand.eSecureGetCSVReportStrings
                             fenreVelPacket.DataAsBytes = sendBytes
@@ -263,11 +263,11 @@ Partial Public Class PropertyForm
                         ms = New MemoryStream()
                         Dim fenreVelPacket As FENREVELPacket = New FENREVELPacket()
                         If m_RemoteSCADAHostNameSelected <> "" Then
-                            fenreVelPacket.Version = 2
-                            fenreVelPacket.LDCMode = 1
+                            fenreVelPacket.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                            fenreVelPacket.LDCMode = LDC_Handling_Modes.Remote_Request
                             fenreVelPacket.LDCHost = m_RemoteSCADAHostNameSelected
                         Else
-                            fenreVelPacket.Version = 1
+                            fenreVelPacket.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                         End If
                         fenreVelPacket.CommandNumber = FENREVELPacket.FENREVELCommand.eSecureAddRecipe
                         fenreVelPacket.DataAsBytes = sendBytes
@@ -434,11 +434,11 @@ Partial Public Class PropertyForm
                         ms = New MemoryStream()
                         Dim fenreVelPacket As FENREVELPacket = New FENREVELPacket()
                         If m_RemoteSCADAHostNameSelected <> "" Then
-                            fenreVelPacket.Version = 2
-                            fenreVelPacket.LDCMode = 1
+                            fenreVelPacket.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                            fenreVelPacket.LDCMode = LDC_Handling_Modes.Remote_Request
                             fenreVelPacket.LDCHost = m_RemoteSCADAHostNameSelected
                         Else
-                            fenreVelPacket.Version = 1
+                            fenreVelPacket.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                         End If
                         fenreVelPacket.CommandNumber = FENREVELPacket.FENREVELCommand.eSecureRemoveRecipe
                         fenreVelPacket.DataAsBytes = sendBytes

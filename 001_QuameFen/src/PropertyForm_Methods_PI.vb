@@ -97,11 +97,11 @@ Partial Public Class PropertyForm
                 ' it is routed to that host. A local request stays version 1 with no routing
                 ' fields.
                 If m_RemoteSCADAHostNameSelected <> "" Then
-                    theFenrevelPacket.Version = 2
-                    theFenrevelPacket.LDCMode = 1
+                    theFenrevelPacket.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                    theFenrevelPacket.LDCMode = LDC_Handling_Modes.Remote_Request
                     theFenrevelPacket.LDCHost = m_RemoteSCADAHostNameSelected
                 Else
-                    theFenrevelPacket.Version = 1
+                    theFenrevelPacket.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                 End If
                 ' 1384 with ConfigPack applies only to a local host at 311 and above. A remote
                 ' host at 311 or above gets 384 and an unpacked payload, with its credentials
@@ -324,11 +324,11 @@ Partial Public Class PropertyForm
                 Dim ms1 As New MemoryStream
                 Dim theFenrevelPacket As New FENREVELPacket
                 If m_RemoteSCADAHostNameSelected <> "" Then
-                    theFenrevelPacket.Version = 2
-                    theFenrevelPacket.LDCMode = 1
+                    theFenrevelPacket.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                    theFenrevelPacket.LDCMode = LDC_Handling_Modes.Remote_Request
                     theFenrevelPacket.LDCHost = m_RemoteSCADAHostNameSelected
                 Else
-                    theFenrevelPacket.Version = 1
+                    theFenrevelPacket.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                 End If
                 ' Same command selection as for data routes: 1384 only for a local host at 311 and
                 ' above.

@@ -228,7 +228,7 @@ Partial Public Class TagBrowser
 
                         Dim PacketStream As New MemoryStream()
                         Dim tOP As New FENREVELPacket
-                        tOP.Version = 1
+                        tOP.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                         tOP.CommandNumber = Commands.SecurityLogon
                         tOP.DataAsBytes = protodata2
                         ProtoBuf.Serializer.Serialize(PacketStream, tOP)

@@ -187,11 +187,11 @@ Public Class WindowOneClickDataLogging
                 m = New MemoryStream()
                 Dim p0 As New FENREVELPacket
                 If m_RemoteSCADAHost <> "" Then
-                    p0.Version = 2
-                    p0.LDCMode = 1
+                    p0.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                    p0.LDCMode = LDC_Handling_Modes.Remote_Request
                     p0.LDCHost = m_RemoteSCADAHost
                 Else
-                    p0.Version = 1
+                    p0.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                 End If
                 ' Command 1065 carries a payload packed with the base instance ID; every other
                 ' case uses 65 with the bytes unchanged.

@@ -313,11 +313,11 @@ Public Class WindowWatch : Inherits MahApps.Metro.Controls.MetroWindow
                     If m_LastRemoteSCADAHost <> "" Then
                         ' Version 2 packets carry the remote host in the LDC fields; version 1
                         ' packets go to the node itself.
-                        p_FENREVELPacket.Version = 2
+                        p_FENREVELPacket.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
                         p_FENREVELPacket.LDCMode = FENREVELPacket.enumLDCMode.User
                         p_FENREVELPacket.LDCHost = m_LastRemoteSCADAHost
                     Else
-                        p_FENREVELPacket.Version = 1
+                        p_FENREVELPacket.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                     End If
 
                     p_FENREVELPacket.CommandNumber = FENREVELPacketNumbers.GetVersionInRuntimeAndLicenseString
@@ -408,11 +408,11 @@ Public Class WindowWatch : Inherits MahApps.Metro.Controls.MetroWindow
                     Dim PacketStream As New IO.MemoryStream
                     Dim p_FENREVELPacket As New FENREVELPacket
                     If m_LastRemoteSCADAHost <> "" Then
-                        p_FENREVELPacket.Version = 2
+                        p_FENREVELPacket.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
                         p_FENREVELPacket.LDCMode = FENREVELPacket.enumLDCMode.User
                         p_FENREVELPacket.LDCHost = m_LastRemoteSCADAHost
                     Else
-                        p_FENREVELPacket.Version = 1
+                        p_FENREVELPacket.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                     End If
                     p_FENREVELPacket.CommandNumber = FENREVELPacketNumbers.SecureGetTagNames
                     p_FENREVELPacket.DataAsBytes = SendPacketBuffer
@@ -821,11 +821,11 @@ Public Class WindowWatch : Inherits MahApps.Metro.Controls.MetroWindow
                         Dim PacketStream As New IO.MemoryStream
                         Dim p_FENREVELPacket As New FENREVELPacket
                         If m_LastRemoteSCADAHost <> "" Then
-                            p_FENREVELPacket.Version = 2
+                            p_FENREVELPacket.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
                             p_FENREVELPacket.LDCMode = FENREVELPacket.enumLDCMode.User
                             p_FENREVELPacket.LDCHost = m_LastRemoteSCADAHost
                         Else
-                            p_FENREVELPacket.Version = 1
+                            p_FENREVELPacket.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                         End If
                         p_FENREVELPacket.CommandNumber = FENREVELPacketNumbers.GetVersionInRuntimeAndLicenseString
                         ProtoBuf.Serializer.Serialize(Of FENREVELPacket)(PacketStream, p_FENREVELPacket)
@@ -882,11 +882,11 @@ Public Class WindowWatch : Inherits MahApps.Metro.Controls.MetroWindow
                     Dim PacketStream As New IO.MemoryStream
                     Dim p_FENREVELPacket As New FENREVELPacket
                     If m_LastRemoteSCADAHost <> "" Then
-                        p_FENREVELPacket.Version = 2
+                        p_FENREVELPacket.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
                         p_FENREVELPacket.LDCMode = FENREVELPacket.enumLDCMode.User
                         p_FENREVELPacket.LDCHost = m_LastRemoteSCADAHost
                     Else
-                        p_FENREVELPacket.Version = 1
+                        p_FENREVELPacket.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                     End If
                     p_FENREVELPacket.CommandNumber = FENREVELPacketNumbers.SecureGetCSVTagStrings
                     p_FENREVELPacket.DataAsBytes = SendPacketBuffer
