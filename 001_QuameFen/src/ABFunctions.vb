@@ -8,8 +8,7 @@ Friend Class AesOperation
     Friend Shared Function EncryptBytes(ByVal keybytes() As Byte, ByVal valbytes() As Byte) As Byte()
         '===== Encrypt ValBytes Based On Input KeyBytes =====
         Dim IV(15) As Byte
-        Using aesCreated As Aes = Aes.Create()
-            Dim aesalg As Aes = aesCreated
+        Using aesalg As Aes = Aes.Create()
             aesalg.Key = keybytes
             aesalg.IV = IV
             Dim encryptor As ICryptoTransform = aesalg.CreateEncryptor(aesalg.Key, aesalg.IV)
@@ -26,8 +25,7 @@ Friend Class AesOperation
     Friend Shared Function DecryptBytes(ByVal keybytes() As Byte, ByVal valbytes() As Byte) As Byte()
         '===== Decrypt ByteValue Based On Input KeyBytes =====
         Dim IV(15) As Byte
-        Using aesCreated As Aes = Aes.Create()
-            Dim aesalg As Aes = aesCreated
+        Using aesalg As Aes = Aes.Create()
             aesalg.Key = keybytes
             aesalg.IV = IV
             Dim decryptor As ICryptoTransform = aesalg.CreateDecryptor(aesalg.Key, aesalg.IV)
