@@ -371,8 +371,8 @@ Public Class LDCNodesBrowser
 
                             If SecEngineNames.GetLength(0) > 0 Then
 
-                                For Each xx In SecEngineNames
-                                    ComboBoxRemoteSCADANodes.Items.Add(xx)
+                                For Each HostingName In SecEngineNames
+                                    ComboBoxRemoteSCADANodes.Items.Add(HostingName)
                                 Next
                                 ButtonSelectRemoteSCADANode.IsEnabled = True
                                 ComboBoxRemoteSCADANodes.IsEnabled = True
@@ -475,17 +475,17 @@ Public Class LDCNodesBrowser
 
                     If SecEngineNames.GetLength(0) > 0 Then
 
-                        For Each xx In SecEngineNames
+                        For Each HostingName In SecEngineNames
                             Dim FoundName As Boolean = False
-                            For Each zz As ClassLDCNode In LDCNodesListView.Items
-                                If zz.LDCNode.ToUpper = xx.ToUpper Then
+                            For Each ListedNode As ClassLDCNode In LDCNodesListView.Items
+                                If ListedNode.LDCNode.ToUpper = HostingName.ToUpper Then
                                     FoundName = True
                                     Exit For
                                 End If
                             Next
                             If Not FoundName Then
 
-                                Dim item As ClassLDCNode = New ClassLDCNode(xx.ToUpper)
+                                Dim item As ClassLDCNode = New ClassLDCNode(HostingName.ToUpper)
                                 LDCNodesListView.Items.Add(item)
                                 m_LocalLDCNodeList.Add(item)
                             End If
@@ -556,8 +556,8 @@ Public Class LDCNodesBrowser
     Private Sub AddItemDoubleClick(Sender As Object, e As MouseButtonEventArgs)
 
 
-        For Each xx As ClassLDCNode In LDCNodesListViewFinal.Items
-            If xx.LDCNode = Sender.Content.LDCNode Then Exit Sub
+        For Each ListedNode As ClassLDCNode In LDCNodesListViewFinal.Items
+            If ListedNode.LDCNode = Sender.Content.LDCNode Then Exit Sub
         Next
         LDCNodesListViewFinal.Items.Add(Sender.content)
 
@@ -588,9 +588,9 @@ Public Class LDCNodesBrowser
 
         ComboBoxNetworkNodes.ItemsSource = m_NetworkNodesList
 
-        For Each xx In ComboBoxNetworkNodes.Items
-            If xx = m_LastSelectedService Then
-                ComboBoxNetworkNodes.SelectedItem = xx
+        For Each NetworkNodeItem In ComboBoxNetworkNodes.Items
+            If NetworkNodeItem = m_LastSelectedService Then
+                ComboBoxNetworkNodes.SelectedItem = NetworkNodeItem
                 Exit For
             End If
         Next
