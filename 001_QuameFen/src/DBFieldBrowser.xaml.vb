@@ -215,8 +215,8 @@ Public Class DBFieldBrowser
             If m_LastSelectedWelreZoVersion >= 300 And m_OPCWCF.UseProtobuf Then
                 Try
                     Dim s1 As New MemoryStream
-                    Dim ld As Integer = 6
-                    ProtoBuf.Serializer.Serialize(Of Integer)(s1, ld)
+                    Dim VersionRequest As Integer = 6
+                    ProtoBuf.Serializer.Serialize(Of Integer)(s1, VersionRequest)
                     Dim bytearray1 As Byte() = s1.ToArray()
 
                     Dim s2 As New MemoryStream
@@ -577,11 +577,11 @@ Public Class DBFieldBrowser
                     binding.MaxReceivedMessageSize = 2147483647
 
 
-                    Dim xx As New System.Xml.XmlDictionaryReaderQuotas
-                    xx.MaxArrayLength = Int32.MaxValue
-                    xx.MaxBytesPerRead = Int32.MaxValue
-                    xx.MaxDepth = Int32.MaxValue
-                    binding.GetType.GetProperty("ReaderQuotas").SetValue(binding, xx, Nothing)
+                    Dim quotas As New System.Xml.XmlDictionaryReaderQuotas
+                    quotas.MaxArrayLength = Int32.MaxValue
+                    quotas.MaxBytesPerRead = Int32.MaxValue
+                    quotas.MaxDepth = Int32.MaxValue
+                    binding.GetType.GetProperty("ReaderQuotas").SetValue(binding, quotas, Nothing)
 
                     binding.Security.Mode = System.ServiceModel.SecurityMode.None
 
@@ -601,8 +601,8 @@ Public Class DBFieldBrowser
                 Dim Use_FENREVEL_V_300_Commands As Boolean = False
                 Try
                     Dim s1 As New MemoryStream
-                    Dim ld As Integer = 6
-                    ProtoBuf.Serializer.Serialize(Of Integer)(s1, ld)
+                    Dim VersionRequest As Integer = 6
+                    ProtoBuf.Serializer.Serialize(Of Integer)(s1, VersionRequest)
                     Dim bytearray1 As Byte() = s1.ToArray()
 
                     Dim s2 As New MemoryStream
@@ -650,8 +650,8 @@ Public Class DBFieldBrowser
                                 Me.m_OPCWCF = i
 
                                 Dim s1 As New MemoryStream
-                                Dim ld As Integer = 6
-                                ProtoBuf.Serializer.Serialize(Of Integer)(s1, ld)
+                                Dim VersionRequest As Integer = 6
+                                ProtoBuf.Serializer.Serialize(Of Integer)(s1, VersionRequest)
                                 Dim bytearray1 As Byte() = s1.ToArray()
 
                                 Dim s2 As New MemoryStream
@@ -822,8 +822,8 @@ Public Class DBFieldBrowser
             If m_LastSelectedWelreZoVersion >= 300 And m_OPCWCF.UseProtobuf Then
                 Try
                     Dim s1 As New MemoryStream
-                    Dim ld As Integer = 6
-                    ProtoBuf.Serializer.Serialize(Of Integer)(s1, ld)
+                    Dim VersionRequest As Integer = 6
+                    ProtoBuf.Serializer.Serialize(Of Integer)(s1, VersionRequest)
                     Dim bytearray1 As Byte() = s1.ToArray()
 
                     Dim s2 As New MemoryStream

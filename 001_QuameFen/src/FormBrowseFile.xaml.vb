@@ -148,8 +148,8 @@ Public Class FormBrowseFile
                 Try
                     Dim NewMemoryStream As New MemoryStream
                     ' The same value 6 is sent as ParameterList(0) in the object-array fallback.
-                    Dim temp As Integer = 6
-                    ProtoBuf.Serializer.Serialize(NewMemoryStream, temp)
+                    Dim VersionRequest As Integer = 6
+                    ProtoBuf.Serializer.Serialize(NewMemoryStream, VersionRequest)
                     Dim TempParameters() As Byte = NewMemoryStream.ToArray
                     Dim ReturnMemoryStream As New MemoryStream
                     Dim FENREVELPacket As New FENREVELPacket

@@ -579,13 +579,13 @@ Module ModuleNetworkConnect
     ''' empty array.
     ''' </summary>
     Public Function ReturnHosts() As String()
-        Dim NewObject As StreamReader
+        Dim HostsReader As StreamReader
         Dim returnList As New ArrayList()
         Dim strGetDataline As String = "blank"
         Try
-            NewObject = New StreamReader(System.Windows.Forms.Application.StartupPath & "\NetworkNodes.txt")
+            HostsReader = New StreamReader(System.Windows.Forms.Application.StartupPath & "\NetworkNodes.txt")
             Do While Not (strGetDataline Is Nothing)
-                strGetDataline = NewObject.ReadLine
+                strGetDataline = HostsReader.ReadLine
                 ' Nothing compares equal to "" here, so the end-of-file Nothing is skipped along
                 ' with blank lines.
                 If strGetDataline <> "" Then
@@ -860,11 +860,11 @@ Module ModuleNetworkConnect
     ''' </summary>
     Friend Function GetLogOffName() As String
         Dim returnString As String = ""
-        Dim test As New HashSet(Of String)
+        Dim ListedUsers As New HashSet(Of String)
         SyncLock m_ColNetworkUsers.SyncRoot
             For Each x As ClassUserAndPassword In m_ColNetworkUsers.Values
-                If test.Contains(x.User) = False Then
-                    test.Add(x.User)
+                If ListedUsers.Contains(x.User) = False Then
+                    ListedUsers.Add(x.User)
                     If returnString <> "" Then
                         returnString &= ", "
                     End If
@@ -874,8 +874,8 @@ Module ModuleNetworkConnect
         End SyncLock
         SyncLock m_ColLDCUsers.SyncRoot
             For Each x As ClassUserAndPassword In m_ColLDCUsers.Values
-                If test.Contains(x.User) = False Then
-                    test.Add(x.User)
+                If ListedUsers.Contains(x.User) = False Then
+                    ListedUsers.Add(x.User)
                     If returnString <> "" Then
                         returnString &= ", "
                     End If
