@@ -223,8 +223,8 @@ Public Class AlarmGroupBrowser
             If m_LastSelectedWelreZoVersion >= 300 And CBool(m_OPCWCF.UseProtobuf()) = True Then
                 Try
                     Dim protostreamOP As New IO.MemoryStream
-                    Dim commandnumber As Integer = 6
-                    ProtoBuf.Serializer.Serialize(protostreamOP, commandnumber)
+                    Dim VersionRequest As Integer = 6
+                    ProtoBuf.Serializer.Serialize(protostreamOP, VersionRequest)
                     Dim bytesOP() As Byte = protostreamOP.ToArray
                     Dim protostreamVer As New IO.MemoryStream
                     Dim OP As New FENREVELPacket
@@ -660,8 +660,8 @@ Public Class AlarmGroupBrowser
                 Try
 
                     Dim protostreamOP As New IO.MemoryStream
-                    Dim commandnumber As Integer = 6
-                    ProtoBuf.Serializer.Serialize(protostreamOP, commandnumber)
+                    Dim VersionRequest As Integer = 6
+                    ProtoBuf.Serializer.Serialize(protostreamOP, VersionRequest)
                     Dim bytesOP() As Byte = protostreamOP.ToArray
 
                     Dim protostreamVer As New IO.MemoryStream
@@ -712,8 +712,8 @@ Public Class AlarmGroupBrowser
                                 m_OPCWCF = tcpC
 
                                 Dim protostreamOP As New IO.MemoryStream
-                                Dim commandnumber As Integer = 6
-                                ProtoBuf.Serializer.Serialize(protostreamOP, commandnumber)
+                                Dim VersionRequest As Integer = 6
+                                ProtoBuf.Serializer.Serialize(protostreamOP, VersionRequest)
                                 Dim bytesOP() As Byte = protostreamOP.ToArray
 
                                 Dim protostreamVer As New IO.MemoryStream
@@ -898,8 +898,8 @@ Public Class AlarmGroupBrowser
                 Try
 
                     Dim protostreamOP As New IO.MemoryStream
-                    Dim commandnumber As Integer = 6
-                    ProtoBuf.Serializer.Serialize(protostreamOP, commandnumber)
+                    Dim VersionRequest As Integer = 6
+                    ProtoBuf.Serializer.Serialize(protostreamOP, VersionRequest)
                     Dim bytesOP() As Byte = protostreamOP.ToArray
 
                     Dim protostreamVer As New IO.MemoryStream
