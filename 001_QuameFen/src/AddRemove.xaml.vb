@@ -349,11 +349,11 @@ Partial Public Class PropertyForm
                         Dim memStr3 As New MemoryStream
                         Dim packet As New OASPacket
                         If Not m_RemoteSCADAHostNameSelected = "" Then
-                            packet.Version = 2S
-                            packet.LDCMode = 1S
+                            packet.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                            packet.LDCMode = LDC_Handling_Modes.Remote_Request
                             packet.LDCHost = m_RemoteSCADAHostNameSelected
                         Else
-                            packet.Version = 1S
+                            packet.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                         End If
                         ' Command 1384 applies from 311 on a local server, and its payload is
                         ' packed with the credential string and BaseInstanceID. 384 is used from

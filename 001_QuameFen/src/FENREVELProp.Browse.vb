@@ -269,11 +269,11 @@ Partial Public Class FENREVELProp
 									' directory and endpoint requests build their packets the same
 									' way.
 									If aParentInPropertyForm.m_RemoteSCADAHostNameSelected <> "" Then
-										aFENREVELPacketJson.Version = 2
-										aFENREVELPacketJson.LDCMode = 1
+										aFENREVELPacketJson.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+										aFENREVELPacketJson.LDCMode = LDC_Handling_Modes.Remote_Request
 										aFENREVELPacketJson.LDCHost = aParentInPropertyForm.m_RemoteSCADAHostNameSelected
 									Else
-										aFENREVELPacketJson.Version = 1
+										aFENREVELPacketJson.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
 									End If
 
 									aFENREVELPacketJson.CommandNumber = CommandNumberForBaseDir
@@ -416,11 +416,11 @@ Partial Public Class FENREVELProp
 					Dim oldNewDirCmd As New MemoryStream
 					Dim aFENREVELPacketJson As New FENREVELPacket
 					If aParentInPropertyForm.m_RemoteSCADAHostNameSelected <> "" Then
-						aFENREVELPacketJson.Version = 2
-						aFENREVELPacketJson.LDCMode = 1
+						aFENREVELPacketJson.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+						aFENREVELPacketJson.LDCMode = LDC_Handling_Modes.Remote_Request
 						aFENREVELPacketJson.LDCHost = aParentInPropertyForm.m_RemoteSCADAHostNameSelected
 					Else
-						aFENREVELPacketJson.Version = 1
+						aFENREVELPacketJson.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
 					End If
 
 					aFENREVELPacketJson.CommandNumber = CommandNumberForBaseDir
@@ -569,11 +569,11 @@ Partial Public Class FENREVELProp
 							Dim oldNewCmd As New MemoryStream
 							Dim aFENREVELPacketJson As New FENREVELPacket
 							If aParentInPropertyForm.m_RemoteSCADAHostNameSelected <> "" Then
-								aFENREVELPacketJson.Version = 2
-								aFENREVELPacketJson.LDCMode = 1
+								aFENREVELPacketJson.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+								aFENREVELPacketJson.LDCMode = LDC_Handling_Modes.Remote_Request
 								aFENREVELPacketJson.LDCHost = aParentInPropertyForm.m_RemoteSCADAHostNameSelected
 							Else
-								aFENREVELPacketJson.Version = 1
+								aFENREVELPacketJson.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
 							End If
 							aFENREVELPacketJson.CommandNumber = 12
 							aFENREVELPacketJson.DataAsBytes = aCommandBuff

@@ -95,11 +95,11 @@ Partial Public Class FENREVELProp
                 ' LDCMode 1. Without one, version 1 sends only the command number.
                 If PF.m_RemoteSCADAHostNameSelected <> "" Then
 
-                    p.Version = 2
-                    p.LDCMode = 1
+                    p.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                    p.LDCMode = LDC_Handling_Modes.Remote_Request
                     p.LDCHost = PF.m_RemoteSCADAHostNameSelected
                 Else
-                    p.Version = 1
+                    p.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                 End If
                 p.CommandNumber = CmdNumber
 

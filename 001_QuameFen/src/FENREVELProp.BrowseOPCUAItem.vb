@@ -98,11 +98,11 @@ Partial Public Class FENREVELProp
                                 ' A remote host needs packet version 2 with the LDC routing fields
                                 ' set. A local engine uses version 1 with no host.
                                 If PropertyForm.m_RemoteSCADAHostNameSelected <> "" Then
-                                    packet.Version = 2
-                                    packet.LDCMode = 1
+                                    packet.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                                    packet.LDCMode = LDC_Handling_Modes.Remote_Request
                                     packet.LDCHost = PropertyForm.m_RemoteSCADAHostNameSelected
                                 Else
-                                    packet.Version = 1
+                                    packet.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                                 End If
                                 packet.CommandNumber = 209
                                 packet.DataAsBytes = output

@@ -104,11 +104,11 @@ Partial Public Class PropertyForm
                 ' A remote host makes this a version 2 packet with LDCMode 1 and the host name;
                 ' without one it is version 1 and those fields are left unset.
                 If m_RemoteSCADAHostNameSelected <> "" Then
-                    FENREVELPacketValue.Version = 2
-                    FENREVELPacketValue.LDCMode = 1
+                    FENREVELPacketValue.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                    FENREVELPacketValue.LDCMode = LDC_Handling_Modes.Remote_Request
                     FENREVELPacketValue.LDCHost = m_RemoteSCADAHostNameSelected
                 Else
-                    FENREVELPacketValue.Version = 1
+                    FENREVELPacketValue.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                 End If
                 ' Command numbers: 1384 for 311 and later with no remote host, 384 for 303 and
                 ' later otherwise, and 65 for 300 to 302. A remote host at 311 and later therefore
@@ -310,11 +310,11 @@ Partial Public Class PropertyForm
                 Dim FENREVELPacketStream As New MemoryStream
                 Dim FENREVELPacketValue As New FENREVELPacket
                 If m_RemoteSCADAHostNameSelected <> "" Then
-                    FENREVELPacketValue.Version = 2
-                    FENREVELPacketValue.LDCMode = 1
+                    FENREVELPacketValue.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                    FENREVELPacketValue.LDCMode = LDC_Handling_Modes.Remote_Request
                     FENREVELPacketValue.LDCHost = m_RemoteSCADAHostNameSelected
                 Else
-                    FENREVELPacketValue.Version = 1
+                    FENREVELPacketValue.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                 End If
                 ' Use 1384 with ConfigPack only for 311 and later without a remote host; the
                 ' unwrap at the 311 check below depends on this choice.
@@ -496,11 +496,11 @@ Partial Public Class PropertyForm
                 Dim FENREVELPacketStream As New MemoryStream
                 Dim FENREVELPacketValue As New FENREVELPacket
                 If m_RemoteSCADAHostNameSelected <> "" Then
-                    FENREVELPacketValue.Version = 2
-                    FENREVELPacketValue.LDCMode = 1
+                    FENREVELPacketValue.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                    FENREVELPacketValue.LDCMode = LDC_Handling_Modes.Remote_Request
                     FENREVELPacketValue.LDCHost = m_RemoteSCADAHostNameSelected
                 Else
-                    FENREVELPacketValue.Version = 1
+                    FENREVELPacketValue.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                 End If
                 ' Use 1384 with ConfigPack only for 311 and later without a remote host, otherwise
                 ' 384 or 65, as in the other two methods.

@@ -76,11 +76,11 @@ Partial Public Class PropertyForm
                         Dim MS1 As New MemoryStream
 
                         If m_RemoteSCADAHostNameSelected <> "" Then
-                            FENREVEL_Packet.Version = 2
-                            FENREVEL_Packet.LDCMode = 1
+                            FENREVEL_Packet.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                            FENREVEL_Packet.LDCMode = LDC_Handling_Modes.Remote_Request
                             FENREVEL_Packet.LDCHost = m_RemoteSCADAHostNameSelected
                         Else
-                            FENREVEL_Packet.Version = 1
+                            FENREVEL_Packet.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                         End If
                         FENREVEL_Packet.CommandNumber = 64
                         FENREVEL_Packet.DataAsBytes = BA1
@@ -301,11 +301,11 @@ Partial Public Class PropertyForm
                         Dim FENREVEL_PacketBytes() As Byte
 
                         If m_RemoteSCADAHostNameSelected <> "" Then
-                            FENREVEL_Packet.Version = 2
-                            FENREVEL_Packet.LDCMode = 1
+                            FENREVEL_Packet.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                            FENREVEL_Packet.LDCMode = LDC_Handling_Modes.Remote_Request
                             FENREVEL_Packet.LDCHost = m_RemoteSCADAHostNameSelected
                         Else
-                            FENREVEL_Packet.Version = 1
+                            FENREVEL_Packet.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                         End If
                         FENREVEL_Packet.CommandNumber = CommandsFromConfigToRuntime.GetVersionInRuntimeAndLicenseString
                         Serializer.Serialize(MS, FENREVEL_Packet)
@@ -422,11 +422,11 @@ Partial Public Class PropertyForm
 
                         BA1 = MS.ToArray
                         If m_RemoteSCADAHostNameSelected <> "" Then
-                            FENREVEL_Packet.Version = 2
-                            FENREVEL_Packet.LDCMode = 1
+                            FENREVEL_Packet.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                            FENREVEL_Packet.LDCMode = LDC_Handling_Modes.Remote_Request
                             FENREVEL_Packet.LDCHost = m_RemoteSCADAHostNameSelected
                         Else
-                            FENREVEL_Packet.Version = 1
+                            FENREVEL_Packet.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                         End If
                         FENREVEL_Packet.CommandNumber = 209
 
@@ -733,11 +733,11 @@ Partial Public Class PropertyForm
                         Serializer.Serialize(Of One_Click_Automation)(MS, One_Click_AutomationP)
                         BA1 = MS.ToArray
                         If m_RemoteSCADAHostNameSelected <> "" Then
-                            FENREVEL_Packet.Version = 2
-                            FENREVEL_Packet.LDCMode = 1
+                            FENREVEL_Packet.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                            FENREVEL_Packet.LDCMode = LDC_Handling_Modes.Remote_Request
                             FENREVEL_Packet.LDCHost = m_RemoteSCADAHostNameSelected
                         Else
-                            FENREVEL_Packet.Version = 1
+                            FENREVEL_Packet.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                         End If
                         If m_LastSelectedWelreZoVersionBaseOrRemoteSCADA >= 311 Then
                             If m_RemoteSCADAHostNameSelected = "" Then
@@ -954,11 +954,11 @@ Partial Public Class PropertyForm
                         Serializer.Serialize(Of One_Click_Automation)(MS, One_Click_AutomationP)
                         BA1 = MS.ToArray
                         If m_RemoteSCADAHostNameSelected <> "" Then
-                            FENREVEL_Packet.Version = 2
-                            FENREVEL_Packet.LDCMode = 1
+                            FENREVEL_Packet.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                            FENREVEL_Packet.LDCMode = LDC_Handling_Modes.Remote_Request
                             FENREVEL_Packet.LDCHost = m_RemoteSCADAHostNameSelected
                         Else
-                            FENREVEL_Packet.Version = 1
+                            FENREVEL_Packet.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                         End If
                         If m_LastSelectedWelreZoVersionBaseOrRemoteSCADA >= 311 Then
                             If m_RemoteSCADAHostNameSelected = "" Then

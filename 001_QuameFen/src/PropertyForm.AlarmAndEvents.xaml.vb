@@ -56,11 +56,11 @@ Partial Public Class PropertyForm
                         ' remote host means Version 1. The last argument of
                         ' SecureFENREVELProtobuf must agree with this.
                         If m_RemoteSCADAHostNameSelected <> "" Then
-                            FENREVEL_Packet.Version = 2
-                            FENREVEL_Packet.LDCMode = 1
+                            FENREVEL_Packet.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                            FENREVEL_Packet.LDCMode = LDC_Handling_Modes.Remote_Request
                             FENREVEL_Packet.LDCHost = m_RemoteSCADAHostNameSelected
                         Else
-                            FENREVEL_Packet.Version = 1
+                            FENREVEL_Packet.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                         End If
 
                         FENREVEL_Packet.CommandNumber = 135
@@ -165,11 +165,11 @@ Partial Public Class PropertyForm
                             Dim ByteWriter2 As New MemoryStream
                             Dim FENREVEL_Packet As New FENREVELPacket
                             If m_RemoteSCADAHostNameSelected <> "" Then
-                                FENREVEL_Packet.Version = 2
-                                FENREVEL_Packet.LDCMode = 1
+                                FENREVEL_Packet.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                                FENREVEL_Packet.LDCMode = LDC_Handling_Modes.Remote_Request
                                 FENREVEL_Packet.LDCHost = m_RemoteSCADAHostNameSelected
                             Else
-                                FENREVEL_Packet.Version = 1
+                                FENREVEL_Packet.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                             End If
                             ' Command 89 loads the file named in StringValue. Saving uses 88
                             ' with the same payload layout.
@@ -245,11 +245,11 @@ Partial Public Class PropertyForm
                     Dim ByteWriter As New MemoryStream
                     Dim FENREVEL_Packet As New FENREVELPacket
                     If m_RemoteSCADAHostNameSelected <> "" Then
-                        FENREVEL_Packet.Version = 2
-                        FENREVEL_Packet.LDCMode = 1
+                        FENREVEL_Packet.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                        FENREVEL_Packet.LDCMode = LDC_Handling_Modes.Remote_Request
                         FENREVEL_Packet.LDCHost = m_RemoteSCADAHostNameSelected
                     Else
-                        FENREVEL_Packet.Version = 1
+                        FENREVEL_Packet.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                     End If
 
                     FENREVEL_Packet.CommandNumber = 135
@@ -347,11 +347,11 @@ Partial Public Class PropertyForm
                             Dim ByteWriter2 As New MemoryStream
                             Dim FENREVEL_Packet As New FENREVELPacket
                             If m_RemoteSCADAHostNameSelected <> "" Then
-                                FENREVEL_Packet.Version = 2
-                                FENREVEL_Packet.LDCMode = 1
+                                FENREVEL_Packet.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                                FENREVEL_Packet.LDCMode = LDC_Handling_Modes.Remote_Request
                                 FENREVEL_Packet.LDCHost = m_RemoteSCADAHostNameSelected
                             Else
-                                FENREVEL_Packet.Version = 1
+                                FENREVEL_Packet.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                             End If
                             FENREVEL_Packet.CommandNumber = 88
                             FENREVEL_Packet.DataAsBytes = NewByteData
@@ -506,11 +506,11 @@ Partial Public Class PropertyForm
                                 Dim ByteWriter2 As New MemoryStream
                                 Dim FENREVEL_Packet As New FENREVELPacket
                                 If m_RemoteSCADAHostNameSelected <> "" Then
-                                    FENREVEL_Packet.Version = 2
-                                    FENREVEL_Packet.LDCMode = 1
+                                    FENREVEL_Packet.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                                    FENREVEL_Packet.LDCMode = LDC_Handling_Modes.Remote_Request
                                     FENREVEL_Packet.LDCHost = m_RemoteSCADAHostNameSelected
                                 Else
-                                    FENREVEL_Packet.Version = 1
+                                    FENREVEL_Packet.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                                 End If
                                 ' For a server at 311 or later with no remote host, command
                                 ' 1176 is used and the payload is wrapped by ConfigPack with

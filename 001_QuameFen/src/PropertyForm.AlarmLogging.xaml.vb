@@ -108,11 +108,11 @@ Partial Class PropertyForm
                             ' remote SCADA host. The last argument of SecureFENREVELProtobuf must
                             ' agree with this choice.
                             If m_RemoteSCADAHostNameSelected <> "" Then
-                                packet.Version = 2
+                                packet.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
                                 packet.LDCMode = FENREVELPacket.LDCModeEnum.LDCgrDataAtLDC
                                 packet.LDCHost = m_RemoteSCADAHostNameSelected
                             Else
-                                packet.Version = 1
+                                packet.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                             End If
                             packet.CommandNumber = CommandsEnum.RemoveAlarmDB
                             packet.DataAsBytes = SendVarProto
@@ -248,11 +248,11 @@ Partial Class PropertyForm
                     Dim ms_SendPacketProto As New MemoryStream
                     Dim packet As New FENREVELPacket
                     If m_RemoteSCADAHostNameSelected <> "" Then
-                        packet.Version = 2
+                        packet.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
                         packet.LDCMode = FENREVELPacket.LDCModeEnum.LDCgrDataAtLDC
                         packet.LDCHost = m_RemoteSCADAHostNameSelected
                     Else
-                        packet.Version = 1
+                        packet.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                     End If
                     packet.CommandNumber = CommandsEnum.GetLastUsedAlarmDBConfigurationFilePath
                     Serializer.Serialize(Of FENREVELPacket)(ms_SendPacketProto, packet)
@@ -324,11 +324,11 @@ Partial Class PropertyForm
                         Dim ms_SendPacketProto As New MemoryStream
                         Dim packet As New FENREVELPacket
                         If m_RemoteSCADAHostNameSelected <> "" Then
-                            packet.Version = 2
+                            packet.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
                             packet.LDCMode = FENREVELPacket.LDCModeEnum.LDCgrDataAtLDC
                             packet.LDCHost = m_RemoteSCADAHostNameSelected
                         Else
-                            packet.Version = 1
+                            packet.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                         End If
                         packet.CommandNumber = CommandsEnum.LoadAlarmDBConfiguration
                         packet.DataAsBytes = SendVarProto
@@ -391,11 +391,11 @@ Partial Class PropertyForm
                     Dim ms_SendPacketProto As New MemoryStream
                     Dim packet As New FENREVELPacket
                     If m_RemoteSCADAHostNameSelected <> "" Then
-                        packet.Version = 2
+                        packet.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
                         packet.LDCMode = FENREVELPacket.LDCModeEnum.LDCgrDataAtLDC
                         packet.LDCHost = m_RemoteSCADAHostNameSelected
                     Else
-                        packet.Version = 1
+                        packet.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                     End If
                     packet.CommandNumber = CommandsEnum.GetLastUsedAlarmDBConfigurationFilePath
                     Serializer.Serialize(Of FENREVELPacket)(ms_SendPacketProto, packet)
@@ -477,11 +477,11 @@ Partial Class PropertyForm
                         Dim ms_SendPacketProto As New MemoryStream
                         Dim packet As New FENREVELPacket
                         If m_RemoteSCADAHostNameSelected <> "" Then
-                            packet.Version = 2
+                            packet.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
                             packet.LDCMode = FENREVELPacket.LDCModeEnum.LDCgrDataAtLDC
                             packet.LDCHost = m_RemoteSCADAHostNameSelected
                         Else
-                            packet.Version = 1
+                            packet.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                         End If
                         packet.CommandNumber = CommandsEnum.SaveAlarmDBConfiguration
                         packet.DataAsBytes = SendVarProto

@@ -94,11 +94,11 @@ Partial Public Class PropertyForm
                 ' A remote host makes a version 2 packet that carries the host name. The local
                 ' server uses version 1.
                 If m_RemoteSCADAHostNameSelected <> "" Then
-                    p.Version = 2
-                    p.LDCMode = 1
+                    p.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                    p.LDCMode = LDC_Handling_Modes.Remote_Request
                     p.LDCHost = m_RemoteSCADAHostNameSelected
                 Else
-                    p.Version = 1
+                    p.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                 End If
                 ' The routing depends on version and host. From 311 on a local server, command
                 ' 1384 is used and the config bytes are packed with the user key and
@@ -317,11 +317,11 @@ Partial Public Class PropertyForm
                 Dim p_MS As New MemoryStream
                 Dim p As New FENREVELPacket
                 If m_RemoteSCADAHostNameSelected <> "" Then
-                    p.Version = 2
-                    p.LDCMode = 1
+                    p.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                    p.LDCMode = LDC_Handling_Modes.Remote_Request
                     p.LDCHost = m_RemoteSCADAHostNameSelected
                 Else
-                    p.Version = 1
+                    p.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                 End If
                 If m_LastSelectedWelreZoVersionBaseOrRemoteSCADA >= 311 AndAlso m_RemoteSCADAHostNameSelected = "" Then
                     p.CommandNumber = FENREVELCommands.ConfigValuesWithLocalInstance

@@ -118,11 +118,11 @@ Partial Public Class PropertyForm
                             ' the selected remote SCADA host. Version 1 packets go to the
                             ' connected server itself.
                             If m_RemoteSCADAHostNameSelected <> "" Then
-                                FENREVELPack.Version = 2
-                                FENREVELPack.LDCMode = 1
+                                FENREVELPack.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                                FENREVELPack.LDCMode = LDC_Handling_Modes.Remote_Request
                                 FENREVELPack.LDCHost = m_RemoteSCADAHostNameSelected
                             Else
-                                FENREVELPack.Version = 1
+                                FENREVELPack.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                             End If
                             ' From 311 on, a local server (no remote host) gets command 1241, and
                             ' the whole payload is wrapped by ConfigPack, keyed on the computed AB
@@ -217,11 +217,11 @@ Partial Public Class PropertyForm
                             Dim ms3 As New MemoryStream
                             Dim FENREVELPack As New FENREVELPacket
                             If m_RemoteSCADAHostNameSelected <> "" Then
-                                FENREVELPack.Version = 2
-                                FENREVELPack.LDCMode = 1
+                                FENREVELPack.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                                FENREVELPack.LDCMode = LDC_Handling_Modes.Remote_Request
                                 FENREVELPack.LDCHost = m_RemoteSCADAHostNameSelected
                             Else
-                                FENREVELPack.Version = 1
+                                FENREVELPack.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                             End If
                             ' Command 242 takes no payload and returns the header as a single
                             ' protobuf string.
@@ -272,11 +272,11 @@ Partial Public Class PropertyForm
                             Dim datas1 As Byte() = ms1.ToArray()
                             Dim FENREVELPack As New FENREVELPacket
                             If m_RemoteSCADAHostNameSelected <> "" Then
-                                FENREVELPack.Version = 2
-                                FENREVELPack.LDCMode = 1
+                                FENREVELPack.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                                FENREVELPack.LDCMode = LDC_Handling_Modes.Remote_Request
                                 FENREVELPack.LDCHost = m_RemoteSCADAHostNameSelected
                             Else
-                                FENREVELPack.Version = 1
+                                FENREVELPack.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                             End If
                             FENREVELPack.CommandNumber = 243
                             FENREVELPack.DataAsBytes = datas1
@@ -390,11 +390,11 @@ Partial Public Class PropertyForm
                         Dim datas1 As Byte() = ms1.ToArray()
                         Dim FENREVELPack As New FENREVELPacket
                         If m_RemoteSCADAHostNameSelected <> "" Then
-                            FENREVELPack.Version = 2
-                            FENREVELPack.LDCMode = 1
+                            FENREVELPack.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                            FENREVELPack.LDCMode = LDC_Handling_Modes.Remote_Request
                             FENREVELPack.LDCHost = m_RemoteSCADAHostNameSelected
                         Else
-                            FENREVELPack.Version = 1
+                            FENREVELPack.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                         End If
                         ' The payload carries just the new group name in StringValue.
                         FENREVELPack.CommandNumber = 244

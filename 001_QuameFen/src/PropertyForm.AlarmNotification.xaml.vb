@@ -103,11 +103,11 @@ Partial Public Class PropertyForm
                         ' Packet version 2 with LDCMode 1 and LDCHost sends the command on to the
                         ' remote SCADA host, while version 1 goes to the selected node itself.
                         If (m_RemoteSCADAHostNameSelected <> "") Then
-                            packet.Version = 2
-                            packet.LDCMode = 1
+                            packet.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                            packet.LDCMode = LDC_Handling_Modes.Remote_Request
                             packet.LDCHost = m_RemoteSCADAHostNameSelected
                         Else
-                            packet.Version = 1
+                            packet.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                         End If
                         packet.CommandNumber = 249
                         packet.DataAsBytes = barray
@@ -240,11 +240,11 @@ Partial Public Class PropertyForm
                     Dim FENREVELPacketStream As New MemoryStream()
                     Dim packet = New FENREVELPacket()
                     If (m_RemoteSCADAHostNameSelected <> "") Then
-                        packet.Version = 2
-                        packet.LDCMode = 1
+                        packet.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                        packet.LDCMode = LDC_Handling_Modes.Remote_Request
                         packet.LDCHost = m_RemoteSCADAHostNameSelected
                     Else
-                        packet.Version = 1
+                        packet.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                     End If
                     ' Command 126 carries no DataAsBytes, because only the command number is
                     ' needed.
@@ -314,11 +314,11 @@ Partial Public Class PropertyForm
                         Dim FENREVELPacketStream As New MemoryStream()
                         Dim packet = New FENREVELPacket()
                         If (m_RemoteSCADAHostNameSelected <> "") Then
-                            packet.Version = 2
-                            packet.LDCMode = 1
+                            packet.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                            packet.LDCMode = LDC_Handling_Modes.Remote_Request
                             packet.LDCHost = m_RemoteSCADAHostNameSelected
                         Else
-                            packet.Version = 1
+                            packet.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                         End If
                         packet.CommandNumber = 94
                         packet.DataAsBytes = barray
@@ -383,11 +383,11 @@ Partial Public Class PropertyForm
                     Dim FENREVELPacketStream As New MemoryStream()
                     Dim packet = New FENREVELPacket()
                     If (m_RemoteSCADAHostNameSelected <> "") Then
-                        packet.Version = 2
-                        packet.LDCMode = 1
+                        packet.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                        packet.LDCMode = LDC_Handling_Modes.Remote_Request
                         packet.LDCHost = m_RemoteSCADAHostNameSelected
                     Else
-                        packet.Version = 1
+                        packet.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                     End If
                     packet.CommandNumber = 126
                     Serializer.Serialize(FENREVELPacketStream, packet)
@@ -464,11 +464,11 @@ Partial Public Class PropertyForm
                         Dim FENREVELPacketStream As New MemoryStream()
                         Dim packet = New FENREVELPacket()
                         If (m_RemoteSCADAHostNameSelected <> "") Then
-                            packet.Version = 2
-                            packet.LDCMode = 1
+                            packet.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                            packet.LDCMode = LDC_Handling_Modes.Remote_Request
                             packet.LDCHost = m_RemoteSCADAHostNameSelected
                         Else
-                            packet.Version = 1
+                            packet.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                         End If
                         packet.CommandNumber = 93
                         packet.DataAsBytes = barray

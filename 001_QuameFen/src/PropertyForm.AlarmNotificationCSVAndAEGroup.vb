@@ -113,11 +113,11 @@ Partial Public Class PropertyForm
                             ' runs on the remote host. Version 1 targets the connected server
                             ' directly.
                             If m_RemoteSCADAHostNameSelected <> "" Then
-                                PB.Version = 2
+                                PB.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
                                 PB.LDCMode = OASLDCMode.Command_on_LDC
                                 PB.LDCHost = m_RemoteSCADAHostNameSelected
                             Else
-                                PB.Version = 1
+                                PB.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                             End If
                             ' From 311 on a local server, the payload is wrapped by ConfigPack
                             ' with the AB string and the instance ID, and it needs the matching
@@ -204,11 +204,11 @@ Partial Public Class PropertyForm
                             Dim ms As New IO.MemoryStream
                             Dim PB As New FENREVELPacket
                             If m_RemoteSCADAHostNameSelected <> "" Then
-                                PB.Version = 2
+                                PB.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
                                 PB.LDCMode = OASLDCMode.Command_on_LDC
                                 PB.LDCHost = m_RemoteSCADAHostNameSelected
                             Else
-                                PB.Version = 1
+                                PB.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                             End If
                             PB.CommandNumber = FENREVELCommandCodes.CSVAlarmNotificationHeaderString
                             ProtoBuf.Serializer.Serialize(ms, PB)
@@ -254,11 +254,11 @@ Partial Public Class PropertyForm
                                 ms = New IO.MemoryStream
                                 Dim PB As New FENREVELPacket
                                 If m_RemoteSCADAHostNameSelected <> "" Then
-                                    PB.Version = 2
+                                    PB.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
                                     PB.LDCMode = OASLDCMode.Command_on_LDC
                                     PB.LDCHost = m_RemoteSCADAHostNameSelected
                                 Else
-                                    PB.Version = 1
+                                    PB.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                                 End If
                                 PB.CommandNumber = FENREVELCommandCodes.CSVAlarmNotificationConfiguration
                                 PB.DataAsBytes = InputValues
@@ -451,11 +451,11 @@ Partial Public Class PropertyForm
                         ms = New IO.MemoryStream
                         Dim PB As New FENREVELPacket
                         If m_RemoteSCADAHostNameSelected <> "" Then
-                            PB.Version = 2
+                            PB.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
                             PB.LDCMode = OASLDCMode.Command_on_LDC
                             PB.LDCHost = m_RemoteSCADAHostNameSelected
                         Else
-                            PB.Version = 1
+                            PB.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                         End If
                         PB.CommandNumber = FENREVELCommandCodes.DeleteAlarmNotificationGroup
                         PB.DataAsBytes = InputValue

@@ -191,11 +191,11 @@ Partial Public Class PropertyForm
                 ' host in LDCHost. Otherwise it is Version 1 with neither field set. Every packet
                 ' built in this method follows this rule.
                 If m_RemoteSCADAHostNameSelected <> "" Then
-                  FENREVEL_Class.Version = 2
-                  FENREVEL_Class.LDCMode = 1
+                  FENREVEL_Class.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                  FENREVEL_Class.LDCMode = LDC_Handling_Modes.Remote_Request
                   FENREVEL_Class.LDCHost = m_RemoteSCADAHostNameSelected
                 Else
-                  FENREVEL_Class.Version = 1
+                  FENREVEL_Class.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                 End If
 
                 FENREVEL_Class.CommandNumber = FENREVELCommands.AddMoveRename
@@ -370,11 +370,11 @@ Partial Public Class PropertyForm
 
 
             If m_RemoteSCADAHostNameSelected <> "" Then
-              fenrevel2_Class.Version = 2
-              fenrevel2_Class.LDCMode = 1
+              fenrevel2_Class.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+              fenrevel2_Class.LDCMode = LDC_Handling_Modes.Remote_Request
               fenrevel2_Class.LDCHost = m_RemoteSCADAHostNameSelected
             Else
-              fenrevel2_Class.Version = 1
+              fenrevel2_Class.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
             End If
 
 
@@ -734,11 +734,11 @@ Partial Public Class PropertyForm
                       Dim FENREVEL_ms = New System.IO.MemoryStream
                       Dim FENREVEL_Class = New FENREVELPacket
                       If m_RemoteSCADAHostNameSelected <> "" Then
-                        FENREVEL_Class.Version = 2
-                        FENREVEL_Class.LDCMode = 1
+                        FENREVEL_Class.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                        FENREVEL_Class.LDCMode = LDC_Handling_Modes.Remote_Request
                         FENREVEL_Class.LDCHost = m_RemoteSCADAHostNameSelected
                       Else
-                        FENREVEL_Class.Version = 1
+                        FENREVEL_Class.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                       End If
 
                       FENREVEL_Class.CommandNumber = FENREVELCommands.RemoveDB
@@ -855,11 +855,11 @@ Partial Public Class PropertyForm
                       Dim FENREVEL_ms = New System.IO.MemoryStream
                       Dim FENREVEL_Class = New FENREVELPacket
                       If m_RemoteSCADAHostNameSelected <> "" Then
-                        FENREVEL_Class.Version = 2
-                        FENREVEL_Class.LDCMode = 1
+                        FENREVEL_Class.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                        FENREVEL_Class.LDCMode = LDC_Handling_Modes.Remote_Request
                         FENREVEL_Class.LDCHost = m_RemoteSCADAHostNameSelected
                       Else
-                        FENREVEL_Class.Version = 1
+                        FENREVEL_Class.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                       End If
 
                       FENREVEL_Class.CommandNumber = FENREVELCommands.RemoveDriver
@@ -960,11 +960,11 @@ Partial Public Class PropertyForm
                       Dim FENREVEL_ms = New System.IO.MemoryStream
                       Dim FENREVEL_Class = New FENREVELPacket
                       If m_RemoteSCADAHostNameSelected <> "" Then
-                        FENREVEL_Class.Version = 2
-                        FENREVEL_Class.LDCMode = 1
+                        FENREVEL_Class.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                        FENREVEL_Class.LDCMode = LDC_Handling_Modes.Remote_Request
                         FENREVEL_Class.LDCHost = m_RemoteSCADAHostNameSelected
                       Else
-                        FENREVEL_Class.Version = 1
+                        FENREVEL_Class.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                       End If
 
                       FENREVEL_Class.CommandNumber = FENREVELCommands.RemoveAlarmDB
@@ -1062,11 +1062,11 @@ Partial Public Class PropertyForm
                       Dim FENREVEL_ms = New System.IO.MemoryStream
                       Dim FENREVEL_Class = New FENREVELPacket
                       If m_RemoteSCADAHostNameSelected <> "" Then
-                        FENREVEL_Class.Version = 2
-                        FENREVEL_Class.LDCMode = 1
+                        FENREVEL_Class.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                        FENREVEL_Class.LDCMode = LDC_Handling_Modes.Remote_Request
                         FENREVEL_Class.LDCHost = m_RemoteSCADAHostNameSelected
                       Else
-                        FENREVEL_Class.Version = 1
+                        FENREVEL_Class.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                       End If
 
                       FENREVEL_Class.CommandNumber = FENREVELCommands.RemoveAlarmNF
@@ -1165,11 +1165,11 @@ Partial Public Class PropertyForm
                       Dim FENREVEL_ms = New System.IO.MemoryStream
                       Dim FENREVEL_Class = New FENREVELPacket
                       If m_RemoteSCADAHostNameSelected <> "" Then
-                        FENREVEL_Class.Version = 2
-                        FENREVEL_Class.LDCMode = 1
+                        FENREVEL_Class.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                        FENREVEL_Class.LDCMode = LDC_Handling_Modes.Remote_Request
                         FENREVEL_Class.LDCHost = m_RemoteSCADAHostNameSelected
                       Else
-                        FENREVEL_Class.Version = 1
+                        FENREVEL_Class.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                       End If
 
                       FENREVEL_Class.CommandNumber = FENREVELCommands.RemoveAEServer
@@ -1304,11 +1304,11 @@ Partial Public Class PropertyForm
                       Dim FENREVEL_ms = New System.IO.MemoryStream
                       Dim FENREVEL_Class = New FENREVELPacket
                       If m_RemoteSCADAHostNameSelected <> "" Then
-                        FENREVEL_Class.Version = 2
-                        FENREVEL_Class.LDCMode = 1
+                        FENREVEL_Class.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                        FENREVEL_Class.LDCMode = LDC_Handling_Modes.Remote_Request
                         FENREVEL_Class.LDCHost = m_RemoteSCADAHostNameSelected
                       Else
-                        FENREVEL_Class.Version = 1
+                        FENREVEL_Class.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                       End If
 
                       FENREVEL_Class.CommandNumber = FENREVELCommands.RemoveReport
@@ -1404,11 +1404,11 @@ Partial Public Class PropertyForm
                       Dim FENREVEL_ms = New System.IO.MemoryStream
                       Dim FENREVEL_Class = New FENREVELPacket
                       If m_RemoteSCADAHostNameSelected <> "" Then
-                        FENREVEL_Class.Version = 2
-                        FENREVEL_Class.LDCMode = 1
+                        FENREVEL_Class.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                        FENREVEL_Class.LDCMode = LDC_Handling_Modes.Remote_Request
                         FENREVEL_Class.LDCHost = m_RemoteSCADAHostNameSelected
                       Else
-                        FENREVEL_Class.Version = 1
+                        FENREVEL_Class.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                       End If
 
                       FENREVEL_Class.CommandNumber = FENREVELCommands.RemoveRecipe
@@ -1504,11 +1504,11 @@ Partial Public Class PropertyForm
                       Dim FENREVEL_ms = New System.IO.MemoryStream
                       Dim FENREVEL_Class = New FENREVELPacket
                       If m_RemoteSCADAHostNameSelected <> "" Then
-                        FENREVEL_Class.Version = 2
-                        FENREVEL_Class.LDCMode = 1
+                        FENREVEL_Class.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                        FENREVEL_Class.LDCMode = LDC_Handling_Modes.Remote_Request
                         FENREVEL_Class.LDCHost = m_RemoteSCADAHostNameSelected
                       Else
-                        FENREVEL_Class.Version = 1
+                        FENREVEL_Class.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                       End If
 
                       FENREVEL_Class.CommandNumber = FENREVELCommands.RemoveDataRoute
@@ -1604,11 +1604,11 @@ Partial Public Class PropertyForm
                       Dim FENREVEL_ms = New System.IO.MemoryStream
                       Dim FENREVEL_Class = New FENREVELPacket
                       If m_RemoteSCADAHostNameSelected <> "" Then
-                        FENREVEL_Class.Version = 2
-                        FENREVEL_Class.LDCMode = 1
+                        FENREVEL_Class.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                        FENREVEL_Class.LDCMode = LDC_Handling_Modes.Remote_Request
                         FENREVEL_Class.LDCHost = m_RemoteSCADAHostNameSelected
                       Else
-                        FENREVEL_Class.Version = 1
+                        FENREVEL_Class.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                       End If
 
                       ' From 311 on with no remote host, security groups and users are removed
@@ -1713,11 +1713,11 @@ Partial Public Class PropertyForm
                       Dim FENREVEL_ms = New System.IO.MemoryStream
                       Dim FENREVEL_Class = New FENREVELPacket
                       If m_RemoteSCADAHostNameSelected <> "" Then
-                        FENREVEL_Class.Version = 2
-                        FENREVEL_Class.LDCMode = 1
+                        FENREVEL_Class.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                        FENREVEL_Class.LDCMode = LDC_Handling_Modes.Remote_Request
                         FENREVEL_Class.LDCHost = m_RemoteSCADAHostNameSelected
                       Else
-                        FENREVEL_Class.Version = 1
+                        FENREVEL_Class.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                       End If
 
                       ' This follows the same local-instance rule as security groups: ConfigPack

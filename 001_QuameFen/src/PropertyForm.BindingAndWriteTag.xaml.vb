@@ -342,11 +342,11 @@ Partial Public Class PropertyForm
                         ' A remote host needs outer Version 2 with LDCMode 1 and the host name;
                         ' the local node uses Version 1 with no host fields.
                         If m_RemoteSCADAHostNameSelected <> "" Then
-                            SendPacketFENREVELPacketAsProtoBuf.Version = 2
-                            SendPacketFENREVELPacketAsProtoBuf.LDCMode = 1
+                            SendPacketFENREVELPacketAsProtoBuf.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                            SendPacketFENREVELPacketAsProtoBuf.LDCMode = LDC_Handling_Modes.Remote_Request
                             SendPacketFENREVELPacketAsProtoBuf.LDCHost = m_RemoteSCADAHostNameSelected
                         Else
-                            SendPacketFENREVELPacketAsProtoBuf.Version = 1
+                            SendPacketFENREVELPacketAsProtoBuf.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                         End If
 
                         SendPacketFENREVELPacketAsProtoBuf.CommandNumber = 361

@@ -57,11 +57,11 @@ Partial Public Class PropertyForm
                             ' A remote host is reached through a version 2 packet with LDCMode 1
                             ' and the host name. The local server uses version 1.
                             If (m_RemoteSCADAHostNameSelected <> "") Then
-                                fenrevelPacket1.Version = 2
-                                fenrevelPacket1.LDCMode = 1
+                                fenrevelPacket1.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                                fenrevelPacket1.LDCMode = LDC_Handling_Modes.Remote_Request
                                 fenrevelPacket1.LDCHost = m_RemoteSCADAHostNameSelected
                             Else
-                                fenrevelPacket1.Version = 1
+                                fenrevelPacket1.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                             End If
                             fenrevelPacket1.CommandNumber = 180
                             Serializer.Serialize(stream1, fenrevelPacket1)
@@ -115,11 +115,11 @@ Partial Public Class PropertyForm
                             Dim stream1 As New MemoryStream
                             Dim fenrevelPacket1 As New FENREVELPacket
                             If m_RemoteSCADAHostNameSelected <> "" Then
-                                fenrevelPacket1.Version = 2
-                                fenrevelPacket1.LDCMode = 1
+                                fenrevelPacket1.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                                fenrevelPacket1.LDCMode = LDC_Handling_Modes.Remote_Request
                                 fenrevelPacket1.LDCHost = m_RemoteSCADAHostNameSelected
                             Else
-                                fenrevelPacket1.Version = 1
+                                fenrevelPacket1.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                             End If
                             fenrevelPacket1.CommandNumber = 195
                             fenrevelPacket1.DataAsBytes = outputBytesUserPass
@@ -377,11 +377,11 @@ Partial Public Class PropertyForm
                         Dim stream1 As New MemoryStream
                         Dim fenrevelPacket1 As New FENREVELPacket
                         If m_RemoteSCADAHostNameSelected <> "" Then
-                            fenrevelPacket1.Version = 2
-                            fenrevelPacket1.LDCMode = 1
+                            fenrevelPacket1.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                            fenrevelPacket1.LDCMode = LDC_Handling_Modes.Remote_Request
                             fenrevelPacket1.LDCHost = m_RemoteSCADAHostNameSelected
                         Else
-                            fenrevelPacket1.Version = 1
+                            fenrevelPacket1.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                         End If
                         fenrevelPacket1.CommandNumber = 232
                         fenrevelPacket1.DataAsBytes = outputBytesUP

@@ -39,11 +39,11 @@ Partial Public Class PropertyForm
                         If m_RemoteSCADAHostNameSelected <> "" Then
                             ' When a remote host is set, the packet is version 2 and carries the
                             ' LDC fields. Otherwise it is version 1 with none.
-                            nopPkt.Version = 2
-                            nopPkt.LDCMode = 1
+                            nopPkt.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                            nopPkt.LDCMode = LDC_Handling_Modes.Remote_Request
                             nopPkt.LDCHost = m_RemoteSCADAHostNameSelected
                         Else
-                            nopPkt.Version = 1
+                            nopPkt.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                         End If
 
                         ' Command numbers used here are 128 for the path lookup, 81 for save, 148
@@ -145,11 +145,11 @@ Partial Public Class PropertyForm
 
                             'Extra Fields for LDC
                             If m_RemoteSCADAHostNameSelected <> "" Then
-                                nopPkt.Version = 2
-                                nopPkt.LDCMode = 1
+                                nopPkt.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                                nopPkt.LDCMode = LDC_Handling_Modes.Remote_Request
                                 nopPkt.LDCHost = m_RemoteSCADAHostNameSelected
                             Else
-                                nopPkt.Version = 1
+                                nopPkt.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                             End If
 
                             nopPkt.CommandNumber = 81
@@ -228,11 +228,11 @@ Partial Public Class PropertyForm
 
                         'Extra Fields for LDC
                         If m_RemoteSCADAHostNameSelected <> "" Then
-                            nopPkt.Version = 2
-                            nopPkt.LDCMode = 1
+                            nopPkt.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                            nopPkt.LDCMode = LDC_Handling_Modes.Remote_Request
                             nopPkt.LDCHost = m_RemoteSCADAHostNameSelected
                         Else
-                            nopPkt.Version = 1
+                            nopPkt.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                         End If
 
                         nopPkt.CommandNumber = 148
@@ -392,11 +392,11 @@ Partial Public Class PropertyForm
 
                                 'Extra Fields for LDC
                                 If m_RemoteSCADAHostNameSelected <> "" Then
-                                    nopPkt.Version = 2
-                                    nopPkt.LDCMode = 1
+                                    nopPkt.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                                    nopPkt.LDCMode = LDC_Handling_Modes.Remote_Request
                                     nopPkt.LDCHost = m_RemoteSCADAHostNameSelected
                                 Else
-                                    nopPkt.Version = 1
+                                    nopPkt.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                                 End If
 
                                 nopPkt.CommandNumber = FENREVELCommands.RemoveDB

@@ -331,11 +331,11 @@ Partial Public Class PropertyForm
                                     ' A remote host switches the packet to version 2 and fills the
                                     ' LDC fields. A local request stays version 1.
                                     If m_RemoteSCADAHostNameSelected <> "" Then
-                                        ppackt.Version = 2
-                                        ppackt.LDCMode = 1
+                                        ppackt.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                                        ppackt.LDCMode = LDC_Handling_Modes.Remote_Request
                                         ppackt.LDCHost = m_RemoteSCADAHostNameSelected
                                     Else
-                                        ppackt.Version = 1
+                                        ppackt.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                                     End If
                                     ' Command 1177 is used only for a local host at 311 or later,
                                     ' matching the ConfigPack-wrapped payload. Every other case

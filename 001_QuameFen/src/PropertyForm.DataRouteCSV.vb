@@ -298,11 +298,11 @@ Partial Public Class PropertyForm
                                 ' name. A local server uses Version 1.
                                 If m_RemoteSCADAHostNameSelected <> "" Then
                                     'hostname on
-                                    Package.Version = 2
-                                    Package.LDCMode = 1
+                                    Package.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                                    Package.LDCMode = LDC_Handling_Modes.Remote_Request
                                     Package.LDCHost = m_RemoteSCADAHostNameSelected
                                 Else
-                                    Package.Version = 1
+                                    Package.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                                 End If
                                 ' Only a local server at 311 or above uses command 1394, with
                                 ' the payload wrapped by ConfigPack and the base instance ID.

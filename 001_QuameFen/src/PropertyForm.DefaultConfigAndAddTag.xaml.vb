@@ -103,11 +103,11 @@ Partial Public Class PropertyForm
                     ' packet Version 2 with the LDC fields. An empty host name means the local
                     ' server and Version 1.
                     If (m_RemoteSCADAHostNameSelected <> "") Then
-                        FENREVELPacket.Version = 2
-                        FENREVELPacket.LDCMode = 1
+                        FENREVELPacket.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                        FENREVELPacket.LDCMode = LDC_Handling_Modes.Remote_Request
                         FENREVELPacket.LDCHost = m_RemoteSCADAHostNameSelected
                     Else
-                        FENREVELPacket.Version = 1
+                        FENREVELPacket.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                     End If
                     ' Only the 311-or-later local case uses command 1065 and wraps the payload
                     ' with ConfigPack, keyed by BaseInstanceID. All other cases send command 65
@@ -339,11 +339,11 @@ Partial Public Class PropertyForm
                             Dim StreamFENREVELPacket As MemoryStream = New MemoryStream()
                             Dim FENREVELPacket As New FENREVELPacket
                             If (m_RemoteSCADAHostNameSelected <> "") Then
-                                FENREVELPacket.Version = 2
-                                FENREVELPacket.LDCMode = 1
+                                FENREVELPacket.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                                FENREVELPacket.LDCMode = LDC_Handling_Modes.Remote_Request
                                 FENREVELPacket.LDCHost = m_RemoteSCADAHostNameSelected
                             Else
-                                FENREVELPacket.Version = 1
+                                FENREVELPacket.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                             End If
                             If (m_LastSelectedWelreZoVersionBaseOrRemoteSCADA >= 311 AndAlso m_RemoteSCADAHostNameSelected = "") Then
                                 FENREVELPacket.CommandNumber = 1065

@@ -155,11 +155,11 @@ Partial Public Class PropertyForm
                             Dim stream2 = New MemoryStream()
                             Dim fenrevelPacket As FENREVELPacket = New FENREVELPacket()
                             If Me.m_RemoteSCADAHostNameSelected <> "" Then
-                                fenrevelPacket.Version = 2  'Use Version 2 ONLY with LDC or Remote SCADA
-                                fenrevelPacket.LDCMode = 1
+                                fenrevelPacket.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin  'Use Version 2 ONLY with LDC or Remote SCADA
+                                fenrevelPacket.LDCMode = LDC_Handling_Modes.Remote_Request
                                 fenrevelPacket.LDCHost = Me.m_RemoteSCADAHostNameSelected
                             Else
-                                fenrevelPacket.Version = 1 'This is the minimum Version for Protobuf
+                                fenrevelPacket.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin 'This is the minimum Version for Protobuf
                             End If
                             ' Tag removal uses command 46. Group removal further down sends the
                             ' same Add_Tag_Group layout with command 73.
@@ -490,11 +490,11 @@ Partial Public Class PropertyForm
                                     Dim stream2 = New MemoryStream()
                                     Dim fenrevelPacket As FENREVELPacket = New FENREVELPacket()
                                     If Me.m_RemoteSCADAHostNameSelected <> "" Then
-                                        fenrevelPacket.Version = 2  'Use Version 2 ONLY with LDC or Remote SCADA
-                                        fenrevelPacket.LDCMode = 1
+                                        fenrevelPacket.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin  'Use Version 2 ONLY with LDC or Remote SCADA
+                                        fenrevelPacket.LDCMode = LDC_Handling_Modes.Remote_Request
                                         fenrevelPacket.LDCHost = Me.m_RemoteSCADAHostNameSelected
                                     Else
-                                        fenrevelPacket.Version = 1 'This is the minimum Version for Protobuf
+                                        fenrevelPacket.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin 'This is the minimum Version for Protobuf
                                     End If
                                     ' Command 73 removes a group. The payload layout matches the
                                     ' tag delete above.

@@ -118,11 +118,11 @@ Partial Public Class PropertyForm
                 ' A remote host needs packet Version 2 with LDCMode and LDCHost. A local request
                 ' stays at Version 1 with those fields unset.
                 If Me.m_RemoteSCADAHostNameSelected <> "" Then
-                    NetworkRequest.Version = 2
-                    NetworkRequest.LDCMode = 1
+                    NetworkRequest.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                    NetworkRequest.LDCMode = LDC_Handling_Modes.Remote_Request
                     NetworkRequest.LDCHost = Me.m_RemoteSCADAHostNameSelected
                 Else
-                    NetworkRequest.Version = 1
+                    NetworkRequest.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                 End If
                 If m_LastSelectedWelreZoVersionBaseOrRemoteSCADA >= 311 AndAlso Me.m_RemoteSCADAHostNameSelected = "" Then
                     NetworkRequest.CommandNumber = FENREVELCommands.ConfigValuesWithLocalInstance
@@ -335,11 +335,11 @@ Partial Public Class PropertyForm
                 Dim outputStream3 As New MemoryStream()
                 Dim NetworkRequest As New FENREVELPacket
                 If Me.m_RemoteSCADAHostNameSelected <> "" Then
-                    NetworkRequest.Version = 2
-                    NetworkRequest.LDCMode = 1
+                    NetworkRequest.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                    NetworkRequest.LDCMode = LDC_Handling_Modes.Remote_Request
                     NetworkRequest.LDCHost = Me.m_RemoteSCADAHostNameSelected
                 Else
-                    NetworkRequest.Version = 1
+                    NetworkRequest.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                 End If
                 ' Same version and host rules as the driver request: only a local 311+ request is
                 ' packed and sent as 1384.

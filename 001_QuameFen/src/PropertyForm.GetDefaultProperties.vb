@@ -211,11 +211,11 @@ Partial Public Class PropertyForm
                     ' A remote host name switches the packet to version 2 and sends the host name
                     ' with it. Local requests use version 1.
                     If Not m_RemoteSCADAHostNameSelected = "" Then
-                        pack.Version = 2
+                        pack.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
                         pack.LDCMode = FENREVELPacket.eLDCMode.LDCModeRegularPacketSendHostName
                         pack.LDCHost = m_RemoteSCADAHostNameSelected
                     Else
-                        pack.Version = 1
+                        pack.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                     End If
 
                     ' For 311 and up on the local node, command 1384 is used and the payload is
@@ -422,11 +422,11 @@ Partial Public Class PropertyForm
                         Dim pack As New FENREVELPacket
 
                         If Not m_RemoteSCADAHostNameSelected = "" Then
-                            pack.Version = 2
+                            pack.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
                             pack.LDCMode = FENREVELPacket.eLDCMode.LDCModeRegularPacketSendHostName
                             pack.LDCHost = m_RemoteSCADAHostNameSelected
                         Else
-                            pack.Version = 1
+                            pack.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                         End If
 
                         If m_LastSelectedWelreZoVersionBaseOrRemoteSCADA >= 311 AndAlso m_RemoteSCADAHostNameSelected = "" Then

@@ -163,11 +163,11 @@ Partial Public Class PropertyForm
                 ' names the host in LDCHost. The same test sets the last argument of
                 ' SecureFENREVELProtobuf.
                 If m_RemoteSCADAHostNameSelected <> "" Then
-                    SendThisPacket.Version = 2
-                    SendThisPacket.LDCMode = 1
+                    SendThisPacket.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                    SendThisPacket.LDCMode = LDC_Handling_Modes.Remote_Request
                     SendThisPacket.LDCHost = m_RemoteSCADAHostNameSelected
                 Else
-                    SendThisPacket.Version = 1
+                    SendThisPacket.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                 End If
                 ' Only the local case at 311 and above wraps the payload with ConfigPack, keyed by
                 ' BaseInstanceID. A remote host at 311 and above falls through to command 384 with

@@ -327,11 +327,11 @@ Partial Public Class PropertyForm
                         ms = New MemoryStream()
                         Dim fenreVelPacket As New FENREVELPacket()
                         If m_RemoteSCADAHostNameSelected <> "" Then
-                            fenreVelPacket.Version = 2
-                            fenreVelPacket.LDCMode = 1
+                            fenreVelPacket.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                            fenreVelPacket.LDCMode = LDC_Handling_Modes.Remote_Request
                             fenreVelPacket.LDCHost = m_RemoteSCADAHostNameSelected
                         Else
-                            fenreVelPacket.Version = 1
+                            fenreVelPacket.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                         End If
                         fenreVelPacket.CommandNumber = FENREVELPacket.FENREVELCommand.eSecureAddDataRoute
                         fenreVelPacket.DataAsBytes = sendBytes
@@ -467,11 +467,11 @@ Partial Public Class PropertyForm
                     ms = New MemoryStream()
                     Dim fenreVelPacket As New FENREVELPacket()
                     If m_RemoteSCADAHostNameSelected <> "" Then
-                        fenreVelPacket.Version = 2
-                        fenreVelPacket.LDCMode = 1
+                        fenreVelPacket.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                        fenreVelPacket.LDCMode = LDC_Handling_Modes.Remote_Request
                         fenreVelPacket.LDCHost = m_RemoteSCADAHostNameSelected
                     Else
-                        fenreVelPacket.Version = 1
+                        fenreVelPacket.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                     End If
                     fenreVelPacket.CommandNumber = FENREVELCommands.RemoveDataRoute
                     fenreVelPacket.DataAsBytes = sendBytes

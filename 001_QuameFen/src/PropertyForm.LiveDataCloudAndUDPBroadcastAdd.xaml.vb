@@ -64,11 +64,11 @@ Partial Class PropertyForm : Inherits Control
                     ' Version 2 with LDCMode 1 and LDCHost routes the request to the selected
                     ' remote host. Version 1 addresses the node directly.
                     If m_RemoteSCADAHostNameSelected <> "" Then
-                        FENREVELPacket.Version = 2
-                        FENREVELPacket.LDCMode = 1
+                        FENREVELPacket.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                        FENREVELPacket.LDCMode = LDC_Handling_Modes.Remote_Request
                         FENREVELPacket.LDCHost = m_RemoteSCADAHostNameSelected
                     Else
-                        FENREVELPacket.Version = 1
+                        FENREVELPacket.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                     End If
                     FENREVELPacket.CommandNumber = 134
                     ProtoBuf.Serializer.Serialize(Of FENREVELPacket)(MemoryStream, FENREVELPacket)
@@ -153,11 +153,11 @@ Partial Class PropertyForm : Inherits Control
                         Dim MemoryStream1 As New System.IO.MemoryStream()
                         Dim FENREVELPacket As New FENREVELPacket
                         If m_RemoteSCADAHostNameSelected <> "" Then
-                            FENREVELPacket.Version = 2
-                            FENREVELPacket.LDCMode = 1
+                            FENREVELPacket.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                            FENREVELPacket.LDCMode = LDC_Handling_Modes.Remote_Request
                             FENREVELPacket.LDCHost = m_RemoteSCADAHostNameSelected
                         Else
-                            FENREVELPacket.Version = 1
+                            FENREVELPacket.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                         End If
                         ' Save builds the same layout with command 84.
                         FENREVELPacket.CommandNumber = 85
@@ -229,11 +229,11 @@ Partial Class PropertyForm : Inherits Control
                     Dim MemoryStream As New System.IO.MemoryStream()
                     Dim FENREVELPacket As New FENREVELPacket
                     If m_RemoteSCADAHostNameSelected <> "" Then
-                        FENREVELPacket.Version = 2
-                        FENREVELPacket.LDCMode = 1
+                        FENREVELPacket.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                        FENREVELPacket.LDCMode = LDC_Handling_Modes.Remote_Request
                         FENREVELPacket.LDCHost = m_RemoteSCADAHostNameSelected
                     Else
-                        FENREVELPacket.Version = 1
+                        FENREVELPacket.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                     End If
                     FENREVELPacket.CommandNumber = 134
                     ProtoBuf.Serializer.Serialize(Of FENREVELPacket)(MemoryStream, FENREVELPacket)
@@ -320,11 +320,11 @@ Partial Class PropertyForm : Inherits Control
                         Dim MemoryStream1 As New System.IO.MemoryStream()
                         Dim FENREVELPacket As New FENREVELPacket
                         If m_RemoteSCADAHostNameSelected <> "" Then
-                            FENREVELPacket.Version = 2
-                            FENREVELPacket.LDCMode = 1
+                            FENREVELPacket.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                            FENREVELPacket.LDCMode = LDC_Handling_Modes.Remote_Request
                             FENREVELPacket.LDCHost = m_RemoteSCADAHostNameSelected
                         Else
-                            FENREVELPacket.Version = 1
+                            FENREVELPacket.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                         End If
                         FENREVELPacket.CommandNumber = 84
                         FENREVELPacket.DataAsBytes = SendDataAsByteArray
@@ -402,11 +402,11 @@ Partial Class PropertyForm : Inherits Control
                             Dim MemoryStream1 As New System.IO.MemoryStream()
                             Dim FENREVELPacket As New FENREVELPacket
                             If m_RemoteSCADAHostNameSelected <> "" Then
-                                FENREVELPacket.Version = 2
-                                FENREVELPacket.LDCMode = 1
+                                FENREVELPacket.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                                FENREVELPacket.LDCMode = LDC_Handling_Modes.Remote_Request
                                 FENREVELPacket.LDCHost = m_RemoteSCADAHostNameSelected
                             Else
-                                FENREVELPacket.Version = 1
+                                FENREVELPacket.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                             End If
                             FENREVELPacket.CommandNumber = 190
                             FENREVELPacket.DataAsBytes = SendDataAsByteArray

@@ -151,11 +151,11 @@ Partial Public Class PropertyForm
                 ' Version 2 packets carry LDCMode 1 and the host name so the request is forwarded
                 ' to the selected remote host. Version 1 targets the local server.
                 If (m_RemoteSCADAHostNameSelected <> "") Then
-                    cp.Version = 2
-                    cp.LDCMode = 1
+                    cp.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                    cp.LDCMode = LDC_Handling_Modes.Remote_Request
                     cp.LDCHost = m_RemoteSCADAHostNameSelected
                 Else
-                    cp.Version = 1
+                    cp.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                 End If
                 ' From 311 a local server gets command 1175 with the whole payload wrapped by
                 ' ConfigPack, keyed by the AB value and the base instance ID. A remote host, or
@@ -262,11 +262,11 @@ Exit_ImportCSVLiveDataCloudConfiguration:
                                 Dim ms As MemoryStream = New MemoryStream()
                                 Dim cp As New FENREVELPacket()
                                 If (m_RemoteSCADAHostNameSelected <> "") Then
-                                    cp.Version = 2
-                                    cp.LDCMode = 1
+                                    cp.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                                    cp.LDCMode = LDC_Handling_Modes.Remote_Request
                                     cp.LDCHost = m_RemoteSCADAHostNameSelected
                                 Else
-                                    cp.Version = 1
+                                    cp.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                                 End If
                                 cp.CommandNumber = 181
                                 ProtoBuf.Serializer.Serialize(ms, cp)
@@ -345,11 +345,11 @@ Exit_ImportCSVLiveDataCloudConfiguration:
                                 Dim ms2 As MemoryStream = New MemoryStream()
                                 Dim cp As New FENREVELPacket()
                                 If (m_RemoteSCADAHostNameSelected <> "") Then
-                                    cp.Version = 2
-                                    cp.LDCMode = 1
+                                    cp.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                                    cp.LDCMode = LDC_Handling_Modes.Remote_Request
                                     cp.LDCHost = m_RemoteSCADAHostNameSelected
                                 Else
-                                    cp.Version = 1
+                                    cp.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                                 End If
                                 cp.CommandNumber = 189
                                 cp.DataAsBytes = b
@@ -551,11 +551,11 @@ Exit_ImportCSVLiveDataCloudConfiguration:
                         Dim cp As New FENREVELPacket()
 
                         If (m_RemoteSCADAHostNameSelected <> "") Then
-                            cp.Version = 2
-                            cp.LDCMode = 1
+                            cp.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                            cp.LDCMode = LDC_Handling_Modes.Remote_Request
                             cp.LDCHost = m_RemoteSCADAHostNameSelected
                         Else
-                            cp.Version = 1
+                            cp.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                         End If
 
                         cp.CommandNumber = 198

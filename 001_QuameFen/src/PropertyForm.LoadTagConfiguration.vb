@@ -67,11 +67,11 @@ Partial Public Class PropertyForm
                         ' With a remote SCADA host the packet goes out as version 2 and names that
                         ' host. The last argument of the call then marks the request as remote.
                         If Me.m_RemoteSCADAHostNameSelected <> "" Then
-                            Packet.Version = 2
-                            Packet.LDCMode = 1
+                            Packet.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                            Packet.LDCMode = LDC_Handling_Modes.Remote_Request
                             Packet.LDCHost = Me.m_RemoteSCADAHostNameSelected
                         Else
-                            Packet.Version = 1
+                            Packet.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                         End If
                         Packet.CommandNumber = 375 'isruntime
                         'get bytes for packet data and serialize
@@ -115,11 +115,11 @@ Partial Public Class PropertyForm
                         Dim Packet As New FENREVELPacket
 
                         If Me.m_RemoteSCADAHostNameSelected <> "" Then
-                            Packet.Version = 2
-                            Packet.LDCMode = 1
+                            Packet.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                            Packet.LDCMode = LDC_Handling_Modes.Remote_Request
                             Packet.LDCHost = Me.m_RemoteSCADAHostNameSelected
                         Else
-                            Packet.Version = 1
+                            Packet.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                         End If
                         Packet.CommandNumber = 118 'GetLastUsedTagConfigurationFilePath
                         'get bytes for packet data and serialize
@@ -223,11 +223,11 @@ Partial Public Class PropertyForm
                             Dim Packet As New FENREVELPacket
 
                             If Me.m_RemoteSCADAHostNameSelected <> "" Then
-                                Packet.Version = 2
-                                Packet.LDCMode = 1
+                                Packet.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                                Packet.LDCMode = LDC_Handling_Modes.Remote_Request
                                 Packet.LDCHost = Me.m_RemoteSCADAHostNameSelected
                             Else
-                                Packet.Version = 1
+                                Packet.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                             End If
                             ' The payload is a serialized Ver_User_Pass_String nested inside the
                             ' packet, so it is serialized twice.

@@ -71,11 +71,11 @@ Partial Public Class PropertyForm
                 If Me.m_RemoteSCADAHostNameSelected <> "" Then
                     ' A remote host needs packet version 2 with LDCMode 1 and the host name.
                     ' Version 1 carries no host fields.
-                    FENREVELPacket.Version = 2
-                    FENREVELPacket.LDCMode = 1
+                    FENREVELPacket.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                    FENREVELPacket.LDCMode = LDC_Handling_Modes.Remote_Request
                     FENREVELPacket.LDCHost = Me.m_RemoteSCADAHostNameSelected
                 Else
-                    FENREVELPacket.Version = 1
+                    FENREVELPacket.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                 End If
                 ' Command 245 selects the e-mail test. SMS, voice and verify use 246, 247 and 248,
                 ' so each number must stay tied to its operation.
@@ -160,11 +160,11 @@ Partial Public Class PropertyForm
                 Dim MST As New System.IO.MemoryStream()
                 Dim FENREVELPacket As New FENREVELPacket
                 If Me.m_RemoteSCADAHostNameSelected <> "" Then
-                    FENREVELPacket.Version = 2
-                    FENREVELPacket.LDCMode = 1
+                    FENREVELPacket.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                    FENREVELPacket.LDCMode = LDC_Handling_Modes.Remote_Request
                     FENREVELPacket.LDCHost = Me.m_RemoteSCADAHostNameSelected
                 Else
-                    FENREVELPacket.Version = 1
+                    FENREVELPacket.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                 End If
                 ' Command 246 is the SMS test. Credentials, packet and reply handling match
                 ' TestEmail.
@@ -240,11 +240,11 @@ Partial Public Class PropertyForm
                 Dim MST As New System.IO.MemoryStream()
                 Dim FENREVELPacket As New FENREVELPacket
                 If Me.m_RemoteSCADAHostNameSelected <> "" Then
-                    FENREVELPacket.Version = 2
-                    FENREVELPacket.LDCMode = 1
+                    FENREVELPacket.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                    FENREVELPacket.LDCMode = LDC_Handling_Modes.Remote_Request
                     FENREVELPacket.LDCHost = Me.m_RemoteSCADAHostNameSelected
                 Else
-                    FENREVELPacket.Version = 1
+                    FENREVELPacket.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                 End If
                 ' Command 247 is the voice test. The rest follows TestEmail.
                 FENREVELPacket.CommandNumber = 247
@@ -327,11 +327,11 @@ Partial Public Class PropertyForm
                 Dim MST As New System.IO.MemoryStream()
                 Dim FENREVELPacket As New FENREVELPacket
                 If Me.m_RemoteSCADAHostNameSelected <> "" Then
-                    FENREVELPacket.Version = 2
-                    FENREVELPacket.LDCMode = 1
+                    FENREVELPacket.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                    FENREVELPacket.LDCMode = LDC_Handling_Modes.Remote_Request
                     FENREVELPacket.LDCHost = Me.m_RemoteSCADAHostNameSelected
                 Else
-                    FENREVELPacket.Version = 1
+                    FENREVELPacket.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                 End If
                 ' Command 248 is the from-number verification.
                 FENREVELPacket.CommandNumber = 248

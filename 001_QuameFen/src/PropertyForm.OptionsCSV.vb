@@ -147,11 +147,11 @@ Partial Public Class PropertyForm
                             ' use packet version 2 with LDC mode 1 and the host name; local
                             ' ones use version 1.
                             If m_RemoteSCADAHostNameSelected <> "" Then
-                                fenrevelP.Version = 2
-                                fenrevelP.LDCMode = 1
+                                fenrevelP.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                                fenrevelP.LDCMode = LDC_Handling_Modes.Remote_Request
                                 fenrevelP.LDCHost = m_RemoteSCADAHostNameSelected
                             Else
-                                fenrevelP.Version = 1
+                                fenrevelP.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                             End If
                             ' Command 1202 goes only with the local 311 or later case, which
                             ' is also the only case whose payload ConfigPack wraps below, so
@@ -303,11 +303,11 @@ Partial Public Class PropertyForm
                             Dim stream2 As New System.IO.MemoryStream
                             Dim fenrevelP As New FENREVELPacket
                             If m_RemoteSCADAHostNameSelected <> "" Then
-                                fenrevelP.Version = 2
-                                fenrevelP.LDCMode = 1
+                                fenrevelP.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                                fenrevelP.LDCMode = LDC_Handling_Modes.Remote_Request
                                 fenrevelP.LDCHost = m_RemoteSCADAHostNameSelected
                             Else
-                                fenrevelP.Version = 1
+                                fenrevelP.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                             End If
                             ' Command 199 is used for every target and the request is never
                             ' packed; for 311 or later only the reply is unpacked below.

@@ -123,11 +123,11 @@ Partial Public Class PropertyForm
                         Dim NetMemoryStream As MemoryStream = New MemoryStream()
                         Dim PacketObject = New FENREVELPacket()
                         If (.m_RemoteSCADAHostNameSelected <> "") Then
-                            PacketObject.Version = 2
-                            PacketObject.LDCMode = 1
+                            PacketObject.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                            PacketObject.LDCMode = LDC_Handling_Modes.Remote_Request
                             PacketObject.LDCHost = .m_RemoteSCADAHostNameSelected
                         Else
-                            PacketObject.Version = 1
+                            PacketObject.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                         End If
 
                         PacketObject.CommandNumber = 18 'Update

@@ -92,11 +92,11 @@ Partial Public Class PropertyForm
                             ' A non-empty remote host switches the packet to Version 2 and carries
                             ' the host in LDCHost. An empty host keeps Version 1.
                             If (m_RemoteSCADAHostNameSelected <> "") Then
-                                Command.Version = 2
-                                Command.LDCMode = 1
+                                Command.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                                Command.LDCMode = LDC_Handling_Modes.Remote_Request
                                 Command.LDCHost = m_RemoteSCADAHostNameSelected
                             Else
-                                Command.Version = 1
+                                Command.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                             End If
                             Command.CommandNumber = 230
                             Serializer.Serialize(ms, Command)
@@ -149,11 +149,11 @@ Partial Public Class PropertyForm
                             Dim ms_2 As New MemoryStream()
                             Dim Command As New FENREVELPacket
                             If (m_RemoteSCADAHostNameSelected <> "") Then
-                                Command.Version = 2
-                                Command.LDCMode = 1
+                                Command.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                                Command.LDCMode = LDC_Handling_Modes.Remote_Request
                                 Command.LDCHost = m_RemoteSCADAHostNameSelected
                             Else
-                                Command.Version = 1
+                                Command.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                             End If
                             Command.CommandNumber = 196
                             Command.DataAsBytes = DataAsBytes

@@ -310,11 +310,11 @@ Partial Public Class PropertyForm
                                 ' An empty host name means the local server. A named host gets
                                 ' envelope version 2 with the LDC fields.
                                 If m_RemoteSCADAHostNameSelected <> "" Then
-                                    BackToFENREVELProto.Version = 2
-                                    BackToFENREVELProto.LDCMode = 1
+                                    BackToFENREVELProto.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                                    BackToFENREVELProto.LDCMode = LDC_Handling_Modes.Remote_Request
                                     BackToFENREVELProto.LDCHost = m_RemoteSCADAHostNameSelected
                                 Else
-                                    BackToFENREVELProto.Version = 1
+                                    BackToFENREVELProto.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                                 End If
                                 ' Only a local server at 311 or above gets command 1178 with the
                                 ' packed payload. Every other case sends 178 with the payload as

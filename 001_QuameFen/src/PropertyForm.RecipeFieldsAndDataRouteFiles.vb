@@ -95,7 +95,7 @@ Partial Public Class PropertyForm
                     ' A remote SCADA host needs packet version 2 with the LDC fields set so
                     ' the engine forwards the command. A local target uses version 1 with no
                     ' host.
-                    If m_RemoteSCADAHostNameSelected <> "" Then PBOASPacket.Version = 2 : PBOASPacket.LDCMode = 1 : PBOASPacket.LDCHost = m_RemoteSCADAHostNameSelected Else PBOASPacket.Version = 1
+                    If m_RemoteSCADAHostNameSelected <> "" Then PBOASPacket.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin : PBOASPacket.LDCMode = LDC_Handling_Modes.Remote_Request : PBOASPacket.LDCHost = m_RemoteSCADAHostNameSelected Else PBOASPacket.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                     PBOASPacket.CommandNumber = 390 'GetLastUsedDataRouteConfigurationFilePath
                     ProtoBuf.Serializer.Serialize(RetMemStream, PBOASPacket)
                     Dim ReceivedData() As Byte = RetMemStream.ToArray
@@ -166,7 +166,7 @@ Partial Public Class PropertyForm
                     Dim DtaToSend As Byte() = MemStm.ToArray()
                     Dim PBOASPacket As New MemoryStream
                     Dim PktToSend As New FENREVELPacket
-                    If m_RemoteSCADAHostNameSelected <> "" Then PktToSend.Version = 2 : PktToSend.LDCMode = 1 : PktToSend.LDCHost = m_RemoteSCADAHostNameSelected Else PktToSend.Version = 1
+                    If m_RemoteSCADAHostNameSelected <> "" Then PktToSend.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin : PktToSend.LDCMode = LDC_Handling_Modes.Remote_Request : PktToSend.LDCHost = m_RemoteSCADAHostNameSelected Else PktToSend.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                     PktToSend.CommandNumber = 389 'SecureLoadDataRouteConfiguration
                     PktToSend.DataAsBytes = DtaToSend
                     ProtoBuf.Serializer.Serialize(PBOASPacket, PktToSend)
@@ -232,7 +232,7 @@ Partial Public Class PropertyForm
                 If m_LastSelectedWelreZoVersionBaseOrRemoteSCADA >= 300 And m_OPCWCF.UseProtobuf Then
                     Dim RetMemStream As New MemoryStream()
                     Dim PBOASPacket As New FENREVELPacket()
-                    If m_RemoteSCADAHostNameSelected <> "" Then PBOASPacket.Version = 2 : PBOASPacket.LDCMode = 1 : PBOASPacket.LDCHost = m_RemoteSCADAHostNameSelected Else PBOASPacket.Version = 1
+                    If m_RemoteSCADAHostNameSelected <> "" Then PBOASPacket.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin : PBOASPacket.LDCMode = LDC_Handling_Modes.Remote_Request : PBOASPacket.LDCHost = m_RemoteSCADAHostNameSelected Else PBOASPacket.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                     PBOASPacket.CommandNumber = 390 'GetLastUsedDataRouteConfigurationFilePath
                     ProtoBuf.Serializer.Serialize(RetMemStream, PBOASPacket)
                     Dim ReceivedData() As Byte = RetMemStream.ToArray
@@ -306,7 +306,7 @@ Partial Public Class PropertyForm
                     Dim DtaToSend As Byte() = MemStm.ToArray()
                     Dim PBOASPacket As New MemoryStream
                     Dim PktToSend As New FENREVELPacket
-                    If m_RemoteSCADAHostNameSelected <> "" Then PktToSend.Version = 2 : PktToSend.LDCMode = 1 : PktToSend.LDCHost = m_RemoteSCADAHostNameSelected Else PktToSend.Version = 1
+                    If m_RemoteSCADAHostNameSelected <> "" Then PktToSend.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin : PktToSend.LDCMode = LDC_Handling_Modes.Remote_Request : PktToSend.LDCHost = m_RemoteSCADAHostNameSelected Else PktToSend.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                     PktToSend.CommandNumber = 388 'SecureSaveDataRouteConfiguration
                     PktToSend.DataAsBytes = DtaToSend
                     ProtoBuf.Serializer.Serialize(PBOASPacket, PktToSend)

@@ -54,11 +54,11 @@ Partial Public Class PropertyForm
                     ' directly. The last argument of SecureFENREVELProtobuf must agree with this
                     ' choice.
                     If m_RemoteSCADAHostNameSelected <> "" Then
-                        packet.Version = 2
-                        packet.LDCMode = 1 'Use Base Remote SCADA when sending commands to RemoteSCADAHostName
+                        packet.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                        packet.LDCMode = LDC_Handling_Modes.Remote_Request 'Use Base Remote SCADA when sending commands to RemoteSCADAHostName
                         packet.LDCHost = m_RemoteSCADAHostNameSelected
                     Else
-                        packet.Version = 1
+                        packet.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                     End If
                     packet.CommandNumber = 130
                     ProtoBuf.Serializer.Serialize(Of FENREVELPacket)(stream, packet)
@@ -133,11 +133,11 @@ Partial Public Class PropertyForm
                         stream = New System.IO.MemoryStream
                         Dim packet As New FENREVELPacket
                         If m_RemoteSCADAHostNameSelected <> "" Then
-                            packet.Version = 2
-                            packet.LDCMode = 1 'Use Base Remote SCADA when sending commands to RemoteSCADAHostName
+                            packet.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                            packet.LDCMode = LDC_Handling_Modes.Remote_Request 'Use Base Remote SCADA when sending commands to RemoteSCADAHostName
                             packet.LDCHost = m_RemoteSCADAHostNameSelected
                         Else
-                            packet.Version = 1
+                            packet.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                         End If
                         packet.CommandNumber = 98
                         ' The inner message is serialized first, then carried as DataAsBytes
@@ -204,11 +204,11 @@ Partial Public Class PropertyForm
                     Dim stream As New System.IO.MemoryStream
                     Dim packet As New FENREVELPacket
                     If m_RemoteSCADAHostNameSelected <> "" Then
-                        packet.Version = 2
-                        packet.LDCMode = 1 'Use Base Remote SCADA when sending commands to RemoteSCADAHostName
+                        packet.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                        packet.LDCMode = LDC_Handling_Modes.Remote_Request 'Use Base Remote SCADA when sending commands to RemoteSCADAHostName
                         packet.LDCHost = m_RemoteSCADAHostNameSelected
                     Else
-                        packet.Version = 1
+                        packet.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                     End If
                     packet.CommandNumber = 130
                     ProtoBuf.Serializer.Serialize(Of FENREVELPacket)(stream, packet)
@@ -285,11 +285,11 @@ Partial Public Class PropertyForm
                         stream = New System.IO.MemoryStream
                         Dim packet As New FENREVELPacket
                         If m_RemoteSCADAHostNameSelected <> "" Then
-                            packet.Version = 2
-                            packet.LDCMode = 1 'Use Base Remote SCADA when sending commands to RemoteSCADAHostName
+                            packet.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                            packet.LDCMode = LDC_Handling_Modes.Remote_Request 'Use Base Remote SCADA when sending commands to RemoteSCADAHostName
                             packet.LDCHost = m_RemoteSCADAHostNameSelected
                         Else
-                            packet.Version = 1
+                            packet.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                         End If
                         packet.CommandNumber = 97
                         packet.DataAsBytes = byteArrayFENREVELPacket

@@ -529,11 +529,11 @@ Partial Public Class PropertyForm
                 Dim ValueAsStream1 As New MemoryStream()
                 Dim vasp1 As New OASPacket
                 If m_RemoteSCADAHostNameSelected <> "" Then
-                    vasp1.Version = 2
-                    vasp1.LDCMode = 1
+                    vasp1.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                    vasp1.LDCMode = LDC_Handling_Modes.Remote_Request
                     vasp1.LDCHost = m_RemoteSCADAHostNameSelected
                 Else
-                    vasp1.Version = 1
+                    vasp1.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                 End If
                 ' Command 272 runs the report email test for the named group. The reply is a
                 ' string array of status and message.

@@ -144,11 +144,11 @@ Partial Public Class PropertyForm
                             Dim ms As New MemoryStream
                             Dim ToFENREVEL As New FENREVELPacket
                             If m_RemoteSCADAHostNameSelected <> "" Then
-                                ToFENREVEL.Version = 2
+                                ToFENREVEL.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
                                 ToFENREVEL.LDCMode = LDCModes.LDCLocalToCloud
                                 ToFENREVEL.LDCHost = m_RemoteSCADAHostNameSelected
                             Else
-                                ToFENREVEL.Version = 1
+                                ToFENREVEL.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                             End If
                             ToFENREVEL.CommandNumber = CommandsFromConfigToRuntime.LoginConnect
                             ToFENREVEL.DataAsBytes = da
@@ -254,11 +254,11 @@ Partial Public Class PropertyForm
                     Dim ms As New MemoryStream
                     Dim ToFENREVEL As New FENREVELPacket
                     If m_RemoteSCADAHostNameSelected <> "" Then
-                        ToFENREVEL.Version = 2
+                        ToFENREVEL.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
                         ToFENREVEL.LDCMode = LDCModes.LDCLocalToCloud
                         ToFENREVEL.LDCHost = m_RemoteSCADAHostNameSelected
                     Else
-                        ToFENREVEL.Version = 1
+                        ToFENREVEL.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                     End If
 
                     ToFENREVEL.CommandNumber = CommandsFromConfigToRuntime.GetVersionInRuntimeAndLicenseString
@@ -315,11 +315,11 @@ Partial Public Class PropertyForm
                                 Dim ms2 As New MemoryStream
                                 Dim ToFENREVEL2 As New FENREVELPacket
                                 If m_RemoteSCADAHostNameSelected <> "" Then
-                                    ToFENREVEL2.Version = 2
+                                    ToFENREVEL2.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
                                     ToFENREVEL2.LDCMode = LDCModes.LDCLocalToCloud
                                     ToFENREVEL2.LDCHost = m_RemoteSCADAHostNameSelected
                                 Else
-                                    ToFENREVEL2.Version = 1
+                                    ToFENREVEL2.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                                 End If
                                 ToFENREVEL2.CommandNumber = CommandsFromConfigToRuntime.LoginConnect
                                 ToFENREVEL2.DataAsBytes = da

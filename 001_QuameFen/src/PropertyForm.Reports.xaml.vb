@@ -131,11 +131,11 @@ Partial Public Class PropertyForm
 						' A remote SCADA host is addressed through packet version 2 with LDCMode 1
 						' and the host name. A local host uses version 1 with no host.
 						If m_RemoteSCADAHostNameSelected <> "" Then
-							Packet.Version = 2 'Send version 2 for Remote SCADA
-							Packet.LDCMode = 1 'Set as Remote SCADA
+							Packet.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin 'Send version 2 for Remote SCADA
+							Packet.LDCMode = LDC_Handling_Modes.Remote_Request 'Set as Remote SCADA
 							Packet.LDCHost = m_RemoteSCADAHostNameSelected
 						Else
-							Packet.Version = 1
+							Packet.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
 						End If
 						' Command 261 removes the report group named in the criteria.
 						Packet.CommandNumber = FENREVELCommands.RemoveReport
@@ -265,11 +265,11 @@ Partial Public Class PropertyForm
 					Dim MSProtobufPacket As New MemoryStream
 					Dim Packet As New FENREVELPacket
 					If m_RemoteSCADAHostNameSelected <> "" Then
-						Packet.Version = 2 'Send version 2 for Remote SCADA
-						Packet.LDCMode = 1 'Set as Remote SCADA
+						Packet.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin 'Send version 2 for Remote SCADA
+						Packet.LDCMode = LDC_Handling_Modes.Remote_Request 'Set as Remote SCADA
 						Packet.LDCHost = m_RemoteSCADAHostNameSelected
 					Else
-						Packet.Version = 1
+						Packet.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
 					End If
 					' Command 120 returns the last used report configuration path as a single
 					' protobuf string.
@@ -362,11 +362,11 @@ Partial Public Class PropertyForm
 						Dim MSProtobufPacket As New MemoryStream
 						Dim Packet As New FENREVELPacket
 						If m_RemoteSCADAHostNameSelected <> "" Then
-							Packet.Version = 2 'Send version 2 for Remote SCADA
-							Packet.LDCMode = 1 'Set as Remote SCADA
+							Packet.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin 'Send version 2 for Remote SCADA
+							Packet.LDCMode = LDC_Handling_Modes.Remote_Request 'Set as Remote SCADA
 							Packet.LDCHost = m_RemoteSCADAHostNameSelected
 						Else
-							Packet.Version = 1
+							Packet.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
 						End If
 						' Command 96 loads the report configuration file named in the criteria.
 						Packet.CommandNumber = 96

@@ -66,11 +66,11 @@ Partial Public Class PropertyForm
                     ' A Remote SCADA host needs packet version 2 with the host named; a direct
                     ' request uses version 1.
                     If m_RemoteSCADAHostNameSelected <> "" Then
-                        oaspacket.Version = 2
-                        oaspacket.LDCMode = 1
+                        oaspacket.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                        oaspacket.LDCMode = LDC_Handling_Modes.Remote_Request
                         oaspacket.LDCHost = m_RemoteSCADAHostNameSelected
                     Else
-                        oaspacket.Version = 1
+                        oaspacket.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                     End If
                     oaspacket.CommandNumber = 118
                     Dim ms As MemoryStream = New MemoryStream()
@@ -173,11 +173,11 @@ Partial Public Class PropertyForm
 
                             Dim oaspacket As FENREVELPacket = New FENREVELPacket()
                             If m_RemoteSCADAHostNameSelected <> "" Then
-                                oaspacket.Version = 2
-                                oaspacket.LDCMode = 1
+                                oaspacket.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                                oaspacket.LDCMode = LDC_Handling_Modes.Remote_Request
                                 oaspacket.LDCHost = m_RemoteSCADAHostNameSelected
                             Else
-                                oaspacket.Version = 1
+                                oaspacket.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                             End If
 
                             oaspacket.CommandNumber = 78

@@ -64,11 +64,11 @@ Partial Public Class PropertyForm
                     ' A remote host uses packet version 2 with the LDC fields so the request is
                     ' routed to that host. A local call uses version 1.
                     If m_RemoteSCADAHostNameSelected <> "" Then
-                        packet.Version = 2
-                        packet.LDCMode = 1
+                        packet.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                        packet.LDCMode = LDC_Handling_Modes.Remote_Request
                         packet.LDCHost = m_RemoteSCADAHostNameSelected
                     Else
-                        packet.Version = 1
+                        packet.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                     End If
                     packet.CommandNumber = FENREVELPacketNumbers.SecureGetCSVTagStrings
                     packet.DataAsBytes = bytesUToPGetTags

@@ -172,11 +172,11 @@ Partial Public Class PropertyForm
                                 ' Remote hosts need packet version 2 with relay mode and the host
                                 ' name. Local servers use version 1.
                                 If m_RemoteSCADAHostNameSelected <> "" Then
-                                    theSecFENREVELPack.Version = 2
-                                    theSecFENREVELPack.LDCMode = 1
+                                    theSecFENREVELPack.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                                    theSecFENREVELPack.LDCMode = LDC_Handling_Modes.Remote_Request
                                     theSecFENREVELPack.LDCHost = m_RemoteSCADAHostNameSelected
                                 Else
-                                    theSecFENREVELPack.Version = 1
+                                    theSecFENREVELPack.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                                 End If
                                 ' From version 311, local servers get command 1115 with the
                                 ' payload packed using the credential hash and the instance ID,
@@ -373,11 +373,11 @@ Partial Public Class PropertyForm
                                 Dim the1NewStream As MemoryStream = New MemoryStream
                                 Dim theSecFENREVELPack As New FENREVELPacket
                                 If m_RemoteSCADAHostNameSelected <> "" Then
-                                    theSecFENREVELPack.Version = 2
-                                    theSecFENREVELPack.LDCMode = 1
+                                    theSecFENREVELPack.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                                    theSecFENREVELPack.LDCMode = LDC_Handling_Modes.Remote_Request
                                     theSecFENREVELPack.LDCHost = m_RemoteSCADAHostNameSelected
                                 Else
-                                    theSecFENREVELPack.Version = 1
+                                    theSecFENREVELPack.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                                 End If
                                 ' Command 113 requests the export. The reply is a
                                 ' CSV_DB_With_Fields_Export, once any packing has been removed.

@@ -424,11 +424,11 @@ Partial Public Class PropertyForm
                         ' A remote host switches the packet to version 2 with LDCMode 1 and
                         ' LDCHost set.
                         If m_RemoteSCADAHostNameSelected <> "" Then
-                            ToSendMsg.Version = 2
-                            ToSendMsg.LDCMode = 1
+                            ToSendMsg.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                            ToSendMsg.LDCMode = LDC_Handling_Modes.Remote_Request
                             ToSendMsg.LDCHost = m_RemoteSCADAHostNameSelected
                         Else
-                            ToSendMsg.Version = 1
+                            ToSendMsg.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                         End If
                         If (m_LastSelectedWelreZoVersionBaseOrRemoteSCADA >= 311) AndAlso (m_RemoteSCADAHostNameSelected = "") Then
                             ToSendMsg.CommandNumber = 1136

@@ -98,11 +98,11 @@ Partial Public Class PropertyForm
                 ' A remote host needs packet version 2 with LDC mode 1 and the host name; the
                 ' local server uses version 1.
                 If m_RemoteSCADAHostNameSelected <> "" Then
-                    P1.Version = 2
-                    P1.LDCMode = 1
+                    P1.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                    P1.LDCMode = LDC_Handling_Modes.Remote_Request
                     P1.LDCHost = m_RemoteSCADAHostNameSelected
                 Else
-                    P1.Version = 1
+                    P1.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                 End If
                 ' For 311 and later on the local server, the command is 1384 and the payload is
                 ' wrapped by ConfigPack. The wrapper is keyed by the AB string of the user and
@@ -278,11 +278,11 @@ Partial Public Class PropertyForm
                 Dim ms2 As New MemoryStream
                 Dim P1 As New FENREVELPacket
                 If m_RemoteSCADAHostNameSelected <> "" Then
-                    P1.Version = 2
-                    P1.LDCMode = 1
+                    P1.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                    P1.LDCMode = LDC_Handling_Modes.Remote_Request
                     P1.LDCHost = m_RemoteSCADAHostNameSelected
                 Else
-                    P1.Version = 1
+                    P1.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                 End If
                 ' Same command and wrapper rules as for the security names: 1384 with ConfigPack
                 ' only for 311 or later on the local server.

@@ -80,11 +80,11 @@ Partial Public Class PropertyForm
                     ' A remote host needs packet version 2 with LDC mode and the host name. Local
                     ' calls use version 1.
                     If m_RemoteSCADAHostNameSelected <> "" Then
-                        packet.Version = 2
-                        packet.LDCMode = 1
+                        packet.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                        packet.LDCMode = LDC_Handling_Modes.Remote_Request
                         packet.LDCHost = m_RemoteSCADAHostNameSelected
                     Else
-                        packet.Version = 1
+                        packet.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                     End If
                     ' Tag adds use command 45 here; group adds use 72.
                     packet.CommandNumber = 45
@@ -237,11 +237,11 @@ Partial Public Class PropertyForm
                     Dim mFENREVEL As New MemoryStream
                     Dim packet As New FENREVELPacket
                     If m_RemoteSCADAHostNameSelected <> "" Then
-                        packet.Version = 2
-                        packet.LDCMode = 1
+                        packet.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                        packet.LDCMode = LDC_Handling_Modes.Remote_Request
                         packet.LDCHost = m_RemoteSCADAHostNameSelected
                     Else
-                        packet.Version = 1
+                        packet.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                     End If
                     ' Command 72 is the group add; the payload type is shared with tags.
                     packet.CommandNumber = 72

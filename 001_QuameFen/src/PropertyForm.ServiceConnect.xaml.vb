@@ -282,11 +282,11 @@ Partial Public Class PropertyForm
 
                     Dim helloPacket As New FENREVELPacket
                     If "" <> m_RemoteSCADAHostNameSelected Then
-                        helloPacket.Version = 2
-                        helloPacket.LDCMode = 1
+                        helloPacket.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                        helloPacket.LDCMode = LDC_Handling_Modes.Remote_Request
                         helloPacket.LDCHost = m_RemoteSCADAHostNameSelected
                     Else
-                        helloPacket.Version = 1
+                        helloPacket.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                     End If
 
 
@@ -424,11 +424,11 @@ Partial Public Class PropertyForm
 
                                 Dim helloPacket As New FENREVELPacket
                                 If "" <> m_RemoteSCADAHostNameSelected Then
-                                    helloPacket.Version = 2
-                                    helloPacket.LDCMode = 1
+                                    helloPacket.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                                    helloPacket.LDCMode = LDC_Handling_Modes.Remote_Request
                                     helloPacket.LDCHost = m_RemoteSCADAHostNameSelected
                                 Else
-                                    helloPacket.Version = 1
+                                    helloPacket.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                                 End If
                                 helloPacket.CommandNumber = 319 'GetVersionAndRuntimeStatus will return Version_Runtime_License object
                                 ProtoBuf.Serializer.Serialize(Of FENREVELPacket)(ms3, helloPacket)
@@ -556,7 +556,7 @@ Partial Public Class PropertyForm
                                     Dim bytearrayOfLoginAttempt() As Byte = ms3.ToArray
 
                                     Dim HelloPacket As New FENREVELPacket
-                                    HelloPacket.Version = 1
+                                    HelloPacket.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                                     HelloPacket.CommandNumber = 383
                                     HelloPacket.DataAsBytes = bytearrayOfLoginAttempt
                                     Dim ms4 As New MemoryStream
@@ -649,11 +649,11 @@ Partial Public Class PropertyForm
 
                                 Dim HelloPacket As New FENREVELPacket
                                 If "" <> m_RemoteSCADAHostNameSelected Then
-                                    HelloPacket.Version = 2
-                                    HelloPacket.LDCMode = 1
+                                    HelloPacket.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                                    HelloPacket.LDCMode = LDC_Handling_Modes.Remote_Request
                                     HelloPacket.LDCHost = m_RemoteSCADAHostNameSelected
                                 Else
-                                    HelloPacket.Version = 1
+                                    HelloPacket.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                                 End If
                                 HelloPacket.CommandNumber = 383
                                 HelloPacket.DataAsBytes = bytearrayOfLoginAttempt
@@ -817,7 +817,7 @@ Partial Public Class PropertyForm
 
                             Dim ms4 As New MemoryStream
                             Dim HelloPacket As New FENREVELPacket
-                            HelloPacket.Version = 1
+                            HelloPacket.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                             HelloPacket.CommandNumber = 27
                             HelloPacket.DataAsBytes = bytearrayOfLoginAttempt
                             ProtoBuf.Serializer.Serialize(Of FENREVELPacket)(ms4, HelloPacket)

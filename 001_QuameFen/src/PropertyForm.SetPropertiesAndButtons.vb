@@ -303,11 +303,11 @@ Partial Public Class PropertyForm
                 Dim packetRequestWrapper = New FENREVELPacket
                 ' A remote host is addressed through packet version 2 with LDCMode 1 and LDCHost.
                 If m_RemoteSCADAHostNameSelected <> "" Then
-                    packetRequestWrapper.Version = 2
-                    packetRequestWrapper.LDCMode = 1
+                    packetRequestWrapper.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                    packetRequestWrapper.LDCMode = LDC_Handling_Modes.Remote_Request
                     packetRequestWrapper.LDCHost = m_RemoteSCADAHostNameSelected
                 Else
-                    packetRequestWrapper.Version = 1
+                    packetRequestWrapper.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                 End If
 
                 ' Command choice: 1384 for a local engine at 311 or later, with the payload packed
@@ -483,11 +483,11 @@ Partial Public Class PropertyForm
                     Dim stream As New MemoryStream()
                     Dim packetRequestWrapper = New FENREVELPacket
                     If m_RemoteSCADAHostNameSelected <> "" Then
-                        packetRequestWrapper.Version = 2
-                        packetRequestWrapper.LDCMode = 1
+                        packetRequestWrapper.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                        packetRequestWrapper.LDCMode = LDC_Handling_Modes.Remote_Request
                         packetRequestWrapper.LDCHost = m_RemoteSCADAHostNameSelected
                     Else
-                        packetRequestWrapper.Version = 1
+                        packetRequestWrapper.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                     End If
                     ' Command 311 resets Modbus statistics. The reply is a string array with
                     ' "Success" or an error text in element 0 and a message in element 1.

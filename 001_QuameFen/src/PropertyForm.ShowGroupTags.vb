@@ -51,11 +51,11 @@ Partial Public Class PropertyForm
                     ' name. A local server uses packet version 1 with no host. Every packet in
                     ' this method follows this rule.
                     If m_RemoteSCADAHostNameSelected <> "" Then
-                        com.Version = 2
-                        com.LDCMode = 1
+                        com.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                        com.LDCMode = LDC_Handling_Modes.Remote_Request
                         com.LDCHost = m_RemoteSCADAHostNameSelected
                     Else
-                        com.Version = 1
+                        com.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                     End If
                     com.CommandNumber = CommandsFromConfigToRuntime.GetVersionInRuntimeAndLicenseString
                     ProtoBuf.Serializer.Serialize(ms, com)
@@ -216,11 +216,11 @@ Partial Public Class PropertyForm
                         Dim com As New FENREVELPacket
 
                         If m_RemoteSCADAHostNameSelected <> "" Then
-                            com.Version = 2
-                            com.LDCMode = 1
+                            com.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                            com.LDCMode = LDC_Handling_Modes.Remote_Request
                             com.LDCHost = m_RemoteSCADAHostNameSelected
                         Else
-                            com.Version = 1
+                            com.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                         End If
 
 
@@ -264,11 +264,11 @@ Partial Public Class PropertyForm
                             Dim com As New FENREVELPacket
 
                             If m_RemoteSCADAHostNameSelected <> "" Then
-                                com.Version = 2
-                                com.LDCMode = 1
+                                com.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                                com.LDCMode = LDC_Handling_Modes.Remote_Request
                                 com.LDCHost = m_RemoteSCADAHostNameSelected
                             Else
-                                com.Version = 1
+                                com.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                             End If
 
 
@@ -350,11 +350,11 @@ Partial Public Class PropertyForm
                         Dim com As New FENREVELPacket
 
                         If m_RemoteSCADAHostNameSelected <> "" Then
-                            com.Version = 2
-                            com.LDCMode = 1
+                            com.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                            com.LDCMode = LDC_Handling_Modes.Remote_Request
                             com.LDCHost = m_RemoteSCADAHostNameSelected
                         Else
-                            com.Version = 1
+                            com.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                         End If
 
                         com.CommandNumber = 400
@@ -433,11 +433,11 @@ Partial Public Class PropertyForm
                             Dim com As New FENREVELPacket
 
                             If m_RemoteSCADAHostNameSelected <> "" Then
-                                com.Version = 2
-                                com.LDCMode = 1
+                                com.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                                com.LDCMode = LDC_Handling_Modes.Remote_Request
                                 com.LDCHost = m_RemoteSCADAHostNameSelected
                             Else
-                                com.Version = 1
+                                com.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                             End If
 
                             com.CommandNumber = FENREVELPacketNumbers.SecureGetTagNames

@@ -94,11 +94,11 @@ Partial Public Class PropertyForm
                 ' Version 1 goes to the local service.
                 Dim packet As New FENREVELPacket
                 If m_RemoteSCADAHostNameSelected <> "" Then
-                    packet.Version = 2
-                    packet.LDCMode = 1
+                    packet.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                    packet.LDCMode = LDC_Handling_Modes.Remote_Request
                     packet.LDCHost = m_RemoteSCADAHostNameSelected
                 Else
-                    packet.Version = 1
+                    packet.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                 End If
                 ' The command number must match what the service expects for Get_System_Errors.
                 packet.CommandNumber = 329 'Get_System_Errors
@@ -542,11 +542,11 @@ Partial Public Class PropertyForm
                             Dim mspacket As New MemoryStream
                             Dim packet As New FENREVELPacket
                             If m_RemoteSCADAHostNameSelected <> "" Then
-                                packet.Version = 2
-                                packet.LDCMode = 1
+                                packet.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                                packet.LDCMode = LDC_Handling_Modes.Remote_Request
                                 packet.LDCHost = m_RemoteSCADAHostNameSelected
                             Else
-                                packet.Version = 1
+                                packet.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                             End If
                             ' The command number must match what the service expects for
                             ' StartRuntime.
@@ -592,11 +592,11 @@ Partial Public Class PropertyForm
                             Dim mspacket As New MemoryStream
                             Dim packet As New FENREVELPacket
                             If m_RemoteSCADAHostNameSelected <> "" Then
-                                packet.Version = 2
-                                packet.LDCMode = 1
+                                packet.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                                packet.LDCMode = LDC_Handling_Modes.Remote_Request
                                 packet.LDCHost = m_RemoteSCADAHostNameSelected
                             Else
-                                packet.Version = 1
+                                packet.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                             End If
                             ' The InRuntime packet carries no payload; only the network
                             ' credentials travel with it.

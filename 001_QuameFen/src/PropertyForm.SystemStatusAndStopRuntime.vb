@@ -76,11 +76,11 @@ Partial Public Class PropertyForm : Inherits Control
                     ' With no host it is Version 1 and False. Every packet built in this file
                     ' follows the same rule.
                     If m_RemoteSCADAHostNameSelected <> "" Then
-                        serverData.Version = 2
-                        serverData.LDCMode = 1
+                        serverData.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                        serverData.LDCMode = LDC_Handling_Modes.Remote_Request
                         serverData.LDCHost = m_RemoteSCADAHostNameSelected
                     Else
-                        serverData.Version = 1
+                        serverData.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                     End If
 
                     serverData.CommandNumber = 401
@@ -204,11 +204,11 @@ Partial Public Class PropertyForm : Inherits Control
                     Dim mstream1 As New MemoryStream()
                     Dim serverData As New FENREVELPacket
                     If m_RemoteSCADAHostNameSelected <> "" Then
-                        serverData.Version = 2
-                        serverData.LDCMode = 1
+                        serverData.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                        serverData.LDCMode = LDC_Handling_Modes.Remote_Request
                         serverData.LDCHost = m_RemoteSCADAHostNameSelected
                     Else
-                        serverData.Version = 1
+                        serverData.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                     End If
 
                     serverData.CommandNumber = 323
@@ -420,11 +420,11 @@ Partial Public Class PropertyForm : Inherits Control
                                 Dim mstream1 As New MemoryStream()
                                 Dim serverData As New FENREVELPacket
                                 If m_RemoteSCADAHostNameSelected <> "" Then
-                                    serverData.Version = 2
-                                    serverData.LDCMode = 1
+                                    serverData.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                                    serverData.LDCMode = LDC_Handling_Modes.Remote_Request
                                     serverData.LDCHost = m_RemoteSCADAHostNameSelected
                                 Else
-                                    serverData.Version = 1
+                                    serverData.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                                 End If
                                 serverData.CommandNumber = 377
                                 serverData.DataAsBytes = arUserCredentials
@@ -473,11 +473,11 @@ Partial Public Class PropertyForm : Inherits Control
                                 Dim mstream1 As New MemoryStream()
                                 Dim serverData As New FENREVELPacket
                                 If m_RemoteSCADAHostNameSelected <> "" Then
-                                    serverData.Version = 2
-                                    serverData.LDCMode = 1
+                                    serverData.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                                    serverData.LDCMode = LDC_Handling_Modes.Remote_Request
                                     serverData.LDCHost = m_RemoteSCADAHostNameSelected
                                 Else
-                                    serverData.Version = 1
+                                    serverData.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                                 End If
                                 serverData.CommandNumber = 375
                                 ProtoBuf.Serializer.Serialize(mstream1, serverData)

@@ -78,11 +78,11 @@ Partial Public Class PropertyForm
                         ' LDC fields. Without one it is version 1. The same rule applies to the
                         ' row request below.
                         If m_RemoteSCADAHostNameSelected <> "" Then
-                            Packet.Version = 2
-                            Packet.LDCMode = 1
+                            Packet.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                            Packet.LDCMode = LDC_Handling_Modes.Remote_Request
                             Packet.LDCHost = m_RemoteSCADAHostNameSelected
                         Else
-                            Packet.Version = 1
+                            Packet.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
 
                         End If
                         Packet.CommandNumber = 102
@@ -321,11 +321,11 @@ Partial Public Class PropertyForm
                                 Dim msPacket As New MemoryStream()
                                 Dim Packet As New FENREVELPacket
                                 If m_RemoteSCADAHostNameSelected <> "" Then
-                                    Packet.Version = 2
-                                    Packet.LDCMode = 1
+                                    Packet.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                                    Packet.LDCMode = LDC_Handling_Modes.Remote_Request
                                     Packet.LDCHost = m_RemoteSCADAHostNameSelected
                                 Else
-                                    Packet.Version = 1
+                                    Packet.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                                 End If
                                 ' The inner request travels serialized in DataAsBytes of an outer
                                 ' packet with command 69, so the server decodes two protobuf

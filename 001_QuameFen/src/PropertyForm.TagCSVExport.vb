@@ -71,11 +71,11 @@ Partial Public Class PropertyForm
                         ' fields filled in. Otherwise version 1 addresses the local service. The
                         ' same rule is used for the tag request below.
                         If m_RemoteSCADAHostNameSelected <> "" Then
-                            packet.Version = 2
-                            packet.LDCMode = 1
+                            packet.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                            packet.LDCMode = LDC_Handling_Modes.Remote_Request
                             packet.LDCHost = m_RemoteSCADAHostNameSelected
                         Else
-                            packet.Version = 1
+                            packet.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                         End If
                         packet.CommandNumber = 102
                         ProtoBuf.Serializer.Serialize(Of FENREVELPacket)(packetStream, packet)
@@ -285,11 +285,11 @@ Partial Public Class PropertyForm
                             Dim requestStream As New MemoryStream()
                             Dim requestPacket As New FENREVELPacket()
                             If m_RemoteSCADAHostNameSelected <> "" Then
-                                requestPacket.Version = 2
-                                requestPacket.LDCMode = 1
+                                requestPacket.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                                requestPacket.LDCMode = LDC_Handling_Modes.Remote_Request
                                 requestPacket.LDCHost = m_RemoteSCADAHostNameSelected
                             Else
-                                requestPacket.Version = 1
+                                requestPacket.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                             End If
                             requestPacket.CommandNumber = FENREVELPacketNumbers.SecureGetCSVTagStrings
                             requestPacket.DataAsBytes = dataBytes

@@ -173,11 +173,11 @@ Partial Public Class PropertyForm
                     ' For a remote host, packet version 2 with the LDC fields sends the command on
                     ' to that host. A local engine uses version 1.
                     If m_RemoteSCADAHostNameSelected <> "" Then
-                        fenrevel.Version = 2
-                        fenrevel.LDCMode = 1
+                        fenrevel.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                        fenrevel.LDCMode = LDC_Handling_Modes.Remote_Request
                         fenrevel.LDCHost = m_RemoteSCADAHostNameSelected
                     Else
-                        fenrevel.Version = 1
+                        fenrevel.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                     End If
                     fenrevel.CommandNumber = 402
                     fenrevel.DataAsBytes = buf2
@@ -435,11 +435,11 @@ Partial Public Class PropertyForm
                             Dim fenrevel As FENREVELPacket = New FENREVELPacket
 
                             If m_RemoteSCADAHostNameSelected <> "" Then
-                                fenrevel.Version = 2
-                                fenrevel.LDCMode = 1
+                                fenrevel.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                                fenrevel.LDCMode = LDC_Handling_Modes.Remote_Request
                                 fenrevel.LDCHost = m_RemoteSCADAHostNameSelected
                             Else
-                                fenrevel.Version = 1
+                                fenrevel.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                             End If
                             ' A local engine at 311 or higher takes command 1099 with the body
                             ' wrapped by ConfigPack. Every other protobuf case uses 99.

@@ -78,11 +78,11 @@ Partial Public Class PropertyForm
                                     ' SecureFENREVELProtobuf is true exactly when a host is
                                     ' selected, so it must stay in step with the packet version.
                                     If m_RemoteSCADAHostNameSelected <> "" Then
-                                        pac.Version = 2
-                                        pac.LDCMode = 1
+                                        pac.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                                        pac.LDCMode = LDC_Handling_Modes.Remote_Request
                                         pac.LDCHost = m_RemoteSCADAHostNameSelected
                                     Else
-                                        pac.Version = 1
+                                        pac.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                                     End If
                                     pac.CommandNumber = 47
                                     pac.DataAsBytes = UserOPCSystemPwByte
@@ -174,11 +174,11 @@ Partial Public Class PropertyForm
                                 Dim msp As New MemoryStream
                                 Dim pac As New FENREVELPacket
                                 If m_RemoteSCADAHostNameSelected <> "" Then
-                                    pac.Version = 2
-                                    pac.LDCMode = 1
+                                    pac.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                                    pac.LDCMode = LDC_Handling_Modes.Remote_Request
                                     pac.LDCHost = m_RemoteSCADAHostNameSelected
                                 Else
-                                    pac.Version = 1
+                                    pac.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                                 End If
                                 pac.CommandNumber = 71
                                 pac.DataAsBytes = ByteData
@@ -505,11 +505,11 @@ Partial Public Class PropertyForm
                                 Dim msp As New MemoryStream
                                 Dim pac As New FENREVELPacket
                                 If m_RemoteSCADAHostNameSelected <> "" Then
-                                    pac.Version = 2
-                                    pac.LDCMode = 1
+                                    pac.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                                    pac.LDCMode = LDC_Handling_Modes.Remote_Request
                                     pac.LDCHost = m_RemoteSCADAHostNameSelected
                                 Else
-                                    pac.Version = 1
+                                    pac.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                                 End If
                                 pac.CommandNumber = FENREVELCommands.RemoveDriver
                                 pac.DataAsBytes = ByteData

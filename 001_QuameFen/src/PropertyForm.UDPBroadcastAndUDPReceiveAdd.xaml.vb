@@ -58,10 +58,10 @@ Partial Public Class PropertyForm
                         ' Version 1 is used when no remote SCADA host is selected. Version 2 adds
                         ' LDCMode 1 and LDCHost naming the selected host.
                         If m_RemoteSCADAHostNameSelected = "" Then
-                            ack.Version = 1
+                            ack.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                         Else
-                            ack.Version = 2
-                            ack.LDCMode = 1
+                            ack.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                            ack.LDCMode = LDC_Handling_Modes.Remote_Request
                             ack.LDCHost = m_RemoteSCADAHostNameSelected
                         End If
                         ack.CommandNumber = 132
@@ -150,10 +150,10 @@ Partial Public Class PropertyForm
                             Dim msAck As New MemoryStream
                             Dim ack As New FENREVELPacket()
                             If m_RemoteSCADAHostNameSelected = "" Then
-                                ack.Version = 1
+                                ack.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                             Else
-                                ack.Version = 2
-                                ack.LDCMode = 1
+                                ack.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                                ack.LDCMode = LDC_Handling_Modes.Remote_Request
                                 ack.LDCHost = m_RemoteSCADAHostNameSelected
                             End If
                             ' Same payload shape as the save path, which sends 82 instead of 86.
@@ -220,10 +220,10 @@ Partial Public Class PropertyForm
                         Dim ms As New MemoryStream
                         Dim ack As New FENREVELPacket()
                         If m_RemoteSCADAHostNameSelected = "" Then
-                            ack.Version = 1
+                            ack.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                         Else
-                            ack.Version = 2
-                            ack.LDCMode = 1
+                            ack.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                            ack.LDCMode = LDC_Handling_Modes.Remote_Request
                             ack.LDCHost = m_RemoteSCADAHostNameSelected
                         End If
                         ack.CommandNumber = 132
@@ -309,10 +309,10 @@ Partial Public Class PropertyForm
                             Dim msAck As New MemoryStream
                             Dim ack As New FENREVELPacket()
                             If m_RemoteSCADAHostNameSelected = "" Then
-                                ack.Version = 1
+                                ack.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                             Else
-                                ack.Version = 2
-                                ack.LDCMode = 1
+                                ack.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                                ack.LDCMode = LDC_Handling_Modes.Remote_Request
                                 ack.LDCHost = m_RemoteSCADAHostNameSelected
                             End If
                             ack.CommandNumber = 82
@@ -391,10 +391,10 @@ Partial Public Class PropertyForm
                                 Dim msAck As New MemoryStream
                                 Dim ack As New FENREVELPacket()
                                 If m_RemoteSCADAHostNameSelected = "" Then
-                                    ack.Version = 1
+                                    ack.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                                 Else
-                                    ack.Version = 2
-                                    ack.LDCMode = 1
+                                    ack.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                                    ack.LDCMode = LDC_Handling_Modes.Remote_Request
                                     ack.LDCHost = m_RemoteSCADAHostNameSelected
                                 End If
                                 ack.CommandNumber = 192

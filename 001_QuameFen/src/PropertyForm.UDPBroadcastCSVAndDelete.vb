@@ -81,11 +81,11 @@ Partial Public Class PropertyForm
                             ' Relayed packets use envelope Version 2 with LDCMode 1 and the host
                             ' name; direct packets use Version 1 with no host.
                             If m_RemoteSCADAHostNameSelected <> "" Then
-                                aFENREVELPacket.Version = 2
-                                aFENREVELPacket.LDCMode = 1
+                                aFENREVELPacket.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                                aFENREVELPacket.LDCMode = LDC_Handling_Modes.Remote_Request
                                 aFENREVELPacket.LDCHost = m_RemoteSCADAHostNameSelected
                             Else
-                                aFENREVELPacket.Version = 1
+                                aFENREVELPacket.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                             End If
                             aFENREVELPacket.CommandNumber = 191
                             aFENREVELPacket.DataAsBytes = sendBytes3
@@ -261,11 +261,11 @@ Partial Public Class PropertyForm
 
                                 Dim aFENREVELPacket As New FENREVELPacket
                                 If m_RemoteSCADAHostNameSelected <> "" Then
-                                    aFENREVELPacket.Version = 2
-                                    aFENREVELPacket.LDCMode = 1
+                                    aFENREVELPacket.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                                    aFENREVELPacket.LDCMode = LDC_Handling_Modes.Remote_Request
                                     aFENREVELPacket.LDCHost = m_RemoteSCADAHostNameSelected
                                 Else
-                                    aFENREVELPacket.Version = 1
+                                    aFENREVELPacket.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                                 End If
                                 ' Direct requests from 311 on wrap the payload with ConfigPack,
                                 ' keyed by the credential hash and BaseInstanceID, and use 1173 in
@@ -363,11 +363,11 @@ Partial Public Class PropertyForm
 
                             Dim aFENREVELPacket As New FENREVELPacket
                             If m_RemoteSCADAHostNameSelected <> "" Then
-                                aFENREVELPacket.Version = 2
-                                aFENREVELPacket.LDCMode = 1
+                                aFENREVELPacket.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                                aFENREVELPacket.LDCMode = LDC_Handling_Modes.Remote_Request
                                 aFENREVELPacket.LDCHost = m_RemoteSCADAHostNameSelected
                             Else
-                                aFENREVELPacket.Version = 1
+                                aFENREVELPacket.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                             End If
                             ' The header request carries no payload. Its reply is a single
                             ' protobuf string rather than an array.
@@ -442,11 +442,11 @@ Partial Public Class PropertyForm
 
                                 Dim aFENREVELPacket As New FENREVELPacket
                                 If m_RemoteSCADAHostNameSelected <> "" Then
-                                    aFENREVELPacket.Version = 2
-                                    aFENREVELPacket.LDCMode = 1
+                                    aFENREVELPacket.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                                    aFENREVELPacket.LDCMode = LDC_Handling_Modes.Remote_Request
                                     aFENREVELPacket.LDCHost = m_RemoteSCADAHostNameSelected
                                 Else
-                                    aFENREVELPacket.Version = 1
+                                    aFENREVELPacket.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                                 End If
                                 ' The row request carries credentials just like the import; its
                                 ' reply is a string array with one CSV line per element.

@@ -61,11 +61,11 @@ Partial Public Class PropertyForm
                             ' Version 2 with LDCMode 1 and LDCHost routes the packet through the
                             ' selected remote host. Version 1 goes to the local server.
                             If m_RemoteSCADAHostNameSelected <> "" Then
-                                MyFENREVELPacket.Version = 2
-                                MyFENREVELPacket.LDCMode = 1
+                                MyFENREVELPacket.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                                MyFENREVELPacket.LDCMode = LDC_Handling_Modes.Remote_Request
                                 MyFENREVELPacket.LDCHost = m_RemoteSCADAHostNameSelected
                             Else
-                                MyFENREVELPacket.Version = 1
+                                MyFENREVELPacket.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                             End If
                             MyFENREVELPacket.CommandNumber = 193
                             MyFENREVELPacket.DataAsBytes = Ver_User_Pass_IP_PortByte
@@ -234,11 +234,11 @@ Partial Public Class PropertyForm
                         Dim OutStream As New IO.MemoryStream
                         Dim MyFENREVELPacket As New FENREVELPacket
                         If m_RemoteSCADAHostNameSelected <> "" Then
-                            MyFENREVELPacket.Version = 2
-                            MyFENREVELPacket.LDCMode = 1
+                            MyFENREVELPacket.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                            MyFENREVELPacket.LDCMode = LDC_Handling_Modes.Remote_Request
                             MyFENREVELPacket.LDCHost = m_RemoteSCADAHostNameSelected
                         Else
-                            MyFENREVELPacket.Version = 1
+                            MyFENREVELPacket.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                         End If
                         ' From 311 on a local server, the payload is wrapped by ConfigPack and
                         ' sent as command 1174. ConfigPack is keyed by the combined user value and
@@ -334,11 +334,11 @@ Partial Public Class PropertyForm
                             Dim OutStream As New IO.MemoryStream
                             Dim MyFENREVELPacket As New FENREVELPacket
                             If m_RemoteSCADAHostNameSelected <> "" Then
-                                MyFENREVELPacket.Version = 2
-                                MyFENREVELPacket.LDCMode = 1
+                                MyFENREVELPacket.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                                MyFENREVELPacket.LDCMode = LDC_Handling_Modes.Remote_Request
                                 MyFENREVELPacket.LDCHost = m_RemoteSCADAHostNameSelected
                             Else
-                                MyFENREVELPacket.Version = 1
+                                MyFENREVELPacket.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                             End If
                             MyFENREVELPacket.CommandNumber = 183
                             ProtoBuf.Serializer.Serialize(Of FENREVELPacket)(OutStream, MyFENREVELPacket)
@@ -419,11 +419,11 @@ Partial Public Class PropertyForm
                             Dim OutStream As New IO.MemoryStream
                             Dim MyFENREVELPacket As New FENREVELPacket
                             If m_RemoteSCADAHostNameSelected <> "" Then
-                                MyFENREVELPacket.Version = 2
-                                MyFENREVELPacket.LDCMode = 1
+                                MyFENREVELPacket.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                                MyFENREVELPacket.LDCMode = LDC_Handling_Modes.Remote_Request
                                 MyFENREVELPacket.LDCHost = m_RemoteSCADAHostNameSelected
                             Else
-                                MyFENREVELPacket.Version = 1
+                                MyFENREVELPacket.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                             End If
                             MyFENREVELPacket.CommandNumber = 188
                             MyFENREVELPacket.DataAsBytes = Ver_User_PassByte

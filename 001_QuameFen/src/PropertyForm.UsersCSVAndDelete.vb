@@ -97,11 +97,11 @@ Partial Public Class PropertyForm
                         ' A remote host means packet version 2 with LDCMode 1 and LDCHost set. A
                         ' local server means version 1 with no host.
                         If m_RemoteSCADAHostNameSelected <> "" Then
-                            ss.Version = 2
-                            ss.LDCMode = 1
+                            ss.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                            ss.LDCMode = LDC_Handling_Modes.Remote_Request
                             ss.LDCHost = m_RemoteSCADAHostNameSelected
                         Else
-                            ss.Version = 1
+                            ss.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                         End If
                         ' A local server at 311 or higher gets command 1137, with the payload
                         ' wrapped by ConfigPack using the same AB string and BaseInstanceID().
@@ -330,11 +330,11 @@ Partial Public Class PropertyForm
                             Dim mstream = New MemoryStream()
                             Dim ss = New FENREVELPacket
                             If m_RemoteSCADAHostNameSelected <> "" Then
-                                ss.Version = 2
-                                ss.LDCMode = 1
+                                ss.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                                ss.LDCMode = LDC_Handling_Modes.Remote_Request
                                 ss.LDCHost = m_RemoteSCADAHostNameSelected
                             Else
-                                ss.Version = 1
+                                ss.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                             End If
                             ' A local server at 311 or higher gets command 1147 wrapped by
                             ' ConfigPack. Versions 303–310 otherwise get 385, and every other case
@@ -426,11 +426,11 @@ Partial Public Class PropertyForm
                             Dim mstream0 = New MemoryStream()
                             Dim ss0 = New FENREVELPacket
                             If m_RemoteSCADAHostNameSelected <> "" Then
-                                ss0.Version = 2
-                                ss0.LDCMode = 1
+                                ss0.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                                ss0.LDCMode = LDC_Handling_Modes.Remote_Request
                                 ss0.LDCHost = m_RemoteSCADAHostNameSelected
                             Else
-                                ss0.Version = 1
+                                ss0.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                             End If
                             ss0.CommandNumber = 145
                             Serializer.Serialize(Of FENREVELPacket)(mstream0, ss0)
@@ -488,11 +488,11 @@ Partial Public Class PropertyForm
                             Dim mstream0 = New MemoryStream()
                             Dim ss0 = New FENREVELPacket
                             If m_RemoteSCADAHostNameSelected <> "" Then
-                                ss0.Version = 2
-                                ss0.LDCMode = 1
+                                ss0.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                                ss0.LDCMode = LDC_Handling_Modes.Remote_Request
                                 ss0.LDCHost = m_RemoteSCADAHostNameSelected
                             Else
-                                ss0.Version = 1
+                                ss0.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                             End If
                             ss0.CommandNumber = 146
                             ss0.DataAsBytes = mstreamUser.ToArray

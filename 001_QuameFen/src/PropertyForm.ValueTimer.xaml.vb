@@ -66,11 +66,11 @@ Partial Public Class PropertyForm
                             Dim stream As New MemoryStream
                             Dim MyPacket As New FENREVELPacket
                             If m_RemoteSCADAHostNameSelected <> "" Then
-                                MyPacket.Version = 2
+                                MyPacket.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
                                 MyPacket.LDCMode = LDCModeEnum.ldcmSingle
                                 MyPacket.LDCHost = m_RemoteSCADAHostNameSelected
                             Else
-                                MyPacket.Version = 1
+                                MyPacket.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                             End If
                             MyPacket.CommandNumber = 323
                             Serializer.Serialize(Of FENREVELPacket)(stream, MyPacket)
@@ -142,11 +142,11 @@ Partial Public Class PropertyForm
                             Dim streamv As New MemoryStream
                             Dim MyPacket As New FENREVELPacket
                             If m_RemoteSCADAHostNameSelected <> "" Then
-                                MyPacket.Version = 2
+                                MyPacket.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
                                 MyPacket.LDCMode = LDCModeEnum.ldcmSingle
                                 MyPacket.LDCHost = m_RemoteSCADAHostNameSelected
                             Else
-                                MyPacket.Version = 1
+                                MyPacket.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                             End If
                             MyPacket.CommandNumber = 321
                             MyPacket.DataAsBytes = buf

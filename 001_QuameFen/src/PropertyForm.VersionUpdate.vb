@@ -81,11 +81,11 @@ Partial Public Class PropertyForm
                         ' A selected remote host switches the packet to version 2 and names that
                         ' host. An empty host sends version 1.
                         If m_RemoteSCADAHostNameSelected <> "" Then
-                            qsend.Version = 2
+                            qsend.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
                             qsend.LDCMode = LinkedDatabaseClientType.LDUseHostForDatabase
                             qsend.LDCHost = m_RemoteSCADAHostNameSelected
                         Else
-                            qsend.Version = 1
+                            qsend.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                         End If
                         qsend.CommandNumber = command.GetFENREVELVersion
                         qsend.DataAsBytes = databuff

@@ -65,12 +65,12 @@ Partial Public Class TagBrowser
                     ' request stays at version 1 with neither field set.
                     If m_RemoteSCADAHostNameSelected <> "" Then
 
-                        FENREVELPacket.Version = 2
-                        FENREVELPacket.LDCMode = 1
+                        FENREVELPacket.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                        FENREVELPacket.LDCMode = LDC_Handling_Modes.Remote_Request
                         FENREVELPacket.LDCHost = m_RemoteSCADAHostNameSelected
 
                     Else
-                        FENREVELPacket.Version = 1
+                        FENREVELPacket.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                     End If
                     FENREVELPacket.CommandNumber = 68
                     FENREVELPacket.DataAsBytes = ProtobufPayloadArray

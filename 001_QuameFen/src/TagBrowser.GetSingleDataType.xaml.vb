@@ -97,11 +97,11 @@ Partial Public Class TagBrowser
                         ' A remote host needs packet version 2 with the host name in LDCHost. The
                         ' local server uses version 1 and leaves the LDC fields unset.
                         If m_RemoteSCADAHostNameSelected <> "" Then
-                            MyOASPacket.Version = 2
+                            MyOASPacket.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
                             MyOASPacket.LDCMode = OASPacketLDCMode.ToByte
                             MyOASPacket.LDCHost = m_RemoteSCADAHostNameSelected
                         Else
-                            MyOASPacket.Version = 1
+                            MyOASPacket.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                         End If
                         MyOASPacket.CommandNumber = OPCWCF_10.OASPacketNumber.SecureGetTag_Parameter_Value
                         MyOASPacket.DataAsBytes = getTagParameterValueData

@@ -113,11 +113,11 @@ Partial Public Class TagBrowser
                     If m_RemoteSCADAHostNameSelected <> "" Then
                         ' Version 2 with the LDC fields routes the packet through the selected
                         ' remote host, and Version 1 sends it to the node itself.
-                        c.Version = 2
-                        c.LDCMode = 1
+                        c.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                        c.LDCMode = LDC_Handling_Modes.Remote_Request
                         c.LDCHost = m_RemoteSCADAHostNameSelected
                     Else
-                        c.Version = 1
+                        c.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                     End If
                     c.CommandNumber = 319
                     Serializer.Serialize(Of FENREVELPacket)(com, c)
@@ -207,11 +207,11 @@ Partial Public Class TagBrowser
                         Dim com As System.IO.MemoryStream = New System.IO.MemoryStream
                         Dim WrappedCommand = New FENREVELPacket()
                         If m_RemoteSCADAHostNameSelected <> "" Then
-                            WrappedCommand.Version = 2
-                            WrappedCommand.LDCMode = 1
+                            WrappedCommand.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                            WrappedCommand.LDCMode = LDC_Handling_Modes.Remote_Request
                             WrappedCommand.LDCHost = m_RemoteSCADAHostNameSelected
                         Else
-                            WrappedCommand.Version = 1
+                            WrappedCommand.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                         End If
                         WrappedCommand.CommandNumber = 76
                         WrappedCommand.DataAsBytes = dataAsBytes
@@ -269,11 +269,11 @@ Partial Public Class TagBrowser
                             Dim com As System.IO.MemoryStream = New System.IO.MemoryStream
                             Dim WrappedCommand = New FENREVELPacket()
                             If m_RemoteSCADAHostNameSelected <> "" Then
-                                WrappedCommand.Version = 2
-                                WrappedCommand.LDCMode = 1
+                                WrappedCommand.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                                WrappedCommand.LDCMode = LDC_Handling_Modes.Remote_Request
                                 WrappedCommand.LDCHost = m_RemoteSCADAHostNameSelected
                             Else
-                                WrappedCommand.Version = 1
+                                WrappedCommand.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                             End If
                             WrappedCommand.CommandNumber = 48
                             WrappedCommand.DataAsBytes = dataAsBytes

@@ -128,11 +128,11 @@ Partial Public Class TagBrowser
                                     ' the remote host. Version 1 addresses the network node
                                     ' itself.
                                     If rsHostName <> "" Then
-                                        fenreVelPacket.Version = 2
-                                        fenreVelPacket.LDCMode = 1
+                                        fenreVelPacket.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                                        fenreVelPacket.LDCMode = LDC_Handling_Modes.Remote_Request
                                         fenreVelPacket.LDCHost = rsHostName
                                     Else
-                                        fenreVelPacket.Version = 1
+                                        fenreVelPacket.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                                     End If
                                     fenreVelPacket.CommandNumber = 383
                                     fenreVelPacket.DataAsBytes = sendLogInData
@@ -208,8 +208,8 @@ Partial Public Class TagBrowser
 
                         Dim stream3 As New System.IO.MemoryStream()
                         Dim fenreVelPacket As New FENREVELPacket
-                        fenreVelPacket.Version = 2
-                        fenreVelPacket.LDCMode = 1
+                        fenreVelPacket.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                        fenreVelPacket.LDCMode = LDC_Handling_Modes.Remote_Request
                         fenreVelPacket.LDCHost = rsHostName
                         fenreVelPacket.CommandNumber = 300
                         fenreVelPacket.DataAsBytes = sData
@@ -393,11 +393,11 @@ Partial Public Class TagBrowser
                     Dim stream4 As New System.IO.MemoryStream()
                     Dim fenreVelPacket As New FENREVELPacket
                     If m_RemoteSCADAHostNameSelected <> "" Then
-                        fenreVelPacket.Version = 2
-                        fenreVelPacket.LDCMode = 1
+                        fenreVelPacket.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                        fenreVelPacket.LDCMode = LDC_Handling_Modes.Remote_Request
                         fenreVelPacket.LDCHost = m_RemoteSCADAHostNameSelected
                     Else
-                        fenreVelPacket.Version = 1
+                        fenreVelPacket.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                     End If
                     fenreVelPacket.CommandNumber = 284
                     fenreVelPacket.DataAsBytes = getOpcbranches4

@@ -93,11 +93,11 @@ Partial Public Class TagBrowser
                     ' Naming a remote host switches the packet to version 2 and routes it through
                     ' LDCHost.
                     If m_RemoteSCADAHostNameSelected <> "" Then
-                        FENREVELPacket.Version = 2
-                        FENREVELPacket.LDCMode = 1
+                        FENREVELPacket.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                        FENREVELPacket.LDCMode = LDC_Handling_Modes.Remote_Request
                         FENREVELPacket.LDCHost = m_RemoteSCADAHostNameSelected
                     Else
-                        FENREVELPacket.Version = 1
+                        FENREVELPacket.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                     End If
 
                     ' This request is otherwise identical to the items request further down, which
@@ -234,11 +234,11 @@ Partial Public Class TagBrowser
                     Dim outputStream As New MemoryStream()
                     Dim FENREVELPacket As New FENREVELPacket
                     If m_RemoteSCADAHostNameSelected <> "" Then
-                        FENREVELPacket.Version = 2
-                        FENREVELPacket.LDCMode = 1
+                        FENREVELPacket.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                        FENREVELPacket.LDCMode = LDC_Handling_Modes.Remote_Request
                         FENREVELPacket.LDCHost = m_RemoteSCADAHostNameSelected
                     Else
-                        FENREVELPacket.Version = 1
+                        FENREVELPacket.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                     End If
 
                     FENREVELPacket.CommandNumber = 285

@@ -50,11 +50,11 @@ Partial Public Class TagBrowser
                     Dim newPacket As New FENREVELPacket
 
                     If m_RemoteSCADAHostNameSelected <> "" Then
-                        newPacket.Version = 2
-                        newPacket.LDCMode = 1
+                        newPacket.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                        newPacket.LDCMode = LDC_Handling_Modes.Remote_Request
                         newPacket.LDCHost = m_RemoteSCADAHostNameSelected
                     Else
-                        newPacket.Version = 1
+                        newPacket.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                     End If
 
                     newPacket.CommandNumber = 300
@@ -158,11 +158,11 @@ Partial Public Class TagBrowser
 
                     Dim newPacket As New FENREVELPacket
                     If m_RemoteSCADAHostNameSelected <> "" Then
-                        newPacket.Version = 2
-                        newPacket.LDCMode = 1
+                        newPacket.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                        newPacket.LDCMode = LDC_Handling_Modes.Remote_Request
                         newPacket.LDCHost = m_RemoteSCADAHostNameSelected
                     Else
-                        newPacket.Version = 1
+                        newPacket.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                     End If
 
                     newPacket.CommandNumber = 282
@@ -280,11 +280,11 @@ Partial Public Class TagBrowser
                     Dim newPacket As New FENREVELPacket
 
                     If m_RemoteSCADAHostNameSelected <> "" Then
-                        newPacket.Version = 2
-                        newPacket.LDCMode = 1
+                        newPacket.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                        newPacket.LDCMode = LDC_Handling_Modes.Remote_Request
                         newPacket.LDCHost = m_RemoteSCADAHostNameSelected
                     Else
-                        newPacket.Version = 1
+                        newPacket.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                     End If
 
                     newPacket.CommandNumber = 300
@@ -363,11 +363,11 @@ Partial Public Class TagBrowser
                         Dim newPacket As New FENREVELPacket
 
                         If m_RemoteSCADAHostNameSelected <> "" Then
-                            newPacket.Version = 2
-                            newPacket.LDCMode = 1
+                            newPacket.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                            newPacket.LDCMode = LDC_Handling_Modes.Remote_Request
                             newPacket.LDCHost = m_RemoteSCADAHostNameSelected
                         Else
-                            newPacket.Version = 1
+                            newPacket.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                         End If
 
                         newPacket.CommandNumber = 50
@@ -557,7 +557,7 @@ Partial Public Class TagBrowser
 
                 Dim newPacket As New FENREVELPacket
 
-                newPacket.Version = 1
+                newPacket.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                 newPacket.CommandNumber = 300
                 newPacket.DataAsBytes = parBytes
 
@@ -615,7 +615,7 @@ Partial Public Class TagBrowser
 
                             Dim newPacket As New FENREVELPacket
 
-                            newPacket.Version = 1
+                            newPacket.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                             newPacket.CommandNumber = 300
                             newPacket.DataAsBytes = parBytes
 

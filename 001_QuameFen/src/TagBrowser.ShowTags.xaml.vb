@@ -51,11 +51,11 @@ Partial Public Class TagBrowser
                     ' Version 1 packets go to the connected service itself. The same split is
                     ' repeated for every request below.
                     If m_RemoteSCADAHostNameSelected <> "" Then
-                        packet.Version = 2
-                        packet.LDCMode = 1
+                        packet.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                        packet.LDCMode = LDC_Handling_Modes.Remote_Request
                         packet.LDCHost = m_RemoteSCADAHostNameSelected
                     Else
-                        packet.Version = 1
+                        packet.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                     End If
                     packet.CommandNumber = 319
                     ProtoBuf.Serializer.Serialize(Of FENREVELPacket)(mstream, packet)
@@ -153,7 +153,7 @@ Partial Public Class TagBrowser
                     Dim databuff As Byte() = mstream.ToArray
                     Dim mstream1 As New IO.MemoryStream
                     Dim packet As New FENREVELPacket
-                    packet.Version = 1
+                    packet.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                     packet.CommandNumber = 27
                     packet.DataAsBytes = databuff
                     ProtoBuf.Serializer.Serialize(Of FENREVELPacket)(mstream1, packet)
@@ -220,11 +220,11 @@ Partial Public Class TagBrowser
                     Dim mstream1 As New IO.MemoryStream
                     Dim packet As New FENREVELPacket
                     If m_RemoteSCADAHostNameSelected <> "" Then
-                        packet.Version = 2
-                        packet.LDCMode = 1
+                        packet.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                        packet.LDCMode = LDC_Handling_Modes.Remote_Request
                         packet.LDCHost = m_RemoteSCADAHostNameSelected
                     Else
-                        packet.Version = 1
+                        packet.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                     End If
                     packet.CommandNumber = 76
                     packet.DataAsBytes = databuff
@@ -283,11 +283,11 @@ Partial Public Class TagBrowser
                         Dim mstream1 As New IO.MemoryStream
                         Dim packet As New FENREVELPacket
                         If m_RemoteSCADAHostNameSelected <> "" Then
-                            packet.Version = 2
-                            packet.LDCMode = 1
+                            packet.Version = FENREVELPacketVersion.V2_RemoteSCADAHostPlugin
+                            packet.LDCMode = LDC_Handling_Modes.Remote_Request
                             packet.LDCHost = m_RemoteSCADAHostNameSelected
                         Else
-                            packet.Version = 1
+                            packet.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
                         End If
                         packet.CommandNumber = 48
                         packet.DataAsBytes = databuff
