@@ -156,7 +156,7 @@ Partial Public Class PropertyForm
                     End If
                     ConnectAttempt = CheckPreferredNetwork(strNode, PortToUse, PortBackupToUse, False)
 
-                    If 0 = ConnectAttempt Then
+                    If ENextConnectionType.NextConnectionType_TryNone = ConnectAttempt Then
                         'Show Connect Error Form
                         SetAsOffline()
                         Dim ConnectError As New FormServiceConnectError
@@ -164,7 +164,7 @@ Partial Public Class PropertyForm
                         ConnectError.WindowStartupLocation = Windows.WindowStartupLocation.CenterOwner
                         ConnectError.ShowDialog()
                         Return False
-                    ElseIf 1 = ConnectAttempt Then
+                    ElseIf ENextConnectionType.NextConnectionType_UseTCP = ConnectAttempt Then
                         cbTCPPort.Foreground = Media.Brushes.LimeGreen
                         If DarkTheme Then
                             cbBackupPort.Foreground = Media.Brushes.White
@@ -185,7 +185,7 @@ Partial Public Class PropertyForm
                             oastcpclientWatchWindow.Connect(strNode, PortToUse)
                             m_OPCWCFForWatchWindow = oastcpclientWatchWindow
                         End If
-                    ElseIf 2 = ConnectAttempt Then
+                    ElseIf ENextConnectionType.NextConnectionType_UseBackup = ConnectAttempt Then
                         'Use Backup Port
                         cbBackupPort.Foreground = Media.Brushes.LimeGreen
                         If DarkTheme Then
@@ -207,7 +207,7 @@ Partial Public Class PropertyForm
                             oastcpclientWatchWindow.Connect(strNode, PortBackupToUse)
                             m_OPCWCFForWatchWindow = oastcpclientWatchWindow
                         End If
-                    ElseIf 3 = ConnectAttempt Then
+                    ElseIf ENextConnectionType.NextConnectionType_UseWCF = ConnectAttempt Then
                         If True = SetAsLicenseHost Then
                             SetAsOffline()
                             Dim ConnectError As New FormServiceConnectError
@@ -356,7 +356,7 @@ Partial Public Class PropertyForm
                             m_FENREVELWorkingDirectory = ""
                         End If
                     Catch exTCP1 As Exception
-                        If 1 = ConnectAttempt Then
+                        If ENextConnectionType.NextConnectionType_UseTCP = ConnectAttempt Then
                             Dim PortToUse As Integer = 58727
                             Dim BackupPort As Integer = 58737
                             Try
@@ -397,7 +397,7 @@ Partial Public Class PropertyForm
                                 End Try
                             End If
                             ConnectAttempt = CheckPreferredNetwork(strTCPNode, PortToCheck, PortBackupToCheck, True)
-                            If 2 = ConnectAttempt Then
+                            If ENextConnectionType.NextConnectionType_UseBackup = ConnectAttempt Then
                                 'Use Backup Port
                                 cbBackupPort.Foreground = Media.Brushes.LimeGreen
                                 If DarkTheme Then

@@ -487,14 +487,14 @@ Partial Public Class TagBrowser
 
             Dim PreferredNetworkReturn As Integer = CheckPreferredNetwork(SplitNode, NewTCPPort, NewBackupPort, False)
 
-            If PreferredNetworkReturn = 0 Then
+            If PreferredNetworkReturn = ENextConnectionType.NextConnectionType_TryNone Then
                 SetAsOffline()
                 CheckIfDifferentWelreZo()
                 Return False
             End If
 
             Select Case PreferredNetworkReturn
-                Case 1
+                Case ENextConnectionType.NextConnectionType_UseTCP
 
                     CheckBoxUseTCP.Foreground = Brushes.LimeGreen
                     CheckBoxUseBackup.Foreground = New SolidColorBrush(Color.FromArgb(255, 214, 214, 214))
@@ -502,13 +502,13 @@ Partial Public Class TagBrowser
                     Dim NewTCPCommunication As New OASTCPClient
                     NewTCPCommunication.Connect(SplitNode, NewTCPPort)
                     m_OPCWCF = NewTCPCommunication
-                Case 2
+                Case ENextConnectionType.NextConnectionType_UseBackup
                     CheckBoxUseBackup.Foreground = Brushes.LimeGreen
                     CheckBoxUseTCP.Foreground = New SolidColorBrush(Color.FromArgb(255, 214, 214, 214))
                     Dim NewTCPCommunication As New OASTCPClient
                     NewTCPCommunication.Connect(SplitNode, NewBackupPort)
                     m_OPCWCF = NewTCPCommunication
-                Case 3
+                Case ENextConnectionType.NextConnectionType_UseWCF
                     CheckBoxUseTCP.Foreground = New SolidColorBrush(Color.FromArgb(255, 214, 214, 214))
                     CheckBoxUseBackup.Foreground = New SolidColorBrush(Color.FromArgb(255, 214, 214, 214))
 
@@ -590,9 +590,9 @@ Partial Public Class TagBrowser
                     m_LastSelectedWelreZoVersion = retobj(0)
                     m_LastSelectedWelreZoVersionBaseOrRemoteSCADA = m_LastSelectedWelreZoVersion
                 Catch ex As Exception
-                    If PreferredNetworkReturn = 1 Then
+                    If PreferredNetworkReturn = ENextConnectionType.NextConnectionType_UseTCP Then
                         PreferredNetworkReturn = CheckPreferredNetwork(SplitNode, NewTCPPort, NewBackupPort, True)
-                        If PreferredNetworkReturn = 2 Then
+                        If PreferredNetworkReturn = ENextConnectionType.NextConnectionType_UseBackup Then
                             CheckBoxUseBackup.Foreground = Brushes.LimeGreen
                             CheckBoxUseTCP.Foreground = New SolidColorBrush(Color.FromArgb(255, 214, 214, 214))
                             Dim NewTCPCommunication As New OASTCPClient
