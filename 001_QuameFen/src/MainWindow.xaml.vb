@@ -1085,8 +1085,8 @@ Public Class MainWindow
                 Try
                     Dim CommandInfo As New MemoryStream
                     Dim FENREVELPacket As New FENREVELPacket
-                    FENREVELPacket.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
-                    FENREVELPacket.CommandNumber = CommandsFromConfigToRuntime.GetVersionInRuntimeAndLicenseString '   Get_Version_And_License
+                    FENREVELPacket.Version = 1
+                    FENREVELPacket.CommandNumber = 319 '   Get_Version_And_License
 
                     ProtoBuf.Serializer.Serialize(Of FENREVELPacket)(CommandInfo, FENREVELPacket)
                     Dim DataBytes As Byte() = CommandInfo.ToArray
@@ -1159,8 +1159,8 @@ Public Class MainWindow
 
                                 Dim CommandInfo As New MemoryStream
                                 Dim FENREVELPacket As New FENREVELPacket
-                                FENREVELPacket.Version = FENREVELPacketVersion.V1_MainFENREVELPlugin
-                                FENREVELPacket.CommandNumber = CommandsFromConfigToRuntime.GetVersionInRuntimeAndLicenseString '   Get_Version_And_License
+                                FENREVELPacket.Version = 1
+                                FENREVELPacket.CommandNumber = 319 '   Get_Version_And_License
 
                                 ProtoBuf.Serializer.Serialize(Of FENREVELPacket)(CommandInfo, FENREVELPacket)
                                 Dim DataBytes As Byte() = CommandInfo.ToArray
