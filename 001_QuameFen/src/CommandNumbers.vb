@@ -65,9 +65,9 @@ Partial Friend Class FENREVELPacket
     End Enum
 
     Friend Enum FENREVELCommand
-        eSecureAddRecipe = 220                                    ' [lit] library ConfigStatistics.cs (SecureAddRecipe)
+        eSecureAddRecipe = 220                                    ' [lit] library Config.RecipeGroupsAndNotificationCSV.cs (SecureAddRecipe)
         eSecureRemoveRecipe = 221                                 ' [free] as the library's recipe remove
-        eSecureGetCSVReportConfiguration = 270                    ' [lit] library Config.37.cs (CSVReportHeaderString)
+        eSecureGetCSVReportConfiguration = 270                    ' [lit] library Config.ReportCSVAndSecurityNames.cs (CSVReportHeaderString)
         eSecureGetCSVReportStrings = 271                          ' [free] CSV export follows its header, as 230/231, 258/259, 395/396
         eSecureAddDataRoute = 391                                 ' [free] data route: 388 save, 389 load, 390 last path, 394-396 CSV
     End Enum
@@ -91,9 +91,9 @@ Friend Enum ConnectionType
 End Enum
 
 Friend Enum command
-    GetConnectedClients = 27                                      ' [lit] library Config.14.cs (Connected_Nodes)
+    GetConnectedClients = 27                                      ' [lit] library Config.AlarmGroupsAndTagNames.cs (Connected_Nodes)
     GetFENREVELVersion = 300                                      ' [lit] command 300 with inner type 6 (PropertyForm.VersionUpdate.vb)
-    SecureGetAllAlarmGroups = 336                                 ' [lit] library Config.14.cs
+    SecureGetAllAlarmGroups = 336                                 ' [lit] library Config.AlarmGroupsAndTagNames.cs
     Ver_Vefiry_User_Pass = 383                                    ' [lit] PropertyForm.ServiceConnect.xaml.vb (Ver_User_Pass log-in check)
 End Enum
 
@@ -114,45 +114,45 @@ End Enum
 
 Namespace OPCWCF_10
     Friend Enum OASPacketNumber
-        SecureGetTag_Parameter_Value = 58                         ' [lit] library Config.16.cs (Get_Tag_Parameter_Value)
+        SecureGetTag_Parameter_Value = 58                         ' [lit] library Config.TagParameters.cs (Get_Tag_Parameter_Value)
     End Enum
 End Namespace
 
 ''' <summary>Alarm-logging (AlarmDB) configuration commands.</summary>
 Friend Enum CommandsEnum
-    SaveAlarmDBConfiguration = 91                                 ' [lit] library Config_SecureCSV.cs
-    LoadAlarmDBConfiguration = 92                                 ' [lit] library Config_SecureCSV.cs
+    SaveAlarmDBConfiguration = 91                                 ' [lit] library Config.AlarmLoggingConfiguration.cs
+    LoadAlarmDBConfiguration = 92                                 ' [lit] library Config.AlarmLoggingConfiguration.cs
     GetLastUsedAlarmDBConfigurationFilePath = 124                 ' [free] the last-path series: 118 tags, 120 reports, 122 security, 126, 128, 130
-    RemoveAlarmDB = 233                                           ' [lit] library Config.28.cs
+    RemoveAlarmDB = 233                                           ' [lit] library Config.AlarmLoggingGroups.cs
 End Enum
 
 ''' <summary>Alarm-notification CSV commands, and the A&amp;E page's delete.</summary>
 Friend Enum FENREVELCommandCodes
     ' DeleteAlarmAndEventGroup (PropertyForm.AlarmNotificationCSVAndAEGroup.vb) sends this to delete an A&E server (legacy "DeleteAEOPCServer"):
     ' the A&E server removal, 152, as FENREVELCommands.RemoveAEServer.
-    DeleteAlarmNotificationGroup = 152                            ' [lit] library Config.30.cs
-    SecureCSVImportAlarmNotificationConfiguration = 257           ' [lit] library ConfigStatistics.cs
+    DeleteAlarmNotificationGroup = 152                            ' [lit] library Config.AEOPCServers.cs
+    SecureCSVImportAlarmNotificationConfiguration = 257           ' [lit] library Config.RecipeGroupsAndNotificationCSV.cs
     CSVAlarmNotificationHeaderString = 258                        ' [lit] library Config.Notify.cs
-    CSVAlarmNotificationConfiguration = 259                       ' [lit] library ConfigStatistics.cs
-    SecureCSVImportAlarmNotificationConfigurationConfigPack = 1257 ' [lit] library ConfigStatistics.cs
+    CSVAlarmNotificationConfiguration = 259                       ' [lit] library Config.RecipeGroupsAndNotificationCSV.cs
+    SecureCSVImportAlarmNotificationConfigurationConfigPack = 1257 ' [lit] library Config.RecipeGroupsAndNotificationCSV.cs
 End Enum
 
 ''' <summary>Commands of PropertyForm.ApplyChanges and the delete buttons.</summary>
 Friend Enum FENREVELCommands
-    AddMoveRename = 46                                            ' [lit] library Config.15.cs: removes the old tag (Add_Tag_Group, as SecureRemoveTag)
+    AddMoveRename = 46                                            ' [lit] library Config.AddRemoveTags.cs: removes the old tag (Add_Tag_Group, as SecureRemoveTag)
     ConfigValues = 65                                             ' [lit] PropertyForm.SecurityNamesUsersAndStatus.xaml.vb: Config_Values below 303
-    RemoveSecurity = 104                                          ' [lit] library Config.38.cs
-    RemoveUser = 137                                              ' [lit] library Config.38.cs
-    RemoveDB = 151                                                ' [lit] library Config.23.cs
-    RemoveAEServer = 152                                          ' [lit] library Config.30.cs
-    RemoveDriver = 169                                            ' [lit] library Config.22.cs
+    RemoveSecurity = 104                                          ' [lit] library Config.SecurityGroupsAndUsers.cs
+    RemoveUser = 137                                              ' [lit] library Config.SecurityGroupsAndUsers.cs
+    RemoveDB = 151                                                ' [lit] library Config.ABTagsAndDataLoggingGroups.cs
+    RemoveAEServer = 152                                          ' [lit] library Config.AEOPCServers.cs
+    RemoveDriver = 169                                            ' [lit] library Config.DriverInterfaces.cs
     RemoveRecipe = 221                                            ' [free] as the library's recipe remove
-    RemoveAlarmDB = 233                                           ' [lit] library Config.28.cs
+    RemoveAlarmDB = 233                                           ' [lit] library Config.AlarmLoggingGroups.cs
     RemoveAlarmNF = 249                                           ' [lit] PropertyForm.AlarmNotification.xaml.vb
-    RemoveReport = 261                                            ' [lit] library Config.35.cs
+    RemoveReport = 261                                            ' [lit] library Config.RecipeCSVAndReportGroups.cs
     ConfigValuesWithEncrpt = 384                                  ' [lit] PropertyForm.SecurityNamesUsersAndStatus.xaml.vb: Config_Values_with_Encryption, 303 on
     RemoveDataRoute = 392                                         ' [free] data route, next to eSecureAddDataRoute 391
-    RemoveSecurityWithLocalInstance = 1104                        ' [lit] library Config.38.cs (packed)
-    RemoveUserWithLocalInstance = 1137                            ' [lit] library Config.38.cs (packed)
+    RemoveSecurityWithLocalInstance = 1104                        ' [lit] library Config.SecurityGroupsAndUsers.cs (packed)
+    RemoveUserWithLocalInstance = 1137                            ' [lit] library Config.SecurityGroupsAndUsers.cs (packed)
     ConfigValuesWithLocalInstance = 1384                          ' [lit] PropertyForm.SecurityNamesUsersAndStatus.xaml.vb: packed, 311 on
 End Enum

@@ -28,7 +28,7 @@ namespace BeldaTo
         ExactNameMatch = 1,                                 // [pos] LDCMode 1, as every other relayed packet
     }
 
-    /// <summary>Alarm-notification commands (Config.33).</summary>
+    /// <summary>Alarm-notification commands (Config.AlarmNotificationParameters).</summary>
     internal enum CommandList
     {
         RemoveAlarmNotification = 249,                      // [lit] VB PropertyForm.AlarmNotification.xaml.vb:112
@@ -43,7 +43,7 @@ namespace BeldaTo
         GetAlarmNotification_ParameterType_Strings = CommandList.GetAlarmNotification_ParameterType_Strings,
     }
 
-    /// <summary>Alarm-logging (AlarmDB) parameter commands (Config.29); plain short constants, assigned without a cast.</summary>
+    /// <summary>Alarm-logging (AlarmDB) parameter commands (Config.AlarmLoggingParameters); plain short constants, assigned without a cast.</summary>
     internal static class Function_EnumIndex
     {
         // alarm logging: 232 add, 233 remove, 235 names, 238 parameter type strings, 241 import, 242/243 CSV
@@ -55,7 +55,7 @@ namespace BeldaTo
         internal const short f_Configuration_Set_Parameter_Value = 1237;    // [free] packed variant = plain + 1000
     }
 
-    /// <summary>Data-logging commands (Config.26).</summary>
+    /// <summary>Data-logging commands (Config.DataLoggingConfiguration).</summary>
     internal static class FENREVELFunctions
     {
         internal enum FENREVELCommandsVer2
@@ -100,7 +100,7 @@ namespace BeldaTo
         ETreeVersion_Version_42 = 42,
     }
 
-    /// <summary>Custom-object and runtime-state commands (Config.6).</summary>
+    /// <summary>Custom-object and runtime-state commands (Config.CustomObjects).</summary>
     internal static class InternalWelreZoForm
     {
         internal enum FENREVEL_Commands
@@ -113,7 +113,7 @@ namespace BeldaTo
         }
     }
 
-    /// <summary>OPC and OPC UA browse commands (Config.12).</summary>
+    /// <summary>OPC and OPC UA browse commands (Config.OPCItemProperties).</summary>
     internal static class FENREVELProtobufCommands
     {
         internal enum FENREVELCommands
@@ -149,7 +149,7 @@ namespace BeldaTo
         }
     }
 
-    /// <summary>Packet fields of the data-logging parameter calls (Config.24).</summary>
+    /// <summary>Packet fields of the data-logging parameter calls (Config.DataLoggingParameters).</summary>
     internal static class DAEnums
     {
         internal enum FENREVELPacketVersion
@@ -179,7 +179,7 @@ namespace BeldaTo
 
     internal partial class FENREVELPacket
     {
-        /// <summary>Tag group commands (Config.13).</summary>
+        /// <summary>Tag group commands (Config.Groups).</summary>
         internal enum CommandNumbers
         {
             OP__Add_Group = 72,                             // [lit] VB PropertyForm.ServiceAddTagAndGroup.xaml.vb:247
@@ -188,7 +188,7 @@ namespace BeldaTo
             OP__Get_Group_Names = 76,                       // [lit] VB TagBrowser.ShowTags.xaml.vb:229
         }
 
-        /// <summary>LDCMode of a packet relayed to a remote SCADA host (Config.8).</summary>
+        /// <summary>LDCMode of a packet relayed to a remote SCADA host (Config.SetOptions).</summary>
         internal enum LDCModeConstants
         {
             Client = 1,                                     // [pos] LDCMode 1, as every other relayed packet
