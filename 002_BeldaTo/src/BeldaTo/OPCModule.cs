@@ -1,7 +1,7 @@
 namespace BeldaTo
 {
     /// <summary>
-    /// Shared result strings and the relay mode of the security calls (SecurityTasks.Instance.cs).
+    /// Shared result strings and the relay mode of the security calls (Config.SecurityCSV.cs).
     /// The strings are constants because they also appear in Description attributes.
     /// </summary>
     internal static class OPCModule
