@@ -10,7 +10,7 @@ using Xunit;
 
 namespace BeldaTo.Tests
 {
-    /// <summary>Library jobs L19-L26: access checks, options, runtime alarms, host browsing, files, custom objects, database query, versions.</summary>
+    /// <summary>Access checks, options, runtime alarms, host browsing, files, custom objects, database query, versions.</summary>
     [Collection("Engine")]
     public class MiscTests : IDisposable
     {

@@ -6,7 +6,7 @@ using Xunit;
 
 namespace BeldaTo.Tests
 {
-    // Library jobs L9-L18: the configuration sections, through the public Config methods against the
+    // The configuration sections, through the public Config methods against the
     // engine stand-in. Each section's methods are their own code in the library, so the data-driven
     // tests run the same job over sections, never the same section with other values.
     [Collection("Engine")]
@@ -70,7 +70,7 @@ namespace BeldaTo.Tests
             return Path.Combine(Path.GetTempPath(), "sections-" + Guid.NewGuid().ToString("N") + ".csv");
         }
 
-        // L9 data logging, L10 alarm logging, L11 alarm notification, L12 recipes.
+        // Data logging, alarm logging, alarm notification, recipes.
         [Theory]
         [InlineData("DataLogging")]
         [InlineData("AlarmLogging")]
@@ -124,7 +124,7 @@ namespace BeldaTo.Tests
             }
         }
 
-        // L9: fields and tag aliases of a data logging group.
+        // Fields and tag aliases of a data logging group.
         [Fact]
         public void DataLoggingFieldsAndTagAliases()
         {
@@ -145,7 +145,7 @@ namespace BeldaTo.Tests
             Assert.Equal(1, c.RemoveDataLoggingGroup("Narrow", m_Node, ref error));
         }
 
-        // L13 reports: no names, export or save/load in the library; an import may name a few columns.
+        // Reports: no names, export or save/load in the library; an import may name a few columns.
         [Fact]
         public void ReportGroupParametersAndImport()
         {
@@ -168,7 +168,7 @@ namespace BeldaTo.Tests
             Assert.Equal(1, c.RemoveReportGroup("Daily", m_Node, ref error));
         }
 
-        // L14 UDP broadcast and UDP receive, L15 remote SCADA hosting: groups come only by CSV import
+        // UDP broadcast and UDP receive, remote SCADA hosting: groups come only by CSV import
         // and the library removes none, so each runs on an engine of its own.
         [Theory]
         [InlineData("UDPBroadcast")]
@@ -212,7 +212,7 @@ namespace BeldaTo.Tests
             }
         }
 
-        // L16 alarm-and-event OPC servers.
+        // Alarm-and-event OPC servers.
         [Fact]
         public void AEOPCServersRoundTrip()
         {
@@ -248,7 +248,7 @@ namespace BeldaTo.Tests
             }
         }
 
-        // L17 driver interfaces: no Add in the library, so the interface comes by CSV import.
+        // Driver interfaces: no Add in the library, so the interface comes by CSV import.
         [Fact]
         public void DriverInterfaceRoundTrip()
         {

@@ -3,7 +3,7 @@ using Xunit;
 
 namespace BeldaTo.Tests
 {
-    // L18 security groups and users, on an engine of its own: once a user is defined the anonymous
+    // Security groups and users, on an engine of its own: once a user is defined the anonymous
     // log-in is refused, so this must not share an engine with other tests.
     public class SecurityTests
     {

@@ -4,7 +4,7 @@ using Xunit;
 
 namespace BeldaTo.Tests
 {
-    /// <summary>Logging in, and jobs L1-L4, through BeldaTo.Config against the engine stand-in.</summary>
+    /// <summary>Logging in, service info and diagnostics, licence info, runtime and buffering status, through BeldaTo.Config against the engine stand-in.</summary>
     [Collection("Engine")]
     public class ServiceInfoTests
     {

@@ -6,7 +6,7 @@ using Xunit;
 
 namespace BeldaTo.Tests
 {
-    /// <summary>Library jobs L5-L8 (tags, tag parameters, tag CSV and files, trend and history lookup), each against an engine of its own.</summary>
+    /// <summary>Tags, tag parameters, tag CSV and files, trend and history lookup, each against an engine of its own.</summary>
     public class TagTests
     {
         [Fact]
@@ -200,7 +200,7 @@ namespace BeldaTo.Tests
             }
         }
 
-        // L15 remote SCADA hosting: a call with RemoteSCADAHostingName goes to that Live Data Cloud node.
+        // Remote SCADA hosting: a call with RemoteSCADAHostingName goes to that Live Data Cloud node.
         [Fact]
         public void ATagAddedThroughALiveDataCloudNodeIsOnThatNodeOnly()
         {
