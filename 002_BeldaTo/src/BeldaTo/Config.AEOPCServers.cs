@@ -101,11 +101,11 @@ namespace BeldaTo
                         // method, args}. A direct call is framed as {1, method, args}. In both,
                         // args start with the version marker 1 followed by the user and the
                         // encrypted password.
-                        Result = (string[])(object)ClassByteConvert.FromByte(instanceOfIOPCWCF.SecureWelreZo(ClassByteConvert.ToByte(new object[] { 2, 1, RemoteSCADAHostingName, "", "SecureCSVImportAlarmDBs", new object[] { 1, this.theUser(), this.theEncryptedPassword(), CSVStrings } })));
+                        Result = (string[])ClassByteConvert.FromByte(instanceOfIOPCWCF.SecureWelreZo(ClassByteConvert.ToByte(new object[] { 2, 1, RemoteSCADAHostingName, "", "SecureCSVImportAlarmDBs", new object[] { 1, this.theUser(), this.theEncryptedPassword(), CSVStrings } })));
                     }
                     else
                     {
-                        Result = (string[])(object)ClassByteConvert.FromByte(instanceOfIOPCWCF.SecureWelreZo(ClassByteConvert.ToByte(new object[] { 1, "SecureCSVImportAlarmDBs", new object[] { 1, this.theUser(), this.theEncryptedPassword(), CSVStrings } })));
+                        Result = (string[])ClassByteConvert.FromByte(instanceOfIOPCWCF.SecureWelreZo(ClassByteConvert.ToByte(new object[] { 1, "SecureCSVImportAlarmDBs", new object[] { 1, this.theUser(), this.theEncryptedPassword(), CSVStrings } })));
                     }
                     // A null reply counts as a failure: ErrorString is set and the return value
                     // stays "".
@@ -414,11 +414,11 @@ namespace BeldaTo
                     }
                     else if (!string.IsNullOrEmpty(RemoteSCADAHostingName)) 
                     {
-                        Result = (string[])(object)ClassByteConvert.FromByte(instanceOfIOPCWCF.SecureWelreZo(ClassByteConvert.ToByte(new object[] { 2, 1, RemoteSCADAHostingName, "", "SecureSetWelreZoObject", new object[] { 1, this.theUser(), this.theEncryptedPassword(), "AddAEOPCServer", parameter } })));
+                        Result = (string[])ClassByteConvert.FromByte(instanceOfIOPCWCF.SecureWelreZo(ClassByteConvert.ToByte(new object[] { 2, 1, RemoteSCADAHostingName, "", "SecureSetWelreZoObject", new object[] { 1, this.theUser(), this.theEncryptedPassword(), "AddAEOPCServer", parameter } })));
                     }
                     else 
                     {
-                        Result = (string[])(object)ClassByteConvert.FromByte(instanceOfIOPCWCF.SecureWelreZo(ClassByteConvert.ToByte(new object[] { 1, "SecureSetWelreZoObject", new object[] { 1, this.theUser(), this.theEncryptedPassword(), "AddAEOPCServer", parameter } })));
+                        Result = (string[])ClassByteConvert.FromByte(instanceOfIOPCWCF.SecureWelreZo(ClassByteConvert.ToByte(new object[] { 1, "SecureSetWelreZoObject", new object[] { 1, this.theUser(), this.theEncryptedPassword(), "AddAEOPCServer", parameter } })));
                     }
                     // A null reply sets ErrorString and falls through to the final return of 0.
                     if (Result == null)
@@ -557,11 +557,11 @@ namespace BeldaTo
                     }
                     else if (!string.IsNullOrEmpty(RemoteSCADAHostingName))
                     {
-                        Result = (string[])(object)ClassByteConvert.FromByte(instanceOfIOPCWCF.SecureWelreZo(ClassByteConvert.ToByte(new object[] { 2, 1, RemoteSCADAHostingName, "", "SecureSetWelreZoObject", new object[] { 1, this.theUser(), this.theEncryptedPassword(), "DeleteAEOPCServer", parameter } })));
+                        Result = (string[])ClassByteConvert.FromByte(instanceOfIOPCWCF.SecureWelreZo(ClassByteConvert.ToByte(new object[] { 2, 1, RemoteSCADAHostingName, "", "SecureSetWelreZoObject", new object[] { 1, this.theUser(), this.theEncryptedPassword(), "DeleteAEOPCServer", parameter } })));
                     }
                     else 
                     {
-                        Result = (string[])(object)ClassByteConvert.FromByte(instanceOfIOPCWCF.SecureWelreZo(ClassByteConvert.ToByte(new object[] { 1, "SecureSetWelreZoObject", new object[] { 1, this.theUser(), this.theEncryptedPassword(), "DeleteAEOPCServer", parameter } })));
+                        Result = (string[])ClassByteConvert.FromByte(instanceOfIOPCWCF.SecureWelreZo(ClassByteConvert.ToByte(new object[] { 1, "SecureSetWelreZoObject", new object[] { 1, this.theUser(), this.theEncryptedPassword(), "DeleteAEOPCServer", parameter } })));
                     }
                     // A null reply sets ErrorString and falls through to the final return of 0.
                     if (Result == null)

@@ -552,11 +552,11 @@ namespace BeldaTo {
                     {
                         // The reply bytes are converted and then cast to string[], so a reply of
                         // any other type throws and lands in the outer handler, which returns -1.
-                        RetKeys = (string[])(object)ClassByteConvert.FromByte(OPCCOMPlaceHolder.SecureWelreZo(ClassByteConvert.ToByte(new object[] { 2, 1, RemoteSCADAHostingName, "", "SecureSetAlarmDB_Parameter_Value", new object[] { 1, theUser(), theEncryptedPassword(), Parameter, Value, Group } })));
+                        RetKeys = (string[])ClassByteConvert.FromByte(OPCCOMPlaceHolder.SecureWelreZo(ClassByteConvert.ToByte(new object[] { 2, 1, RemoteSCADAHostingName, "", "SecureSetAlarmDB_Parameter_Value", new object[] { 1, theUser(), theEncryptedPassword(), Parameter, Value, Group } })));
                     }
                     else
                     {
-                        RetKeys = (string[])(object)ClassByteConvert.FromByte(OPCCOMPlaceHolder.SecureWelreZo(ClassByteConvert.ToByte(new object[] { 1, "SecureSetAlarmDB_Parameter_Value", new object[] { 1, theUser(), theEncryptedPassword(), Parameter, Value, Group } })));
+                        RetKeys = (string[])ClassByteConvert.FromByte(OPCCOMPlaceHolder.SecureWelreZo(ClassByteConvert.ToByte(new object[] { 1, "SecureSetAlarmDB_Parameter_Value", new object[] { 1, theUser(), theEncryptedPassword(), Parameter, Value, Group } })));
                     }
 
                     // In the reply, element 0 is the status text and element 1 is the error
@@ -731,11 +731,11 @@ namespace BeldaTo {
                     }
                     else if (!string.IsNullOrEmpty(RemoteSCADAHostingName))
                     {
-                        RetKeys = (string[])(object)ClassByteConvert.FromByte(OPCCOMPlaceHolder.SecureWelreZo(ClassByteConvert.ToByte(new object[] { 2, 1, RemoteSCADAHostingName, "", "SecureSetAlarmDB_Parameter_Values", new object[] { 1, theUser(), theEncryptedPassword(), Parameters, Values, Group } })));
+                        RetKeys = (string[])ClassByteConvert.FromByte(OPCCOMPlaceHolder.SecureWelreZo(ClassByteConvert.ToByte(new object[] { 2, 1, RemoteSCADAHostingName, "", "SecureSetAlarmDB_Parameter_Values", new object[] { 1, theUser(), theEncryptedPassword(), Parameters, Values, Group } })));
                     }
                     else
                     {
-                        RetKeys = (string[])(object)ClassByteConvert.FromByte(OPCCOMPlaceHolder.SecureWelreZo(ClassByteConvert.ToByte(new object[] { 1, "SecureSetAlarmDB_Parameter_Values", new object[] { 1, theUser(), theEncryptedPassword(), Parameters, Values, Group } })));
+                        RetKeys = (string[])ClassByteConvert.FromByte(OPCCOMPlaceHolder.SecureWelreZo(ClassByteConvert.ToByte(new object[] { 1, "SecureSetAlarmDB_Parameter_Values", new object[] { 1, theUser(), theEncryptedPassword(), Parameters, Values, Group } })));
                     }
 
                     // The result is interpreted just as for the single write, so 0 means the

@@ -74,7 +74,7 @@ namespace BeldaTo
                             {
                                 P.Version = 1;
                             }
-                            P.CommandNumber = (short)Convert.ToInt32(CommandList.RemoveAlarmNotification);
+                            P.CommandNumber = (short)CommandList.RemoveAlarmNotification;
                             P.DataAsBytes = bytes;
                             ProtoBuf.Serializer.Serialize(m2, P);
                             byte[] mybytes = m2.ToArray();
@@ -215,7 +215,7 @@ namespace BeldaTo
                         {
                             P.Version = 1;
                         }
-                        P.CommandNumber = (short)Convert.ToInt32(CommandList.GetAlarmNotification_ParameterType_Strings);
+                        P.CommandNumber = (short)CommandList.GetAlarmNotification_ParameterType_Strings;
                         ProtoBuf.Serializer.Serialize(m, P);
                         byte[] mybytes = m.ToArray();
                         sAPIReturn = ProtoBuf.Serializer.Deserialize<string[]>(new System.IO.MemoryStream(svrWelreZo.SecureFENREVELProtobuf(mybytes, theUser(), theEncryptedPassword(), !string.IsNullOrEmpty(RemoteSCADAHostingName))));
@@ -364,7 +364,7 @@ namespace BeldaTo
                         {
                             P.Version = 1;
                         }
-                        P.CommandNumber = (short)Convert.ToInt32(CommandList.GetAlarmNotification_Parameter_Value);
+                        P.CommandNumber = (short)CommandList.GetAlarmNotification_Parameter_Value;
                         P.DataAsBytes = bytes;
                         ProtoBuf.Serializer.Serialize(m2, P);
                         byte[] mybytes = m2.ToArray();
@@ -592,7 +592,7 @@ namespace BeldaTo
                         {
                             P.Version = 1;
                         }
-                        P.CommandNumber = (short)Convert.ToInt32(CommandList.GetAlarmNotification_Parameter_Values);
+                        P.CommandNumber = (short)CommandList.GetAlarmNotification_Parameter_Values;
                         P.DataAsBytes = bytes;
                         ProtoBuf.Serializer.Serialize(m2, P);
                         byte[] mybytes = m2.ToArray();

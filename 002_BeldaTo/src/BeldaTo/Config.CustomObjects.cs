@@ -106,7 +106,7 @@ namespace BeldaTo
                         {
                             {
                                 // On failure, element 1 holds the service's error text.
-                                ErrorString = (string)arr[1];
+                                ErrorString = arr[1];
                                 return arrReturn;  // Returns no names
                             }
                         }

@@ -206,11 +206,11 @@ namespace BeldaTo
                         // group.
                         if (!string.IsNullOrEmpty(RemoteSCADAHostingName))
                         {
-                            aryReturn = (ClassByteConvert.FromByte(Service.SecureWelreZo(ClassByteConvert.ToByte(new object[] { (object)2, (object)1, (object)RemoteSCADAHostingName, (object)"", (object)"SecureGetDriverInterfaceProperties", (object)new object[] { 1, theUser(), theEncryptedPassword(), Group } }))));
+                            aryReturn = (ClassByteConvert.FromByte(Service.SecureWelreZo(ClassByteConvert.ToByte(new object[] { 2, 1, RemoteSCADAHostingName, "", "SecureGetDriverInterfaceProperties", new object[] { 1, theUser(), theEncryptedPassword(), Group } }))));
                         }
                         else
                         {
-                            aryReturn = (ClassByteConvert.FromByte(Service.SecureWelreZo(ClassByteConvert.ToByte(new object[] { (object)1, (object)"SecureGetDriverInterfaceProperties", (object)new object[] { 1, theUser(), theEncryptedPassword(), Group } }))));
+                            aryReturn = (ClassByteConvert.FromByte(Service.SecureWelreZo(ClassByteConvert.ToByte(new object[] { 1, "SecureGetDriverInterfaceProperties", new object[] { 1, theUser(), theEncryptedPassword(), Group } }))));
                         }
                     }
                 }
@@ -441,11 +441,11 @@ namespace BeldaTo
                     {
                         if (!string.IsNullOrEmpty(RemoteSCADAHostingName))
                         {
-                            aryReturn = (ClassByteConvert.FromByte(Service.SecureWelreZo(ClassByteConvert.ToByte(new object[] { (object)2, (object)1, (object)RemoteSCADAHostingName, (object)"", (object)"SecureGetDriverInterfaceProperties", (object)new object[] { 1, theUser(), theEncryptedPassword(), Group } }))));
+                            aryReturn = (ClassByteConvert.FromByte(Service.SecureWelreZo(ClassByteConvert.ToByte(new object[] { 2, 1, RemoteSCADAHostingName, "", "SecureGetDriverInterfaceProperties", new object[] { 1, theUser(), theEncryptedPassword(), Group } }))));
                         }
                         else
                         {
-                            aryReturn = (ClassByteConvert.FromByte(Service.SecureWelreZo(ClassByteConvert.ToByte(new object[] { (object)1, (object)"SecureGetDriverInterfaceProperties", (object)new object[] { 1, theUser(), theEncryptedPassword(), Group } }))));
+                            aryReturn = (ClassByteConvert.FromByte(Service.SecureWelreZo(ClassByteConvert.ToByte(new object[] { 1, "SecureGetDriverInterfaceProperties", new object[] { 1, theUser(), theEncryptedPassword(), Group } }))));
                         }
                     }
                 }
@@ -651,11 +651,11 @@ namespace BeldaTo
                         {
                             // The older path sends the removal through the generic set call, with
                             // the action name "RemoveDriverInterface" followed by the group name.
-                            aryReturn = (string[])(ClassByteConvert.FromByte(Service.SecureWelreZo(ClassByteConvert.ToByte(new object[] { (object)2, (object)1, (object)RemoteSCADAHostingName, (object)"", (object)"SecureSetWelreZoObject", (object)new object[] { 1, theUser(), theEncryptedPassword(), "RemoveDriverInterface", Name } }))));
+                            aryReturn = (string[])(ClassByteConvert.FromByte(Service.SecureWelreZo(ClassByteConvert.ToByte(new object[] { 2, 1, RemoteSCADAHostingName, "", "SecureSetWelreZoObject", new object[] { 1, theUser(), theEncryptedPassword(), "RemoveDriverInterface", Name } }))));
                         }
                         else
                         {
-                            aryReturn = (string[])(ClassByteConvert.FromByte(Service.SecureWelreZo(ClassByteConvert.ToByte(new object[] { (object)1, (object)"SecureSetWelreZoObject", (object)new object[] { 1, theUser(), theEncryptedPassword(), "RemoveDriverInterface", Name } }))));
+                            aryReturn = (string[])(ClassByteConvert.FromByte(Service.SecureWelreZo(ClassByteConvert.ToByte(new object[] { 1, "SecureSetWelreZoObject", new object[] { 1, theUser(), theEncryptedPassword(), "RemoveDriverInterface", Name } }))));
                         }
                     }
 
@@ -674,7 +674,7 @@ namespace BeldaTo
                         }
                         else
                         {
-                            ErrorString = (string)aryReturn[1];
+                            ErrorString = aryReturn[1];
                         }
                     }
                 }
@@ -808,11 +808,11 @@ namespace BeldaTo
                         {
                             // On the older path the list comes from the generic get call, using
                             // the name "GetDriverInterface_ParameterType_Strings".
-                            aryReturn = ClassByteConvert.FromByte(Service.SecureWelreZo(ClassByteConvert.ToByte(new object[] { (object)2, (object)1, (object)RemoteSCADAHostingName, (object)"", (object)"GetWelreZoObject", (object)new object[] { 1, "GetDriverInterface_ParameterType_Strings" } })));
+                            aryReturn = ClassByteConvert.FromByte(Service.SecureWelreZo(ClassByteConvert.ToByte(new object[] { 2, 1, RemoteSCADAHostingName, "", "GetWelreZoObject", new object[] { 1, "GetDriverInterface_ParameterType_Strings" } })));
                         }
                         else
                         {
-                            aryReturn = ClassByteConvert.FromByte(Service.SecureWelreZo(ClassByteConvert.ToByte(new object[] { (object)1, (object)"GetWelreZoObject", (object)new object[] { 1, "GetDriverInterface_ParameterType_Strings" } })));
+                            aryReturn = ClassByteConvert.FromByte(Service.SecureWelreZo(ClassByteConvert.ToByte(new object[] { 1, "GetWelreZoObject", new object[] { 1, "GetDriverInterface_ParameterType_Strings" } })));
                         }
                     }
 

@@ -135,7 +135,7 @@ namespace BeldaTo
                             // that holds {"A","B"}. A reply of {"Success"} alone gives an empty
                             // array.
                             vResponse = new string[sList.GetLength(0) - 2 + 1];
-                            for (ndx = 1; ndx <= (int)(sList.GetLength(0) - 1); ndx++)
+                            for (ndx = 1; ndx <= sList.GetLength(0) - 1; ndx++)
                             {
                                 vResponse[ndx - 1] = sList[ndx];
                             }

@@ -251,7 +251,7 @@ namespace BeldaTo
 				m_LastWelreZoVersion = 0;
 				try
 				{
-					m_colOPCWCF.Remove((object)NetworkNode);
+					m_colOPCWCF.Remove(NetworkNode);
 				}
 				catch
 				{
@@ -511,7 +511,7 @@ namespace BeldaTo
 				m_LastWelreZoVersion = 0;
 				try
 				{
-					m_colOPCWCF.Remove((object)NetworkNode);
+					m_colOPCWCF.Remove(NetworkNode);
 				}
 				catch
 				{

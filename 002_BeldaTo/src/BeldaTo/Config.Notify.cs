@@ -358,7 +358,7 @@ namespace BeldaTo
         {
             if (string.IsNullOrEmpty(NetworkNode)) { NetworkNode = "localhost"; }
             if (string.IsNullOrEmpty(ErrorString)) { ErrorString = "Success"; }
-            return (int)localSetAlarmNotification_Parameter_Values(Parameters, Values, Group, NetworkNode, ref ErrorString, RemoteSCADAHostingName);
+            return localSetAlarmNotification_Parameter_Values(Parameters, Values, Group, NetworkNode, ref ErrorString, RemoteSCADAHostingName);
         }
         #endregion
 
@@ -763,7 +763,7 @@ namespace BeldaTo
         public string AlarmNotificationCSVHeaderString(string NetworkNode)
         {
             if (string.IsNullOrEmpty(NetworkNode)) { NetworkNode = "localhost"; }
-            return (string)this.localAlarmNotificationCSVHeaderString(NetworkNode, "");
+            return this.localAlarmNotificationCSVHeaderString(NetworkNode, "");
         }
 
         /// <summary>
@@ -774,7 +774,7 @@ namespace BeldaTo
         public string AlarmNotificationCSVHeaderString(string NetworkNode, string RemoteSCADAHostingName)
         {
             if (string.IsNullOrEmpty(NetworkNode)) { NetworkNode = "localhost"; }
-            return (string)this.localAlarmNotificationCSVHeaderString(NetworkNode, RemoteSCADAHostingName);
+            return this.localAlarmNotificationCSVHeaderString(NetworkNode, RemoteSCADAHostingName);
         }
         #endregion
         #endregion

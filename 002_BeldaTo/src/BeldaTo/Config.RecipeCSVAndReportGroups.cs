@@ -128,7 +128,7 @@ namespace BeldaTo
                         byte[] o = tmpStream.ToArray();
                         // The final flag tells the transport whether this is a cloud call. It must
                         // agree with the packet version chosen above.
-                        byte[] retBytes = (byte[])WelreZo.SecureFENREVELProtobuf(o, theUser(), theEncryptedPassword(), !string.IsNullOrEmpty(RemoteSCADAHostingName));
+                        byte[] retBytes = WelreZo.SecureFENREVELProtobuf(o, theUser(), theEncryptedPassword(), !string.IsNullOrEmpty(RemoteSCADAHostingName));
                         bool Exception = false;
                         if (m_LastWelreZoVersion >= 311)
                         {
@@ -148,7 +148,7 @@ namespace BeldaTo
                                 // instance ID of the service. Unpacking must happen before
                                 // protobuf deserialization, because the packed bytes are not a
                                 // string array.
-                                retBytes = (byte[])ABFunctions.ConfigUnPack(ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword()), deviceID, retBytes);
+                                retBytes = ABFunctions.ConfigUnPack(ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword()), deviceID, retBytes);
                             } catch (Exception e)
                             {
                                 aRetValue = new string[2];
@@ -182,7 +182,7 @@ namespace BeldaTo
                     if ((aRetValue == null))
                     {
                         ErrorString = "Error Exporting Recipes";
-                    } else if (((string)aRetValue[0] == "Success"))
+                    } else if ((aRetValue[0] == "Success"))
                     {
                         // The service answers with a status in the first slot followed by the
                         // payload, so the copy drops index 0. For example, {"Success", "a,b",
@@ -198,7 +198,7 @@ namespace BeldaTo
                     } else {
                         // On a non-success status, the second element carries the service's error
                         // message.
-                        ErrorString = (string)aRetValue[1];
+                        ErrorString = aRetValue[1];
                     }
                 } else {
                     ErrorString = "Unable to access service";
@@ -327,14 +327,14 @@ namespace BeldaTo
                             // Packing replaces PBData, so it must happen after the record is
                             // serialized and before DataAsBytes is assigned. Otherwise the
                             // unpacked bytes would be sent.
-                            PBData = (byte[])ABFunctions.ConfigPack(ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword()), WelreZo.BaseInstanceID(), PBData);
+                            PBData = ABFunctions.ConfigPack(ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword()), WelreZo.BaseInstanceID(), PBData);
                         } else {
                             Record.CommandNumber = 229;
                         }
                         Record.DataAsBytes = PBData;
                         ProtoBuf.Serializer.Serialize<FENREVELPacket>(tmpStream, Record);
                         byte[] o = tmpStream.ToArray();
-                        byte[] retBytes = (byte[])WelreZo.SecureFENREVELProtobuf(o, theUser(), theEncryptedPassword(), !string.IsNullOrEmpty(RemoteSCADAHostingName));
+                        byte[] retBytes = WelreZo.SecureFENREVELProtobuf(o, theUser(), theEncryptedPassword(), !string.IsNullOrEmpty(RemoteSCADAHostingName));
                         // Import replies are deserialized directly; this path never applies the
                         // unpack step used by export.
                         System.IO.MemoryStream tmpRetStream = new System.IO.MemoryStream(retBytes);
@@ -352,17 +352,17 @@ namespace BeldaTo
                     {
                         ErrorString = "Error Importing Recipes";
                     } else {
-                        if (((string)aRetValue[0] == "Success"))
+                        if ((aRetValue[0] == "Success"))
                         {
                             // On success, the second element is the service's summary of the
                             // import, returned to the caller.
-                            retValue = (string)aRetValue[1];
+                            retValue = aRetValue[1];
                         }
                         else
                         {
                             // On failure, the returned string stays empty and the service's
                             // message goes to ErrorString.
-                            ErrorString = (string)aRetValue[1];
+                            ErrorString = aRetValue[1];
                         }
                     }
                 } else {
@@ -485,7 +485,7 @@ namespace BeldaTo
                         Record.DataAsBytes = PBData;
                         ProtoBuf.Serializer.Serialize<FENREVELPacket>(tmpStream, Record);
                         byte[] o = tmpStream.ToArray();
-                        byte[] retBytes = (byte[])WelreZo.SecureFENREVELProtobuf(o, theUser(), theEncryptedPassword(), !string.IsNullOrEmpty(RemoteSCADAHostingName));
+                        byte[] retBytes = WelreZo.SecureFENREVELProtobuf(o, theUser(), theEncryptedPassword(), !string.IsNullOrEmpty(RemoteSCADAHostingName));
                         System.IO.MemoryStream tmpRetStream = new System.IO.MemoryStream(retBytes);
                         aRetValue = ProtoBuf.Serializer.Deserialize<string[]>(tmpRetStream);
                     }
@@ -500,13 +500,13 @@ namespace BeldaTo
                     if ((aRetValue == null))
                     {
                         ErrorString = "Error Adding Report";
-                    } else if (((string)aRetValue[0] == "Success"))
+                    } else if ((aRetValue[0] == "Success"))
                     {
                         retValue = true;
                     }
                     else
                     {
-                        ErrorString = (string)aRetValue[1];
+                        ErrorString = aRetValue[1];
                     }
                 } else {
                     ErrorString = "Unable to access service";
@@ -627,7 +627,7 @@ namespace BeldaTo
                         Record.DataAsBytes = PBData;
                         ProtoBuf.Serializer.Serialize<FENREVELPacket>(tmpStream, Record);
                         byte[] o = tmpStream.ToArray();
-                        byte[] retBytes = (byte[])WelreZo.SecureFENREVELProtobuf(o, theUser(), theEncryptedPassword(), !string.IsNullOrEmpty(RemoteSCADAHostingName));
+                        byte[] retBytes = WelreZo.SecureFENREVELProtobuf(o, theUser(), theEncryptedPassword(), !string.IsNullOrEmpty(RemoteSCADAHostingName));
                         System.IO.MemoryStream tmpRetStream = new System.IO.MemoryStream(retBytes);
                         aRetValue = ProtoBuf.Serializer.Deserialize<string[]>(tmpRetStream);
                     }
@@ -643,13 +643,13 @@ namespace BeldaTo
                     if ((aRetValue == null))
                     {
                         ErrorString = "Error Removing Report";
-                    } else if (((string)aRetValue[0] == "Success"))
+                    } else if ((aRetValue[0] == "Success"))
                     {
                         retValue = true;
                     }
                     else
                     {
-                        ErrorString = (string)aRetValue[1];
+                        ErrorString = aRetValue[1];
                     }
                 } else {
                     ErrorString = "Unable to access service";

@@ -562,7 +562,7 @@ namespace BeldaTo
 						// The legacy reply is cast straight to a string array, unlike the export
 						// path, which reads an Array. Its element 0 is the status and element 1 is
 						// the message.
-						arrStrWeb = (string[])(object)ClassByteConvert.FromByte(m_OPCWCF.SecureWelreZo(ClassByteConvert.ToByte(new object[] {
+						arrStrWeb = (string[])ClassByteConvert.FromByte(m_OPCWCF.SecureWelreZo(ClassByteConvert.ToByte(new object[] {
 							2,
 							1,
 							RemoteSCADAHostingName,
@@ -579,7 +579,7 @@ namespace BeldaTo
 					}
 					else
 					{
-						arrStrWeb = (string[])(object)ClassByteConvert.FromByte(m_OPCWCF.SecureWelreZo(ClassByteConvert.ToByte(new object[] {
+						arrStrWeb = (string[])ClassByteConvert.FromByte(m_OPCWCF.SecureWelreZo(ClassByteConvert.ToByte(new object[] {
 							1,
 							"SecureSetWelreZoObject",
 							new object[] {

@@ -157,8 +157,8 @@ namespace BeldaTo
                             // and the nested argument array. The direct form has three slots: mode
                             // 1, the method name, and the arguments.
                             Object[] getparam = new object[6];
-                            getparam[0] = (int)2; //2 - ReWebServiceParameter is not an array and 1 - ReWebServiceParameter is an array
-                            getparam[1] = (int)1;  //Version get
+                            getparam[0] = 2; //2 - ReWebServiceParameter is not an array and 1 - ReWebServiceParameter is an array
+                            getparam[1] = 1;  //Version get
                             getparam[2] = RemoteSCADAHostingName; //not used by IsOnHostingNetwork
                             getparam[3] = ""; //Not used by IsOnHostingNetwork
                             getparam[4] = "SecureGetReport_Parameter_Value";
@@ -166,27 +166,27 @@ namespace BeldaTo
                             // The argument array starts with its own version number 1, then the
                             // credentials, then the parameter and the group. The server matches
                             // these by position, so their order must not change.
-                            secparams[0] = (int)1;
+                            secparams[0] = 1;
                             secparams[1] = theUser();
                             secparams[2] = theEncryptedPassword();
                             secparams[3] = Parameter;
                             secparams[4] = Group;
                             getparam[5] = secparams;
-                            netarray = ClassByteConvert.FromByte((byte[])ReportService.SecureWelreZo(ClassByteConvert.ToByte(getparam)));
+                            netarray = ClassByteConvert.FromByte(ReportService.SecureWelreZo(ClassByteConvert.ToByte(getparam)));
                         }
                         else
                         {
                             Object[] getparam = new object[3];
-                            getparam[0] = (int)1; //2 - ReWebServiceParameter is not an array and 1 - ReWebServiceParameter is an array
+                            getparam[0] = 1; //2 - ReWebServiceParameter is not an array and 1 - ReWebServiceParameter is an array
                             getparam[1] = "SecureGetReport_Parameter_Value";
                             Object[] secparams = new object[5];
-                            secparams[0] = (int)1;
+                            secparams[0] = 1;
                             secparams[1] = theUser();
                             secparams[2] = theEncryptedPassword();
                             secparams[3] = Parameter;
                             secparams[4] = Group;
                             getparam[2] = secparams;
-                            netarray = ClassByteConvert.FromByte((byte[])ReportService.SecureWelreZo(ClassByteConvert.ToByte(getparam)));
+                            netarray = ClassByteConvert.FromByte(ReportService.SecureWelreZo(ClassByteConvert.ToByte(getparam)));
                         }
                         // A legacy reply is an object array whose slot 0 is "Success" or an error
                         // marker. Slot 1 holds the value on success and the error message
@@ -404,31 +404,31 @@ namespace BeldaTo
                         if (!String.IsNullOrEmpty(RemoteSCADAHostingName))
                         {
                             Object[] getparam = new object[6];
-                            getparam[0] = (int)2; //2 - ReWebServiceParameter is not an array and 1 - ReWebServiceParameter is an array
-                            getparam[1] = (int)1;  //Version get
+                            getparam[0] = 2; //2 - ReWebServiceParameter is not an array and 1 - ReWebServiceParameter is an array
+                            getparam[1] = 1;  //Version get
                             getparam[2] = RemoteSCADAHostingName; //not used by IsOnHostingNetwork
                             getparam[3] = ""; //Not used by IsOnHostingNetwork
                             getparam[4] = "SecureGetReport_Parameter_Values";
                             Object[] secparams = new object[4];
-                            secparams[0] = (int)1;
+                            secparams[0] = 1;
                             secparams[1] = theUser();
                             secparams[2] = theEncryptedPassword();
                             secparams[3] = Group;
                             getparam[5] = secparams;
-                            netarray = ClassByteConvert.FromByte((byte[])ReportService.SecureWelreZo(ClassByteConvert.ToByte(getparam)));
+                            netarray = ClassByteConvert.FromByte(ReportService.SecureWelreZo(ClassByteConvert.ToByte(getparam)));
                         }
                         else
                         {                        
                             Object[] getparam = new object[3];
-                            getparam[0] = (int)1; //2 - ReWebServiceParameter is not an array and 1 - ReWebServiceParameter is an array
+                            getparam[0] = 1; //2 - ReWebServiceParameter is not an array and 1 - ReWebServiceParameter is an array
                             getparam[1] = "SecureGetReport_Parameter_Values";
                             Object[] secparams = new object[4];
-                            secparams[0] = (int)1; 
+                            secparams[0] = 1; 
                             secparams[1] = theUser(); 
                             secparams[2] = theEncryptedPassword(); 
                             secparams[3] = Group;
                             getparam[2] = secparams;
-                            netarray = ClassByteConvert.FromByte((byte[])ReportService.SecureWelreZo(ClassByteConvert.ToByte(getparam)));
+                            netarray = ClassByteConvert.FromByte(ReportService.SecureWelreZo(ClassByteConvert.ToByte(getparam)));
                         }
                         // On success slot 1 must be an object array; any other type makes the cast
                         // throw, which the outer catch handles.
@@ -614,37 +614,37 @@ namespace BeldaTo
                         if (!String.IsNullOrEmpty(RemoteSCADAHostingName))
                         {
                             Object[] getparam = new object[6];
-                            getparam[0] = (int)2; //2 - ReWebServiceParameter is not an array and 1 - ReWebServiceParameter is an array
-                            getparam[1] = (int)1;  //Version get
+                            getparam[0] = 2; //2 - ReWebServiceParameter is not an array and 1 - ReWebServiceParameter is an array
+                            getparam[1] = 1;  //Version get
                             getparam[2] = RemoteSCADAHostingName; //not used by IsOnHostingNetwork
                             getparam[3] = ""; //Not used by IsOnHostingNetwork
                             getparam[4] = "SecureSetReport_Parameter_Value";
                             // The set request adds Value between Parameter and Group, which gives
                             // six slots in this order.
                             Object[] secparams = new object[6];
-                            secparams[0] = (int)1;
+                            secparams[0] = 1;
                             secparams[1] = theUser();
                             secparams[2] = theEncryptedPassword();
                             secparams[3] = Parameter;
                             secparams[4] = Value;
                             secparams[5] = Group;
                             getparam[5] = secparams;
-                            intstringarray = (String[])ClassByteConvert.FromByte((byte[])ReportService.SecureWelreZo((ClassByteConvert.ToByte(getparam))));
+                            intstringarray = (String[])ClassByteConvert.FromByte(ReportService.SecureWelreZo((ClassByteConvert.ToByte(getparam))));
                         }
                         else
                         {
                             Object[] getparam = new object[3];
-                            getparam[0] = (int)1; //2 - ReWebServiceParameter is not an array and 1 - ReWebServiceParameter is an array
+                            getparam[0] = 1; //2 - ReWebServiceParameter is not an array and 1 - ReWebServiceParameter is an array
                             getparam[1] = "SecureSetReport_Parameter_Value";
                             Object[] secparams = new object[6];
-                            secparams[0] = (int)1;
+                            secparams[0] = 1;
                             secparams[1] = theUser();
                             secparams[2] = theEncryptedPassword();
                             secparams[3] = Parameter;
                             secparams[4] = Value;
                             secparams[5] = Group;
                             getparam[2] = secparams;
-                            intstringarray = (String[])ClassByteConvert.FromByte((byte[])ReportService.SecureWelreZo((ClassByteConvert.ToByte(getparam))));
+                            intstringarray = (String[])ClassByteConvert.FromByte(ReportService.SecureWelreZo((ClassByteConvert.ToByte(getparam))));
                         }
                     }
                     // Both protocols answer a set with a string array: element 0 is "Success", or
@@ -815,37 +815,37 @@ namespace BeldaTo
                         if (!String.IsNullOrEmpty(RemoteSCADAHostingName))
                         {
                             Object[] getparam = new object[6];
-                            getparam[0] = (int)2; //2 - ReWebServiceParameter is not an array and 1 - ReWebServiceParameter is an array
-                            getparam[1] = (int)1;  //Version get
+                            getparam[0] = 2; //2 - ReWebServiceParameter is not an array and 1 - ReWebServiceParameter is an array
+                            getparam[1] = 1;  //Version get
                             getparam[2] = RemoteSCADAHostingName; //not used by IsOnHostingNetwork
                             getparam[3] = ""; //Not used by IsOnHostingNetwork
                             getparam[4] = "SecureSetReport_Parameter_Values";
                             // Here Parameters and Values are passed as whole arrays in positions 3
                             // and 4. Nothing checks that the two arrays have the same length.
                             Object[] secparams = new object[6];
-                            secparams[0] = (int)1;
+                            secparams[0] = 1;
                             secparams[1] = theUser();
                             secparams[2] = theEncryptedPassword();
                             secparams[3] = Parameters;
                             secparams[4] = Values;
                             secparams[5] = Group;
                             getparam[5] = secparams;
-                            intstringarray = (string[])ClassByteConvert.FromByte((byte[])ReportService.SecureWelreZo((ClassByteConvert.ToByte(getparam))));
+                            intstringarray = (string[])ClassByteConvert.FromByte(ReportService.SecureWelreZo((ClassByteConvert.ToByte(getparam))));
                         }
                         else
                         {
                             Object[] getparam = new object[3];
-                            getparam[0] = (int)1; //2 - ReWebServiceParameter is not an array and 1 - ReWebServiceParameter is an array
+                            getparam[0] = 1; //2 - ReWebServiceParameter is not an array and 1 - ReWebServiceParameter is an array
                             getparam[1] = "SecureSetReport_Parameter_Values";
                             Object[] secparams = new object[6];
-                            secparams[0] = (int)1;
+                            secparams[0] = 1;
                             secparams[1] = theUser();
                             secparams[2] = theEncryptedPassword();
                             secparams[3] = Parameters;
                             secparams[4] = Values;
                             secparams[5] = Group;
                             getparam[2] = secparams;
-                            intstringarray = (string[])ClassByteConvert.FromByte((byte[])ReportService.SecureWelreZo((ClassByteConvert.ToByte(getparam))));
+                            intstringarray = (string[])ClassByteConvert.FromByte(ReportService.SecureWelreZo((ClassByteConvert.ToByte(getparam))));
                         }
                     }
                     // Element 0 is "Success", or the error message is in element 1. A null reply

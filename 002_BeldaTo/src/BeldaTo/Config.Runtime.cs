@@ -220,9 +220,9 @@ namespace BeldaTo
                         arReturn = Serializer.Deserialize<string[]>(new MemoryStream(proxy.SecureFENREVELProtobuf(bytes, theUser(), theEncryptedPassword(), !String.IsNullOrEmpty(RemoteSCADAHostingName))));
                     } else
                       if (!String.IsNullOrEmpty(RemoteSCADAHostingName))
-                           arReturn = (string[])(object)ClassByteConvert.FromByte(proxy.SecureWelreZo(ClassByteConvert.ToByte(new object[] { 2, 1, RemoteSCADAHostingName, "", "SecureSetWelreZoObject", new object[] { 1, theUser(), theEncryptedPassword(), "StartRuntime", true } })));
+                           arReturn = (string[])ClassByteConvert.FromByte(proxy.SecureWelreZo(ClassByteConvert.ToByte(new object[] { 2, 1, RemoteSCADAHostingName, "", "SecureSetWelreZoObject", new object[] { 1, theUser(), theEncryptedPassword(), "StartRuntime", true } })));
                         else
-                           arReturn = (string[])(object)ClassByteConvert.FromByte(proxy.SecureWelreZo(ClassByteConvert.ToByte(new object[] { 1, "SecureSetWelreZoObject", new object[] { 1, theUser(), theEncryptedPassword(), "StartRuntime", true } })));
+                           arReturn = (string[])ClassByteConvert.FromByte(proxy.SecureWelreZo(ClassByteConvert.ToByte(new object[] { 1, "SecureSetWelreZoObject", new object[] { 1, theUser(), theEncryptedPassword(), "StartRuntime", true } })));
                     // A null reply gets a generic message. Any reply whose element 0 differs from
                     // "Success" is read at index 1, so an error reply with fewer than two elements
                     // throws and ends in the catch.
@@ -351,9 +351,9 @@ namespace BeldaTo
                         arReturn = Serializer.Deserialize<string[]>(new MemoryStream(proxy.SecureFENREVELProtobuf(bytes, theUser(), theEncryptedPassword(), !String.IsNullOrEmpty(RemoteSCADAHostingName))));
                     } else
                     if (!String.IsNullOrEmpty(RemoteSCADAHostingName))
-                        arReturn = (string[])(object)ClassByteConvert.FromByte(proxy.SecureWelreZo(ClassByteConvert.ToByte(new object[] { 2, 1, RemoteSCADAHostingName, "", "SecureSetWelreZoObject", new object[] { 1, theUser(), theEncryptedPassword(), "StopRuntime", true } })));
+                        arReturn = (string[])ClassByteConvert.FromByte(proxy.SecureWelreZo(ClassByteConvert.ToByte(new object[] { 2, 1, RemoteSCADAHostingName, "", "SecureSetWelreZoObject", new object[] { 1, theUser(), theEncryptedPassword(), "StopRuntime", true } })));
                     else
-                        arReturn = (string[])(object)ClassByteConvert.FromByte(proxy.SecureWelreZo(ClassByteConvert.ToByte(new object[] { 1, "SecureSetWelreZoObject", new object[] { 1, theUser(), theEncryptedPassword(), "StopRuntime", true } })));
+                        arReturn = (string[])ClassByteConvert.FromByte(proxy.SecureWelreZo(ClassByteConvert.ToByte(new object[] { 1, "SecureSetWelreZoObject", new object[] { 1, theUser(), theEncryptedPassword(), "StopRuntime", true } })));
                     // A null reply gets a generic message. A non-"Success" reply is read at index
                     // 1.
                     if (arReturn == null)

@@ -257,7 +257,7 @@ namespace BeldaTo
                         // "op".
                         returnString = new string[iStringArray.GetLength(0) - 2 + 1];
                         System.Int32 iLoopC = 0;
-                        var loopTo = Convert.ToInt32(iStringArray.GetLength (0)) - 1;
+                        var loopTo = iStringArray.GetLength (0) - 1;
                         // Copies elements 1 to the last one into positions 0 and up.
                         for (iLoopC = 1; iLoopC <= loopTo; iLoopC += 1)
                             returnString[iLoopC - 1] = iStringArray[iLoopC];

@@ -135,7 +135,7 @@ namespace BeldaTo
             catch (Exception e)
             {
                 ErrorString = "Error obtaining Assembly Version: Exception: " + e.Message;
-                return System.Convert.ToString("");
+                return "";
             }
             return "";
         }

@@ -398,7 +398,7 @@ namespace BeldaTo
                             ReferenceGroup
                         }
                         };
-                        aResult = (string[])(object)ClassByteConvert.FromByte(WelreZoWCF.SecureWelreZo(ClassByteConvert.ToByte(aRequest)));
+                        aResult = (string[])ClassByteConvert.FromByte(WelreZoWCF.SecureWelreZo(ClassByteConvert.ToByte(aRequest)));
                     }
                     else
                     {
@@ -414,7 +414,7 @@ namespace BeldaTo
                             ReferenceGroup
                         }
                         };
-                        aResult = (string[])(object)ClassByteConvert.FromByte(WelreZoWCF.SecureWelreZo(ClassByteConvert.ToByte(aRequest)));
+                        aResult = (string[])ClassByteConvert.FromByte(WelreZoWCF.SecureWelreZo(ClassByteConvert.ToByte(aRequest)));
                     }
 
                     // A null reply leaves aSuccess false, so the method returns 0 with this
@@ -605,7 +605,7 @@ namespace BeldaTo
                             ReferenceGroup
                         }
                         };
-                        aResult = (string[])(object)ClassByteConvert.FromByte(WelreZoWCF.SecureWelreZo(ClassByteConvert.ToByte(aRequest)));
+                        aResult = (string[])ClassByteConvert.FromByte(WelreZoWCF.SecureWelreZo(ClassByteConvert.ToByte(aRequest)));
                     }
                     else
                     {
@@ -621,7 +621,7 @@ namespace BeldaTo
                             ReferenceGroup
                         }
                         };
-                        aResult = (string[])(object)ClassByteConvert.FromByte(WelreZoWCF.SecureWelreZo(ClassByteConvert.ToByte(aRequest)));
+                        aResult = (string[])ClassByteConvert.FromByte(WelreZoWCF.SecureWelreZo(ClassByteConvert.ToByte(aRequest)));
                     }
 
                     if (aResult == null)

@@ -659,7 +659,7 @@ namespace BeldaTo
                     }
 
 
-                    if ((string)ResultArray[0] == "Success")
+                    if (ResultArray[0] == "Success")
                     {
                         int i = 0;
                         // Sizes the result one shorter than the reply, because the reply's first
@@ -671,12 +671,12 @@ namespace BeldaTo
                         // status entry and keeps the service's row order.
                         for (i = 1; i < ResultArray.GetLength(0); i++)
                         {
-                            RetArray[i - 1] = (string)ResultArray[i];
+                            RetArray[i - 1] = ResultArray[i];
                         }
                     }
                     else
                     {
-                        ErrorString = (string)ResultArray[1];
+                        ErrorString = ResultArray[1];
                         return RetArray;
                     }
                 }

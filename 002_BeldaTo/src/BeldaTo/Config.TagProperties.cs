@@ -177,17 +177,17 @@ namespace BeldaTo
                            // The legacy version 2 envelope order is version, LDC mode, host,
                            // forwarding target, method name, then arguments. The service reads
                            // these by position, so the order must not change.
-                           returnedStrings = (string[]) (object) ClassByteConvert.FromByte(newOPCWCF.SecureWelreZo(ClassByteConvert.ToByte(new object[] {(int) 2, // usees version 2 of protocol
-                             (int) 1, // LDC mode is AGENT or CLIENT
+                           returnedStrings = (string[]) ClassByteConvert.FromByte(newOPCWCF.SecureWelreZo(ClassByteConvert.ToByte(new object[] {2, // usees version 2 of protocol
+                             1, // LDC mode is AGENT or CLIENT
                              RemoteSCADAHostingName, // required by version 2 LDC
                              "", // empty forwarding to LDC
-                             "SecureGetCSVTagStringsByGroup", (object[]) new Object[] {(int) 1, theUser(), theEncryptedPassword(), GroupName}})));  
+                             "SecureGetCSVTagStringsByGroup", new Object[] {1, theUser(), theEncryptedPassword(), GroupName}})));  
                         }
                         else
                         {
                             // The legacy version 1 envelope has no LDC fields, only the version,
                             // the method name, and the argument array.
-                            returnedStrings = (string[]) (object) ClassByteConvert.FromByte(newOPCWCF.SecureWelreZo(ClassByteConvert.ToByte(new object[] {(int) 1, "SecureGetCSVTagStringsByGroup", (object[]) new Object[] {(int) 1, theUser(), theEncryptedPassword(), GroupName}})));  
+                            returnedStrings = (string[]) ClassByteConvert.FromByte(newOPCWCF.SecureWelreZo(ClassByteConvert.ToByte(new object[] {1, "SecureGetCSVTagStringsByGroup", new Object[] {1, theUser(), theEncryptedPassword(), GroupName}})));  
                         }
                     }
 
@@ -525,15 +525,15 @@ namespace BeldaTo
                             // The legacy argument order is version, user, password, groups,
                             // columns, names, then the objects flag. The service reads these by
                             // position.
-                            bodyArray = ClassByteConvert.FromByte(newOPCWCF.SecureWelreZo(ClassByteConvert.ToByte(new object[] {(int) 2, // usees version 2 of protocol
-                                (int) 1, // LDC mode is AGENT or CLIENT
+                            bodyArray = ClassByteConvert.FromByte(newOPCWCF.SecureWelreZo(ClassByteConvert.ToByte(new object[] {2, // usees version 2 of protocol
+                                1, // LDC mode is AGENT or CLIENT
                                 RemoteSCADAHostingName, // required by version 2 LDC
                                 "", // empty forwarding to LDC
-                                "SecureGetTagProperties", (object[]) new Object[] {(int) 1, theUser(), theEncryptedPassword(), GroupNames, DesiredColumns, TagNames, !ReturnValuesAsCSVStrings}})));
+                                "SecureGetTagProperties", new Object[] {1, theUser(), theEncryptedPassword(), GroupNames, DesiredColumns, TagNames, !ReturnValuesAsCSVStrings}})));
                         }
                         else
                         {
-                            bodyArray = ClassByteConvert.FromByte(newOPCWCF.SecureWelreZo(ClassByteConvert.ToByte(new object[] {(int) 1, "SecureGetTagProperties", (object[]) new Object[] {(int) 1, theUser(), theEncryptedPassword(), GroupNames, DesiredColumns, TagNames, !ReturnValuesAsCSVStrings}})));
+                            bodyArray = ClassByteConvert.FromByte(newOPCWCF.SecureWelreZo(ClassByteConvert.ToByte(new object[] {1, "SecureGetTagProperties", new Object[] {1, theUser(), theEncryptedPassword(), GroupNames, DesiredColumns, TagNames, !ReturnValuesAsCSVStrings}})));
                         }
                         if(bodyArray == null)
                         {
@@ -709,7 +709,7 @@ namespace BeldaTo
             }
             // This structure is only used by the legacy encoding. The protobuf path sends
             // GroupName and Parameters as separate fields.
-            object[] Components = new object[] {(int) 1, GroupName, Parameters}; // take complex structure and put it as an array of bytes
+            object[] Components = new object[] {1, GroupName, Parameters}; // take complex structure and put it as an array of bytes
 
             object[] Results = null;
             ErrorString = "Success";
@@ -790,15 +790,15 @@ namespace BeldaTo
                 {
                     if(!string.IsNullOrEmpty(RemoteSCADAHostingName))
                     {
-                        Results = ClassByteConvert.FromByte(newOPCWCF.SecureWelreZo(ClassByteConvert.ToByte(new object[] {(int) 2, // usees version 2 of protocol
-                            (int) 1, // LDC mode is AGENT or CLIENT
+                        Results = ClassByteConvert.FromByte(newOPCWCF.SecureWelreZo(ClassByteConvert.ToByte(new object[] {2, // usees version 2 of protocol
+                            1, // LDC mode is AGENT or CLIENT
                             RemoteSCADAHostingName, // required by version 2 LDC
                             "", // empty forwarding to LDC
-                            "GetTagsAndParameters", (object[]) new Object[] {(int) 1, theUser(), theEncryptedPassword(), Components}}))); //-- Components would contain the request
+                            "GetTagsAndParameters", new Object[] {1, theUser(), theEncryptedPassword(), Components}}))); //-- Components would contain the request
                     }
                     else
                     {
-                        Results = ClassByteConvert.FromByte(newOPCWCF.SecureWelreZo(ClassByteConvert.ToByte(new object[] {(int) 1, "GetTagsAndParameters", (object[]) new Object[] {(int) 1, theUser(), theEncryptedPassword(), Components}})));
+                        Results = ClassByteConvert.FromByte(newOPCWCF.SecureWelreZo(ClassByteConvert.ToByte(new object[] {1, "GetTagsAndParameters", new Object[] {1, theUser(), theEncryptedPassword(), Components}})));
                     }
                 }
             }

@@ -101,7 +101,7 @@ CSVStrings
 					}
 					if (returnedStringArray == null) {
 						ErrorString = "Error Importing Security Users";
-					} else if ((string)returnedStringArray[0] == "Success") {
+					} else if (returnedStringArray[0] == "Success") {
 						ReturnedString = returnedStringArray[1];
 					} else {
 						ErrorString = returnedStringArray[1];
@@ -225,7 +225,7 @@ ConfigurationFilePath
 					}
 					if (returnedStringArray == null) {
 						ErrorString = "Error Saving UDP Broadcast Configuration";
-					} else if ((string)returnedStringArray[0] != "Success") {
+					} else if (returnedStringArray[0] != "Success") {
 						ErrorString = returnedStringArray[1];
 					}
 				} else {
@@ -342,7 +342,7 @@ ConfigurationFilePath
 					}
 					if (returnedStringArray == null) {
 						ErrorString = "Error Loading UDP Broadcast Configuration";
-					} else if ((string)returnedStringArray[0] != "Success") {
+					} else if (returnedStringArray[0] != "Success") {
 						ErrorString = returnedStringArray[1];
 					}
 				} else {

@@ -148,7 +148,7 @@ namespace BeldaTo
                             Success = true;
                         else
                         {
-                            ErrorString = (string)RecipeReturnArray[1];
+                            ErrorString = RecipeReturnArray[1];
                         }
                     }
                 }
