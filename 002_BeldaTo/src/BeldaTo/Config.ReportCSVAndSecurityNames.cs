@@ -72,8 +72,7 @@ namespace BeldaTo
 
                         // The last argument is true only for hosted connections. The reply is
                         // deserialized directly as the header string.
-                        string sRet = ProtoBuf.Serializer.Deserialize<string>(new System.IO.MemoryStream(IWCF.SecureFENREVELProtobuf(ba, theUser(), theEncryptedPassword(), !string.IsNullOrEmpty(RemoteSCADAHostingName))));
-                        return sRet;
+                        return ProtoBuf.Serializer.Deserialize<string>(new System.IO.MemoryStream(IWCF.SecureFENREVELProtobuf(ba, theUser(), theEncryptedPassword(), !string.IsNullOrEmpty(RemoteSCADAHostingName))));
                     }
                     else
                     {
@@ -90,8 +89,7 @@ namespace BeldaTo
                             ov = ClassByteConvert.FromByte(IWCF.SecureWelreZo(ClassByteConvert.ToByte(new object[] { 2, 1, RemoteSCADAHostingName, "", "CSVReportHeaderString", new object[] { 1 } })));
                         }
                         // The first element of the legacy reply holds the header string.
-                        string sRet = System.Convert.ToString(ov[0]);
-                        return sRet;
+                        return System.Convert.ToString(ov[0]);
                     }
                 }
                 else

@@ -388,7 +388,6 @@ namespace BeldaTo
                 // unreachable (below 1) and too old.
                 if(m_LastWelreZoVersion >= 264)
                 { 
-                    object[] returnedArray = null;
                     
                     //-------------------------------------------------------------------  Start protobuf section
                     if(m_LastWelreZoVersion >= 300 && newOPCWCF.UseProtobuf())
@@ -477,7 +476,6 @@ namespace BeldaTo
                                 object[] returnedProtoArr = new object[returnedResult.RowsOfFENREVELValues.Length];
                                 //parse each row and put on string array
                                 int index = 0;
-                                index = 0;
                                 var loopTo = returnedResult.RowsOfFENREVELValues.Length - 1;
                                 var loopTo1 = 0;
                            
@@ -779,7 +777,6 @@ namespace BeldaTo
                     // be the structure version.
                     Results = new object[TagValues.Length];
                     int index = 0;
-                    index = 0;
                     var loopTo = TagValues.Length - 1;
                     for(index = 0; index <= loopTo; index++)
                     {
