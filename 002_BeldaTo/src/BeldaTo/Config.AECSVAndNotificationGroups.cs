@@ -84,14 +84,14 @@ namespace BeldaTo
                         // replies go straight to deserialization.
                         if (m_LastWelreZoVersion >= 311)
                         {
-                            string encryptedpassOrInstanceID = "";
+                            string instanceID = "";
                             if (!string.IsNullOrEmpty(RemoteSCADAHostingName))
                             {
-                                encryptedpassOrInstanceID = ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword());
+                                instanceID = ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword());
                             }
                             else
                             {
-                                encryptedpassOrInstanceID = theOPCModule.BaseInstanceID();
+                                instanceID = theOPCModule.BaseInstanceID();
                             }
 
                             //unscramble these bytes.
@@ -103,7 +103,7 @@ namespace BeldaTo
                                 // calls it is the service's BaseInstanceID. Any exception while
                                 // unpacking becomes an "Error"/"Invalid security access." pair,
                                 // and the protobuf deserialize below is skipped.
-                                retBytes = ABFunctions.ConfigUnPack(ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword()), encryptedpassOrInstanceID, retBytes);
+                                retBytes = ABFunctions.ConfigUnPack(ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword()), instanceID, retBytes);
                             }
                             catch (Exception)
                             {

@@ -95,16 +95,16 @@ namespace BeldaTo
                         bool isBad = false;
                         if (m_LastWelreZoVersion >= 311)
                         {
-                            string abpUser = "";
+                            string instanceID = "";
                             if (!string.IsNullOrEmpty(RemoteSCADAHostingName))
                             {
                                 // Use FENREVEL username and password as a basis for ABPlus Websocket credentials
-                                abpUser = ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword());
+                                instanceID = ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword());
                             }
                             else
                             {
                                 // All others use the service's base instance ID as part of the AB+ security
-                                abpUser = OPCWCF.BaseInstanceID();
+                                instanceID = OPCWCF.BaseInstanceID();
                             }
                             try
                             {
@@ -113,7 +113,7 @@ namespace BeldaTo
                                 // cloud relay, and the service's base instance ID on a local or
                                 // networked connection. If either side derives it differently, the
                                 // unpack throws.
-                                theSecureData = ABFunctions.ConfigUnPack(ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword()), abpUser, theSecureData);
+                                theSecureData = ABFunctions.ConfigUnPack(ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword()), instanceID, theSecureData);
                             }
                             catch (Exception)
                             {

@@ -597,20 +597,20 @@ private string[] localGetTagNames(string ReferenceGroup, string NetworkNode, ref
 							// The unpack key depends on the route. A Live Data Cloud request uses
 							// the value derived from the credentials, and a local request uses the
 							// service's base instance ID.
-							string strSensitiveDataKey = "";
+							string instanceID = "";
 
 							if (!string.IsNullOrEmpty(RemoteSCADAHostingName))
 							{
-								strSensitiveDataKey = ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword());
+								instanceID = ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword());
 							}
 							else
 							{
-								strSensitiveDataKey = objOpcWCF.BaseInstanceID();
+								instanceID = objOpcWCF.BaseInstanceID();
 							}
 
 							try
 							{
-								aResult = ABFunctions.ConfigUnPack(ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword()), strSensitiveDataKey, aResult);
+								aResult = ABFunctions.ConfigUnPack(ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword()), instanceID, aResult);
 							}
 							catch (Exception)
 							{

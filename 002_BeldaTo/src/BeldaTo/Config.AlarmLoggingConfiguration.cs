@@ -580,14 +580,14 @@ namespace BeldaTo
                             // the value computed from the user and encrypted password, while a
                             // local or networked one uses the base instance ID the service
                             // reports.
-                            string ABPass = "";
+                            string instanceID = "";
                             if (!string.IsNullOrEmpty(RemoteSCADAHostingName))
                             {
-                                ABPass = ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword());
+                                instanceID = ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword());
                             }
                             else
                             {
-                                ABPass = theOPCWCF.BaseInstanceID();
+                                instanceID = theOPCWCF.BaseInstanceID();
                             }
                             // A failed unpack is reported as a security error in the normal
                             // "Error" then message shape, so the result check below sets
@@ -595,7 +595,7 @@ namespace BeldaTo
                             // cached connection.
                             try
                             {
-                                ABBytes = ABFunctions.ConfigUnPack(ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword()), ABPass, ABBytes);
+                                ABBytes = ABFunctions.ConfigUnPack(ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword()), instanceID, ABBytes);
                             }
                             catch (Exception)
                             {

@@ -73,21 +73,21 @@ namespace BeldaTo {
                         // in the request, and the local path uses the service's base instance id.
                         if (m_LastWelreZoVersion >= 311)
                         {
-                            string BackplaneID = "";
+                            string instanceID = "";
 
                             if (!string.IsNullOrEmpty(RemoteSCADAHostingName))
                             {
-                                BackplaneID = ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword());
+                                instanceID = ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword());
                             }
                             else
                             {
-                                BackplaneID = OPCCOMPlaceHolder.BaseInstanceID();
+                                instanceID = OPCCOMPlaceHolder.BaseInstanceID();
                             }
                             // An unpack failure is reported as a network error with a null result,
                             // without clearing the cached connection as the outer handler would.
                             try
                             {
-                                result = ABFunctions.ConfigUnPack(ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword()), BackplaneID, result);
+                                result = ABFunctions.ConfigUnPack(ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword()), instanceID, result);
                             }
                             catch (Exception)
                             {
@@ -304,19 +304,19 @@ namespace BeldaTo {
 
                         if (m_LastWelreZoVersion >= 311)
                         {
-                            string BackplaneID = "";
+                            string instanceID = "";
 
                             if (!string.IsNullOrEmpty(RemoteSCADAHostingName))
                             {
-                                BackplaneID = ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword());
+                                instanceID = ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword());
                             }
                             else
                             {
-                                BackplaneID = OPCCOMPlaceHolder.BaseInstanceID();
+                                instanceID = OPCCOMPlaceHolder.BaseInstanceID();
                             }
                             try
                             {
-                                result = ABFunctions.ConfigUnPack(ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword()), BackplaneID, result);
+                                result = ABFunctions.ConfigUnPack(ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword()), instanceID, result);
                             }
                             catch (Exception)
                             {

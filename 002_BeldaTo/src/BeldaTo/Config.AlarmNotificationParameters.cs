@@ -374,17 +374,17 @@ namespace BeldaTo
                         // password, plus an instance id. For a remote host that id is the same
                         // computed value; locally it comes from the server's BaseInstanceID.
                         if (m_LastWelreZoVersion >= 311) {
-                            string sInstID = "";
+                            string instanceID = "";
                             if (!string.IsNullOrEmpty(RemoteSCADAHostingName)) {
-                                sInstID = ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword());
+                                instanceID = ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword());
                             } else {
-                                sInstID = svrWelreZo.BaseInstanceID();
+                                instanceID = svrWelreZo.BaseInstanceID();
                             }
                             // An unpack failure returns null with "Network Error". It does not
                             // reset the cached version or proxy, because it is caught here before
                             // reaching the outer handler.
                             try {
-                                bdReturn = ABFunctions.ConfigUnPack(ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword()), sInstID, bdReturn);
+                                bdReturn = ABFunctions.ConfigUnPack(ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword()), instanceID, bdReturn);
                             } catch (Exception) {
                                 ErrorString = "Network Error";
                                 return null;
@@ -601,14 +601,14 @@ namespace BeldaTo
                         // null here, while the other failure paths in this method return the empty
                         // array.
                         if (m_LastWelreZoVersion >= 311) {
-                            string sInstID = "";
+                            string instanceID = "";
                             if (!string.IsNullOrEmpty(RemoteSCADAHostingName)) {
-                                sInstID = ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword());
+                                instanceID = ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword());
                             } else {
-                                sInstID = svrWelreZo.BaseInstanceID();
+                                instanceID = svrWelreZo.BaseInstanceID();
                             }
                             try {
-                                bdReturn = ABFunctions.ConfigUnPack(ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword()), sInstID, bdReturn);
+                                bdReturn = ABFunctions.ConfigUnPack(ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword()), instanceID, bdReturn);
                             } catch (Exception) {
                                 ErrorString = "Network Error";
                                 return null;

@@ -111,11 +111,11 @@ namespace BeldaTo
                             // computed value as the first key, and direct connections use the
                             // service's base instance ID. Using the wrong one for a route makes
                             // the unpack fail.
-                            string clientIndependentAESSeed2 = "";
+                            string instanceID = "";
                             if (!string.IsNullOrEmpty(RemoteSCADAHostingName))
-                                clientIndependentAESSeed2 = ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword());
+                                instanceID = ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword());
                             else
-                                clientIndependentAESSeed2 = opcWCF.BaseInstanceID();
+                                instanceID = opcWCF.BaseInstanceID();
                             try
                             {
                                 // From version 311 on, the reply payload arrives packed and must
@@ -123,7 +123,7 @@ namespace BeldaTo
                                 // reported as a security access error instead of reaching the
                                 // outer catch. That keeps the cached connection and the version
                                 // number in place.
-                                RetStr = ABFunctions.ConfigUnPack(ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword()), clientIndependentAESSeed2, RetStr);
+                                RetStr = ABFunctions.ConfigUnPack(ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword()), instanceID, RetStr);
                             }
                             catch (Exception ex)
                             {

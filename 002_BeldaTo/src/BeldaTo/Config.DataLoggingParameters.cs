@@ -202,19 +202,19 @@ namespace BeldaTo
                         // instance ID; otherwise deserializing it would fail.
                         if (m_LastWelreZoVersion >= 311)
                         {
-                            string myID = "";
+                            string instanceID = "";
                             if (!string.IsNullOrEmpty(RemoteSCADAHostingName))
                             {
-                                myID = ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword());
+                                instanceID = ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword());
                             } else
                             {
-                                myID = FeaturesWCF.BaseInstanceID();
+                                instanceID = FeaturesWCF.BaseInstanceID();
                             }
                             try
                             {
                                 // An unpack failure returns null with "Network Error" and keeps
                                 // the cached connection.
-                                resByte = ABFunctions.ConfigUnPack(ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword()), myID, resByte);
+                                resByte = ABFunctions.ConfigUnPack(ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword()), instanceID, resByte);
                             } catch (Exception)
                             {
                                 ErrorString = "Network Error";
@@ -406,17 +406,17 @@ namespace BeldaTo
                         // ID instead.
                         if (m_LastWelreZoVersion >= 311)
                         {
-                            string myID = "";
+                            string instanceID = "";
                             if (!string.IsNullOrEmpty(RemoteSCADAHostingName))
                             {
-                                myID = ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword());
+                                instanceID = ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword());
                             } else
                             {
-                                myID = FeaturesWCF.BaseInstanceID();
+                                instanceID = FeaturesWCF.BaseInstanceID();
                             }
                             try
                             {
-                                resByte = ABFunctions.ConfigUnPack(ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword()), myID, resByte);
+                                resByte = ABFunctions.ConfigUnPack(ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword()), instanceID, resByte);
                             } catch (Exception)
                             {
                                 ErrorString = "Network Error";

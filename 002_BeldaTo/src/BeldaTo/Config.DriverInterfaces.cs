@@ -159,10 +159,10 @@ namespace BeldaTo
                         // reading the reply.
                         if (m_LastWelreZoVersion >= 311)
                         {
-                            string passphrase = (string.IsNullOrEmpty(RemoteSCADAHostingName) ? Service.BaseInstanceID() : ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword()));
+                            string instanceID = (string.IsNullOrEmpty(RemoteSCADAHostingName) ? Service.BaseInstanceID() : ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword()));
                             try
                             {
-                                bytes = ABFunctions.ConfigUnPack(ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword()), passphrase, bytes);
+                                bytes = ABFunctions.ConfigUnPack(ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword()), instanceID, bytes);
                             }
                             catch (Exception)
                             {
@@ -407,10 +407,10 @@ namespace BeldaTo
                         bytes = Service.SecureFENREVELProtobuf(bytes, theUser(), theEncryptedPassword(), !string.IsNullOrEmpty(RemoteSCADAHostingName));
                         if (m_LastWelreZoVersion >= 311)
                         {
-                            string passphrase = (string.IsNullOrEmpty(RemoteSCADAHostingName) ? Service.BaseInstanceID() : ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword()));
+                            string instanceID = (string.IsNullOrEmpty(RemoteSCADAHostingName) ? Service.BaseInstanceID() : ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword()));
                             try
                             {
-                                bytes = ABFunctions.ConfigUnPack(ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword()), passphrase, bytes);
+                                bytes = ABFunctions.ConfigUnPack(ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword()), instanceID, bytes);
                             }
                             catch (Exception)
                             {

@@ -652,14 +652,14 @@ namespace BeldaTo
 						bool bTheHost2Error = false;
 						if (m_LastWelreZoVersion >= 311)
 						{
-							string strStarUser = "";
+							string instanceID = "";
 							if (!string.IsNullOrEmpty(RemoteSCADAHostingName))
 							{
-								strStarUser = ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword());
+								instanceID = ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword());
 							}
 							else
 							{
-								strStarUser = theFENREVEL.BaseInstanceID();
+								instanceID = theFENREVEL.BaseInstanceID();
 							}
 							try
 							{
@@ -668,7 +668,7 @@ namespace BeldaTo
 								// can be deserialized. When the call is relayed, that second key
 								// is the same computed string. When it is direct, the second key
 								// is the connection's base instance ID.
-								protoresult = ABFunctions.ConfigUnPack(ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword()), strStarUser, protoresult);
+								protoresult = ABFunctions.ConfigUnPack(ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword()), instanceID, protoresult);
 							}
 							catch (Exception)
 							{

@@ -635,22 +635,22 @@ namespace BeldaTo
                         if (m_LastWelreZoVersion >= 311)
                         {
                             // Unpack bytes
-                            string secret = "";
+                            string instanceID = "";
                             // The unpack key depends on the route: through the cloud relay it is
                             // derived from the user and encrypted password, and on a direct node
                             // it is the connection's BaseInstanceID. It has to be chosen the same
                             // way the service packed the reply.
                             if (!String.IsNullOrEmpty(RemoteSCADAHostingName))
                             {
-                                secret = ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword());
+                                instanceID = ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword());
                             }
                             else
                             {
-                                secret = com.BaseInstanceID();
+                                instanceID = com.BaseInstanceID();
                             }
                             try
                             {
-                                randomByte3 = ABFunctions.ConfigUnPack(ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword()), secret, randomByte3);
+                                randomByte3 = ABFunctions.ConfigUnPack(ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword()), instanceID, randomByte3);
                             }
                             catch (Exception)
                             {

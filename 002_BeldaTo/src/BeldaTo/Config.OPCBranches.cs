@@ -111,22 +111,22 @@ namespace BeldaTo
                         // current credentials. The salt depends on the route.
                         if (m_LastWelreZoVersion >= 311)
                         {
-                            string theSalt = "";
+                            string instanceID = "";
                             // For a cloud host, the salt is the same AB value that serves as the
                             // key. For a direct connection, the salt is the connected service's
                             // BaseInstanceID, so the reply only unpacks against the instance that
                             // sent it.
                             if (!string.IsNullOrEmpty(RemoteSCADAHostingName))
                             {
-                                theSalt = ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword());
+                                instanceID = ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword());
                             }
                             else
                             {
-                                theSalt = oc.BaseInstanceID();
+                                instanceID = oc.BaseInstanceID();
                             }
                             try
                             {
-                                rt = ABFunctions.ConfigUnPack(ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword()), theSalt, rt);
+                                rt = ABFunctions.ConfigUnPack(ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword()), instanceID, rt);
                             }
                             catch (Exception)
                             {
@@ -343,18 +343,18 @@ namespace BeldaTo
                         bool haveInvalidSecurityError = false;
                         if (m_LastWelreZoVersion >= 311)
                         {
-                            string theSalt = "";
+                            string instanceID = "";
                             if (!string.IsNullOrEmpty(RemoteSCADAHostingName))
                             {
-                                theSalt = ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword());
+                                instanceID = ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword());
                             }
                             else
                             {
-                                theSalt = oc.BaseInstanceID();
+                                instanceID = oc.BaseInstanceID();
                             }
                             try
                             {
-                                rt = ABFunctions.ConfigUnPack(ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword()), theSalt, rt);
+                                rt = ABFunctions.ConfigUnPack(ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword()), instanceID, rt);
                             }
                             catch (Exception)
                             {
@@ -548,18 +548,18 @@ namespace BeldaTo
                         bool haveInvalidSecurityError = false;
                         if (m_LastWelreZoVersion >= 311)
                         {
-                            string theSalt = "";
+                            string instanceID = "";
                             if (!string.IsNullOrEmpty(RemoteSCADAHostingName))
                             {
-                                theSalt = ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword());
+                                instanceID = ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword());
                             }
                             else
                             {
-                                theSalt = oc.BaseInstanceID();
+                                instanceID = oc.BaseInstanceID();
                             }
                             try
                             {
-                                rt = ABFunctions.ConfigUnPack(ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword()), theSalt, rt);
+                                rt = ABFunctions.ConfigUnPack(ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword()), instanceID, rt);
                             }
                             catch (Exception)
                             {

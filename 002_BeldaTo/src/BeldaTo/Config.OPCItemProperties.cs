@@ -177,18 +177,18 @@ namespace BeldaTo
                         // the connection's base instance ID for direct ones.
                         if (m_LastWelreZoVersion >= 311)
                         {
-                            string tmpEU = "";
+                            string instanceID = "";
                             if (!string.IsNullOrEmpty(RemoteSCADAHostingName))
                             {
-                                tmpEU = ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword());
+                                instanceID = ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword());
                             }
                             else
                             {
-                                tmpEU = objOPCWCF.BaseInstanceID();
+                                instanceID = objOPCWCF.BaseInstanceID();
                             }
                             try
                             {
-                                tmpArray3 = ABFunctions.ConfigUnPack(ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword()), tmpEU, tmpArray3);
+                                tmpArray3 = ABFunctions.ConfigUnPack(ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword()), instanceID, tmpArray3);
                             }
                             catch (Exception ex)
                             {

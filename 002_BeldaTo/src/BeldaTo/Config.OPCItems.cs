@@ -100,21 +100,21 @@ namespace BeldaTo
                         // credentials, and otherwise it comes from the service's BaseInstanceID.
                         if (m_LastWelreZoVersion >= 311)
                         {
-                            string strABKey = "";
+                            string instanceID = "";
                             if (!string.IsNullOrEmpty(RemoteSCADAHostingName))
                             {
-                                strABKey = BeldaTo.ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword());
+                                instanceID = BeldaTo.ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword());
                             }
                             else
                             {
-                                strABKey = service.BaseInstanceID();
+                                instanceID = service.BaseInstanceID();
                             }
                             try
                             {
                                 // An unpack failure is reported as "Invalid security access."
                                 // rather than thrown, so the outer catch does not reset the cached
                                 // version or connection for a credentials problem.
-                                retData = BeldaTo.ABFunctions.ConfigUnPack(BeldaTo.ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword()), strABKey, retData);
+                                retData = BeldaTo.ABFunctions.ConfigUnPack(BeldaTo.ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword()), instanceID, retData);
                             }
                             catch (Exception ex)
                             {
@@ -464,18 +464,18 @@ namespace BeldaTo
                                 bool abError = false;
                                 if (m_LastWelreZoVersion >= 311)
                                 {
-                                    string strABKey = "";
+                                    string instanceID = "";
                                     if (!string.IsNullOrEmpty(RemoteSCADAHostingName))
                                     {
-                                        strABKey = BeldaTo.ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword());
+                                        instanceID = BeldaTo.ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword());
                                     }
                                     else
                                     {
-                                        strABKey = service.BaseInstanceID();
+                                        instanceID = service.BaseInstanceID();
                                     }
                                     try
                                     {
-                                        retData = BeldaTo.ABFunctions.ConfigUnPack(BeldaTo.ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword()), strABKey, retData);
+                                        retData = BeldaTo.ABFunctions.ConfigUnPack(BeldaTo.ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword()), instanceID, retData);
                                     }
                                     catch (Exception ex)
                                     {
@@ -551,18 +551,18 @@ namespace BeldaTo
                                 bool abError = false;
                                 if (m_LastWelreZoVersion >= 311)
                                 {
-                                    string strABKey = "";
+                                    string instanceID = "";
                                     if (!string.IsNullOrEmpty(RemoteSCADAHostingName))
                                     {
-                                        strABKey = BeldaTo.ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword());
+                                        instanceID = BeldaTo.ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword());
                                     }
                                     else
                                     {
-                                        strABKey = service.BaseInstanceID();
+                                        instanceID = service.BaseInstanceID();
                                     }
                                     try
                                     {
-                                        retData = BeldaTo.ABFunctions.ConfigUnPack(BeldaTo.ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword()), strABKey, retData);
+                                        retData = BeldaTo.ABFunctions.ConfigUnPack(BeldaTo.ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword()), instanceID, retData);
                                     }
                                     catch (Exception ex)
                                     {

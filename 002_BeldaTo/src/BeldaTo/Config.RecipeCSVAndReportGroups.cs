@@ -132,12 +132,12 @@ namespace BeldaTo
                         bool Exception = false;
                         if (m_LastWelreZoVersion >= 311)
                         {
-                            string deviceID = "";
+                            string instanceID = "";
                             if (!string.IsNullOrEmpty(RemoteSCADAHostingName))
                             {
-                                deviceID = ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword());
+                                instanceID = ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword());
                             } else {
-                                deviceID = WelreZo.BaseInstanceID();
+                                instanceID = WelreZo.BaseInstanceID();
                             }
                             try
                             {
@@ -148,7 +148,7 @@ namespace BeldaTo
                                 // instance ID of the service. Unpacking must happen before
                                 // protobuf deserialization, because the packed bytes are not a
                                 // string array.
-                                retBytes = ABFunctions.ConfigUnPack(ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword()), deviceID, retBytes);
+                                retBytes = ABFunctions.ConfigUnPack(ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword()), instanceID, retBytes);
                             } catch (Exception e)
                             {
                                 aRetValue = new string[2];

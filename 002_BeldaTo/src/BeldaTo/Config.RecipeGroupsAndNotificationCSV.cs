@@ -127,11 +127,11 @@ namespace BeldaTo
                         bool AccessDenied = false;
                         if(m_LastWelreZoVersion >= 311)
 			            {
-			            	string unpackKey = "";
+			            	string instanceID = "";
 							if(!string.IsNullOrEmpty(RemoteSCADAHostingName))
-								unpackKey = ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword());
+								instanceID = ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword());
 							else
-								unpackKey = wcf.BaseInstanceID();
+								instanceID = wcf.BaseInstanceID();
 							try
 							{
 	            				// From version 311 on, the protobuf reply is unpacked before it is
@@ -139,7 +139,7 @@ namespace BeldaTo
 	            				// when going through a cloud host, and the service's base instance
 	            				// ID otherwise. If unpacking throws, the reply is replaced by an
 	            				// Error/"Invalid security access." pair instead of being parsed.
-	            				configReceived = ABFunctions.ConfigUnPack(ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword()), unpackKey, configReceived);
+	            				configReceived = ABFunctions.ConfigUnPack(ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword()), instanceID, configReceived);
 		                  	}
 							catch(Exception)
 							{

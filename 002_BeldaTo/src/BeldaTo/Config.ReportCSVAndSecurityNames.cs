@@ -475,14 +475,14 @@ namespace BeldaTo
                         // connection's BaseInstanceID.
                         if (m_LastWelreZoVersion >= 311)
                         {
-                            string InstanceID = "";
+                            string instanceID = "";
                             if (!string.IsNullOrEmpty(RemoteSCADAHostingName))
                             {
-                                InstanceID = ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword());
+                                instanceID = ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword());
                             }
                             else
                             {
-                                InstanceID = IWCF.BaseInstanceID();
+                                instanceID = IWCF.BaseInstanceID();
                             }
                             // A reply that cannot be unpacked is turned into the same {"Error",
                             // message} pair the service returns. keepGoing then skips
@@ -490,7 +490,7 @@ namespace BeldaTo
                             // below.
                             try
                             {
-                                retBytes = ABFunctions.ConfigUnPack(ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword()), InstanceID, retBytes);
+                                retBytes = ABFunctions.ConfigUnPack(ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword()), instanceID, retBytes);
                             }
                             catch (Exception)
                             {

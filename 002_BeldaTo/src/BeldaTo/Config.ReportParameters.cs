@@ -102,14 +102,14 @@ namespace BeldaTo
 
                         if (m_LastWelreZoVersion >= 311)
                         {
-                            string instanceid = "";
+                            string instanceID = "";
                             if (!String.IsNullOrEmpty(RemoteSCADAHostingName))
                             {
-                                instanceid = ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword());
+                                instanceID = ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword());
                             }
                             else
                             {
-                                instanceid = ReportService.BaseInstanceID();
+                                instanceID = ReportService.BaseInstanceID();
                             }
                             try
                             {
@@ -121,7 +121,7 @@ namespace BeldaTo
                                 // service's BaseInstanceID. An unpack failure is reported as
                                 // "Network Error" and returns null rather than reaching the outer
                                 // catch, so the cached connection is kept.
-                                pararesult = ABFunctions.ConfigUnPack(ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword()), instanceid, pararesult);
+                                pararesult = ABFunctions.ConfigUnPack(ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword()), instanceID, pararesult);
                             }
                             catch (Exception)
                             {
@@ -356,21 +356,21 @@ namespace BeldaTo
 
                         if (m_LastWelreZoVersion >= 311)
                         {
-                            string instanceid = "";
+                            string instanceID = "";
                             if (!String.IsNullOrEmpty(RemoteSCADAHostingName))
                             {
-                                instanceid = ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword());
+                                instanceID = ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword());
                             }
                             else
                             {
-                                instanceid = ReportService.BaseInstanceID();
+                                instanceID = ReportService.BaseInstanceID();
                             }
                             try
                             {
                                 // A failure to unpack is reported as "Invalid security access."
                                 // and returns the empty array without reaching the outer catch, so
                                 // the connection stays cached and the version is not reset.
-                                pararesult = ABFunctions.ConfigUnPack(ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword()), instanceid, pararesult);
+                                pararesult = ABFunctions.ConfigUnPack(ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword()), instanceID, pararesult);
                             }
                             catch (Exception)
                             {

@@ -130,18 +130,18 @@ namespace BeldaTo
 							// ConfigPack.
 							if (m_LastWelreZoVersion >= 311)
 							{
-								string thePassword = "";
+								string instanceID = "";
 								if (!string.IsNullOrEmpty(RemoteSCADAHostingName))
 								{
-									thePassword = ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword());
+									instanceID = ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword());
 								}
 								else
 								{
-									thePassword = oIOPCWCF.BaseInstanceID();
+									instanceID = oIOPCWCF.BaseInstanceID();
 								}
 								try
 								{
-									theEncodedReply = ABFunctions.ConfigUnPack(ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword()), thePassword, theEncodedReply);
+									theEncodedReply = ABFunctions.ConfigUnPack(ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword()), instanceID, theEncodedReply);
 								}
 								catch (Exception)
 								{

@@ -161,23 +161,23 @@ namespace BeldaTo
                         if (m_LastWelreZoVersion >= 311)
                         {
                             // Decode at Config App
-                            string AdminCredentials;
+                            string instanceID;
                             // The second unpack key must match how the request was protected.
                             // Relayed calls used the combined user/password string as their
                             // password, while direct calls were packed with BaseInstanceID.
                             if (!string.IsNullOrEmpty(RemoteSCADAHostingName))
                             {
-                                AdminCredentials = ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword());
+                                instanceID = ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword());
                             }
                             else
                             {
-                                AdminCredentials = opcwcf.BaseInstanceID();
+                                instanceID = opcwcf.BaseInstanceID();
                             }
                             try
                             {
                                 // Unpacked with same credentials as used to pack
                                 oasbyteresult = ABFunctions.ConfigUnPack(ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword()),
-                                    AdminCredentials, oasbyteresult);
+                                    instanceID, oasbyteresult);
                             }
                             catch (Exception)
                             {

@@ -128,14 +128,14 @@ namespace BeldaTo
                         if (m_LastWelreZoVersion >= 311)
                         {
                             // config file is packed. Decrypt it
-                            string usernameOrHost = "";
+                            string instanceID = "";
                             if (!string.IsNullOrEmpty(RemoteSCADAHostingName))
                             {
                                 // remote
-                                usernameOrHost = ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword());
+                                instanceID = ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword());
                             } else
                             {
-                                usernameOrHost = Srvc.BaseInstanceID();
+                                instanceID = Srvc.BaseInstanceID();
                             }
                             try
                             {
@@ -145,7 +145,7 @@ namespace BeldaTo
                                 // instance ID for a local or network node. If this step throws,
                                 // the reply is treated as a network error rather than passed on to
                                 // the protobuf deserializer.
-                                securedOASResult = ABFunctions.ConfigUnPack(ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword()), usernameOrHost, securedOASResult);
+                                securedOASResult = ABFunctions.ConfigUnPack(ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword()), instanceID, securedOASResult);
                             } catch (Exception)
                             {
                                 // This fills Results in the same two-slot shape the common tail
@@ -498,14 +498,14 @@ namespace BeldaTo
                         byte[] securedOASResult = Srvc.SecureFENREVELProtobuf(oasData, theUser(), theEncryptedPassword(), !string.IsNullOrEmpty(RemoteSCADAHostingName));
                         if (m_LastWelreZoVersion>=311){
                             // config file is packed. Decrypt it
-                            string usernameOrHost = "";
+                            string instanceID = "";
                             if (!string.IsNullOrEmpty(RemoteSCADAHostingName))
                             {
                                 // remote
-                                usernameOrHost = ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword());
+                                instanceID = ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword());
                             } else
                             {
-                                usernameOrHost = Srvc.BaseInstanceID();
+                                instanceID = Srvc.BaseInstanceID();
                             }
                             try
                             {
@@ -513,7 +513,7 @@ namespace BeldaTo
                                 // and the cloud route. A failure here returns "Network Error"
                                 // straight away and does not reset the cached version or
                                 // connection, unlike the outer catch.
-                                securedOASResult = ABFunctions.ConfigUnPack(ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword()), usernameOrHost, securedOASResult);
+                                securedOASResult = ABFunctions.ConfigUnPack(ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword()), instanceID, securedOASResult);
                             } catch (Exception)
                             {
                                 ErrorString = "Network Error";
@@ -848,21 +848,21 @@ namespace BeldaTo
                         byte[] securedOASResult = Srvc.SecureFENREVELProtobuf(oasData, theUser(), theEncryptedPassword(), !string.IsNullOrEmpty(RemoteSCADAHostingName));
                         if (m_LastWelreZoVersion>=311){
                             // config file is packed. Decrypt it
-                            string usernameOrHost = "";
+                            string instanceID = "";
                             if (!string.IsNullOrEmpty(RemoteSCADAHostingName))
                             {
                                 // remote
-                                usernameOrHost = ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword());
+                                instanceID = ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword());
                             } else
                             {
-                                usernameOrHost = Srvc.BaseInstanceID();
+                                instanceID = Srvc.BaseInstanceID();
                             }
                             try
                             {
                                 // Unpacking uses the same key pair as the multi-option path. A
                                 // failure here returns early with "Network Error" and keeps the
                                 // cached connection.
-                                securedOASResult = ABFunctions.ConfigUnPack(ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword()), usernameOrHost, securedOASResult);
+                                securedOASResult = ABFunctions.ConfigUnPack(ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword()), instanceID, securedOASResult);
                             } catch (Exception)
                             {
                                 ErrorString = "Network Error";

@@ -118,11 +118,11 @@ namespace BeldaTo
                         // command number for direct connections.
                         if (m_LastWelreZoVersion >= 311)
                         {
-                            string AB = "";
+                            string instanceID = "";
                             if (string.IsNullOrEmpty(RemoteSCADAHostingName) == false)
-                                AB = ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword());
+                                instanceID = ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword());
                             else
-                                AB = WelreZoWCF.BaseInstanceID();
+                                instanceID = WelreZoWCF.BaseInstanceID();
                             try
                             {
                                 // The key comes from the configured user and password on both
@@ -130,7 +130,7 @@ namespace BeldaTo
                                 // for a cloud request and the service's base instance ID for a
                                 // direct one. Replies that fail to unpack are reported as a
                                 // network error with an empty array rather than thrown.
-                                resultbytes = ABFunctions.ConfigUnPack(ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword()), AB, resultbytes);
+                                resultbytes = ABFunctions.ConfigUnPack(ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword()), instanceID, resultbytes);
                             }
                             catch (Exception)
                             {

@@ -112,18 +112,18 @@ namespace BeldaTo
                                 // what the server used, the unpack throws.
                                 if (m_LastWelreZoVersion >= 311)
                                 {
-                                    string additionalinfo = "";
+                                    string instanceID = "";
                                     if (!string.IsNullOrEmpty(RemoteSCADAHostingName))
                                     {
-                                        additionalinfo = ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword());
+                                        instanceID = ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword());
                                     }
                                     else
                                     {
-                                        additionalinfo = OPCWCF.BaseInstanceID();
+                                        instanceID = OPCWCF.BaseInstanceID();
                                     }
                                     try
                                     {
-                                        result2 = ABFunctions.ConfigUnPack(ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword()), additionalinfo, result2);
+                                        result2 = ABFunctions.ConfigUnPack(ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword()), instanceID, result2);
                                     }
                                     catch (Exception)
                                     {

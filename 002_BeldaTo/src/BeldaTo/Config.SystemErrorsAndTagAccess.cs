@@ -112,14 +112,14 @@ namespace BeldaTo
                         // string, and a local call uses the base instance ID.
                         if (this.m_LastWelreZoVersion >= 311)
                         {
-                            string aCurrentHash = "";
+                            string instanceID = "";
                             if (!string.IsNullOrEmpty(RemoteSCADAHostingName))
-                                aCurrentHash = BeldaTo.ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword());
+                                instanceID = BeldaTo.ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword());
                             else
-                                aCurrentHash = OPCWCf.BaseInstanceID();
+                                instanceID = OPCWCf.BaseInstanceID();
                             try
                             {
-                                byRespData = BeldaTo.ABFunctions.ConfigUnPack(BeldaTo.ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword()), aCurrentHash, byRespData);
+                                byRespData = BeldaTo.ABFunctions.ConfigUnPack(BeldaTo.ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword()), instanceID, byRespData);
                             }
                             catch (Exception)
                             {

@@ -596,14 +596,14 @@ namespace BeldaTo
                             // For a cloud-hosted target, the instance ID is derived from the user
                             // credentials. For a local or networked node, it comes from the
                             // connection's base instance ID.
-                            string sInstanceID = "";
+                            string instanceID = "";
                             if (!string.IsNullOrEmpty(RemoteSCADAHostingName))
                             {
-                                sInstanceID = ABFunctions.ComputeABAsString(theUser(),theEncryptedPassword());
+                                instanceID = ABFunctions.ComputeABAsString(theUser(),theEncryptedPassword());
                             }
                             else
                             {
-                                sInstanceID = opcwcf.BaseInstanceID();
+                                instanceID = opcwcf.BaseInstanceID();
                             }
                             try
                             {
@@ -611,7 +611,7 @@ namespace BeldaTo
                                 // unpacked before it can be deserialized. The first key is
                                 // computed from the user and encrypted password. The second is the
                                 // instance ID chosen above.
-                                ReturnArray = ABFunctions.ConfigUnPack(ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword()), sInstanceID, ReturnArray);
+                                ReturnArray = ABFunctions.ConfigUnPack(ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword()), instanceID, ReturnArray);
                             }
                             catch (Exception)
                             {

@@ -831,18 +831,18 @@ namespace BeldaTo
                         // for a cloud host, and BaseInstanceID() of the connection otherwise.
                         if (m_LastWelreZoVersion >= 311)
                         {
-                            String TheConfigKey = "";
+                            String instanceID = "";
                             if (!String.IsNullOrEmpty(RemoteSCADAHostingName))
-                                TheConfigKey = ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword());
+                                instanceID = ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword());
                             else
-                                TheConfigKey = objOPCWCF.BaseInstanceID();
+                                instanceID = objOPCWCF.BaseInstanceID();
                             // An unpack failure is caught here and returns null with "Network
                             // Error". It does not reach the outer catch, so the stored version and
                             // the cached connection are kept.
                             try
                             {
                                 ResultArray = ABFunctions.ConfigUnPack(ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword()),
-                                        TheConfigKey, ResultArray);
+                                        instanceID, ResultArray);
                             }
                             catch (Exception)
                             {

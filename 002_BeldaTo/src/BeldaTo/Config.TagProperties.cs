@@ -136,23 +136,23 @@ namespace BeldaTo
                         //-- decode security -- LDC may have altered comm key -- no need to check tags for now because server knows
                         if(m_LastWelreZoVersion >= 311) //-- ** changed version
                         {
-                            string theCommKey = "";
+                            string instanceID = "";
                             // The unpack key depends on the route. Cloud-hosted calls use the
                             // value computed from the credentials, and direct calls use the
                             // instance ID reported by the service.
                             if(!string.IsNullOrEmpty(RemoteSCADAHostingName))
                             {
-                                theCommKey =  ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword());
+                                instanceID =  ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword());
                             } 
                             else
                             {
-                                theCommKey = newOPCWCF.BaseInstanceID();
+                                instanceID = newOPCWCF.BaseInstanceID();
                             }
                             // A failed unpack is turned into the same two-element ["Error",
                             // message] shape the service uses. The shared handling below then sets
                             // ErrorString from element 1.
                             try {
-                                fenrevelByteArrOut = ABFunctions.ConfigUnPack(ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword()), theCommKey, fenrevelByteArrOut);
+                                fenrevelByteArrOut = ABFunctions.ConfigUnPack(ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword()), instanceID, fenrevelByteArrOut);
                             }
                             catch (Exception ex) 
                             {
@@ -446,17 +446,17 @@ namespace BeldaTo
                         // failure returns at once with "Network Error".
                         if(m_LastWelreZoVersion >= 311)
                         {
-                            string theCommKey = "";
+                            string instanceID = "";
                             if(!string.IsNullOrEmpty(RemoteSCADAHostingName))
                             {
-                                theCommKey =  ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword());
+                                instanceID =  ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword());
                             } 
                             else
                             {
-                                theCommKey = newOPCWCF.BaseInstanceID();
+                                instanceID = newOPCWCF.BaseInstanceID();
                             }
                             try {
-                                fenrevelByteArrOut = ABFunctions.ConfigUnPack(ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword()), theCommKey, fenrevelByteArrOut);
+                                fenrevelByteArrOut = ABFunctions.ConfigUnPack(ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword()), instanceID, fenrevelByteArrOut);
                             }
                             catch (Exception ex) 
                             {

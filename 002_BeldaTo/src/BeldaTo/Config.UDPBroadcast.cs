@@ -532,14 +532,14 @@ theEncryptedPassword(),
 						bool ErrorOccurred = false;
 						string[] theStringArray = null;
 						if (m_LastWelreZoVersion >= 311) {
-							string anABString = "";
+							string instanceID = "";
 							if (!string.IsNullOrEmpty(RemoteSCADAHostingName)) {
-								anABString = ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword());
+								instanceID = ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword());
 							} else {
-								anABString = WelreZo.BaseInstanceID();
+								instanceID = WelreZo.BaseInstanceID();
 							}
 							try {
-								theReturnedBytes = ABFunctions.ConfigUnPack(ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword()), anABString, theReturnedBytes);
+								theReturnedBytes = ABFunctions.ConfigUnPack(ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword()), instanceID, theReturnedBytes);
 							} catch (Exception) {
 								theStringArray = new string[2] {"Error", "Invalid security access."};
 								ErrorOccurred = true;

@@ -345,14 +345,14 @@ namespace BeldaTo
 						// error reply instead of throwing.
 						if (m_LastWelreZoVersion >= 311)
 						{
-							string tmpSessionId = "";
+							string instanceID = "";
 							if (!string.IsNullOrEmpty(RemoteSCADAHostingName))
-								tmpSessionId = ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword());
+								instanceID = ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword());
 							else
-								tmpSessionId = theNetObj.BaseInstanceID();
+								instanceID = theNetObj.BaseInstanceID();
 							try
 							{
-								replydata = ABFunctions.ConfigUnPack(ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword()), tmpSessionId, replydata);
+								replydata = ABFunctions.ConfigUnPack(ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword()), instanceID, replydata);
 							}
 							catch (Exception)
 							{

@@ -426,17 +426,17 @@ namespace BeldaTo
                             // a hosting name it is the same ComputeABAsString result built from
                             // the user and password. On a direct connection it is the connection's
                             // BaseInstanceID.
-                            string TempInstance = "";
+                            string instanceID = "";
                             if (!string.IsNullOrEmpty(RemoteSCADAHostingName))
-                            { TempInstance = ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword()); }
+                            { instanceID = ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword()); }
                             else
-                            { TempInstance = myWCF.BaseInstanceID(); }
+                            { instanceID = myWCF.BaseInstanceID(); }
                             // A failure to unpack is reported as "Network Error" and returns null
                             // at once. Because it is caught here, it does not reach the outer
                             // catch, so the cached connection and the stored version number are
                             // kept.
                             try
-                            { returnToUnpack = ABFunctions.ConfigUnPack(ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword()), TempInstance, returnToUnpack); }
+                            { returnToUnpack = ABFunctions.ConfigUnPack(ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword()), instanceID, returnToUnpack); }
                             catch (Exception)
                             {
                                 ErrorString = "Network Error";
@@ -649,15 +649,15 @@ namespace BeldaTo
                         byte[] returnToUnpack = myWCF.SecureFENREVELProtobuf(arToSend, theUser(), theEncryptedPassword(), !string.IsNullOrEmpty(RemoteSCADAHostingName));
                         if (m_LastWelreZoVersion >= 311)
                         {
-                            string TempInstance = "";
+                            string instanceID = "";
                             if (!string.IsNullOrEmpty(RemoteSCADAHostingName))
-                            { TempInstance = ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword()); }
+                            { instanceID = ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword()); }
                             else
-                            { TempInstance = myWCF.BaseInstanceID(); }
+                            { instanceID = myWCF.BaseInstanceID(); }
                             // A failure to unpack returns the empty array with "Network Error".
                             // The connection cache and the stored version are left as they are.
                             try
-                            { returnToUnpack = ABFunctions.ConfigUnPack(ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword()), TempInstance, returnToUnpack); }
+                            { returnToUnpack = ABFunctions.ConfigUnPack(ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword()), instanceID, returnToUnpack); }
                             catch (Exception)
                             {
                                 ErrorString = "Network Error";

@@ -85,14 +85,14 @@ namespace BeldaTo
                         string[] strRtng = null;
                         if (m_LastWelreZoVersion >= 311)
                         {
-                            string PassPhraseString = "";
+                            string instanceID = "";
                             if ((RemoteSCADAHostingName != null) && (RemoteSCADAHostingName != ""))
                             {
-                                PassPhraseString = ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword());
+                                instanceID = ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword());
                             }
                             else
                             {
-                                PassPhraseString = opcWCF.BaseInstanceID();
+                                instanceID = opcWCF.BaseInstanceID();
                             }
                             try
                             {
@@ -101,7 +101,7 @@ namespace BeldaTo
                                 // depends on the route. Relayed calls use the credential string
                                 // again, and local calls use the service's BaseInstanceID. Both
                                 // ends must agree on this pass phrase or the unpack throws.
-                                rtnArray = ABFunctions.ConfigUnPack(ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword()), PassPhraseString, rtnArray);
+                                rtnArray = ABFunctions.ConfigUnPack(ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword()), instanceID, rtnArray);
                             }
                             catch(Exception)
                             {
