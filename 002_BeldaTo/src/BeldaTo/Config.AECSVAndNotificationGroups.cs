@@ -19,21 +19,21 @@ namespace BeldaTo
                 NetworkNode = "localhost";
 
             object[] returnArr = null;
-            IOPCWCF theOPCModule = null;
+            IOPCWCF opcWCF = null;
 
             // ErrorString is reset at the start, so whatever the caller passed in is overwritten.
             ErrorString = "Success";
 
             try
             {
-                theOPCModule = GetOPCWCF(NetworkNode, RemoteSCADAHostingName);
+                opcWCF = GetOPCWCF(NetworkNode, RemoteSCADAHostingName);
 
                 // Export and import need service version 184 or later. Versions 300 and up may
                 // switch to protobuf, and 311 and up add packing and scrambling.
                 // m_LastWelreZoVersion is the value left by GetOPCWCF.
                 if (m_LastWelreZoVersion >= 184)
                 {
-                    if ((m_LastWelreZoVersion >= 300) && theOPCModule.UseProtobuf())
+                    if ((m_LastWelreZoVersion >= 300) && opcWCF.UseProtobuf())
                     {
                         Ver_User_Pass newUserPass = new Ver_User_Pass();
                         newUserPass.Version = 1;
@@ -77,7 +77,7 @@ namespace BeldaTo
                         ProtoBuf.Serializer.Serialize(protobufstream, newFENREVELPacket);
                         byte[] submittedArray = protobufstream.ToArray();
                         // Secure on Service using secure data and encrypted string.
-                        byte[] retBytes = theOPCModule.SecureFENREVELProtobuf(submittedArray, theUser(), theEncryptedPassword(), !string.IsNullOrEmpty(RemoteSCADAHostingName));
+                        byte[] retBytes = opcWCF.SecureFENREVELProtobuf(submittedArray, theUser(), theEncryptedPassword(), !string.IsNullOrEmpty(RemoteSCADAHostingName));
                         bool badSecurity = false;
                         string[] retStrings = null;
                         // Only services at version 311 or later scramble this reply, so older
@@ -91,7 +91,7 @@ namespace BeldaTo
                             }
                             else
                             {
-                                instanceID = theOPCModule.BaseInstanceID();
+                                instanceID = opcWCF.BaseInstanceID();
                             }
 
                             //unscramble these bytes.
@@ -142,7 +142,7 @@ namespace BeldaTo
                         // the host name and an empty string ahead of the method name. A local call
                         // starts with 1. Inside the array are the argument version 1, user,
                         // encrypted password and the operation name.
-                        returnArr = ClassByteConvert.FromByte(theOPCModule.SecureWelreZo(ClassByteConvert.ToByte(new object[] {
+                        returnArr = ClassByteConvert.FromByte(opcWCF.SecureWelreZo(ClassByteConvert.ToByte(new object[] {
                         2, 
                         1, 
                         RemoteSCADAHostingName, 
@@ -160,7 +160,7 @@ namespace BeldaTo
                     {
                         // This is the local form of the same request. It has no host fields, so
                         // the method name sits at index 1.
-                        returnArr = ClassByteConvert.FromByte(theOPCModule.SecureWelreZo(ClassByteConvert.ToByte(new object[] {
+                        returnArr = ClassByteConvert.FromByte(opcWCF.SecureWelreZo(ClassByteConvert.ToByte(new object[] {
                         1, 
                         "SecureGetWelreZoObject", 
                         new object[] {
@@ -364,7 +364,7 @@ namespace BeldaTo
             if (string.IsNullOrEmpty(NetworkNode))
                 NetworkNode = "localhost";
 
-            IOPCWCF theOPCModule = null;
+            IOPCWCF opcWCF = null;
 
             // This overwrites the Success or caller value that the public overloads put in
             // ErrorString.
@@ -372,12 +372,12 @@ namespace BeldaTo
 
             try
             {
-                theOPCModule = GetOPCWCF(NetworkNode, RemoteSCADAHostingName);
+                opcWCF = GetOPCWCF(NetworkNode, RemoteSCADAHostingName);
 
                 if (m_LastWelreZoVersion >= 184)
                 {
                     string[] ret = null;
-                    if ((m_LastWelreZoVersion >= 300) && theOPCModule.UseProtobuf())
+                    if ((m_LastWelreZoVersion >= 300) && opcWCF.UseProtobuf())
                     {
                         // The import uses the Ver_User_Pass_Strings message because it has to
                         // carry the string array, where the export uses the plain Ver_User_Pass.
@@ -427,7 +427,7 @@ namespace BeldaTo
                             // DataAsBytes is assigned, because the packed bytes replace
                             // submittedBytes.
                             submittedBytes = ABFunctions.ConfigPack(ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword()),
-                                theOPCModule.BaseInstanceID(), submittedBytes);
+                                opcWCF.BaseInstanceID(), submittedBytes);
                         }
                         else
                         {
@@ -439,14 +439,14 @@ namespace BeldaTo
                         byte[] submittedArray = protobufstream.ToArray();
                         // Secure on Service using secure data and encrypted string.
                         ret = ProtoBuf.Serializer.Deserialize<string[]>(new System.IO.MemoryStream(
-                            theOPCModule.SecureFENREVELProtobuf(submittedArray, theUser(), theEncryptedPassword(), !string.IsNullOrEmpty(RemoteSCADAHostingName))
+                            opcWCF.SecureFENREVELProtobuf(submittedArray, theUser(), theEncryptedPassword(), !string.IsNullOrEmpty(RemoteSCADAHostingName))
                         ));
                     }
                     else if (!string.IsNullOrEmpty(RemoteSCADAHostingName))
                     {
                         // For a cloud call the CSV array is appended as the last argument after
                         // the operation name, in the same layout as the export.
-                        ret = (string[])ClassByteConvert.FromByte(theOPCModule.SecureWelreZo(ClassByteConvert.ToByte(new object[] {
+                        ret = (string[])ClassByteConvert.FromByte(opcWCF.SecureWelreZo(ClassByteConvert.ToByte(new object[] {
                             2, 
                             1, 
                             RemoteSCADAHostingName, 
@@ -463,7 +463,7 @@ namespace BeldaTo
                     }
                     else
                     {
-                        ret = (string[])ClassByteConvert.FromByte(theOPCModule.SecureWelreZo(ClassByteConvert.ToByte(new object[] {
+                        ret = (string[])ClassByteConvert.FromByte(opcWCF.SecureWelreZo(ClassByteConvert.ToByte(new object[] {
                             1, 
                             "SecureSetWelreZoObject", 
                             new object[] {
@@ -624,20 +624,20 @@ namespace BeldaTo
             if (string.IsNullOrEmpty(NetworkNode))
                 NetworkNode = "localhost";
 
-            IOPCWCF theOPCModule = null;
+            IOPCWCF opcWCF = null;
 
             ErrorString = "Success";
 
             try
             {
-                theOPCModule = GetOPCWCF(NetworkNode, RemoteSCADAHostingName);
+                opcWCF = GetOPCWCF(NetworkNode, RemoteSCADAHostingName);
 
                 // Listing notification groups needs only service version 128, lower than the 184
                 // needed for the AE OPC server export and import.
                 if (m_LastWelreZoVersion >= 128)
                 {
                     string[] returnArr = null;
-                    if ((m_LastWelreZoVersion >= 300) && theOPCModule.UseProtobuf())
+                    if ((m_LastWelreZoVersion >= 300) && opcWCF.UseProtobuf())
                     {
                         System.IO.MemoryStream newMemoryStream = new System.IO.MemoryStream();
                         Ver_User_Pass newUserPass = new Ver_User_Pass();
@@ -676,7 +676,7 @@ namespace BeldaTo
                         byte[] submittedArray = protobufstream.ToArray();
                         // Secure on Service using secure data and encrypted string.
                         returnArr = ProtoBuf.Serializer.Deserialize<string[]>(new System.IO.MemoryStream(
-                            theOPCModule.SecureFENREVELProtobuf(submittedArray, theUser(), theEncryptedPassword(), !string.IsNullOrEmpty(RemoteSCADAHostingName))
+                            opcWCF.SecureFENREVELProtobuf(submittedArray, theUser(), theEncryptedPassword(), !string.IsNullOrEmpty(RemoteSCADAHostingName))
                         ));
                     }
                     else if (!string.IsNullOrEmpty(RemoteSCADAHostingName))
@@ -684,7 +684,7 @@ namespace BeldaTo
                         // For cloud calls the legacy request puts 2, 1, the host name and an empty
                         // string before the method name. The arguments are only version 1, user
                         // and encrypted password.
-                        returnArr = (string[])ClassByteConvert.FromByte(theOPCModule.SecureWelreZo(ClassByteConvert.ToByte(new object[] {
+                        returnArr = (string[])ClassByteConvert.FromByte(opcWCF.SecureWelreZo(ClassByteConvert.ToByte(new object[] {
                         2, 
                         1, 
                         RemoteSCADAHostingName, 
@@ -699,7 +699,7 @@ namespace BeldaTo
                     }
                     else
                     {
-                        returnArr = (string[])ClassByteConvert.FromByte(theOPCModule.SecureWelreZo(ClassByteConvert.ToByte(new object[] {
+                        returnArr = (string[])ClassByteConvert.FromByte(opcWCF.SecureWelreZo(ClassByteConvert.ToByte(new object[] {
                         1, 
                         "SecureGetAlarmNotificationNames",
                         new object[] {
@@ -893,20 +893,20 @@ namespace BeldaTo
             if (string.IsNullOrEmpty(NetworkNode))
                 NetworkNode = "localhost";
 
-            IOPCWCF theOPCModule = null;
+            IOPCWCF opcWCF = null;
 
             ErrorString = "Success";
 
             try
             {
                 bool retval = false;
-                theOPCModule = GetOPCWCF(NetworkNode, RemoteSCADAHostingName);
+                opcWCF = GetOPCWCF(NetworkNode, RemoteSCADAHostingName);
 
                 // Adding a group needs service version 128 or later.
                 if (m_LastWelreZoVersion >= 128)
                 {
                     string[] returnArr = null;
-                    if ((m_LastWelreZoVersion >= 300) && theOPCModule.UseProtobuf())
+                    if ((m_LastWelreZoVersion >= 300) && opcWCF.UseProtobuf())
                     {
                         // Ver_User_Pass_String carries the single group name in StringValue.
                         Ver_User_Pass_String newUserPass = new Ver_User_Pass_String();
@@ -946,14 +946,14 @@ namespace BeldaTo
                         byte[] submittedArray = protobufstream.ToArray();
                         // Secure on Service using secure data and encrypted string.
                         returnArr = ProtoBuf.Serializer.Deserialize<string[]>(new System.IO.MemoryStream(
-                            theOPCModule.SecureFENREVELProtobuf(submittedArray, theUser(), theEncryptedPassword(), !string.IsNullOrEmpty(RemoteSCADAHostingName))
+                            opcWCF.SecureFENREVELProtobuf(submittedArray, theUser(), theEncryptedPassword(), !string.IsNullOrEmpty(RemoteSCADAHostingName))
                         ));
                     }
                     else if (!string.IsNullOrEmpty(RemoteSCADAHostingName))
                     {
                         // For cloud calls the legacy request puts the host prefix first and the
                         // group name last among the arguments.
-                        returnArr = (string[])ClassByteConvert.FromByte(theOPCModule.SecureWelreZo(ClassByteConvert.ToByte(new object[] {
+                        returnArr = (string[])ClassByteConvert.FromByte(opcWCF.SecureWelreZo(ClassByteConvert.ToByte(new object[] {
                         2, 
                         1, 
                         RemoteSCADAHostingName, 
@@ -969,7 +969,7 @@ namespace BeldaTo
                     }
                     else
                     {
-                        returnArr = (string[])ClassByteConvert.FromByte(theOPCModule.SecureWelreZo(ClassByteConvert.ToByte(new object[] {
+                        returnArr = (string[])ClassByteConvert.FromByte(opcWCF.SecureWelreZo(ClassByteConvert.ToByte(new object[] {
                         1, 
                         "SecureAddAlarmNotification",
                         new object[] {

@@ -42,13 +42,13 @@ public partial class Config
 			ForceNewAlarm
 		};
 
-		IOPCWCF colOPCWCF = null;
+		IOPCWCF opcWCF = null;
 		// The caller's incoming ErrorString is always overwritten here, so every outcome of this
 		// method is reported only through this value.
 		ErrorString = "Success";
 
 		try {
-			colOPCWCF = GetOPCWCF(NetworkNode, RemoteSCADAHostingName);
+			opcWCF = GetOPCWCF(NetworkNode, RemoteSCADAHostingName);
 			// The version is read only after GetOPCWCF has run, and it is the field's value at
 			// that moment that picks the path. Below 128 nothing is sent, and the call ends with
 			// "Unable to access service".
@@ -57,7 +57,7 @@ public partial class Config
 				// The protobuf path needs both a version of at least 300 and a connection that
 				// reports UseProtobuf. If either is missing, the call falls back to the
 				// object-array path below.
-				if (m_LastWelreZoVersion >= 300 && colOPCWCF.UseProtobuf()) {
+				if (m_LastWelreZoVersion >= 300 && opcWCF.UseProtobuf()) {
 					Add_Alarms hostObject = new Add_Alarms();
 					// Populate Packet
 					hostObject.Version = 1;
@@ -115,7 +115,7 @@ public partial class Config
 
 					// The reply is protobuf-encoded as a string array and is read by the same
 					// checks as the object-array replies below.
-					strResult = Serializer.Deserialize<string[]>(new MemoryStream(colOPCWCF.SecureFENREVELProtobuf(FENREVELPacketBytes, theUser(), theEncryptedPassword(), !string.IsNullOrEmpty(RemoteSCADAHostingName))));
+					strResult = Serializer.Deserialize<string[]>(new MemoryStream(opcWCF.SecureFENREVELProtobuf(FENREVELPacketBytes, theUser(), theEncryptedPassword(), !string.IsNullOrEmpty(RemoteSCADAHostingName))));
 				}
 				else if (!string.IsNullOrEmpty(RemoteSCADAHostingName)) {
 					// The relayed object-array envelope has six elements in a fixed order: 2, 1,
@@ -136,7 +136,7 @@ public partial class Config
 							arrData
 						}
 					};
-					strResult = (string[])ClassByteConvert.FromByte(colOPCWCF.SecureWelreZo(ClassByteConvert.ToByte(arrSend)));
+					strResult = (string[])ClassByteConvert.FromByte(opcWCF.SecureWelreZo(ClassByteConvert.ToByte(arrSend)));
 				}
 				else {
 					object[] arrSend = new object[3] {
@@ -150,7 +150,7 @@ public partial class Config
 							arrData
 						}
 					};
-					strResult = (string[])ClassByteConvert.FromByte(colOPCWCF.SecureWelreZo(ClassByteConvert.ToByte(arrSend)));
+					strResult = (string[])ClassByteConvert.FromByte(opcWCF.SecureWelreZo(ClassByteConvert.ToByte(arrSend)));
 				}
 
 				// A null reply gives a generic message. A reply whose first element is not
@@ -266,17 +266,17 @@ public partial class Config
 		if (string.IsNullOrEmpty(NetworkNode)) {
 			NetworkNode = "localhost";
 		}
-		IOPCWCF colOPCWCF = null;
+		IOPCWCF opcWCF = null;
 		// Any ErrorString defaulted by the public overloads is overwritten here before the request
 		// is sent.
 		ErrorString = "Success";
 
 		try {
-			colOPCWCF = GetOPCWCF(NetworkNode, RemoteSCADAHostingName);
+			opcWCF = GetOPCWCF(NetworkNode, RemoteSCADAHostingName);
 			bool Result = false;
 			if (m_LastWelreZoVersion >= 128) {
 				string[] strResult = null;
-				if (m_LastWelreZoVersion >= 300 && colOPCWCF.UseProtobuf()) {
+				if (m_LastWelreZoVersion >= 300 && opcWCF.UseProtobuf()) {
 					Ver_User_Pass_String hostObject = new Ver_User_Pass_String();
 					// Populate Packet
 					hostObject.Version = 1;
@@ -318,7 +318,7 @@ public partial class Config
 					Serializer.Serialize(PacketMemoryStream, PacketFENREVEL);
 					byte[] FENREVELPacketBytes = PacketMemoryStream.ToArray();
 
-					strResult = Serializer.Deserialize<string[]>(new MemoryStream(colOPCWCF.SecureFENREVELProtobuf(FENREVELPacketBytes, theUser(), theEncryptedPassword(), !string.IsNullOrEmpty(RemoteSCADAHostingName))));
+					strResult = Serializer.Deserialize<string[]>(new MemoryStream(opcWCF.SecureFENREVELProtobuf(FENREVELPacketBytes, theUser(), theEncryptedPassword(), !string.IsNullOrEmpty(RemoteSCADAHostingName))));
 				}
 				else if (!string.IsNullOrEmpty(RemoteSCADAHostingName)) {
 					// The server method name differs from the public method name. The relayed
@@ -336,7 +336,7 @@ public partial class Config
 							Group
 						}
 					};
-					strResult = (string[])ClassByteConvert.FromByte(colOPCWCF.SecureWelreZo(ClassByteConvert.ToByte(arrSend)));
+					strResult = (string[])ClassByteConvert.FromByte(opcWCF.SecureWelreZo(ClassByteConvert.ToByte(arrSend)));
 				}
 				else {
 					object[] arrSend = new object[3] {
@@ -349,7 +349,7 @@ public partial class Config
 							Group
 						}
 					};
-					strResult = (string[])ClassByteConvert.FromByte(colOPCWCF.SecureWelreZo(ClassByteConvert.ToByte(arrSend)));
+					strResult = (string[])ClassByteConvert.FromByte(opcWCF.SecureWelreZo(ClassByteConvert.ToByte(arrSend)));
 				}
 
 				// The check order matters: the null test must come before the reply is indexed.
@@ -471,15 +471,15 @@ public partial class Config
 		if (string.IsNullOrEmpty(NetworkNode)) {
 			NetworkNode = "localhost";
 		}
-		IOPCWCF colOPCWCF = null;
+		IOPCWCF opcWCF = null;
 		ErrorString = "Success";
 
 		try {
-			colOPCWCF = GetOPCWCF(NetworkNode, RemoteSCADAHostingName);
+			opcWCF = GetOPCWCF(NetworkNode, RemoteSCADAHostingName);
 			bool Result = false;
 			if (m_LastWelreZoVersion >= 128) {
 				string[] strResult = null;
-				if (m_LastWelreZoVersion >= 300 && colOPCWCF.UseProtobuf()) {
+				if (m_LastWelreZoVersion >= 300 && opcWCF.UseProtobuf()) {
 					// Create Host Packet
 					MemoryStream HostMemoryStream = new MemoryStream();
 					// The stream is created before the object here, unlike in the add path. Only
@@ -518,7 +518,7 @@ public partial class Config
 					Serializer.Serialize(PacketMemoryStream, PacketFENREVEL);
 					byte[] FENREVELPacketBytes = PacketMemoryStream.ToArray();
 
-					strResult = Serializer.Deserialize<string[]>(new MemoryStream(colOPCWCF.SecureFENREVELProtobuf(FENREVELPacketBytes, theUser(), theEncryptedPassword(), !string.IsNullOrEmpty(RemoteSCADAHostingName))));
+					strResult = Serializer.Deserialize<string[]>(new MemoryStream(opcWCF.SecureFENREVELProtobuf(FENREVELPacketBytes, theUser(), theEncryptedPassword(), !string.IsNullOrEmpty(RemoteSCADAHostingName))));
 				}
 				else if (!string.IsNullOrEmpty(RemoteSCADAHostingName)) {
 					// The relayed envelope uses the same six-element layout, with the server
@@ -536,7 +536,7 @@ public partial class Config
 							Group
 						}
 					};
-					strResult = (string[])ClassByteConvert.FromByte(colOPCWCF.SecureWelreZo(ClassByteConvert.ToByte(arrSend)));
+					strResult = (string[])ClassByteConvert.FromByte(opcWCF.SecureWelreZo(ClassByteConvert.ToByte(arrSend)));
 				}
 				else {
 					object[] arrSend = new object[3] {
@@ -549,7 +549,7 @@ public partial class Config
 							Group
 						}
 					};
-					strResult = (string[])ClassByteConvert.FromByte(colOPCWCF.SecureWelreZo(ClassByteConvert.ToByte(arrSend)));
+					strResult = (string[])ClassByteConvert.FromByte(opcWCF.SecureWelreZo(ClassByteConvert.ToByte(arrSend)));
 				}
 
 				if (strResult == null) {
@@ -635,14 +635,14 @@ public partial class Config
 			NetworkNode = "localhost";
 		}
 
-		IOPCWCF colOPCWCF = null;
+		IOPCWCF opcWCF = null;
 
 		try {
-			colOPCWCF = GetOPCWCF(NetworkNode, RemoteSCADAHostingName);
+			opcWCF = GetOPCWCF(NetworkNode, RemoteSCADAHostingName);
 			// Unlike the other calls, there is no 128 version gate here. A null connection sends
 			// nothing and falls through to the empty result.
-			if (colOPCWCF != null) {
-				if (m_LastWelreZoVersion >= 300 && colOPCWCF.UseProtobuf()) {
+			if (opcWCF != null) {
+				if (m_LastWelreZoVersion >= 300 && opcWCF.UseProtobuf()) {
 					// Create FENREVEL Packet
 					MemoryStream PacketMemoryStream = new MemoryStream();
 					FENREVELPacket PacketFENREVEL = new FENREVELPacket();
@@ -661,7 +661,7 @@ public partial class Config
 					Serializer.Serialize(PacketMemoryStream, PacketFENREVEL);
 					byte[] FENREVELPacketBytes = PacketMemoryStream.ToArray();
 
-					strResult = Serializer.Deserialize<string[]>(new MemoryStream(colOPCWCF.SecureFENREVELProtobuf(FENREVELPacketBytes, theUser(), theEncryptedPassword(), !string.IsNullOrEmpty(RemoteSCADAHostingName))));
+					strResult = Serializer.Deserialize<string[]>(new MemoryStream(opcWCF.SecureFENREVELProtobuf(FENREVELPacketBytes, theUser(), theEncryptedPassword(), !string.IsNullOrEmpty(RemoteSCADAHostingName))));
 				}
 				else if (!string.IsNullOrEmpty(RemoteSCADAHostingName)) {
 					// The payload is just the version value 1, with no user or password, in both
@@ -676,7 +676,7 @@ public partial class Config
 							1
 						}
 					};
-					strResult = (string[])ClassByteConvert.FromByte(colOPCWCF.SecureWelreZo(ClassByteConvert.ToByte(arrSend)));
+					strResult = (string[])ClassByteConvert.FromByte(opcWCF.SecureWelreZo(ClassByteConvert.ToByte(arrSend)));
 				}
 				else {
 					object[] arrSend = new object[3] {
@@ -686,7 +686,7 @@ public partial class Config
 							1
 						}
 					};
-					strResult = (string[])ClassByteConvert.FromByte(colOPCWCF.SecureWelreZo(ClassByteConvert.ToByte(arrSend)));
+					strResult = (string[])ClassByteConvert.FromByte(opcWCF.SecureWelreZo(ClassByteConvert.ToByte(arrSend)));
 				}
 			}
 

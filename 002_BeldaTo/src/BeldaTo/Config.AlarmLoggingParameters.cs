@@ -12,20 +12,20 @@ namespace BeldaTo {
                 NetworkNode = "localhost";
             }
 
-            IOPCWCF OPCCOMPlaceHolder = null;
+            IOPCWCF opcWCF = null;
             object RetVal = null;
             ErrorString = "Success";
 
             try
             {
-                OPCCOMPlaceHolder = GetOPCWCF(NetworkNode, RemoteSCADAHostingName);
+                opcWCF = GetOPCWCF(NetworkNode, RemoteSCADAHostingName);
 
                 // The service version drives the path: below 128 the read is refused, from 300
                 // with protobuf enabled the packet path is used, otherwise the older object-array
                 // call is made.
                 if (m_LastWelreZoVersion >= 128)
                 {
-                    if (m_LastWelreZoVersion >= 300 && OPCCOMPlaceHolder.UseProtobuf())
+                    if (m_LastWelreZoVersion >= 300 && opcWCF.UseProtobuf())
                     {
                         System.IO.MemoryStream subMemoryStream = new System.IO.MemoryStream();
                         Get_Parameter_Value localRequest = new Get_Parameter_Value();
@@ -66,7 +66,7 @@ namespace BeldaTo {
                         MyOpcFENREVELRequest.DataAsBytes = baseRequest;
                         ProtoBuf.Serializer.Serialize(FlatOPCPacket, MyOpcFENREVELRequest);
                         Byte[] NewPacket = FlatOPCPacket.ToArray();
-                        Byte[] result = OPCCOMPlaceHolder.SecureFENREVELProtobuf(NewPacket, theUser(), theEncryptedPassword(), !string.IsNullOrEmpty(RemoteSCADAHostingName));
+                        Byte[] result = opcWCF.SecureFENREVELProtobuf(NewPacket, theUser(), theEncryptedPassword(), !string.IsNullOrEmpty(RemoteSCADAHostingName));
 
                         // From 311 on the reply arrives packed and must be unpacked before it is
                         // deserialized. The cloud path keys it with the same computed value sent
@@ -81,7 +81,7 @@ namespace BeldaTo {
                             }
                             else
                             {
-                                instanceID = OPCCOMPlaceHolder.BaseInstanceID();
+                                instanceID = opcWCF.BaseInstanceID();
                             }
                             // An unpack failure is reported as a network error with a null result,
                             // without clearing the cached connection as the outer handler would.
@@ -118,11 +118,11 @@ namespace BeldaTo {
                             // 1, host and an empty string, while the local call uses only a
                             // leading 1. The inner array order must match what the service
                             // expects: version, user, password, parameter, group.
-                            ResultArray = ClassByteConvert.FromByte(OPCCOMPlaceHolder.SecureWelreZo(ClassByteConvert.ToByte(new object[] { 2, 1, RemoteSCADAHostingName, "", "SecureGetAlarmDB_Parameter_Value", new object[] { 1, theUser(), theEncryptedPassword(), Parameter, Group } })));
+                            ResultArray = ClassByteConvert.FromByte(opcWCF.SecureWelreZo(ClassByteConvert.ToByte(new object[] { 2, 1, RemoteSCADAHostingName, "", "SecureGetAlarmDB_Parameter_Value", new object[] { 1, theUser(), theEncryptedPassword(), Parameter, Group } })));
                         }
                         else
                         {
-                            ResultArray = ClassByteConvert.FromByte(OPCCOMPlaceHolder.SecureWelreZo(ClassByteConvert.ToByte(new object[] { 1, "SecureGetAlarmDB_Parameter_Value", new object[] { 1, theUser(), theEncryptedPassword(), Parameter, Group } })));
+                            ResultArray = ClassByteConvert.FromByte(opcWCF.SecureWelreZo(ClassByteConvert.ToByte(new object[] { 1, "SecureGetAlarmDB_Parameter_Value", new object[] { 1, theUser(), theEncryptedPassword(), Parameter, Group } })));
                         }
                         // A null reply gives a generic error and leaves the return value null.
                         // Otherwise element 0 holds the status, and element 1 holds either the
@@ -255,15 +255,15 @@ namespace BeldaTo {
                 NetworkNode = "localhost";
             }
 
-            IOPCWCF OPCCOMPlaceHolder = null;
+            IOPCWCF opcWCF = null;
             ErrorString = "Success";
             try
             {
-                OPCCOMPlaceHolder = GetOPCWCF(NetworkNode, RemoteSCADAHostingName);
+                opcWCF = GetOPCWCF(NetworkNode, RemoteSCADAHostingName);
 
                 if (m_LastWelreZoVersion >= 128)
                 {
-                    if (m_LastWelreZoVersion >= 300 && OPCCOMPlaceHolder.UseProtobuf())
+                    if (m_LastWelreZoVersion >= 300 && opcWCF.UseProtobuf())
                     {
                         System.IO.MemoryStream subMemoryStream = new System.IO.MemoryStream();
                         Get_Parameter_Values localRequest = new Get_Parameter_Values();
@@ -300,7 +300,7 @@ namespace BeldaTo {
                         MyOpcFENREVELRequest.DataAsBytes = baseRequest;
                         ProtoBuf.Serializer.Serialize(FlatOPCPacket, MyOpcFENREVELRequest);
                         Byte[] NewPacket = FlatOPCPacket.ToArray();
-                        Byte[] result = OPCCOMPlaceHolder.SecureFENREVELProtobuf(NewPacket, theUser(), theEncryptedPassword(), !string.IsNullOrEmpty(RemoteSCADAHostingName));
+                        Byte[] result = opcWCF.SecureFENREVELProtobuf(NewPacket, theUser(), theEncryptedPassword(), !string.IsNullOrEmpty(RemoteSCADAHostingName));
 
                         if (m_LastWelreZoVersion >= 311)
                         {
@@ -312,7 +312,7 @@ namespace BeldaTo {
                             }
                             else
                             {
-                                instanceID = OPCCOMPlaceHolder.BaseInstanceID();
+                                instanceID = opcWCF.BaseInstanceID();
                             }
                             try
                             {
@@ -347,11 +347,11 @@ namespace BeldaTo {
                         object[] ResultArray = null;
                         if (!string.IsNullOrEmpty(RemoteSCADAHostingName))
                         {
-                            ResultArray = ClassByteConvert.FromByte(OPCCOMPlaceHolder.SecureWelreZo(ClassByteConvert.ToByte(new object[] { 2, 1, RemoteSCADAHostingName, "", "SecureGetAlarmDB_Parameter_Values", new object[] { 1, theUser(), theEncryptedPassword(), Group } })));
+                            ResultArray = ClassByteConvert.FromByte(opcWCF.SecureWelreZo(ClassByteConvert.ToByte(new object[] { 2, 1, RemoteSCADAHostingName, "", "SecureGetAlarmDB_Parameter_Values", new object[] { 1, theUser(), theEncryptedPassword(), Group } })));
                         }
                         else
                         {
-                            ResultArray = ClassByteConvert.FromByte(OPCCOMPlaceHolder.SecureWelreZo(ClassByteConvert.ToByte(new object[] { 1, "SecureGetAlarmDB_Parameter_Values", new object[] { 1, theUser(), theEncryptedPassword(), Group } })));
+                            ResultArray = ClassByteConvert.FromByte(opcWCF.SecureWelreZo(ClassByteConvert.ToByte(new object[] { 1, "SecureGetAlarmDB_Parameter_Values", new object[] { 1, theUser(), theEncryptedPassword(), Group } })));
                         }
                         if (ResultArray == null)
                         {
@@ -484,11 +484,11 @@ namespace BeldaTo {
                 NetworkNode = "localhost";
             }
 
-            IOPCWCF OPCCOMPlaceHolder = null;
+            IOPCWCF opcWCF = null;
             ErrorString = "Success";
             try
             {
-                OPCCOMPlaceHolder = GetOPCWCF(NetworkNode, RemoteSCADAHostingName);
+                opcWCF = GetOPCWCF(NetworkNode, RemoteSCADAHostingName);
 
                 bool Success = false;
                 // Writes require service version 60 or higher, a lower threshold than the 128
@@ -496,7 +496,7 @@ namespace BeldaTo {
                 if (m_LastWelreZoVersion >= 60)
                 {
                     string[] RetKeys = null;
-                    if (m_LastWelreZoVersion >= 300 && OPCCOMPlaceHolder.UseProtobuf())
+                    if (m_LastWelreZoVersion >= 300 && opcWCF.UseProtobuf())
                     {
                         System.IO.MemoryStream subMemoryStream = new System.IO.MemoryStream();
                         Set_Parameter_Value newRequest = new Set_Parameter_Value();
@@ -534,7 +534,7 @@ namespace BeldaTo {
                         if (m_LastWelreZoVersion >= 311 && string.IsNullOrEmpty(RemoteSCADAHostingName))
                         {
                             MyOpcFENREVELRequest.CommandNumber = Function_EnumIndex.f_Configuration_Set_Parameter_Value;
-                            baseRequest = ABFunctions.ConfigPack(ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword()), OPCCOMPlaceHolder.BaseInstanceID(), baseRequest);
+                            baseRequest = ABFunctions.ConfigPack(ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword()), opcWCF.BaseInstanceID(), baseRequest);
                         }
                         else
                         {
@@ -545,18 +545,18 @@ namespace BeldaTo {
                         Byte[] NewPacket = FlatOPCPacket.ToArray();
                         // The write reply is read as a string array with no unpack step, even on
                         // 311+ services.
-                        Stream RetStringRaw = new System.IO.MemoryStream(OPCCOMPlaceHolder.SecureFENREVELProtobuf(NewPacket, theUser(), theEncryptedPassword(), !string.IsNullOrEmpty(RemoteSCADAHostingName)));
+                        Stream RetStringRaw = new System.IO.MemoryStream(opcWCF.SecureFENREVELProtobuf(NewPacket, theUser(), theEncryptedPassword(), !string.IsNullOrEmpty(RemoteSCADAHostingName)));
                         RetKeys = ProtoBuf.Serializer.Deserialize<string[]>(RetStringRaw);
                     }
                     else if (!string.IsNullOrEmpty(RemoteSCADAHostingName))
                     {
                         // The reply bytes are converted and then cast to string[], so a reply of
                         // any other type throws and lands in the outer handler, which returns -1.
-                        RetKeys = (string[])ClassByteConvert.FromByte(OPCCOMPlaceHolder.SecureWelreZo(ClassByteConvert.ToByte(new object[] { 2, 1, RemoteSCADAHostingName, "", "SecureSetAlarmDB_Parameter_Value", new object[] { 1, theUser(), theEncryptedPassword(), Parameter, Value, Group } })));
+                        RetKeys = (string[])ClassByteConvert.FromByte(opcWCF.SecureWelreZo(ClassByteConvert.ToByte(new object[] { 2, 1, RemoteSCADAHostingName, "", "SecureSetAlarmDB_Parameter_Value", new object[] { 1, theUser(), theEncryptedPassword(), Parameter, Value, Group } })));
                     }
                     else
                     {
-                        RetKeys = (string[])ClassByteConvert.FromByte(OPCCOMPlaceHolder.SecureWelreZo(ClassByteConvert.ToByte(new object[] { 1, "SecureSetAlarmDB_Parameter_Value", new object[] { 1, theUser(), theEncryptedPassword(), Parameter, Value, Group } })));
+                        RetKeys = (string[])ClassByteConvert.FromByte(opcWCF.SecureWelreZo(ClassByteConvert.ToByte(new object[] { 1, "SecureSetAlarmDB_Parameter_Value", new object[] { 1, theUser(), theEncryptedPassword(), Parameter, Value, Group } })));
                     }
 
                     // In the reply, element 0 is the status text and element 1 is the error
@@ -659,17 +659,17 @@ namespace BeldaTo {
                 NetworkNode = "localhost";
             }
 
-            IOPCWCF OPCCOMPlaceHolder = null;
+            IOPCWCF opcWCF = null;
             ErrorString = "Success";
             try
             {
-                OPCCOMPlaceHolder = GetOPCWCF(NetworkNode, RemoteSCADAHostingName);
+                opcWCF = GetOPCWCF(NetworkNode, RemoteSCADAHostingName);
 
                 bool Success = false;
                 if (m_LastWelreZoVersion >= 60)
                 {
                     string[] RetKeys = null;
-                    if (m_LastWelreZoVersion >= 300 && OPCCOMPlaceHolder.UseProtobuf())
+                    if (m_LastWelreZoVersion >= 300 && opcWCF.UseProtobuf())
                     {
                         System.IO.MemoryStream subMemoryStream = new System.IO.MemoryStream();
                         Set_Parameter_Values newRequest = new Set_Parameter_Values();
@@ -717,7 +717,7 @@ namespace BeldaTo {
                         if (m_LastWelreZoVersion >= 311 && string.IsNullOrEmpty(RemoteSCADAHostingName))
                         {
                             MyOpcFENREVELRequest.CommandNumber = Function_EnumIndex.f_Configuration_Set_Parameter_Values;
-                            baseRequest = ABFunctions.ConfigPack(ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword()), OPCCOMPlaceHolder.BaseInstanceID(), baseRequest);
+                            baseRequest = ABFunctions.ConfigPack(ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword()), opcWCF.BaseInstanceID(), baseRequest);
                         }
                         else
                         {
@@ -726,16 +726,16 @@ namespace BeldaTo {
                         MyOpcFENREVELRequest.DataAsBytes = baseRequest;
                         ProtoBuf.Serializer.Serialize(FlatOPCPacket, MyOpcFENREVELRequest);
                         Byte[] NewPacket = FlatOPCPacket.ToArray();
-                        Stream RetStringRaw = new System.IO.MemoryStream(OPCCOMPlaceHolder.SecureFENREVELProtobuf(NewPacket, theUser(), theEncryptedPassword(), !string.IsNullOrEmpty(RemoteSCADAHostingName)));
+                        Stream RetStringRaw = new System.IO.MemoryStream(opcWCF.SecureFENREVELProtobuf(NewPacket, theUser(), theEncryptedPassword(), !string.IsNullOrEmpty(RemoteSCADAHostingName)));
                         RetKeys = ProtoBuf.Serializer.Deserialize<string[]>(RetStringRaw);
                     }
                     else if (!string.IsNullOrEmpty(RemoteSCADAHostingName))
                     {
-                        RetKeys = (string[])ClassByteConvert.FromByte(OPCCOMPlaceHolder.SecureWelreZo(ClassByteConvert.ToByte(new object[] { 2, 1, RemoteSCADAHostingName, "", "SecureSetAlarmDB_Parameter_Values", new object[] { 1, theUser(), theEncryptedPassword(), Parameters, Values, Group } })));
+                        RetKeys = (string[])ClassByteConvert.FromByte(opcWCF.SecureWelreZo(ClassByteConvert.ToByte(new object[] { 2, 1, RemoteSCADAHostingName, "", "SecureSetAlarmDB_Parameter_Values", new object[] { 1, theUser(), theEncryptedPassword(), Parameters, Values, Group } })));
                     }
                     else
                     {
-                        RetKeys = (string[])ClassByteConvert.FromByte(OPCCOMPlaceHolder.SecureWelreZo(ClassByteConvert.ToByte(new object[] { 1, "SecureSetAlarmDB_Parameter_Values", new object[] { 1, theUser(), theEncryptedPassword(), Parameters, Values, Group } })));
+                        RetKeys = (string[])ClassByteConvert.FromByte(opcWCF.SecureWelreZo(ClassByteConvert.ToByte(new object[] { 1, "SecureSetAlarmDB_Parameter_Values", new object[] { 1, theUser(), theEncryptedPassword(), Parameters, Values, Group } })));
                     }
 
                     // The result is interpreted just as for the single write, so 0 means the

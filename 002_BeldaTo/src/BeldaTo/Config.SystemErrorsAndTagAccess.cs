@@ -30,12 +30,12 @@ namespace BeldaTo
             oaArgs[4] = Group;
             oaArgs[5] = Category;
 
-            IOPCWCF OPCWCf = null;
+            IOPCWCF OPCWCF = null;
             ErrorString = "Success";
 
             try
             {
-                OPCWCf = this.GetOPCWCF(NetworkNode, RemoteSCADAHostingName);
+                OPCWCF = this.GetOPCWCF(NetworkNode, RemoteSCADAHostingName);
 
                 // GetOPCWCF is called before this check and is expected to refresh
                 // m_LastWelreZoVersion. A value of 0 means the service could not be reached, 1
@@ -45,7 +45,7 @@ namespace BeldaTo
                 {
                     // Version 300 or later is not enough on its own. The channel must also report
                     // protobuf support, or the call falls back to the object-array protocol.
-                    if ((this.m_LastWelreZoVersion >= 300 && OPCWCf.UseProtobuf()))
+                    if ((this.m_LastWelreZoVersion >= 300 && OPCWCF.UseProtobuf()))
                     {
                         //  COMMAND   SCRIPT
                         // 329        255329,(packet proto)
@@ -105,7 +105,7 @@ namespace BeldaTo
 
                         byte[] byData = mStream2.ToArray();
 
-                        byte[] byRespData = OPCWCf.SecureFENREVELProtobuf(byData, theUser(), theEncryptedPassword(), !string.IsNullOrEmpty(RemoteSCADAHostingName)); //byte array overload
+                        byte[] byRespData = OPCWCF.SecureFENREVELProtobuf(byData, theUser(), theEncryptedPassword(), !string.IsNullOrEmpty(RemoteSCADAHostingName)); //byte array overload
 
                         // From version 311 on, the response is packed and must be unpacked before
                         // it can be deserialized. A hosted call keys the unpack with the AB
@@ -116,7 +116,7 @@ namespace BeldaTo
                             if (!string.IsNullOrEmpty(RemoteSCADAHostingName))
                                 instanceID = BeldaTo.ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword());
                             else
-                                instanceID = OPCWCf.BaseInstanceID();
+                                instanceID = OPCWCF.BaseInstanceID();
                             try
                             {
                                 byRespData = BeldaTo.ABFunctions.ConfigUnPack(BeldaTo.ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword()), instanceID, byRespData);
@@ -191,10 +191,10 @@ namespace BeldaTo
                     else
                     {
                         if (!string.IsNullOrEmpty(RemoteSCADAHostingName))
-                            objResp = ClassByteConvert.FromByte(OPCWCf.SecureWelreZo(ClassByteConvert.ToByte(new object[] { 2, 1, RemoteSCADAHostingName, "", "SecureGetServiceErrors", oaArgs })));
+                            objResp = ClassByteConvert.FromByte(OPCWCF.SecureWelreZo(ClassByteConvert.ToByte(new object[] { 2, 1, RemoteSCADAHostingName, "", "SecureGetServiceErrors", oaArgs })));
                         else
                         {
-                            objResp = ClassByteConvert.FromByte(OPCWCf.SecureWelreZo(ClassByteConvert.ToByte(new object[] { 1, "SecureGetServiceErrors", oaArgs })));
+                            objResp = ClassByteConvert.FromByte(OPCWCF.SecureWelreZo(ClassByteConvert.ToByte(new object[] { 1, "SecureGetServiceErrors", oaArgs })));
                         }
                     }
                 }
@@ -384,17 +384,17 @@ namespace BeldaTo
             oaArgs[1] = theUser();
             oaArgs[2] = theEncryptedPassword();
 
-            IOPCWCF OPCWCf = null;
+            IOPCWCF OPCWCF = null;
 
             ErrorString = "Success";
 
             try
             {
-                OPCWCf = this.GetOPCWCF(NetworkNode, RemoteSCADAHostingName);
+                OPCWCF = this.GetOPCWCF(NetworkNode, RemoteSCADAHostingName);
 
                 if (this.m_LastWelreZoVersion >= 200)
                 {
-                    if ((this.m_LastWelreZoVersion >= 300 && OPCWCf.UseProtobuf()))
+                    if ((this.m_LastWelreZoVersion >= 300 && OPCWCF.UseProtobuf()))
                     {
                         //  COMMAND   SCRIPT
                         //  330       255330,(packet proto)
@@ -436,7 +436,7 @@ namespace BeldaTo
 
                         byte[] byData = mStream2.ToArray();
 
-                        byte[] byRespData = OPCWCf.SecureFENREVELProtobuf(byData, theUser(), theEncryptedPassword(), !string.IsNullOrEmpty(RemoteSCADAHostingName)); //byte array overload
+                        byte[] byRespData = OPCWCF.SecureFENREVELProtobuf(byData, theUser(), theEncryptedPassword(), !string.IsNullOrEmpty(RemoteSCADAHostingName)); //byte array overload
                         //COMMAND	SCRIPT
                         //330		String Array
 
@@ -456,9 +456,9 @@ namespace BeldaTo
                     else
                     {
                         if (!string.IsNullOrEmpty(RemoteSCADAHostingName))
-                            objResp = ClassByteConvert.FromByte(OPCWCf.SecureWelreZo(ClassByteConvert.ToByte(new object[] { 2, 1, RemoteSCADAHostingName, "", "SecureGetClientUsers", oaArgs })));
+                            objResp = ClassByteConvert.FromByte(OPCWCF.SecureWelreZo(ClassByteConvert.ToByte(new object[] { 2, 1, RemoteSCADAHostingName, "", "SecureGetClientUsers", oaArgs })));
                         else
-                            objResp = ClassByteConvert.FromByte(OPCWCf.SecureWelreZo(ClassByteConvert.ToByte(new object[] { 1, "SecureGetClientUsers", oaArgs })));
+                            objResp = ClassByteConvert.FromByte(OPCWCF.SecureWelreZo(ClassByteConvert.ToByte(new object[] { 1, "SecureGetClientUsers", oaArgs })));
                     }
                 }
                 else if (this.m_LastWelreZoVersion >= 1)
@@ -557,18 +557,18 @@ namespace BeldaTo
             oaArgs[1] = UserName;
             oaArgs[2] = Password;
 
-            IOPCWCF OPCWCf = null;
+            IOPCWCF OPCWCF = null;
             ErrorString = "Success";
 
             try
             {
-                OPCWCf = this.GetOPCWCF(NetworkNode, RemoteSCADAHostingName);
+                OPCWCF = this.GetOPCWCF(NetworkNode, RemoteSCADAHostingName);
 
                 // Versions 1 to 157 get an upgrade message, and version 0 means GetOPCWCF found no
                 // service.
                 if (this.m_LastWelreZoVersion >= 158)
                 {
-                    if ((this.m_LastWelreZoVersion >= 300 && OPCWCf.UseProtobuf()))
+                    if ((this.m_LastWelreZoVersion >= 300 && OPCWCF.UseProtobuf()))
                     {
                         //  COMMAND   SCRIPT
                         //  326       255326,(packet proto)
@@ -616,7 +616,7 @@ namespace BeldaTo
                         // This path has no unpack step for 311 or later, and any service-side
                         // error is returned as the token string with ErrorString still set to
                         // "Success".
-                        byte[] byRespData = OPCWCf.SecureFENREVELProtobuf(byData, theUser(), theEncryptedPassword(), !string.IsNullOrEmpty(RemoteSCADAHostingName)); //byte array overload
+                        byte[] byRespData = OPCWCF.SecureFENREVELProtobuf(byData, theUser(), theEncryptedPassword(), !string.IsNullOrEmpty(RemoteSCADAHostingName)); //byte array overload
 
                         //COMMAND	SCRIPT
                         //326		string
@@ -626,9 +626,9 @@ namespace BeldaTo
                     else
                     {
                         if (!string.IsNullOrEmpty(RemoteSCADAHostingName))
-                            objResp = ClassByteConvert.FromByte(OPCWCf.SecureWelreZo(ClassByteConvert.ToByte(new object[] { 2, 1, RemoteSCADAHostingName, "", "GetWebToken", oaArgs })));
+                            objResp = ClassByteConvert.FromByte(OPCWCF.SecureWelreZo(ClassByteConvert.ToByte(new object[] { 2, 1, RemoteSCADAHostingName, "", "GetWebToken", oaArgs })));
                         else
-                            objResp = ClassByteConvert.FromByte(OPCWCf.SecureWelreZo(ClassByteConvert.ToByte(new object[] { 1, "GetWebToken", oaArgs })));
+                            objResp = ClassByteConvert.FromByte(OPCWCF.SecureWelreZo(ClassByteConvert.ToByte(new object[] { 1, "GetWebToken", oaArgs })));
                     }
                 }
                 else if (this.m_LastWelreZoVersion >= 1)
@@ -724,12 +724,12 @@ namespace BeldaTo
 
             if (string.IsNullOrEmpty(NetworkNode))
                 NetworkNode = "localhost";
-            IOPCWCF OPCWCf = null;
+            IOPCWCF OPCWCF = null;
             ErrorString = "Success";
 
             try
             {
-                OPCWCf = this.GetOPCWCF(NetworkNode, RemoteSCADAHostingName);
+                OPCWCF = this.GetOPCWCF(NetworkNode, RemoteSCADAHostingName);
 
                 if (this.m_LastWelreZoVersion >= 128)
                 {
@@ -748,7 +748,7 @@ namespace BeldaTo
                     // Here the component's credentials authenticate the caller, and
                     // UserNameToCheck and EncryptedPasswordToCheck name the user whose access is
                     // being checked.
-                    if ((this.m_LastWelreZoVersion >= 300 && OPCWCf.UseProtobuf()))
+                    if ((this.m_LastWelreZoVersion >= 300 && OPCWCF.UseProtobuf()))
                     {
                         //  COMMAND   SCRIPT
                         //  327       255327,(packet proto)
@@ -794,7 +794,7 @@ namespace BeldaTo
 
                         byte[] byData = mStream2.ToArray();
 
-                        byte[] byRespData = OPCWCf.SecureFENREVELProtobuf(byData, theUser(), theEncryptedPassword(), !string.IsNullOrEmpty(RemoteSCADAHostingName)); //byte array overload
+                        byte[] byRespData = OPCWCF.SecureFENREVELProtobuf(byData, theUser(), theEncryptedPassword(), !string.IsNullOrEmpty(RemoteSCADAHostingName)); //byte array overload
 
                         //COMMAND	SCRIPT
                         //327		String Array
@@ -806,9 +806,9 @@ namespace BeldaTo
                         // component's own credentials and the method name "CheckTagAccessRead".
                         // The reply is cast straight to a string array.
                         if (!string.IsNullOrEmpty(RemoteSCADAHostingName))
-                            aResp = (string[])ClassByteConvert.FromByte(OPCWCf.SecureWelreZo(ClassByteConvert.ToByte(new object[] { 2, 1, RemoteSCADAHostingName, "", "SecureSetWelreZoObject", new object[] { 1, theUser(), theEncryptedPassword(), "CheckTagAccessRead", aArgs } })));
+                            aResp = (string[])ClassByteConvert.FromByte(OPCWCF.SecureWelreZo(ClassByteConvert.ToByte(new object[] { 2, 1, RemoteSCADAHostingName, "", "SecureSetWelreZoObject", new object[] { 1, theUser(), theEncryptedPassword(), "CheckTagAccessRead", aArgs } })));
                         else
-                            aResp = (string[])ClassByteConvert.FromByte(OPCWCf.SecureWelreZo(ClassByteConvert.ToByte(new object[] { 1, "SecureSetWelreZoObject", new object[] { 1, theUser(), theEncryptedPassword(), "CheckTagAccessRead", aArgs } })));
+                            aResp = (string[])ClassByteConvert.FromByte(OPCWCF.SecureWelreZo(ClassByteConvert.ToByte(new object[] { 1, "SecureSetWelreZoObject", new object[] { 1, theUser(), theEncryptedPassword(), "CheckTagAccessRead", aArgs } })));
                     }
                     if (aResp == null)
                     {
