@@ -109,16 +109,16 @@ namespace BeldaTo
         public object GetDataLogging_Parameter_Value(string Parameter, string Group)
         {
             // The short overloads throw away ErrorString and always use localhost with no relay.
-            string therReturn = "Success";
-            return localGetDataLogging_Parameter_Value(Parameter, Group, "localhost", ref therReturn, "");
+            string ErrorString = "Success";
+            return localGetDataLogging_Parameter_Value(Parameter, Group, "localhost", ref ErrorString, "");
         }
 
         [Description("The GetDataLogging_Parameter_Value Function returns an object value for the Data Logging Group and Parameter specified.\rReturns nothing if service is not reachable.\rParameter is a String of the Parameter Type desired of the Data Logging Group.\rGroup is a String of the Data Logging Group desired.\rNetworkNode is the name of the network node of the FENREVEL Service to connect to.  Leave blank for localhost connection.\rErrorString will be set to Success when function is successful and an error message when in error.\rRemoteSCADAHostingName is the name of the Live Data Cloud FENREVEL Service to connect to.")]
         public object GetDataLogging_Parameter_Value(string Parameter, string Group, string NetworkNode)
         {
             if (string.IsNullOrEmpty(NetworkNode)) { NetworkNode = "localhost"; }
-            string therReturn = "Success";
-            return localGetDataLogging_Parameter_Value(Parameter, Group, NetworkNode, ref therReturn, "");
+            string ErrorString = "Success";
+            return localGetDataLogging_Parameter_Value(Parameter, Group, NetworkNode, ref ErrorString, "");
         }
 
         [Description("The GetDataLogging_Parameter_Value Function returns an object value for the Data Logging Group and Parameter specified.\rReturns nothing if service is not reachable.\rParameter is a String of the Parameter Type desired of the Data Logging Group.\rGroup is a String of the Data Logging Group desired.\rNetworkNode is the name of the network node of the FENREVEL Service to connect to.  Leave blank for localhost connection.\rErrorString will be set to Success when function is successful and an error message when in error.\rRemoteSCADAHostingName is the name of the Live Data Cloud FENREVEL Service to connect to.")]
@@ -308,16 +308,16 @@ namespace BeldaTo
         [Description("The GetDataLogging_Parameter_Values Function returns an array of object values for the Data Logging Group specified.\rThe order of the array corresponds with the GetDataLoggingParameterStrings Function order.\rReturns empty array if service is not reachable.\rGroup is a String of the Data Logging Group desired.\rNetworkNode is the name of the network node of the FENREVEL Service to connect to.  Leave blank for localhost connection.\rErrorString will be set to Success when function is successful and an error message when in error.\rRemoteSCADAHostingName is the name of the Live Data Cloud FENREVEL Service to connect to.")]
         public object[] GetDataLogging_Parameter_Values(string Group)
         {
-            string therReturn = "Success";
-            return localGetDataLogging_Parameter_Values(Group, "localhost", ref therReturn, "");
+            string ErrorString = "Success";
+            return localGetDataLogging_Parameter_Values(Group, "localhost", ref ErrorString, "");
         }
 
         [Description("The GetDataLogging_Parameter_Values Function returns an array of object values for the Data Logging Group specified.\rThe order of the array corresponds with the GetDataLoggingParameterStrings Function order.\rReturns empty array if service is not reachable.\rGroup is a String of the Data Logging Group desired.\rNetworkNode is the name of the network node of the FENREVEL Service to connect to.  Leave blank for localhost connection.\rErrorString will be set to Success when function is successful and an error message when in error.\rRemoteSCADAHostingName is the name of the Live Data Cloud FENREVEL Service to connect to.")]
         public object[] GetDataLogging_Parameter_Values(string Group, string NetworkNode)
         {
             if (string.IsNullOrEmpty(NetworkNode)) { NetworkNode = "localhost"; }
-            string therReturn = "Success";
-            return localGetDataLogging_Parameter_Values(Group, NetworkNode, ref therReturn, "");
+            string ErrorString = "Success";
+            return localGetDataLogging_Parameter_Values(Group, NetworkNode, ref ErrorString, "");
         }
 
         [Description("The GetDataLogging_Parameter_Values Function returns an array of object values for the Data Logging Group specified.\rThe order of the array corresponds with the GetDataLoggingParameterStrings Function order.\rReturns empty array if service is not reachable.\rGroup is a String of the Data Logging Group desired.\rNetworkNode is the name of the network node of the FENREVEL Service to connect to.  Leave blank for localhost connection.\rErrorString will be set to Success when function is successful and an error message when in error.\rRemoteSCADAHostingName is the name of the Live Data Cloud FENREVEL Service to connect to.")]
@@ -549,16 +549,16 @@ namespace BeldaTo
         [Description("The SetDataLogging_Parameter_Value Function sets an object value for the Data Logging Group and Parameter specified.\rReturns -1 if service is not reachable.\rReturns 0 if the Group does not exist or the value did not get set correctly.\rReturns 1 if the function was successful.\rParameter is a String of the Parameter Type desired of the Data Logging Group.\rValue is the desired value to set.\rGroup is a String of the Data Logging Group desired.\rNetworkNode is the name of the network node of the FENREVEL Service to connect to.  Leave blank for localhost connection.\rErrorString will be set to Success when function is successful and an error message when in error.\rRemoteSCADAHostingName is the name of the Live Data Cloud FENREVEL Service to connect to.")]
         public int SetDataLogging_Parameter_Value(string Parameter, object Value, string Group)
         {
-            string therReturn = "Success";
-            return localSetDataLogging_Parameter_Value(Parameter, Value, Group, "localhost", ref therReturn, "");
+            string ErrorString = "Success";
+            return localSetDataLogging_Parameter_Value(Parameter, Value, Group, "localhost", ref ErrorString, "");
         }
 
         [Description("The SetDataLogging_Parameter_Value Function sets an object value for the Data Logging Group and Parameter specified.\rReturns -1 if service is not reachable.\rReturns 0 if the Group does not exist or the value did not get set correctly.\rReturns 1 if the function was successful.\rParameter is a String of the Parameter Type desired of the Data Logging Group.\rValue is the desired value to set.\rGroup is a String of the Data Logging Group desired.\rNetworkNode is the name of the network node of the FENREVEL Service to connect to.  Leave blank for localhost connection.\rErrorString will be set to Success when function is successful and an error message when in error.\rRemoteSCADAHostingName is the name of the Live Data Cloud FENREVEL Service to connect to.")]
         public int SetDataLogging_Parameter_Value(string Parameter, object Value, string Group, string NetworkNode)
         {
             if (string.IsNullOrEmpty(NetworkNode)) { NetworkNode = "localhost"; }
-            string therReturn = "Success";
-            return localSetDataLogging_Parameter_Value(Parameter, Value, Group, NetworkNode, ref therReturn, "");
+            string ErrorString = "Success";
+            return localSetDataLogging_Parameter_Value(Parameter, Value, Group, NetworkNode, ref ErrorString, "");
         }
 
         [Description("The SetDataLogging_Parameter_Value Function sets an object value for the Data Logging Group and Parameter specified.\rReturns -1 if service is not reachable.\rReturns 0 if the Group does not exist or the value did not get set correctly.\rReturns 1 if the function was successful.\rParameter is a String of the Parameter Type desired of the Data Logging Group.\rValue is the desired value to set.\rGroup is a String of the Data Logging Group desired.\rNetworkNode is the name of the network node of the FENREVEL Service to connect to.  Leave blank for localhost connection.\rErrorString will be set to Success when function is successful and an error message when in error.\rRemoteSCADAHostingName is the name of the Live Data Cloud FENREVEL Service to connect to.")]
@@ -719,16 +719,16 @@ namespace BeldaTo
         [Description("The AddDataLoggingField Function adds just one field to an existing Data Logging Group specified that is a wide table format.\rReturns -1 if service is not reachable.\rReturns 0 if the Group does not exist or the value did not get set correctly.\rReturns 1 if the function was successful.\rFieldName is the field name to add to the logging group.\rTagName is the tag name to assign to the field.\rDataType is a string of the field data type.\rStringLength is the length of the string field if the data type is a string.\rGroup is a String of the Data Logging Group desired.\rNetworkNode is the name of the network node of the FENREVEL Service to connect to.  Leave blank for localhost connection.\rErrorString will be set to Success when function is successful and an error message when in error.\rRemoteSCADAHostingName is the name of the Live Data Cloud FENREVEL Service to connect to.")]
         public int AddDataLoggingField(string FieldName, string TagName, string DataType, int StringLength, string Group)
         {
-            string therReturn = "Success";
-            return localAddDataLoggingField(FieldName, TagName, DataType, StringLength, Group, "localhost", ref therReturn, "");
+            string ErrorString = "Success";
+            return localAddDataLoggingField(FieldName, TagName, DataType, StringLength, Group, "localhost", ref ErrorString, "");
         }
 
         [Description("The AddDataLoggingField Function adds just one field to an existing Data Logging Group specified that is a wide table format.\rReturns -1 if service is not reachable.\rReturns 0 if the Group does not exist or the value did not get set correctly.\rReturns 1 if the function was successful.\rFieldName is the field name to add to the logging group.\rTagName is the tag name to assign to the field.\rDataType is a string of the field data type.\rStringLength is the length of the string field if the data type is a string.\rGroup is a String of the Data Logging Group desired.\rNetworkNode is the name of the network node of the FENREVEL Service to connect to.  Leave blank for localhost connection.\rErrorString will be set to Success when function is successful and an error message when in error.\rRemoteSCADAHostingName is the name of the Live Data Cloud FENREVEL Service to connect to.")]
         public int AddDataLoggingField(string FieldName, string TagName, string DataType, int StringLength, string Group, string NetworkNode)
         {
             if (string.IsNullOrEmpty(NetworkNode)) { NetworkNode = "localhost"; }
-            string therReturn = "Success";
-            return localAddDataLoggingField(FieldName, TagName, DataType, StringLength, Group, NetworkNode, ref therReturn, "");
+            string ErrorString = "Success";
+            return localAddDataLoggingField(FieldName, TagName, DataType, StringLength, Group, NetworkNode, ref ErrorString, "");
         }
 
     }

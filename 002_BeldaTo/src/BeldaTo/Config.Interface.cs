@@ -649,7 +649,7 @@ namespace BeldaTo
 						ProtoBuf.Serializer.Serialize(msOP, opPacket);
 						byte[] bytOP = msOP.ToArray();
 						byte[] protoresult = theFENREVEL.SecureFENREVELProtobuf(bytOP, theUser(), theEncryptedPassword(), !string.IsNullOrEmpty(RemoteSCADAHostingName));
-						bool bTheHost2Error = false;
+						bool unpackFailed = false;
 						if (m_LastWelreZoVersion >= 311)
 						{
 							string instanceID = "";
@@ -678,12 +678,12 @@ namespace BeldaTo
 								protoReturnString = new string[2];
 								protoReturnString[0] = "Error";
 								protoReturnString[1] = "Invalid security access.";
-								bTheHost2Error = true;
+								unpackFailed = true;
 							}
 						}
 						// Skipped after an unpack failure, so the error pair built above is not
 						// overwritten by deserializing bytes that could not be unpacked.
-						if (!bTheHost2Error)
+						if (!unpackFailed)
 						{
 							protoReturnString = ProtoBuf.Serializer.Deserialize<string[]>(new System.IO.MemoryStream(protoresult));
 						}

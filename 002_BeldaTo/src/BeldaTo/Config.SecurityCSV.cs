@@ -15,19 +15,19 @@ namespace BeldaTo
 		public string[] SecurityCSVExport(string NetworkNode)
 		{
 			// An empty hosting name means a direct connection with no Live Data Cloud relay.
-			string temp0 = string.Empty;
+			string RemoteSCADAHostingName = string.Empty;
 			if (string.IsNullOrEmpty(NetworkNode))
 			{
 				NetworkNode = OPCModule.csLOCALHOST;
 			}
 			// This overload discards the error text, so failure shows only as an empty array.
 			string ErrorString = OPCModule.csSUCCESS;
-			return localSecurityCSVExport(NetworkNode, ref ErrorString, temp0);
+			return localSecurityCSVExport(NetworkNode, ref ErrorString, RemoteSCADAHostingName);
 		}
 		[Description("The SecurityCSVExport Function returns an array of comma-separated Strings, each String representing all attributes of a Security Group." + "\r" + "This function is to be used in conjuction with the SecurityCSVHeaderString Function." + "\r" + "Returns Empty Array if service is not reachable." + "\r" + "NetworkNode is the name of the network node of the FENREVEL Service to connect to.  Leave blank for localhost connection." + "\r" + "ErrorString will be set to " + OPCModule.csSUCCESS + " when function is successful and an error message when in error." + "\r" + "RemoteSCADAHostingName is the name of the Live Data Cloud FENREVEL Service to connect to.")]
 		public string[] SecurityCSVExport(string NetworkNode, ref string ErrorString)
 		{
-			string temp1 = string.Empty;
+			string RemoteSCADAHostingName = string.Empty;
 			if (string.IsNullOrEmpty(NetworkNode))
 			{
 				NetworkNode = OPCModule.csLOCALHOST;
@@ -37,7 +37,7 @@ namespace BeldaTo
 			{
 				ErrorString = OPCModule.csSUCCESS;
 			}
-			return localSecurityCSVExport(NetworkNode, ref ErrorString, temp1);
+			return localSecurityCSVExport(NetworkNode, ref ErrorString, RemoteSCADAHostingName);
 		}
 
 		[Description("The SecurityCSVExport Function returns an array of comma-separated Strings, each String representing all attributes of a Security Group." + "\r" + "This function is to be used in conjuction with the SecurityCSVHeaderString Function." + "\r" + "Returns Empty Array if service is not reachable." + "\r" + "NetworkNode is the name of the network node of the FENREVEL Service to connect to.  Leave blank for localhost connection." + "\r" + "ErrorString will be set to " + OPCModule.csSUCCESS + " when function is successful and an error message when in error." + "\r" + "RemoteSCADAHostingName is the name of the Live Data Cloud FENREVEL Service to connect to.")]
@@ -298,25 +298,25 @@ namespace BeldaTo
 		[Description("The SecurityUsersCSVExport Function returns an array of comma-separated Strings, each String representing all attributes of a Security User." + "\r" + "This function is to be used in conjuction with the SecurityUsersCSVHeaderString Function." + "\r" + "Returns Empty Array if service is not reachable." + "\r" + "NetworkNode is the name of the network node of the FENREVEL Service to connect to.  Leave blank for localhost connection." + "\r" + "ErrorString will be set to " + OPCModule.csSUCCESS + " when function is successful and an error message when in error." + "\r" + "RemoteSCADAHostingName is the name of the Live Data Cloud FENREVEL Service to connect to.")]
 		public string[] SecurityUsersCSVExport()
 		{
-			string temp2 = string.Empty;
+			string RemoteSCADAHostingName = string.Empty;
 			string ErrorString = OPCModule.csSUCCESS;
-			return localSecurityUsersCSVExport(OPCModule.csLOCALHOST, ref ErrorString, temp2);
+			return localSecurityUsersCSVExport(OPCModule.csLOCALHOST, ref ErrorString, RemoteSCADAHostingName);
 		}
 		[Description("The SecurityUsersCSVExport Function returns an array of comma-separated Strings, each String representing all attributes of a Security User." + "\r" + "This function is to be used in conjuction with the SecurityUsersCSVHeaderString Function." + "\r" + "Returns Empty Array if service is not reachable." + "\r" + "NetworkNode is the name of the network node of the FENREVEL Service to connect to.  Leave blank for localhost connection." + "\r" + "ErrorString will be set to " + OPCModule.csSUCCESS + " when function is successful and an error message when in error." + "\r" + "RemoteSCADAHostingName is the name of the Live Data Cloud FENREVEL Service to connect to.")]
 		public string[] SecurityUsersCSVExport(string NetworkNode)
 		{
-			string temp3 = string.Empty;
+			string RemoteSCADAHostingName = string.Empty;
 			if (string.IsNullOrEmpty(NetworkNode))
 			{
 				NetworkNode = OPCModule.csLOCALHOST;
 			}
 			string ErrorString = OPCModule.csSUCCESS;
-			return localSecurityUsersCSVExport(NetworkNode, ref ErrorString, temp3);
+			return localSecurityUsersCSVExport(NetworkNode, ref ErrorString, RemoteSCADAHostingName);
 		}
 		[Description("The SecurityUsersCSVExport Function returns an array of comma-separated Strings, each String representing all attributes of a Security User." + "\r" + "This function is to be used in conjuction with the SecurityUsersCSVHeaderString Function." + "\r" + "Returns Empty Array if service is not reachable." + "\r" + "NetworkNode is the name of the network node of the FENREVEL Service to connect to.  Leave blank for localhost connection." + "\r" + "ErrorString will be set to " + OPCModule.csSUCCESS + " when function is successful and an error message when in error." + "\r" + "RemoteSCADAHostingName is the name of the Live Data Cloud FENREVEL Service to connect to.")]
 		public string[] SecurityUsersCSVExport(string NetworkNode, ref string ErrorString)
 		{
-			string temp4 = string.Empty;
+			string RemoteSCADAHostingName = string.Empty;
 			if (string.IsNullOrEmpty(NetworkNode))
 			{
 				NetworkNode = OPCModule.csLOCALHOST;
@@ -325,7 +325,7 @@ namespace BeldaTo
 			{
 				ErrorString = OPCModule.csSUCCESS;
 			}
-			return localSecurityUsersCSVExport(NetworkNode, ref ErrorString, temp4);
+			return localSecurityUsersCSVExport(NetworkNode, ref ErrorString, RemoteSCADAHostingName);
 		}
 
 		[Description("The SecurityUsersCSVExport Function returns an array of comma-separated Strings, each String representing all attributes of a Security User." + "\r" + "This function is to be used in conjuction with the SecurityUsersCSVHeaderString Function." + "\r" + "Returns Empty Array if service is not reachable." + "\r" + "NetworkNode is the name of the network node of the FENREVEL Service to connect to.  Leave blank for localhost connection." + "\r" + "ErrorString will be set to " + OPCModule.csSUCCESS + " when function is successful and an error message when in error." + "\r" + "RemoteSCADAHostingName is the name of the Live Data Cloud FENREVEL Service to connect to.")]
@@ -540,25 +540,25 @@ namespace BeldaTo
 		[Description("The SecurityCSVImport Function is used to import comma-separated strings to the Security configuration." + "\r" + "Returns a status String describing the success or failure of the import." + "\r" + "Returns Empty String if service is not reachable." + "\r" + "CSVStrings is an array of comma-separated Strings." + "\r" + "The first String in the passed array must be a header String with the unique heading columns that can be obtained with the SecurityCSVHeaderString Function." + "\r" + "Import all or just a few selected columns, but as a minimum the Security Group Name column must be specified." + "\r" + "NetworkNode is the name of the network node of the FENREVEL Service to connect to.  Leave blank for localhost connection." + "\r" + "ErrorString will be set to " + OPCModule.csSUCCESS + " when function is successful and an error message when in error." + "\r" + "RemoteSCADAHostingName is the name of the Live Data Cloud FENREVEL Service to connect to.")]
 		public string SecurityCSVImport(string[] CSVStrings)
 		{
-			string temp6 = string.Empty;
+			string RemoteSCADAHostingName = string.Empty;
 			string ErrorString = OPCModule.csSUCCESS;
-			return localSecurityCSVImport(CSVStrings, OPCModule.csLOCALHOST, ref ErrorString, temp6);
+			return localSecurityCSVImport(CSVStrings, OPCModule.csLOCALHOST, ref ErrorString, RemoteSCADAHostingName);
 		}
 		[Description("The SecurityCSVImport Function is used to import comma-separated strings to the Security configuration." + "\r" + "Returns a status String describing the success or failure of the import." + "\r" + "Returns Empty String if service is not reachable." + "\r" + "CSVStrings is an array of comma-separated Strings." + "\r" + "The first String in the passed array must be a header String with the unique heading columns that can be obtained with the SecurityCSVHeaderString Function." + "\r" + "Import all or just a few selected columns, but as a minimum the Security Group Name column must be specified." + "\r" + "NetworkNode is the name of the network node of the FENREVEL Service to connect to.  Leave blank for localhost connection." + "\r" + "ErrorString will be set to " + OPCModule.csSUCCESS + " when function is successful and an error message when in error." + "\r" + "RemoteSCADAHostingName is the name of the Live Data Cloud FENREVEL Service to connect to.")]
 		public string SecurityCSVImport(string[] CSVStrings, string NetworkNode)
 		{
-			string temp7 = string.Empty;
+			string RemoteSCADAHostingName = string.Empty;
 			if (string.IsNullOrEmpty(NetworkNode))
 			{
 				NetworkNode = OPCModule.csLOCALHOST;
 			}
 			string ErrorString = OPCModule.csSUCCESS;
-			return localSecurityCSVImport(CSVStrings, NetworkNode, ref ErrorString, temp7);
+			return localSecurityCSVImport(CSVStrings, NetworkNode, ref ErrorString, RemoteSCADAHostingName);
 		}
 		[Description("The SecurityCSVImport Function is used to import comma-separated strings to the Security configuration." + "\r" + "Returns a status String describing the success or failure of the import." + "\r" + "Returns Empty String if service is not reachable." + "\r" + "CSVStrings is an array of comma-separated Strings." + "\r" + "The first String in the passed array must be a header String with the unique heading columns that can be obtained with the SecurityCSVHeaderString Function." + "\r" + "Import all or just a few selected columns, but as a minimum the Security Group Name column must be specified." + "\r" + "NetworkNode is the name of the network node of the FENREVEL Service to connect to.  Leave blank for localhost connection." + "\r" + "ErrorString will be set to " + OPCModule.csSUCCESS + " when function is successful and an error message when in error." + "\r" + "RemoteSCADAHostingName is the name of the Live Data Cloud FENREVEL Service to connect to.")]
 		public string SecurityCSVImport(string[] CSVStrings, string NetworkNode, ref string ErrorString)
 		{
-			string temp8 = string.Empty;
+			string RemoteSCADAHostingName = string.Empty;
 			if (string.IsNullOrEmpty(NetworkNode))
 			{
 				NetworkNode = OPCModule.csLOCALHOST;
@@ -567,7 +567,7 @@ namespace BeldaTo
 			{
 				ErrorString = OPCModule.csSUCCESS;
 			}
-			return localSecurityCSVImport(CSVStrings, NetworkNode, ref ErrorString, temp8);
+			return localSecurityCSVImport(CSVStrings, NetworkNode, ref ErrorString, RemoteSCADAHostingName);
 		}
 
 		[Description("The SecurityCSVImport Function is used to import comma-separated strings to the Security configuration." + "\r" + "Returns a status String describing the success or failure of the import." + "\r" + "Returns Empty String if service is not reachable." + "\r" + "CSVStrings is an array of comma-separated Strings." + "\r" + "The first String in the passed array must be a header String with the unique heading columns that can be obtained with the SecurityCSVHeaderString Function." + "\r" + "Import all or just a few selected columns, but as a minimum the Security Group Name column must be specified." + "\r" + "NetworkNode is the name of the network node of the FENREVEL Service to connect to.  Leave blank for localhost connection." + "\r" + "ErrorString will be set to " + OPCModule.csSUCCESS + " when function is successful and an error message when in error." + "\r" + "RemoteSCADAHostingName is the name of the Live Data Cloud FENREVEL Service to connect to.")]
@@ -723,27 +723,27 @@ namespace BeldaTo
 		[Description("The SecurityUsersCSVImport Function is used to import comma-separated strings to the Security User configuration." + "\r" + "Returns a status String describing the success or failure of the import." + "\r" + "Returns Empty String if service is not reachable." + "\r" + "CSVStrings is an array of comma-separated Strings." + "\r" + "The first String in the passed array must be a header String with the unique heading columns that can be obtained with the SecurityUsersCSVHeaderString Function." + "\r" + "Import all or just a few selected columns, but as a minimum the Security User Name column must be specified." + "\r" + "NetworkNode is the name of the network node of the FENREVEL Service to connect to.  Leave blank for localhost connection." + "\r" + "ErrorString will be set to " + OPCModule.csSUCCESS + " when function is successful and an error message when in error." + "\r" + "RemoteSCADAHostingName is the name of the Live Data Cloud FENREVEL Service to connect to.")]
 		public string SecurityUsersCSVImport(string[] CSVStrings)
 		{
-			string temp10 = string.Empty;
+			string RemoteSCADAHostingName = string.Empty;
 			string ErrorString = OPCModule.csSUCCESS;
 			// User import overloads pass straight on to the user import worker, with localhost as
 			// the default node and no relay host.
-			return localSecurityUsersCSVImport(CSVStrings, OPCModule.csLOCALHOST, ref ErrorString, temp10);
+			return localSecurityUsersCSVImport(CSVStrings, OPCModule.csLOCALHOST, ref ErrorString, RemoteSCADAHostingName);
 		}
 		[Description("The SecurityUsersCSVImport Function is used to import comma-separated strings to the Security User configuration." + "\r" + "Returns a status String describing the success or failure of the import." + "\r" + "Returns Empty String if service is not reachable." + "\r" + "CSVStrings is an array of comma-separated Strings." + "\r" + "The first String in the passed array must be a header String with the unique heading columns that can be obtained with the SecurityUsersCSVHeaderString Function." + "\r" + "Import all or just a few selected columns, but as a minimum the Security User Name column must be specified." + "\r" + "NetworkNode is the name of the network node of the FENREVEL Service to connect to.  Leave blank for localhost connection." + "\r" + "ErrorString will be set to " + OPCModule.csSUCCESS + " when function is successful and an error message when in error." + "\r" + "RemoteSCADAHostingName is the name of the Live Data Cloud FENREVEL Service to connect to.")]
 		public string SecurityUsersCSVImport(string[] CSVStrings, string NetworkNode)
 		{
-			string temp11 = string.Empty;
+			string RemoteSCADAHostingName = string.Empty;
 			if (string.IsNullOrEmpty(NetworkNode))
 			{
 				NetworkNode = OPCModule.csLOCALHOST;
 			}
 			string ErrorString = OPCModule.csSUCCESS;
-			return localSecurityUsersCSVImport(CSVStrings, NetworkNode, ref ErrorString, temp11);
+			return localSecurityUsersCSVImport(CSVStrings, NetworkNode, ref ErrorString, RemoteSCADAHostingName);
 		}
 		[Description("The SecurityUsersCSVImport Function is used to import comma-separated strings to the Security User configuration." + "\r" + "Returns a status String describing the success or failure of the import." + "\r" + "Returns Empty String if service is not reachable." + "\r" + "CSVStrings is an array of comma-separated Strings." + "\r" + "The first String in the passed array must be a header String with the unique heading columns that can be obtained with the SecurityUsersCSVHeaderString Function." + "\r" + "Import all or just a few selected columns, but as a minimum the Security User Name column must be specified." + "\r" + "NetworkNode is the name of the network node of the FENREVEL Service to connect to.  Leave blank for localhost connection." + "\r" + "ErrorString will be set to " + OPCModule.csSUCCESS + " when function is successful and an error message when in error." + "\r" + "RemoteSCADAHostingName is the name of the Live Data Cloud FENREVEL Service to connect to.")]
 		public string SecurityUsersCSVImport(string[] CSVStrings, string NetworkNode, ref string ErrorString)
 		{
-			string temp12 = string.Empty;
+			string RemoteSCADAHostingName = string.Empty;
 			if (string.IsNullOrEmpty(NetworkNode))
 			{
 				NetworkNode = OPCModule.csLOCALHOST;
@@ -752,7 +752,7 @@ namespace BeldaTo
 			{
 				ErrorString = OPCModule.csSUCCESS;
 			}
-			return localSecurityUsersCSVImport(CSVStrings, NetworkNode, ref ErrorString, temp12);
+			return localSecurityUsersCSVImport(CSVStrings, NetworkNode, ref ErrorString, RemoteSCADAHostingName);
 		}
 
 		[Description("The SecurityUsersCSVImport Function is used to import comma-separated strings to the Security User configuration." + "\r" + "Returns a status String describing the success or failure of the import." + "\r" + "Returns Empty String if service is not reachable." + "\r" + "CSVStrings is an array of comma-separated Strings." + "\r" + "The first String in the passed array must be a header String with the unique heading columns that can be obtained with the SecurityUsersCSVHeaderString Function." + "\r" + "Import all or just a few selected columns, but as a minimum the Security User Name column must be specified." + "\r" + "NetworkNode is the name of the network node of the FENREVEL Service to connect to.  Leave blank for localhost connection." + "\r" + "ErrorString will be set to " + OPCModule.csSUCCESS + " when function is successful and an error message when in error." + "\r" + "RemoteSCADAHostingName is the name of the Live Data Cloud FENREVEL Service to connect to.")]

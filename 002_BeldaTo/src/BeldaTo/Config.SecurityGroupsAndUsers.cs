@@ -776,17 +776,17 @@ namespace BeldaTo
                     }
                     else
                     {
-                        object[] oIndyNames = null;
+                        object[] headerReply = null;
                         if (!string.IsNullOrEmpty(RemoteSCADAHostingName))
                         {
-                            oIndyNames = ClassByteConvert.FromByte(opcwcf.SecureWelreZo(ClassByteConvert.ToByte(new object[] { 2, 1, RemoteSCADAHostingName, "", "CSVSecurityHeaderString", new object[] { 1 } })));
+                            headerReply = ClassByteConvert.FromByte(opcwcf.SecureWelreZo(ClassByteConvert.ToByte(new object[] { 2, 1, RemoteSCADAHostingName, "", "CSVSecurityHeaderString", new object[] { 1 } })));
                         }
                         else
                         {
-                            oIndyNames = ClassByteConvert.FromByte(opcwcf.SecureWelreZo(ClassByteConvert.ToByte(new object[] { 1, "CSVSecurityHeaderString", new object[] { 1 } })));
+                            headerReply = ClassByteConvert.FromByte(opcwcf.SecureWelreZo(ClassByteConvert.ToByte(new object[] { 1, "CSVSecurityHeaderString", new object[] { 1 } })));
                         }
                         // The legacy reply's first element holds the header line.
-                        returnHeadString = Convert.ToString(oIndyNames[0]);
+                        returnHeadString = Convert.ToString(headerReply[0]);
                     }
                 }
                 else
@@ -879,17 +879,17 @@ namespace BeldaTo
                     }
                     else
                     {
-                        object[] oIndyNames = null;
+                        object[] headerReply = null;
                         if (!string.IsNullOrEmpty(RemoteSCADAHostingName))
                         {
-                            oIndyNames = ClassByteConvert.FromByte(opcwcf.SecureWelreZo(ClassByteConvert.ToByte(new object[] { 2, 1, RemoteSCADAHostingName, "", "CSVUserHeaderString", new object[] { 1 } })));
+                            headerReply = ClassByteConvert.FromByte(opcwcf.SecureWelreZo(ClassByteConvert.ToByte(new object[] { 2, 1, RemoteSCADAHostingName, "", "CSVUserHeaderString", new object[] { 1 } })));
                         }
                         else
                         {
-                            oIndyNames = ClassByteConvert.FromByte(opcwcf.SecureWelreZo(ClassByteConvert.ToByte(new object[] { 1, "CSVUserHeaderString", new object[] { 1 } })));
+                            headerReply = ClassByteConvert.FromByte(opcwcf.SecureWelreZo(ClassByteConvert.ToByte(new object[] { 1, "CSVUserHeaderString", new object[] { 1 } })));
                         }
                         // The legacy reply's first element holds the header line.
-                        returnHeadString = Convert.ToString(oIndyNames[0]);
+                        returnHeadString = Convert.ToString(headerReply[0]);
                     }
                 }
                 else

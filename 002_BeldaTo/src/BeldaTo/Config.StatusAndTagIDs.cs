@@ -585,21 +585,21 @@ namespace BeldaTo
                             // A null Strings entry becomes an empty string[]. This lets every
                             // entry be cast to string[], and it keeps the positions aligned with
                             // the requested TagIDs.
-                            object[] xTemp3 = new object[sTemp.ArrayOfStringArrays.Length];
+                            object[] namesPerID = new object[sTemp.ArrayOfStringArrays.Length];
 
                             for (int k = 0; k < sTemp.ArrayOfStringArrays.Length; k++)
                             {
                                 if (sTemp.ArrayOfStringArrays[k].Strings == null)
                                 {
                                     string[] tempstrings = new string[0];
-                                    xTemp3[k] = tempstrings;
+                                    namesPerID[k] = tempstrings;
                                 }
                                 else
                                 {
-                                    xTemp3[k] = sTemp.ArrayOfStringArrays[k].Strings;
+                                    namesPerID[k] = sTemp.ArrayOfStringArrays[k].Strings;
                                 }
                             }
-                            ReturnT[1] = xTemp3;
+                            ReturnT[1] = namesPerID;
                         }
                         else
                         {

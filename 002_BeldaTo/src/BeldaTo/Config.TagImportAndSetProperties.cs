@@ -246,8 +246,7 @@ namespace BeldaTo
 					sendVal.TagGroup = TagGroup;
 					sendVal.PollRate = PollRate;
 					// The enum is sent as its integer value in the protobuf message.
-					int rsT = (int)RSLogixType;
-					sendVal.RSLogixType = rsT;
+					sendVal.RSLogixType = (int)RSLogixType;
 					sendVal.DriverInterface = DriverInterface;
 					System.IO.MemoryStream stream = new System.IO.MemoryStream();
 					ProtoBuf.Serializer.Serialize<Import_AB_Tags>(stream, sendVal);

@@ -70,9 +70,9 @@ namespace BeldaTo
 						PacketToSend.DataAsBytes = localSecBytes;
 
 						ProtoBuf.Serializer.Serialize(theStream, PacketToSend);
-						byte[] the1Bytes = theStream.ToArray();
+						byte[] packetBytes = theStream.ToArray();
 
-						returnedStringArray = ProtoBuf.Serializer.Deserialize<string[]>(new MemoryStream(WelreZo.SecureFENREVELProtobuf(the1Bytes, theUser(), theEncryptedPassword(), !string.IsNullOrEmpty(RemoteSCADAHostingName))));
+						returnedStringArray = ProtoBuf.Serializer.Deserialize<string[]>(new MemoryStream(WelreZo.SecureFENREVELProtobuf(packetBytes, theUser(), theEncryptedPassword(), !string.IsNullOrEmpty(RemoteSCADAHostingName))));
 					} else if (!string.IsNullOrEmpty(RemoteSCADAHostingName)) {
 returnedStringArray = (string[])ClassByteConvert.FromByte(WelreZo.SecureWelreZo(ClassByteConvert.ToByte(new object[] {
 2,
@@ -194,9 +194,9 @@ CSVStrings
 						PacketToSend.DataAsBytes = localSecBytes;
 
 						ProtoBuf.Serializer.Serialize(theStream, PacketToSend);
-						byte[] the1Bytes = theStream.ToArray();
+						byte[] packetBytes = theStream.ToArray();
 
-						returnedStringArray = ProtoBuf.Serializer.Deserialize<string[]>(new MemoryStream(WelreZo.SecureFENREVELProtobuf(the1Bytes, theUser(), theEncryptedPassword(), !string.IsNullOrEmpty(RemoteSCADAHostingName))));
+						returnedStringArray = ProtoBuf.Serializer.Deserialize<string[]>(new MemoryStream(WelreZo.SecureFENREVELProtobuf(packetBytes, theUser(), theEncryptedPassword(), !string.IsNullOrEmpty(RemoteSCADAHostingName))));
 					} else if (!string.IsNullOrEmpty(RemoteSCADAHostingName)) {
 returnedStringArray = (string[])ClassByteConvert.FromByte(WelreZo.SecureWelreZo(ClassByteConvert.ToByte(new object[] {
 2,
@@ -311,9 +311,9 @@ ConfigurationFilePath
 						PacketToSend.DataAsBytes = localSecBytes;
 
 						ProtoBuf.Serializer.Serialize(theStream, PacketToSend);
-						byte[] the1Bytes = theStream.ToArray();
+						byte[] packetBytes = theStream.ToArray();
 
-						returnedStringArray = ProtoBuf.Serializer.Deserialize<string[]>(new MemoryStream(WelreZo.SecureFENREVELProtobuf(the1Bytes, theUser(), theEncryptedPassword(), !string.IsNullOrEmpty(RemoteSCADAHostingName))));
+						returnedStringArray = ProtoBuf.Serializer.Deserialize<string[]>(new MemoryStream(WelreZo.SecureFENREVELProtobuf(packetBytes, theUser(), theEncryptedPassword(), !string.IsNullOrEmpty(RemoteSCADAHostingName))));
 					} else if (!string.IsNullOrEmpty(RemoteSCADAHostingName)) {
 returnedStringArray = (string[])ClassByteConvert.FromByte(WelreZo.SecureWelreZo(ClassByteConvert.ToByte(new object[] {
 2,
@@ -401,9 +401,9 @@ ConfigurationFilePath
 						}
 						PacketToSend.CommandNumber = 182;
 						ProtoBuf.Serializer.Serialize(theStream, PacketToSend);
-						byte[] the1Bytes = theStream.ToArray();
+						byte[] packetBytes = theStream.ToArray();
 
-						return ProtoBuf.Serializer.Deserialize<string>(new MemoryStream(WelreZo.SecureFENREVELProtobuf(the1Bytes, theUser(), theEncryptedPassword(), !string.IsNullOrEmpty(RemoteSCADAHostingName))));
+						return ProtoBuf.Serializer.Deserialize<string>(new MemoryStream(WelreZo.SecureFENREVELProtobuf(packetBytes, theUser(), theEncryptedPassword(), !string.IsNullOrEmpty(RemoteSCADAHostingName))));
 					} else {
 						object[] returnedData = null;
 						if (!string.IsNullOrEmpty(RemoteSCADAHostingName)) {
@@ -526,9 +526,9 @@ theEncryptedPassword(),
 						PacketToSend.DataAsBytes = localSecBytes;
 
 						ProtoBuf.Serializer.Serialize(theStream, PacketToSend);
-						byte[] the1Bytes = theStream.ToArray();
+						byte[] packetBytes = theStream.ToArray();
 
-						byte[] theReturnedBytes = WelreZo.SecureFENREVELProtobuf(the1Bytes, theUser(), theEncryptedPassword(), !string.IsNullOrEmpty(RemoteSCADAHostingName));
+						byte[] theReturnedBytes = WelreZo.SecureFENREVELProtobuf(packetBytes, theUser(), theEncryptedPassword(), !string.IsNullOrEmpty(RemoteSCADAHostingName));
 						bool ErrorOccurred = false;
 						string[] theStringArray = null;
 						if (m_LastWelreZoVersion >= 311) {
