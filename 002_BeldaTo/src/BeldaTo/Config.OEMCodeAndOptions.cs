@@ -560,7 +560,7 @@ namespace BeldaTo
         private object[] localGetOptions(bool ReturnValuesAsCSVStrings, string NetworkNode, ref string ErrorString, string RemoteSCADAHostingName) //Backwards compatible pos Version 311
         {
             // ErrorString Will Be Set, if error return Empty Array
-            object[] Export = new object[0];
+            object[] emptyResult = new object[0];
             object[] Results = null;
             if (String.IsNullOrEmpty(NetworkNode)) {
                 NetworkNode = "localhost";
@@ -768,7 +768,7 @@ namespace BeldaTo
                     // In that case this reports the service as unreachable rather than as too old.
                     if (m_LastWelreZoVersion < 1) {
                         ErrorString = "Unable to access service";
-                        return Export;
+                        return emptyResult;
 
                     }
                     else if (ReturnValuesAsCSVStrings) {
@@ -779,7 +779,7 @@ namespace BeldaTo
                     else {
                         ErrorString = "The version of the FENREVEL Engine does not support this function.  Update FENREVEL Engine to version 16.0.0.3 or greater.";
                     }
-                    return Export;
+                    return emptyResult;
                 }
             }
             catch (Exception e) {
@@ -791,13 +791,13 @@ namespace BeldaTo
                 // Failures return the empty array straight away, so the Results check at the end
                 // is never reached with stale data.
                 ErrorString = "Error obtaing options, Exception: " + e.Message;
-                return Export;
+                return emptyResult;
             }
 
             // Callers always get an array and never null. The array is empty on any failure, and
             // ErrorString says why.
             if (Results is null) {
-                return Export;
+                return emptyResult;
             }
             else {
                 return Results;
