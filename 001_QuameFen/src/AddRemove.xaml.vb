@@ -36,7 +36,7 @@ Partial Public Class PropertyForm
         Else
             ' An item counts as a tag only when its runtime type's full name equals
             ' m_TagControlType.
-            isTagSelected = (TV.SelectedItem.GetType.FullName = m_TagControlType)
+            isTagSelected = (TV.SelectedItem IsNot Nothing AndAlso TV.SelectedItem.GetType.FullName = m_TagControlType)
             If isTagSelected Then configItem = TV.SelectedItem
         End If
         Dim GroupPath As String = ""
@@ -271,6 +271,7 @@ Partial Public Class PropertyForm
                     ' ServiceAddTag takes the group and bare name separately. After it, TagName
                     ' becomes the full path used for SetProperties and the tree lookup.
                     If Not ServiceAddTag(GroupPathName, TagName, True) Then
+                        m_UpdateValueTimer.Enabled = True
                         Exit Sub
                     End If
                     If GroupPathName <> "" Then
