@@ -280,6 +280,7 @@ Public Class AlarmGroupBrowser
             ButtonSelectNode.Background = Brushes.Green
         Catch ex As Exception
             Try
+                CloseServiceConnection()
                 m_OPCWCF = Nothing
             Catch
 
@@ -364,6 +365,7 @@ Public Class AlarmGroupBrowser
                         ButtonSelectNode.Background = Brushes.Firebrick
                         ButtonSelectRemoteSCADANode.Background = Brushes.Gray
                         m_RemoteSCADAHostNameSelected = ""
+                        CloseServiceConnection()
                         m_OPCWCF = Nothing
                     End Try
                     If Not ResultNodes Is Nothing Then
@@ -549,6 +551,7 @@ Public Class AlarmGroupBrowser
             m_RemoteSCADAHostNameSelected = ""
             ServiceNodeRetrieved = ""
             Try
+                CloseServiceConnection()
                 m_OPCWCF = Nothing
             Catch
 
@@ -560,6 +563,10 @@ Public Class AlarmGroupBrowser
                 Dim PortNumber As Integer = 58727
                 Try
                     BackupPortNumber = Convert.ToInt32(TextBoxBackupPort.Text)
+                Catch ex As Exception
+
+                End Try
+                Try
                     PortNumber = Convert.ToInt32(TextBoxTCPPort.Text)
                 Catch ex As Exception
 
@@ -574,6 +581,11 @@ Public Class AlarmGroupBrowser
                     HostName = NetworkNode.Remove(LastIndexOfColon)
                     LastIndexOfColon = HostName.LastIndexOf(":")
                     If LastIndexOfColon > -1 Then
+                        Try
+                            BackupPortNumberUsed = Convert.ToInt32(portstr)
+                        Catch
+
+                        End Try
                         portstr = HostName.Remove(0, LastIndexOfColon + 1)
                         HostName = HostName.Remove(LastIndexOfColon)
                     End If
@@ -700,6 +712,7 @@ Public Class AlarmGroupBrowser
                         Dim secureversion() As Object = FromByte(m_OPCWCF.SecureWelreZo(ToByte(version_params1)))
                         m_LastSelectedWelreZoVersion = secureversion(0)
                     Catch ex As Exception
+                        m_LastSelectedWelreZoVersion = 0
 
                         If CheckResult = ENextConnectionType.NextConnectionType_UseTCP Then 'We tried to connect with TCP using the Main Port Number
                             'We could not validate (WelreZoVersion>=1) using TCP using the Main Port so try using Backup Port Number
@@ -707,6 +720,7 @@ Public Class AlarmGroupBrowser
                             If CheckResult = ENextConnectionType.NextConnectionType_UseBackup Then
                                 CheckBoxUseBackup.Foreground = Brushes.LimeGreen
                                 CheckBoxUseTCP.Foreground = New SolidColorBrush(System.Windows.Media.Color.FromArgb(255, 214, 214, 214))
+                                CloseServiceConnection()
                                 Dim tcpC As New OASTCPClient
                                 tcpC.Connect(HostName, BackupPortNumberUsed)
                                 m_OPCWCF = tcpC
@@ -746,7 +760,7 @@ Public Class AlarmGroupBrowser
                         End If
                     End Try
                 End If
-
+                If m_LastSelectedWelreZoVersion < 1 Then Throw New Exception("Unable to retrieve the service version")
 
                 ServiceNodeRetrieved = NetworkNode
 
@@ -754,6 +768,7 @@ Public Class AlarmGroupBrowser
                 ButtonSelectNode.Background = Brushes.Firebrick
                 ButtonSelectRemoteSCADANode.Background = Brushes.Gray
                 m_RemoteSCADAHostNameSelected = ""
+                CloseServiceConnection()
                 m_OPCWCF = Nothing
                 Return False
             End Try
@@ -761,6 +776,17 @@ Public Class AlarmGroupBrowser
             Return True
         End If
     End Function
+
+    Private Sub CloseServiceConnection()
+        Try
+            If TypeOf m_OPCWCF Is OASTCPClient Then
+                DirectCast(m_OPCWCF, OASTCPClient).Close()
+            ElseIf TypeOf m_OPCWCF Is ICommunicationObject Then
+                DirectCast(m_OPCWCF, ICommunicationObject).Abort()
+            End If
+        Catch
+        End Try
+    End Sub
 
     Private Sub ComboBoxNetworkNodes_SelectedIndexChanged(sender As Object, e As EventArgs) Handles ComboBoxNetworkNodes.SelectionChanged
         If m_LoadedOnce = True Then
