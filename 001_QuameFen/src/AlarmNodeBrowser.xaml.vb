@@ -174,6 +174,7 @@ Public Class NetworkNodesBrowser
         ButtonSelectNode.Background = Brushes.Firebrick
         ServiceNodeRetrieved = ""
         Try
+            CloseService(m_OPCWCF)
             m_OPCWCF = Nothing
         Catch
         End Try
@@ -355,6 +356,7 @@ Public Class NetworkNodesBrowser
                             CheckBoxUseBackup.Foreground = Brushes.LimeGreen
                             CheckBoxUseTCP.Foreground = New SolidColorBrush(Color.FromArgb(255, 214, 214, 214))
 
+                            CloseService(m_OPCWCF)
                             Dim tcpClient As New OASTCP.OASTCPClient
                             tcpClient.Connect(LastNode, PortToSave)
                             m_OPCWCF = tcpClient
@@ -395,6 +397,7 @@ Public Class NetworkNodesBrowser
 
         Catch ex As Exception
             ButtonSelectNode.Background = Brushes.Firebrick
+            CloseService(m_OPCWCF)
             m_OPCWCF = Nothing
             ProgressRing.Visibility = Visibility.Collapsed
             ProgressRing.IsActive = False
@@ -409,6 +412,17 @@ Public Class NetworkNodesBrowser
         ProgressRing.IsActive = False
         Return True
     End Function
+
+    Private Shared Sub CloseService(ByVal service As IOPCWCF)
+        Try
+            If TypeOf service Is OASTCPClient Then
+                DirectCast(service, OASTCPClient).Close()
+            ElseIf TypeOf service Is ICommunicationObject Then
+                DirectCast(service, ICommunicationObject).Abort()
+            End If
+        Catch
+        End Try
+    End Sub
 
     Private Sub tbNetworkNodes_Changed(sender As Object, e As TextChangedEventArgs) Handles tbNetworkNodes.TextChanged
         ButtonSelectNode.Background = Brushes.Green
