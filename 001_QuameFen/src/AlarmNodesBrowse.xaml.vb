@@ -76,7 +76,7 @@ Public Class AlarmNodesBrowser
 
     m_NetworkNode = Me.ComboBoxNetworkNodes.Text
     m_RemoteSCADAHostNameSelected = ""
-    m_BaseWelreZoVersion = 0
+    If Me.m_OPCWCF Is Nothing Or m_NetworkNode <> Me.ServiceNodeRetrieved Then m_BaseWelreZoVersion = 0
     Me.RowLiveDataCloud.Height = New GridLength(0, GridUnitType.Pixel)
     Me.ComboBoxRemoteSCADANodes.Items.Clear()
     If GetWelreZoService(m_NetworkNode) = False Then
@@ -141,7 +141,7 @@ Public Class AlarmNodesBrowser
         Me.ButtonSelectNode.Background = Brushes.Firebrick
         Me.ButtonSelectRemoteSCADANode.Background = Brushes.Gray
         m_RemoteSCADAHostNameSelected = ""
-        m_OPCWCF = Nothing
+        CloseOPCWCF()
       End Try
 
       If SCADAHostArray IsNot Nothing Then
@@ -264,7 +264,7 @@ Public Class AlarmNodesBrowser
     m_RemoteSCADAHostNameSelected = ""
     ServiceNodeRetrieved = ""
     Try
-      m_OPCWCF = Nothing
+      CloseOPCWCF()
     Catch ex As Exception
     End Try
 
@@ -416,12 +416,14 @@ Public Class AlarmNodesBrowser
           Dim VersionRetrieved As Object() = ClassByteConvert.FromByte(m_OPCWCF.SecureWelreZo(ClassByteConvert.ToByte(New Object() {1, "GetVersion", New Object() {6}})))
           ServiceNodeRetrieved = NetworkNode
           m_BaseWelreZoVersion = CInt(VersionRetrieved(0))
+          GetWelreZoVersionFailed = False
         Catch ex As Exception
           If NetworkPreference = ENextConnectionType.NextConnectionType_UseTCP Then
             NetworkPreference = ModuleNetworkConnect.CheckPreferredNetwork(ActiveNetworkNode, m_UsePort, m_BackupUsePort, True)
             If NetworkPreference = ENextConnectionType.NextConnectionType_UseBackup Then
               Me.CheckBoxUseBackup.Foreground = Brushes.LimeGreen
               Me.CheckBoxUseTCP.Foreground = New SolidColorBrush(Color.FromArgb(255, 214, 214, 214))
+              CloseOPCWCF()
               Dim oasclient As New OASTCP.OASTCPClient
               oasclient.Connect(ActiveNetworkNode, m_BackupUsePort)
               Me.m_OPCWCF = oasclient
@@ -448,6 +450,7 @@ Public Class AlarmNodesBrowser
               Else
                 ServiceNodeRetrieved = NetworkNode
                 m_BaseWelreZoVersion = verOutput.FENREVELVersion
+                GetWelreZoVersionFailed = False
               End If
 
             Else
@@ -457,12 +460,13 @@ Public Class AlarmNodesBrowser
           End If
         End Try
       End If
+      If GetWelreZoVersionFailed = True Then Throw New Exception("Unable to retrieve the service version")
 
     Catch ex As Exception
       Me.ButtonSelectNode.Background = Brushes.Firebrick
       Me.ButtonSelectRemoteSCADANode.Background = Brushes.Gray
       Me.m_RemoteSCADAHostNameSelected = ""
-      Me.m_OPCWCF = Nothing
+      CloseOPCWCF()
       ProgressRing.Visibility = Windows.Visibility.Hidden
       ProgressRing.IsActive = False
       Return False
@@ -472,6 +476,18 @@ Public Class AlarmNodesBrowser
     ProgressRing.IsActive = False
     Return True
   End Function
+
+  Private Sub CloseOPCWCF()
+    Try
+      If TypeOf m_OPCWCF Is OASTCP.OASTCPClient Then
+        DirectCast(m_OPCWCF, OASTCP.OASTCPClient).Close()
+      ElseIf TypeOf m_OPCWCF Is ServiceModel.ICommunicationObject Then
+        DirectCast(m_OPCWCF, ServiceModel.ICommunicationObject).Abort()
+      End If
+    Catch ex As Exception
+    End Try
+    m_OPCWCF = Nothing
+  End Sub
 
   Private Sub ButtonSelectRemoteSCADANode_Click(sender As System.Object, e As System.EventArgs) Handles ButtonSelectRemoteSCADANode.Click
     AddRemoteSCADANode()
