@@ -193,7 +193,7 @@ Friend Class Remove_Alarm_Broadcasts
 
     <ProtoMember(2)> Friend Property NetworkNodeInstanceGUID() As String
 
-    <ProtoMember(2)> Friend Property AlarmInstanceGUID() As String
+    <ProtoMember(3)> Friend Property AlarmInstanceGUID() As String
 
 End Class
 
