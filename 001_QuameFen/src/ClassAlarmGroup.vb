@@ -9,6 +9,7 @@ Public Class ClassAlarmGroup
         End Get
         Set(value As String)
             _AlarmGroupName = value
+            RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("AlarmGroupName"))
         End Set
     End Property
     Event PropertyChanged As PropertyChangedEventHandler _
