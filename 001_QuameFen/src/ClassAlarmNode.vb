@@ -10,6 +10,7 @@ Public Class ClassAlarmNode
         End Get
         Set(value As String)
             _AlarmNode = value
+            RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("AlarmNode"))
         End Set
     End Property
     Event PropertyChanged As PropertyChangedEventHandler _
