@@ -16,7 +16,7 @@ Public Class ClassByteConvert
             binaryFormatter.Serialize(memoryStream, ValuesArray)
             Return memoryStream.ToArray()
         Catch
-            Return Nothing
+            Throw
         End Try
     End Function
 
