@@ -7,6 +7,7 @@ Imports System.ServiceModel.Channels
 Friend Class ClassClientNetworkNode
 
     Private m_OPCWCF As IOPCWCF
+    Private m_TcpOPCServerFactory As System.ServiceModel.ChannelFactory(Of IOPCWCF) = Nothing
     Private m_NetworkNode As String
     Private m_RemoteSCADAHostName As String 'In the ABOutBoundMessageServer form, if a UI was selected the remote SCADA name will exist in this string. The OPC Clients will look for tags in the remote SCADA directory
     Private m_TCPPortNumber As Integer = 58727
@@ -129,6 +130,9 @@ Friend Class ClassClientNetworkNode
                         If m_colSourceTags.Contains(strTagName) Then
                             m_colSourceTags.Remove(strTagName)
                         End If
+                        SyncLock m_TagValues.SyncRoot
+                            m_TagValues.Remove(strTagName)
+                        End SyncLock
                     Next
                 End If
                 m_ClientTagsToRemoveList.Clear()
@@ -379,7 +383,9 @@ Friend Class ClassClientNetworkNode
                                 bindingNetTcpOPCServer.GetType().GetProperty("ReaderQuotas").SetValue(bindingNetTcpOPCServer, myxml, Nothing)
 
                                 bindingNetTcpOPCServer.Security.Mode = ServiceModel.SecurityMode.None
+                                If m_TcpOPCServerFactory IsNot Nothing Then m_TcpOPCServerFactory.Abort()
                                 Dim factTcpOPCServer As New System.ServiceModel.ChannelFactory(Of IOPCWCF)(bindingNetTcpOPCServer, eadTcpOPCServer)
+                                m_TcpOPCServerFactory = factTcpOPCServer
                                 m_OPCWCF = factTcpOPCServer.CreateChannel()
                         End Select
                     End If
