@@ -9,6 +9,7 @@ Public Class ClassLDCNode
         End Get
         Set(value As String)
             _LDCNode = value
+            RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("LDCNode"))
         End Set
     End Property
     Event PropertyChanged As PropertyChangedEventHandler _
