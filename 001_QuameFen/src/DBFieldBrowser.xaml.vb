@@ -164,7 +164,7 @@ Public Class DBFieldBrowser
             SaveSettings()
         End If
         Call RefreshGroups()
-        If ComboBoxNetworkNodes.Text <> Me.m_NetworkNode Then
+        If ComboBoxNetworkNodes.Text = Me.m_NetworkNode Then
             If Not Settings_NodeList.Contains(ComboBoxNetworkNodes.Text) Then
                 If Not Me.m_NetworkNodesList.Contains(ComboBoxNetworkNodes.Text) Then
                     Me.m_NetworkNodesList.Add(ComboBoxNetworkNodes.Text)
@@ -274,6 +274,7 @@ Public Class DBFieldBrowser
             Me.ButtonSelectNode.Background = Windows.Media.Brushes.Green
         Catch exx As Exception
             Try
+                CloseService(m_OPCWCF)
                 m_OPCWCF = Nothing
             Catch
             End Try
@@ -348,6 +349,7 @@ Public Class DBFieldBrowser
                         Me.ButtonSelectNode.Background = Windows.Media.Brushes.Firebrick
                         ButtonSelectRemoteSCADANode.Background = Windows.Media.Brushes.Gray
                         Me.m_RemoteSCADAHostNameSelected = ""
+                        CloseService(m_OPCWCF)
                         m_OPCWCF = Nothing
                     End Try
 
@@ -492,6 +494,7 @@ Public Class DBFieldBrowser
             ButtonSelectRemoteSCADANode.Background = Windows.Media.Brushes.Gray
             Me.m_RemoteSCADAHostNameSelected = ""
             Me.ServiceNodeRetrieved = ""
+            CloseService(Me.m_OPCWCF)
             Try
                 Me.m_OPCWCF = Nothing
             Catch
@@ -645,6 +648,7 @@ Public Class DBFieldBrowser
                                 CheckBoxUseBackup.Foreground = Windows.Media.Brushes.LimeGreen
                                 CheckBoxUseTCP.Foreground = New Windows.Media.SolidColorBrush(Windows.Media.Color.FromArgb(255, 214, 214, 214))
 
+                                CloseService(Me.m_OPCWCF)
                                 Dim i As New OASTCP.OASTCPClient
                                 i.Connect(useNodeName, useBackupPortNumber)
                                 Me.m_OPCWCF = i
@@ -684,6 +688,7 @@ Public Class DBFieldBrowser
                 Me.ButtonSelectNode.Background = Windows.Media.Brushes.Firebrick
                 ButtonSelectRemoteSCADANode.Background = Windows.Media.Brushes.Gray
                 Me.m_RemoteSCADAHostNameSelected = ""
+                CloseService(Me.m_OPCWCF)
                 Me.m_OPCWCF = Nothing
                 Return False
             End Try
@@ -691,6 +696,16 @@ Public Class DBFieldBrowser
             Return True
         End If
     End Function
+    Private Sub CloseService(service As IOPCWCF)
+        Try
+            If TypeOf service Is OASTCP.OASTCPClient Then
+                CType(service, OASTCP.OASTCPClient).Close()
+            ElseIf TypeOf service Is ServiceModel.ICommunicationObject Then
+                CType(service, ServiceModel.ICommunicationObject).Abort()
+            End If
+        Catch
+        End Try
+    End Sub
     Private Sub ComboBoxNetworkNodes_SelectedIndexChanged(sender As Object, e As EventArgs) Handles ComboBoxNetworkNodes.SelectionChanged
         If Me.m_LoadedOnce Then
             DBListView.Items.Clear()
@@ -884,6 +899,7 @@ Public Class DBFieldBrowser
             ButtonSelectRemoteSCADANode.Background = Windows.Media.Brushes.Gray
             Me.m_RemoteSCADAHostNameSelected = ""
             Try
+                CloseService(Me.m_OPCWCF)
                 Me.m_OPCWCF = Nothing
             Catch
             End Try
