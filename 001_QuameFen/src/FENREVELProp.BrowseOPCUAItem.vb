@@ -170,15 +170,16 @@ Partial Public Class FENREVELProp
 
                         Catch ex As Exception
                             ' Any failure while fetching clears the remote and cloud selection,
-                            ' version and connection and marks the network-node button red. No
-                            ' message is shown here, and execution continues to the server-name
-                            ' check below.
+                            ' version and connection and marks the network-node button red. The
+                            ' failure message is then shown and the request ends.
                             PropertyForm.btnSelectNetworkNode.Background = Media.Brushes.Firebrick
                             PropertyForm.btnSelectLiveDataCloud.Background = New Media.SolidColorBrush(Media.Color.FromArgb(255, 43, 43, 43))
                             PropertyForm.LDCIsSelected = False
                             PropertyForm.m_RemoteSCADAHostNameSelected = ""
                             PropertyForm.m_LastSelectedWelreZoVersion = 0
                             PropertyForm.m_OPCWCF = Nothing
+                            Xceed.Wpf.Toolkit.MessageBox.Show(ex.Message, "No Driver Interface Retrieved", MessageBoxButton.OK, MessageBoxImage.Error)
+                            Return False
 
                         End Try
 
