@@ -161,7 +161,7 @@ Partial Public Class FENREVELProp
     Private Sub TemplateIsLoaded()
         ' Only the instance whose property is named "Value_TimeOnAndCountEnable" raises
         ' TemplateLoaded. Subscribers on instances with any other PropName are never notified.
-        If m_Prop.PropName = "Value_TimeOnAndCountEnable" Then
+        If m_Prop IsNot Nothing AndAlso m_Prop.PropName = "Value_TimeOnAndCountEnable" Then
             RaiseEvent TemplateLoaded()
         End If
     End Sub
