@@ -423,6 +423,7 @@ Partial Public Class FENREVELProp
             End If
             Prop.PropValue = strArray
             RaiseEvent PropValueChanged(Me, e)
+            HasChanged = True
         End If
     End Sub
 
