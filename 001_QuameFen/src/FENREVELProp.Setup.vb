@@ -19,8 +19,8 @@ Partial Public Class FENREVELProp
         ' Setup fills every editor of the row from m_Prop. The first Select Case picks the editor
         ' by the value's .NET type, and the second by PropInputType, so the second can override
         ' what the first set. Change events stay off until the end of Setup, so filling the
-        ' controls here is not taken as an edit. The Exit Sub paths in the Enumerable case return
-        ' before they are turned back on.
+        ' controls here is not taken as an edit. The Exit Sub paths in the Enumerable case turn
+        ' them back on before they return.
         m_EnableChangedEvent = False
         lblPropDescription.Content = m_Prop.PropDescription
         If m_Prop.PropHelp = "" Then
@@ -49,8 +49,9 @@ Partial Public Class FENREVELProp
         End If
         If m_Prop.PropName = "TagName" Or m_Prop.PropName = "Name" Then
             ' Setup attaches this handler before the input-type cases write tbPropValue.Text, so
-            ' that first fill already raises TagNameChanged. Each call to Setup adds the handler
-            ' again.
+            ' that first fill already raises TagNameChanged. Each call to Setup removes any earlier
+            ' copy of the handler before adding it.
+            RemoveHandler tbPropValue.TextChanged, AddressOf TagNameChanged
             AddHandler tbPropValue.TextChanged, AddressOf TagNameChanged
         End If
         Dim enums() As String
@@ -81,6 +82,7 @@ Partial Public Class FENREVELProp
                     'Add the key up on the control
                     cmbEnum.IsEditable = True
                     cmbEnum.IsReadOnly = False
+                    RemoveHandler cmbEnum.KeyUp, AddressOf AlarmGroupTextChanged
                     AddHandler cmbEnum.KeyUp, AddressOf AlarmGroupTextChanged
                 End If
                 cmbEnum.Items.Clear()
@@ -101,6 +103,8 @@ Partial Public Class FENREVELProp
                 ' With no value the combo stays empty, and the drop-down setup above is all that
                 ' runs.
                 If m_Prop.PropValue Is Nothing Then
+                    m_EnableChangedEvent = True
+                    HasChanged = False
                     Exit Sub
                 End If
                 Dim t As Type
@@ -120,6 +124,8 @@ Partial Public Class FENREVELProp
                     ' The value and setting name are shown so a badly shaped enum can be traced.
                     ' The row then stays empty.
                     Xceed.Wpf.Toolkit.MessageBox.Show("Error loading enum for " & m_Prop.PropName & vbCrLf & "Value: " & Prop.PropValue.ToString, "Enum Prop", MessageBoxButton.OK, MessageBoxImage.Hand)
+                    m_EnableChangedEvent = True
+                    HasChanged = False
                     Exit Sub
                 End Try
 
@@ -319,6 +325,7 @@ Partial Public Class FENREVELProp
                 ' The handler is attached after the text is written, so loading the value does not
                 ' raise ShowSaveKey. The Save Key button starts hidden, and ShowSaveKey is the
                 ' only handler attached here for this input type.
+                RemoveHandler tbPropValue.TextChanged, AddressOf ShowSaveKey
                 AddHandler tbPropValue.TextChanged, AddressOf ShowSaveKey
 
             Case FENREVEL_DriverLibrary.ClassProperty.ePropInputType.eEnterFunction
@@ -942,7 +949,7 @@ Partial Public Class FENREVELProp
                 tbPropValue.Text = m_Prop.PropValue
                 m_PropIsBool = False
         End Select
-        ' These three are reset only when Setup runs to the end. HasChanged = False makes the
+        ' m_RefreshMe is reset only when Setup runs to the end. HasChanged = False makes the
         ' values just loaded count as unchanged.
         m_RefreshMe = False
         m_EnableChangedEvent = True
