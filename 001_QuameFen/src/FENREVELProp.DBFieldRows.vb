@@ -158,7 +158,9 @@ Partial Public Class FENREVELProp
             End If
         Else
             NewDBTag = New FormDBField
-            NewDBTag.parentMainWindow = PropForm.parentMainWindow
+            If PropForm IsNot Nothing Then
+                NewDBTag.parentMainWindow = PropForm.parentMainWindow
+            End If
             NewDBTag.StoredProcedureLogging = StoredProcedureLogging
         End If
         Dim tagId As String
@@ -482,9 +484,6 @@ Partial Public Class FENREVELProp
                                 btnDeleteAllDBTag.IsEnabled = False
                                 btnEditDBField.IsEnabled = False
 
-                                RaiseEvent PropValueChanged(Me, e)
-                                HasChanged = True
-
                                 Dim nItems = PropListView.Items.Count
                                 ' Saving uses the same two formats as the delete handler. Tags
                                 ' rows become "Field _:_ Param" strings, and the others become
@@ -509,6 +508,9 @@ Partial Public Class FENREVELProp
                                     Next
                                     Prop.PropValue = ValuesList
                                 End If
+
+                                RaiseEvent PropValueChanged(Me, e)
+                                HasChanged = True
                             End If
                         End If
                     Else
