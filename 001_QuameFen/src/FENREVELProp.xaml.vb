@@ -152,7 +152,7 @@ Partial Public Class FENREVELProp
 
                         Case ClassProperty.ePropInputType.AlarmGroups
                             Dim count As Integer = 0
-                            If (Not (AlarmsNodesListView Is Nothing)) Then
+                            If (Not (AlarmGroupListView Is Nothing)) Then
                                 count = AlarmGroupListView.Items.Count
                             End If
                             ' With count 0 this declares a zero-length array, so PropValue is an
