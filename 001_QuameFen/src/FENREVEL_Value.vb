@@ -275,6 +275,7 @@ Friend Class FENREVEL_Value
             Case 101 'Serialized non primitive value.
                 Try
                     Dim BinaryFormatter As New BinaryFormatter
+                    BinaryFormatter.Binder = New PrimitiveOnlyBinder
                     Dim MemoryStream As New IO.MemoryStream(Value_Bytes)
                     MemoryStream.Position = 0
                     Return BinaryFormatter.Deserialize(MemoryStream)
@@ -335,4 +336,17 @@ Friend Class FENREVEL_Value
                 End If
         End Select
     End Function
+
+    Private Class PrimitiveOnlyBinder
+        Inherits System.Runtime.Serialization.SerializationBinder
+        Public Overrides Function BindToType(assemblyName As String, typeName As String) As Type
+            Dim T As Type = Type.GetType(typeName & ", " & assemblyName, False)
+            Dim E As Type = T
+            While E IsNot Nothing AndAlso E.IsArray
+                E = E.GetElementType
+            End While
+            If E IsNot Nothing AndAlso (E.IsPrimitive OrElse E Is GetType(String) OrElse E Is GetType(Date) OrElse E Is GetType(Decimal) OrElse E Is GetType(Object)) Then Return T
+            Throw New System.Runtime.Serialization.SerializationException("Type not allowed: " & typeName)
+        End Function
+    End Class
 End Class
