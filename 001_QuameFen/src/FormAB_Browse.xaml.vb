@@ -255,11 +255,10 @@ Public Class FormAB_Browse
         End If
 
         If filterText.Contains("*") Then
-            ' Only * is turned into a wildcard. Other regex characters keep their meaning: "."
-            ' matches any character, and a pattern the Regex class rejects, such as one from "[*",
-            ' throws here. The anchors make the whole name match. For example, "Motor*" becomes
+            ' Only * is turned into a wildcard. Other regex characters are escaped and match
+            ' literally. The anchors make the whole name match. For example, "Motor*" becomes
             ' "^Motor.*$".
-            Dim regexPattern As String = "^" & filterText.Replace("*", ".*") & "$"
+            Dim regexPattern As String = "^" & System.Text.RegularExpressions.Regex.Escape(filterText).Replace("\*", ".*") & "$"
             Dim regex As New System.Text.RegularExpressions.Regex(regexPattern, System.Text.RegularExpressions.RegexOptions.IgnoreCase)
 
             For Each tag As OAS_Tag In AB_Tags
@@ -323,6 +322,7 @@ Public Class FormAB_Browse
         Catch ex As Exception
             button_Select.Background = Brushes.Transparent
             Xceed.Wpf.Toolkit.MessageBox.Show(ex.Message)
+            Exit Sub
         End Try
 
         button_LogIn.IsEnabled = True
@@ -343,7 +343,7 @@ Public Class FormAB_Browse
         comboBox_DriverInterface.Items.Clear()
 
         ' NeedsLogin is only ever set to False, so only the first of these blocks in the window's
-        ' life calls LogIn. After Log Off, none of them logs in again.
+        ' life calls LogIn. After Log Off, the Log In button logs in again.
         If NeedsLogin = True Then
             NeedsLogin = False
             Me.Title = "Control Logix Tag Browse - USER: " + UserName
@@ -494,10 +494,12 @@ Public Class FormAB_Browse
                     items = BeldaTo.GetGroupNames(SelectedItemText, TextBox_Node.Text, errormessage)
                     If errormessage <> "Success" Then
                         Xceed.Wpf.Toolkit.MessageBox.Show(errormessage, "OAS Tag Groups", MessageBoxButton.OK, MessageBoxImage.Error)
+                        AddingGroups = False
                         Exit Sub
                     End If
                 Catch ex As Exception
                     Xceed.Wpf.Toolkit.MessageBox.Show(ex.Message, "OAS Tag Groups", MessageBoxButton.OK, MessageBoxImage.Error)
+                    AddingGroups = False
                     Exit Sub
                 End Try
 
@@ -507,7 +509,7 @@ Public Class FormAB_Browse
 
                         ' A child whose generated name is already found is skipped, so reselecting
                         ' a group does not add the same subgroups twice.
-                        If CType(treeView_Groups.FindName(SelectedItem.Name + items(i).Trim(" ").Replace(" ", "_")), TreeViewItem) Is Nothing Then
+                        If CType(treeView_Groups.FindName(SelectedItem.Name + items(i).Trim(" ").Replace(" ", "_").Replace(":", "").Replace("[", "").Replace("]", "")), TreeViewItem) Is Nothing Then
                             Dim name As String = items(i).Trim(" ").Replace(" ", "_").Replace(":", "").Replace("[", "").Replace("]", "")
                             TreeItem3.Name = SelectedItem.Name + name
                             SelectedItem.RegisterName(SelectedItem.Name + name, SelectedItem)
@@ -672,7 +674,7 @@ Public Class FormAB_Browse
         Return strLogixDataType
     End Function
 
-    'Log off from the OAS Service.
+    'Log in to or log off from the OAS Service.
     Private Sub button_LogIn_Click(sender As Object, e As RoutedEventArgs) Handles button_LogIn.Click
 
         Try
@@ -684,13 +686,19 @@ Public Class FormAB_Browse
             Xceed.Wpf.Toolkit.MessageBox.Show(ex.Message)
         End Try
 
-        ' The button only logs off. When already logged out, a click only checks the version.
+        ' The button logs off when logged in, and logs in again when logged out.
         If m_LoggedIn Then
             'Logout
             BeldaTo.LogOff()
             Me.Title = "Control Logix Tag Browse"
             m_LoggedIn = False
             button_LogIn.Content = "Log In"
+        Else
+            NeedsLogin = False
+            Me.Title = "Control Logix Tag Browse - USER: " + UserName
+            m_LoggedIn = True
+            button_LogIn.Content = "Log Off"
+            BeldaTo.LogIn(UserName, Password)
         End If
 
     End Sub
@@ -733,11 +741,11 @@ Public Class FormAB_Browse
         ' m_Programs is reused and returned directly, so each call replaces the previous list.
         m_Programs.Clear()
         Try
-            ' Queries NetworkNodeToUse, not the text in TextBox_Node. Below version 300, an empty
+            ' Queries the node in TextBox_Node. Below version 300, an empty
             ' list is returned without a message.
-            If BeldaTo.GetVersion(NetworkNodeToUse) >= 300 Then
+            If BeldaTo.GetVersion(TextBox_Node.Text) >= 300 Then
                 Dim strErrorMessage As String = ""
-                Dim Programs() As String = BeldaTo.GetABPrograms(DriverInterface, NetworkNodeToUse, strErrorMessage)
+                Dim Programs() As String = BeldaTo.GetABPrograms(DriverInterface, TextBox_Node.Text, strErrorMessage)
                 If strErrorMessage = "Success" Then
                     For Each item In Programs
                         m_Programs.Add(item)
@@ -762,11 +770,11 @@ Public Class FormAB_Browse
 
         Try
 
-            If BeldaTo.GetVersion(NetworkNodeToUse) >= 300 Then
+            If BeldaTo.GetVersion(TextBox_Node.Text) >= 300 Then
 
                 Dim strErrorMessage As String = ""
 
-                Dim Tags() As Object = BeldaTo.GetABTags(DriverInterface, SelectedProgram, NetworkNodeToUse, strErrorMessage)
+                Dim Tags() As Object = BeldaTo.GetABTags(DriverInterface, SelectedProgram, TextBox_Node.Text, strErrorMessage)
 
                 If strErrorMessage = "Success" Then
 
@@ -795,10 +803,10 @@ Public Class FormAB_Browse
             End If
 
         Catch ex As Exception
-            'do noting
+            Xceed.Wpf.Toolkit.MessageBox.Show(ex.Message, "Error", MessageBoxButton.OK, MessageBoxImage.Error)
         End Try
 
-        ' Any exception above is swallowed, and the tags gathered up to that point are returned.
+        ' Any exception above is reported, and the tags gathered up to that point are returned.
         Return lstOASTags
 
     End Function
