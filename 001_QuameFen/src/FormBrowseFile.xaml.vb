@@ -184,6 +184,7 @@ Public Class FormBrowseFile
             Else
                 NoProtobuf = True
             End If
+            Try
             If (NoProtobuf) Then
                 Dim wParameters(2) As Object
                 Dim ParameterList(0) As Object
@@ -210,7 +211,6 @@ Public Class FormBrowseFile
                 End If
             End If
             If (IsLinux) Then m_OSSepChar = "/"
-            Try
                 If (m_FilesOnly) Then
                     Me.GetFilesAndFolder(Nothing, "ConfigFiles")
                 Else
