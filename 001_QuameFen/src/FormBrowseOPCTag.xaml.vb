@@ -188,7 +188,9 @@ Public Class FormBrowseOPCTag
             ' Only show servers if there are valid connections to them
             If CType(TreeViewOPCBrowseItems.SelectedItem, TreeViewItem).Items.Count < 1 Then
 
-                ShowServers(m_OPCTreeViewItems(CStr(TreeViewOPCBrowseItems.SelectedItem.Header.Content)))
+                Dim NodeName As String = CStr(TreeViewOPCBrowseItems.SelectedItem.Header.Content)
+                If NodeName.StartsWith("_") Then NodeName = NodeName.Remove(0, 1)
+                ShowServers(m_OPCTreeViewItems(NodeName))
             End If
 
         End If
@@ -209,6 +211,7 @@ Public Class FormBrowseOPCTag
         ' Only a NetworkNode root names a remote node; under Local an empty node name is sent.
         If RootNode.Tag = "NetworkNode" Then
             NetServer = RootNode.Header.Content
+            If NetServer.StartsWith("_") Then NetServer = NetServer.Remove(0, 1)
         Else
             NetServer = ""
         End If
@@ -1730,11 +1733,13 @@ try112:
                             End If
                         End If
                     Catch ex As Exception
+                        XceedMessageBox.Show("Error obtaining OPC Properties", "Error", MessageBoxButton.OK, MessageBoxImage.Error)
+                        Return
                     End Try
                 End If
             End If
         Catch ex As Exception
-            ' Failures inside the inner block are swallowed without a message. Only failures
+            ' Failures inside the inner block show their own message there. Only failures
             ' outside it, such as in GetUserAndPassword, reach here and switch Get Properties off.
             XceedMessageBox.Show("Cannot use GetProperties on Server", "Error", MessageBoxButton.OK, MessageBoxImage.Error)
             CheckBoxGetProperties.IsChecked = False
@@ -1762,10 +1767,10 @@ try112:
             Dim item = TryCast(curNode, TreeViewItem)
             If item IsNot Nothing Then
                 ' A header that already ends in a backslash is not given a second one.
-                If Not item.Header.ToString.EndsWith("\") Then
-                    Sb.Insert(0, item.Header.ToString & "\")
+                If Not HeaderName(item).EndsWith("\") Then
+                    Sb.Insert(0, HeaderName(item) & "\")
                 Else
-                    Sb.Insert(0, item.Header.ToString)
+                    Sb.Insert(0, HeaderName(item))
                 End If
 
             End If
@@ -1778,6 +1783,13 @@ try112:
         End If
 
         Return sPathNameSelected
+    End Function
+    Private Function HeaderName(ByVal item As TreeViewItem) As String
+        Dim headerLabel = TryCast(item.Header, Label)
+        If headerLabel Is Nothing Then Return item.Header.ToString
+        Dim name As String = If(CStr(headerLabel.Content), "")
+        If name.StartsWith("_") Then name = name.Remove(0, 1)
+        Return name
     End Function
     Private Sub NetworkOPCSelected()
         If TreeViewOPCBrowseItems.SelectedItem.Tag = "Network" Then
