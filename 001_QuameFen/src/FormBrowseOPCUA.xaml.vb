@@ -522,6 +522,7 @@ Public Class FormBrowseOPCUA
                 ' Any browse failure resets the version to 0, so the next browse queries the
                 ' version again.
                 m_LastSelectedWelreZoVersion = 0
+                Xceed.Wpf.Toolkit.MessageBox.Show(ex.Message, "Error Returning OPC UA Nodes", System.Windows.MessageBoxButton.OK, System.Windows.MessageBoxImage.Error)
             End Try
             EnableBrowseSelection = True
         End If
@@ -817,6 +818,7 @@ Public Class FormBrowseOPCUA
                 End If
             Catch ex As Exception
                 m_LastSelectedWelreZoVersion = 0
+                Xceed.Wpf.Toolkit.MessageBox.Show(ex.Message, "Error Returning OPC UA Nodes", System.Windows.MessageBoxButton.OK, System.Windows.MessageBoxImage.Error)
             End Try
 
             EnableBrowseSelection = True
