@@ -163,7 +163,9 @@ Partial Public Class FormBrowseOPCUAServers
             End If
 
         Catch ex As Exception
-            ' Any failure in version detection ends here silently, with the list already cleared.
+            ' Any failure in version detection ends here with a message, with the list already cleared.
+            MessageBox.Show(ex.Message, "Error Returning OPC Server List",
+                            MessageBoxButton.OK, MessageBoxImage.Error)
             Return
 
         End Try
@@ -275,6 +277,8 @@ Partial Public Class FormBrowseOPCUAServers
 
 
                     Catch ex As Exception
+                        MessageBox.Show(ex.Message, "Error Returning OPC Server List",
+                                        MessageBoxButton.OK, MessageBoxImage.Error)
                         ' Resetting to 0 makes the next ShowServers start version detection over,
                         ' since a version below 1 forces the protobuf version query.
                         m_LastSelectedWelreZoVersion = 0
