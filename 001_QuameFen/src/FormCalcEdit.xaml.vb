@@ -130,9 +130,9 @@ Public Class FormCalcEdit
         If parser Is Nothing Then parser = New Bestcode.MathParser.MathParser
 
         Dim SourceString As String = New Windows.Documents.TextRange(RichTextBoxCalc.Document.ContentStart, RichTextBoxCalc.Document.ContentEnd).Text
-        ' Only a completely empty string is accepted without the tag and parse checks. Setting
-        ' DialogResult closes the dialog.
-        If SourceString = "" Then DialogResult = True : Return
+        ' Only an empty box (no text before the closing line break the document always ends with)
+        ' is accepted without the tag and parse checks. Setting DialogResult closes the dialog.
+        If SourceString.TrimEnd(ControlChars.Cr, ControlChars.Lf) = "" Then DialogResult = True : Return
 
         Dim iCount As Integer
         Dim StringSet As String
@@ -287,7 +287,7 @@ Public Class FormCalcEdit
                     TagBrowserCalcElement.SelectRemoteSCADANode()
                 End If
             End If
-            ColTagBrowseCalc.Add(TagBrowserCalcElement, ColKey)
+            ColTagBrowseCalc.Add(ColKey, TagBrowserCalcElement)
         End If
 
         ' The browser is reused, so both flags are reset before each showing. Otherwise an OK from
