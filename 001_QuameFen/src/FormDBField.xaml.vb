@@ -116,7 +116,9 @@ Public Class FormDBField
         ' The display text is mapped to the stored type string. UpdateFields maps these strings
         ' back by list index, so both tables must follow the ListBoxItem order in the XAML. Text
         ' that matches no case is stored as "Double".
-        Select Case lbDataType.SelectedValue.Content.ToString
+        Dim selectedDataType As String = ""
+        If Not (lbDataType.SelectedValue Is Nothing) Then selectedDataType = lbDataType.SelectedValue.Content.ToString
+        Select Case selectedDataType
             Case "Double Float"
                 dataTypeString = "Double"
             Case "Boolean"
@@ -150,14 +152,15 @@ Public Class FormDBField
         End Select
 
 
-        ' Kept when conversion fails even though IsNumeric passed. For example "1e3" is numeric to
-        ' IsNumeric but Convert.ToInt32 rejects it, so 100 is stored.
+        ' Conversion can fail even though IsNumeric passed. For example "1e3" is numeric to
+        ' IsNumeric but Convert.ToInt32 rejects it, so the entry is refused.
         Dim stringLen As Integer = 100
 
         Try
             stringLen = Convert.ToInt32(tbTextLength.Text)
         Catch ex As Exception
-
+            Xceed.Wpf.Toolkit.MessageBox.Show("Please enter a whole number for text length", "Text Length", MessageBoxButton.OK, MessageBoxImage.Information)
+            Exit Sub
         End Try
 
         ' This replaces the object given through DBField; callers read DBField after DialogResult
@@ -538,6 +541,8 @@ Public Class FormDBField
 
             End Try
 
+        Else
+            numberOfElements = 1
         End If
 
         If numberOfElements > 1 Then
@@ -567,26 +572,29 @@ Public Class FormDBField
             Next
         Else
 
-            Dim item As ListBoxItem
+            Dim item As Object
+            Dim itemIndex As Integer = 0
 
-            ' Check if the tag is already in the list
+            ' Check if the tag is already in the list; the last entry is the tag added above, and
+            ' it is taken out again when the caller had already listed the tag
             For Each item In Me.lbTagParameter.Items
 
 
-                If item.Content = Me.tbFieldName.Text Then
-                    Xceed.Wpf.Toolkit.MessageBox.Show("Tag Must be unique to add to list", "Duplicate Tags with same name are not allowed", MessageBoxButton.OK, MessageBoxImage.Error)
-                    Exit Sub
+                If itemIndex < lbTagParameter.Items.Count - 1 AndAlso item = Me.tbFieldName.Text Then
+                    lbTagParameter.Items.RemoveAt(lbTagParameter.Items.Count - 1)
+                    Exit For
                 End If
+                itemIndex += 1
             Next
 
             Try
 
                 If tbFieldName.Text = "" Then
 
-                    item.Content = lbTagParameter.Items.Add("(blank)")
+                    lbTagParameter.Items(lbTagParameter.Items.Count - 1) = "(blank)"
                 Else
 
-                    item.Content = lbTagParameter.Items.Add(tbFieldName.Text)
+                    lbTagParameter.Items(lbTagParameter.Items.Count - 1) = tbFieldName.Text
                 End If
             Catch ex As Exception
                 Xceed.Wpf.Toolkit.MessageBox.Show("Invalid Tag Name", "Tag was not added", MessageBoxButton.OK, MessageBoxImage.Error)
