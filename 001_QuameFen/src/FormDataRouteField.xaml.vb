@@ -65,7 +65,10 @@ Public Class FormDataRouteField
             Return
         End If
 
-        Dim SourceDataType As String = lbDataType.SelectedValue.Content.ToString
+        Dim SourceDataType As String = ""
+        If lbDataType.SelectedValue IsNot Nothing Then
+            SourceDataType = lbDataType.SelectedValue.Content.ToString
+        End If
 
         ' Both the source tag and the fixed value are stored whatever the checkbox says.
         ' UseSourceTag decides which one applies.
