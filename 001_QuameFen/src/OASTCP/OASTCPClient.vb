@@ -117,12 +117,11 @@ Friend Class OASTCPClient
 
         If True Then
             'Only complete when all previous send messages have been received.  Prevents too many outstanding messages being sent to the server
-            Dim currentCount As Long = m_msgStartCount
+            Dim currentCount As Long = Interlocked.Increment(m_msgStartCount) - 1
             ' The count is taken before incrementing, so the call waits until every earlier
             ' request has completed. Example: with 2 started and 1 completed, this call waits
             ' until the completed count reaches 2.
-            m_msgStartCount += 1
-            Do While currentCount > m_msgCompleteCount
+            Do While currentCount > Interlocked.Read(m_msgCompleteCount)
                 Threading.Thread.Sleep(100)
             Loop
         End If
@@ -248,13 +247,12 @@ Friend Class OASTCPClient
                 bytesRead = netstream.Read(buffer, 0, buffer.Length)
             Loop
 
-            m_msgCompleteCount += 1
-
             'Only perform an A/B check if required
             If CheckAB(A, B, IsLDC) = False Then
                 Throw New ApplicationException("Network Error")
             End If
 
+            m_msgCompleteCount += 1
             Return ms.ToArray
 
         Catch ex As Exception
@@ -276,10 +274,9 @@ Friend Class OASTCPClient
     ''' <returns>The response data from the server</returns>
     Protected Function SendDataWithProgress(sdata() As Byte, startHeader As Integer, A As String, B As String, IsLDC As Boolean, progressCallback As Action(Of Integer, Integer)) As Byte()
         ' Same initialization logic as standard SendData
-        Dim currentCount As Long = m_msgStartCount
+        Dim currentCount As Long = Interlocked.Increment(m_msgStartCount) - 1
         ' Uses the same wait-for-earlier-requests gate as SendData.
-        m_msgStartCount += 1
-        Do While currentCount > m_msgCompleteCount
+        Do While currentCount > Interlocked.Read(m_msgCompleteCount)
             Threading.Thread.Sleep(100)
         Loop
         
@@ -381,12 +378,11 @@ Friend Class OASTCPClient
                 bytesRead = netstream.Read(buffer, 0, buffer.Length)
             Loop
 
-            m_msgCompleteCount += 1
-
             If CheckAB(A, B, IsLDC) = False Then
                 Throw New ApplicationException("Network Error")
             End If
 
+            m_msgCompleteCount += 1
             Return ms.ToArray
 
         Catch ex As Exception
