@@ -227,7 +227,12 @@ Public Class OneClickDataLog
                         SP.Children.Add(NewProp)
                         ControlOnRow = False
 
-                        CurrentTab.Children.Add(SP)
+                        If CurrentTab IsNot Nothing Then
+                            CurrentTab.Children.Add(SP)
+                        Else
+                            SP.SetValue(Grid.RowProperty, 0)
+                            GridProps.Children.Add(SP)
+                        End If
                     Else
                         NewProp.Prop = prop
                         ' Fields that come before any <TAB> row go straight into grid row 0.
@@ -240,9 +245,8 @@ Public Class OneClickDataLog
                     End If
 
                     ' Tab rows never reach this line, so their image name is not taken as a
-                    ' binding. PropName must be unique here, because Hashtable.Add throws on a
-                    ' repeated key.
-                    If prop.PropBinding <> "" Then Bindings.Add(prop.PropName, prop)
+                    ' binding. For a repeated PropName only the first binding found is kept.
+                    If prop.PropBinding <> "" AndAlso Not Bindings.ContainsKey(prop.PropName) Then Bindings.Add(prop.PropName, prop)
 
                 End If   'if the property name contains the string tab or not
             Next
@@ -261,7 +265,7 @@ Public Class OneClickDataLog
                 MyScrollViewer.HorizontalScrollBarVisibility = ScrollBarVisibility.Visible
                 MyScrollViewer.VerticalScrollBarVisibility = ScrollBarVisibility.Visible
                 MyScrollViewer.Content = CurrentTab
-                CurrentTab.ScrollOwner = MyScrollViewer
+                If CurrentTab IsNot Nothing Then CurrentTab.ScrollOwner = MyScrollViewer
                 MyScrollViewer.SetValue(Grid.ColumnProperty, 1)
                 MyScrollViewer.SetValue(Grid.RowProperty, 2)
                 GridProps.Children.Add(MyScrollViewer)
@@ -371,6 +375,10 @@ Public Class OneClickDataLog
                 Str2(0) = RemoveSpecialCharacters(Str2(0))
             End If
 
+            If Str2.Length < 2 Then
+                Xceed.Wpf.Toolkit.MessageBox.Show("Binding String is in an incorrect format. Binding: " + ControlBinding, "Control Binding", MessageBoxButton.OK, MessageBoxImage.Error)
+                Exit Sub
+            End If
             DestinationProperty = "Input0"
             ControlName = Str2(0)
             ControlType = Str2(1)
