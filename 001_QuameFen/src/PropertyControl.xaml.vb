@@ -100,16 +100,22 @@ Partial Public Class PropertyForm
                                 End If
                             End If
                         Catch ex As Exception
-                            ' The node is marked offline but the method does not return;
-                            ' ConfigString stays "" and the row request below still runs.
+                            ' The node is marked offline; ConfigString stays "", so the
+                            ' export stops below.
                             SetAsOffline()
                         End Try
                     End If
                     ' The file is created, overwriting any existing one, only once a header
-                    ' has been obtained.
+                    ' has been obtained; without one the export stops with a message.
                     If ConfigString <> "" Then
                         sr = New System.IO.StreamWriter(FileName)
                         sr.WriteLine(ConfigString)
+                    Else
+                        MessageBox.Show("Error obtaining Alarm and Event header for Export",
+                                        "Error",
+                                        MessageBoxButton.OK,
+                                        MessageBoxImage.Error)
+                        Return
                     End If
                     If m_LastSelectedWelreZoVersionBaseOrRemoteSCADA >= 128 Then
                         Dim userObject As ClassUserAndPassword
@@ -221,6 +227,10 @@ Partial Public Class PropertyForm
                             End If
                         Catch ex As Exception
                             SetAsOffline()
+                            MessageBox.Show("Error obtaining Alarm and Event Groups for Export. Error: " & ex.Message,
+                                            "Error",
+                                            MessageBoxButton.OK,
+                                            MessageBoxImage.Error)
                         End Try
                     End If
 
@@ -240,6 +250,10 @@ Partial Public Class PropertyForm
                         sr.Close()
                     Catch exx As Exception
                     End Try
+                    MessageBox.Show("Export of Alarm and Event Configuration failed. Error: " & ex.Message,
+                                    "Error",
+                                    MessageBoxButton.OK,
+                                    MessageBoxImage.Error)
                 End Try
             End If
         End If
