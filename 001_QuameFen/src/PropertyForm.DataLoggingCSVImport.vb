@@ -208,7 +208,7 @@ Partial Public Class PropertyForm
                                                                 SkipNextQuoteCharacter = False
                                                             Else
                                                                 StringParsed &= DBFileText(FileTextIndex2)
-                                                                If (DBFileText(FileTextIndex2) = """") And (DBFileText(FileTextIndex2 + 1) = """") Then
+                                                                If (DBFileText(FileTextIndex2) = """") AndAlso (DBFileText(FileTextIndex2 + 1) = """") Then
                                                                     SkipNextQuoteCharacter = True
                                                                 End If
                                                             End If
@@ -216,7 +216,7 @@ Partial Public Class PropertyForm
                                                         ' If no closing quote was found, the outer loop is
                                                         ' moved to the end, and the collected text is added
                                                         ' after the loop.
-                                                        If FileTextIndex2 = LastIndex Then
+                                                        If FileTextIndex2 >= LastIndex Then
                                                             FileTextIndex = FileTextIndex2
                                                         End If
                                                     End If
@@ -233,10 +233,9 @@ Partial Public Class PropertyForm
                                             End If
                                         Next FileTextIndex
                                         ' The last field has no trailing separator and is added
-                                        ' here. A line ending in a separator therefore parses to
-                                        ' one field fewer than the header and is dropped by the
-                                        ' width check below.
-                                        If StringParsed.Length > 0 Then
+                                        ' here. A line ending in a separator adds an empty last
+                                        ' field when that brings the count to the header's.
+                                        If StringParsed.Length > 0 OrElse (CStr(DBFileText(LastIndex)) = CSVSeparator AndAlso FileStringArray.GetLength(0) = FileLineHeaderNumberOfColumns - 1) Then
                                             ReDim Preserve FileStringArray(FileStringArray.GetLength(0))
                                             FileStringArray(FileStringArray.GetLength(0) - 1) = StringParsed.Trim()
                                             StringParsed = ""
@@ -520,7 +519,7 @@ Partial Public Class PropertyForm
                 srFile = New System.IO.StreamReader(FileNameToRead)
                 Dim DefaultStringLength As Integer = 100
                 ' An empty file leaves FieldLine as Nothing. The IndexOf below then throws, and
-                ' the outer Catch ends the import silently.
+                ' the outer Catch ends the import with an error message.
                 srLineInput = srFile.ReadLine() 'get headings
                 FieldLine = srLineInput
                 Dim CSVSeparator As String = ","
@@ -745,6 +744,10 @@ Partial Public Class PropertyForm
                     m_controls("DBFields").AddDBLoggingTags(CType(LogingParams.ToArray(GetType(TagLoggingParameter)), TagLoggingParameter()))
                 End If
             Catch ex As Exception
+                MessageBox.Show("Error with CSV Import" & vbNewLine & ex.Message,
+                                "Error with CSV Import",
+                                MessageBoxButton.OK,
+                                MessageBoxImage.Error)
                 Try
                     srFile.Close()
                 Catch ex2 As Exception
