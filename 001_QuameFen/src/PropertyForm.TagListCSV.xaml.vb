@@ -53,7 +53,7 @@ Partial Public Class PropertyForm
             Try
                 sr = New StreamReader(FileNameToRead)
                 ' An empty file leaves line as Nothing, so the Split below throws and the outer
-                ' Catch ends the import with no message.
+                ' Catch ends the import with a message.
                 line = sr.ReadLine
 
                 'look for Tag named column
@@ -227,7 +227,7 @@ Partial Public Class PropertyForm
                             End Try
                         End If
                         ' A row with fewer fields than TagColumn or AliasColumn throws here, and
-                        ' the outer Catch then drops the whole file without a message.
+                        ' the outer Catch then drops the whole file with a message.
                         tempfield = tl(TagColumn)
                         If AliasColumn > -1 Then
                             tempOPCAddr = tl(AliasColumn)
@@ -295,6 +295,7 @@ Partial Public Class PropertyForm
                     sr.Close()
                 Catch
                 End Try
+                System.Windows.MessageBox.Show("One or more of the Tags did Not import properly", "CSV Import Aborted", MessageBoxButton.OK, MessageBoxImage.Error)
 
             End Try
         End If
@@ -357,8 +358,9 @@ Partial Public Class PropertyForm
                 ' numtags is a Short, so a count above 32767 throws and the export aborts.
                 Dim numtags As Short = PropValue(1)
                 For loop1 = 2 To PropValue(1) + 1
-                    newline = CType(PropValue(loop1 + numtags)(0), String)
+                    newline = ""
                     If PropValue(loop1 + numtags).length > 0 Then
+                        newline = CType(PropValue(loop1 + numtags)(0), String)
                         For Loop2 = 1 To PropValue(loop1 + numtags).Length - 1
                             ' All tags of one field share a single column, joined by ";x;", so
                             ' each field stays on one row.
