@@ -247,10 +247,13 @@ Partial Public Class PropertyForm
                     End Try
                 End If
                 ' The file is created and the header written only when the server returned a
-                ' non-empty header string.
+                ' non-empty header string; otherwise the export stops with a message.
                 If header <> "" Then
                     myStream = New StreamWriter(fileName)
                     myStream.WriteLine(header)
+                Else
+                    Xceed.Wpf.Toolkit.MessageBox.Show("Error obtaining Alarm Logging header for Export", "Error", MessageBoxButton.OK, MessageBoxImage.Error)
+                    Exit Sub
                 End If
                 If m_LastSelectedWelreZoVersionBaseOrRemoteSCADA >= 128 Then
                     Dim UnamePasswordRemoteSCADA As ClassUserAndPassword = ModuleNetworkConnect.GetUserAndPassword(m_SelectedNetworkNode, m_RemoteSCADAHostNameSelected)
@@ -343,6 +346,7 @@ Partial Public Class PropertyForm
                 End If
                 myStream.Close()
             Catch ex As Exception
+                Xceed.Wpf.Toolkit.MessageBox.Show("Error Exporting Alarm Logging Groups. Error: " & ex.Message, "Error", MessageBoxButton.OK, MessageBoxImage.Error)
                 Try
                     myStream.Close()
                 Catch exx As Exception
