@@ -229,6 +229,9 @@ Partial Public Class PropertyForm
                 If str <> "" Then
                     myStream = New IO.StreamWriter(filename)
                     myStream.WriteLine(str)
+                Else
+                    MessageBox.Show("Error obtaining Alarm Notification header", "Error", MessageBoxButton.OK, MessageBoxImage.Error)
+                    Exit Sub
                 End If
                 Dim ResultsArray() As String = Nothing
                 Dim AlarmNotificationToAdd() As String = Nothing
@@ -322,6 +325,7 @@ Partial Public Class PropertyForm
                 End If
                 myStream.Close()
             Catch ex As Exception
+                MessageBox.Show("Exception: " & ex.Message, "Cannot write CSV file specified", MessageBoxButton.OK, MessageBoxImage.Error)
                 Try
                     myStream.Close()
                 Catch ex2 As Exception
