@@ -121,6 +121,9 @@ Partial Public Class PropertyForm
                 If ImportedCloneString <> "" Then
                     io = New StreamWriter(FileNameOfExport)
                     io.WriteLine(ImportedCloneString)
+                Else
+                    Xceed.Wpf.Toolkit.MessageBox.Show("Error obtaining Recipe Header For Export", "Error", MessageBoxButton.OK, MessageBoxImage.Error)
+                    Exit Sub
                 End If
 
                 Dim UseProtobuf As Boolean = False
@@ -434,9 +437,17 @@ Partial Public Class PropertyForm
                 End Select
                 IndexHeader += 1
             Next
-            ' Tag is the only column whose absence stops the import before any row is read.
+            ' Tag and Data Type are the columns whose absence stops the import before any row is read.
             If TagIndex < 0 Then
                 Xceed.Wpf.Toolkit.MessageBox.Show("CSV Import missing Tag Column", "No Tag Column Found", MessageBoxButton.OK, MessageBoxImage.Error)
+                Try
+                    Imp.Close()
+                Catch
+                End Try
+                Exit Sub
+            End If
+            If DataTypeIndex < 0 Then
+                Xceed.Wpf.Toolkit.MessageBox.Show("CSV Import missing Data Type Column", "No Data Type Column Found", MessageBoxButton.OK, MessageBoxImage.Error)
                 Try
                     Imp.Close()
                 Catch
@@ -614,8 +625,8 @@ Partial Public Class PropertyForm
             End While
             Imp.Close()
             If TagParmList.Count > 0 Then
-                ' A ControlName missing from m_controls throws into the outer Catch, which only
-                ' closes the reader.
+                ' A ControlName missing from m_controls throws into the outer Catch, which
+                ' closes the reader and shows the error.
                 m_controls(ControlName).AddRecipeTags(CType(TagParmList.ToArray(GetType(TagLoggingParameter)), TagLoggingParameter()))
             End If
 
@@ -624,6 +635,7 @@ Partial Public Class PropertyForm
                 Imp.Close()
             Catch
             End Try
+            Xceed.Wpf.Toolkit.MessageBox.Show("Error importing CSV file" + vbCrLf + "Exception: " + ex.Message, "Error", MessageBoxButton.OK, MessageBoxImage.Error)
         End Try
     End Sub
 #End Region
