@@ -30,8 +30,9 @@ Partial Public Class PropertyForm
             Dim Offset As Short = PropValue(1)
             ' The upper bound comes from PropValue(1), so the loop runs N times.
             For i = 2 To PropValue(1) + 1
-                Dim Line As String = PropValue(i + Offset)(0)
+                Dim Line As String = ""
                 If PropValue(i + Offset).length > 0 Then
+                    Line = PropValue(i + Offset)(0)
                     For j = 1 To PropValue(i + Offset).Length - 1
                         Line += ";x;" + PropValue(i + Offset)(j)
                     Next
