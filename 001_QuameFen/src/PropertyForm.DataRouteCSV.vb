@@ -179,7 +179,7 @@ Partial Public Class PropertyForm
                                                                 skip = False
                                                             Else
                                                                 TagWord &= line(j)
-                                                                If line(j) = """"c And line(j + 1) = """"c Then
+                                                                If line(j) = """"c AndAlso j < lineLength - 1 AndAlso line(j + 1) = """"c Then
                                                                     skip = True
                                                                 End If
                                                             End If
@@ -435,7 +435,7 @@ Partial Public Class PropertyForm
             Try
                 TR = New System.IO.StreamReader(FileNameToRead)
                 ' An empty file gives Nothing here. The IndexOf below then throws, and the
-                ' import ends in the outer Catch with no message.
+                ' import ends in the outer Catch, which shows the error.
                 line = TR.ReadLine
                 linesplit = line
                 ' The delimiter is the character right after "Destination Tag", which is 15
@@ -628,7 +628,7 @@ Partial Public Class PropertyForm
                 TR.Close()
                 If Tags.Count > 0 Then
                     ' The "DataRouteTags" entry must exist in m_controls. A missing key falls
-                    ' into the Catch below without a message.
+                    ' into the Catch below, which shows the error.
                     m_controls("DataRouteTags").AddDataRouteTags(Tags.ToArray(GetType(DataRouteTag)))
                 End If
             Catch ex As Exception
@@ -636,6 +636,7 @@ Partial Public Class PropertyForm
                     TR.Close()
                 Catch ex1 As Exception
                 End Try
+                Xceed.Wpf.Toolkit.MessageBox.Show("Error Importing Data Route Tags" & vbCrLf & ex.Message, "Error with CSV Import", MessageBoxButton.OK, MessageBoxImage.Error)
             End Try
         End If
     End Sub
