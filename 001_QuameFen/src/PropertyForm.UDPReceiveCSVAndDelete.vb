@@ -540,10 +540,10 @@ Partial Public Class PropertyForm
                             End If
                         End If
                     Catch ex As Exception
-                        ' After an exception here, the writer is still closed below. The file
-                        ' keeps the header and any rows already written, and no error message is
-                        ' shown.
+                        ' After an exception here, the outer handler closes the writer and shows
+                        ' the error. The file keeps the header and any rows already written.
                         SetAsOffline()
+                        Throw
                     End Try
                 End If
                 sw.Close()
