@@ -38,14 +38,11 @@ Partial Class PropertyForm : Inherits Control
         End If
         If PromptForSaveChanges Then
             If MessageBox.Show("Load Without Saving Recent Changes", "Abort Recent Changes", MessageBoxButton.YesNo, MessageBoxImage.Question).Equals(MessageBoxResult.Yes) Then
-                PromptForSaveChanges = False
             Else
                 Return
             End If
         End If
-        ' Cleared only after both prompts have been accepted.
-        m_NameChanged = False
-        m_ApplyChanges = False
+        ' The change flags are cleared only after the server reports that the file was loaded.
         Dim RemoteScadaOpen As String = ""
         Dim ConfigurationFilePath As String = ""
         ' Network credentials authenticate the call itself. The node and host credentials fetched
@@ -193,6 +190,11 @@ Partial Class PropertyForm : Inherits Control
                     MessageBox.Show(OPCSendSecure(1), "Error", MessageBoxButton.OK, MessageBoxImage.Error)
                 End If
 
+            End If
+            If OPCSendSecure(0) = "Success" OrElse OPCSendSecure(0) = "Warning" Then
+                PromptForSaveChanges = False
+                m_NameChanged = False
+                m_ApplyChanges = False
             End If
             SecureGetLiveDataCloud()
 
