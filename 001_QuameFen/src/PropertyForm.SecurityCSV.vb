@@ -355,6 +355,7 @@ Partial Public Class PropertyForm
                 ' Below 128 nothing is requested or written.
                 If m_LastSelectedWelreZoVersionBaseOrRemoteSCADA >= 128 Then
                     Dim theUAP As ClassUserAndPassword = ModuleNetworkConnect.GetUserAndPassword(m_SelectedNetworkNode, m_RemoteSCADAHostNameSelected)
+                    Dim WritingExportFile As Boolean = False
                     Try
                         If m_LastSelectedWelreZoVersionBaseOrRemoteSCADA >= 300 And m_OPCWCF.UseProtobuf Then
                             Dim TheCSVImportWithSubArrays As Ver_User_Pass_String = New Ver_User_Pass_String
@@ -408,6 +409,7 @@ Partial Public Class PropertyForm
                                         ' A successful reply with no database fields writes no
                                         ' files and shows no message.
                                         If TheCSVDBAndFieldsForExport.CSVDBFields IsNot Nothing Then
+                                            WritingExportFile = True
                                             For I As Integer = 0 To TheCSVDBAndFieldsForExport.CSVDBFields.Length - 1
                                                 ' Each server database gets its own file next to the
                                                 ' chosen file. For example, a base of C:\Exp\sec.csv
@@ -453,6 +455,7 @@ Partial Public Class PropertyForm
                                     If (m_LastSelectedWelreZoVersionBaseOrRemoteSCADA >= 280) Then
                                         Dim TheFileNames As String() = DirectCast(ReturnStrings(1), String())
                                         Dim TheSecurityStrings As Object() = DirectCast(ReturnStrings(2), Object())
+                                        WritingExportFile = True
                                         For I As Integer = 0 To TheFileNames.GetLength(0) - 1
                                             Dim the1Sw = New IO.StreamWriter(ExportFilePath(TheBaseFileName, TheFileNames(I)))
                                             For Each TheString As String In DirectCast(TheSecurityStrings(I), String())
@@ -464,6 +467,7 @@ Partial Public Class PropertyForm
                                         ' Before 280 a single file is written: the header fetched
                                         ' above first, then every returned line except index 0,
                                         ' which holds the status.
+                                        WritingExportFile = True
                                         Dim sw = New IO.StreamWriter(TheBaseFileName)
                                         sw.WriteLine(theGroupNameHeader)
                                         ' Index 0 holds the status, so the lines start at index 1.
@@ -477,6 +481,8 @@ Partial Public Class PropertyForm
                                 End If
                             End If
                         End If
+                    Catch ex As Exception When WritingExportFile
+                        MessageBox.Show("Cannot write export file." & vbNewLine & "Exception: " & ex.Message, "Error", MessageBoxButton.OK, MessageBoxImage.Error)
                     Catch ex As Exception
                         SetAsOffline()
                     End Try
