@@ -42,9 +42,7 @@ Partial Public Class PropertyForm
                     Exit Sub
                 End If
             End If
-            ' Cleared once the user agrees to discard, or when nothing was pending. It is not
-            ' restored if the file picker is cancelled afterwards.
-            PromptForSaveChanges = False
+            ' The unsaved flag is cleared only after the service reports that the file was loaded.
             Dim FileNameFormConfiguration = ""
             Dim SelectedFileName = ""
             Dim ClassUserAndPassword As QuameFen.ClassUserAndPassword = ModuleNetworkConnect.GetNetworkUserAndPassword(m_SelectedNetworkNode)
@@ -184,8 +182,9 @@ Partial Public Class PropertyForm
                     ' "Success" shows nothing, and any status other than "Warning" is shown as an
                     ' error.
                     If ErrorArray(0) = "Success" Then
-                        'Do Nothing
+                        PromptForSaveChanges = False
                     ElseIf ErrorArray(0) = "Warning" Then
+                        PromptForSaveChanges = False
                         Xceed.Wpf.Toolkit.MessageBox.Show(ErrorArray(1), "Warning", MessageBoxButton.OK, MessageBoxImage.Warning)
                     Else
                         Xceed.Wpf.Toolkit.MessageBox.Show(ErrorArray(1), "Error", MessageBoxButton.OK, MessageBoxImage.Error)
