@@ -101,6 +101,8 @@ Partial Public Class PropertyForm
                 End If
             End If
         Catch ex As Exception
+            MessageBox.Show(ex.Message, "Primary Port Number", MessageBoxButton.OK, MessageBoxImage.Error)
+            tbTCPPort.Text = m_TCPPortNumber.ToString
         End Try
     End Sub
 
