@@ -523,6 +523,14 @@ Partial Public Class PropertyForm
                                         UserStrings = {"Error", "Invalid security access."}
                                     End Try
                                 End If
+                            Else
+                                Dim mstype = New MemoryStream(RetPack0)
+                                If m_LastSelectedWelreZoVersionBaseOrRemoteSCADA >= 303 Then
+                                    Dim SES As Strings_with_Encryption = Serializer.Deserialize(Of Strings_with_Encryption)(mstype)
+                                    UserStrings = SES.GetStrings
+                                Else
+                                    UserStrings = Serializer.Deserialize(Of String())(mstype)
+                                End If
                             End If
 
                         Else
@@ -554,7 +562,11 @@ Partial Public Class PropertyForm
                 Else
                     MessageBox.Show(UserStrings(1), "Error", MessageBoxButton.OK, MessageBoxImage.Error)
                 End If
-                If Not UsersToWrite Is Nothing Then
+                ' Without the header there is no file, and the users are not written: an import
+                ' takes the first line as the header.
+                If Not UsersToWrite Is Nothing AndAlso Writer Is Nothing Then
+                    MessageBox.Show("Error obtaining Users Header for Export", "Error", MessageBoxButton.OK, MessageBoxImage.Error)
+                ElseIf Not UsersToWrite Is Nothing Then
                     For Each thing As String In UsersToWrite
                         Writer.WriteLine(thing)
                     Next
