@@ -185,6 +185,10 @@ Partial Public Class PropertyForm
                     Dim strTempField As String
                     Dim bolQuotesEncountered As Boolean
 
+                    Dim bolLeadingQuote As Boolean = (rowString(0) = Chr(34))
+                    If bolLeadingQuote Then
+                        rowString = DefaultSeparator & rowString
+                    End If
                     intFieldCount = rowString.Length
                     strTempField = ""
                     If intFieldCount > 0 Then
@@ -196,8 +200,8 @@ Partial Public Class PropertyForm
                                 strTempField = ""
                                 ' Quoted-field handling starts only at a quote directly after a
                                 ' separator, with at least two characters left. A quote at the
-                                ' very start of the line goes through the plain branch, which
-                                ' drops it.
+                                ' very start of the line gets a separator put in front of it,
+                                ' and the empty element that adds is removed afterwards.
                                 If (intIndex + 2 < intFieldCount) Then
                                     If rowString(intIndex + 1) = Chr(34) Then
                                         ' The next character must be processed now even though
@@ -223,10 +227,8 @@ Partial Public Class PropertyForm
                                                     Exit For
                                                 Else
                                                     If (rowString(intTempIndex + 1) = DefaultSeparator) And (bolTempQuotesEncountered Mod 2 = 0) Then
-                                                        ReDim Preserve strSplit(strSplit.GetLength(0))
-                                                        strSplit(strSplit.GetLength(0) - 1) = strTempField
-                                                        strTempField = ""
-                                                        intIndex = intTempIndex + 1
+                                                        ' The separator after the closing quote adds the field on the next pass.
+                                                        intIndex = intTempIndex
                                                         Exit For
                                                     End If
                                                 End If
@@ -246,7 +248,7 @@ Partial Public Class PropertyForm
                                                 End Try
                                             End If
                                         Next intTempIndex
-                                        If intTempIndex = intFieldCount - 1 Then
+                                        If intTempIndex >= intFieldCount - 1 Then
                                             intIndex = intTempIndex
                                         End If
                                     End If
@@ -270,6 +272,9 @@ Partial Public Class PropertyForm
                             ReDim Preserve strSplit(strSplit.GetLength(0))
                             strSplit(strSplit.GetLength(0) - 1) = strTempField
                             strTempField = ""
+                        End If
+                        If bolLeadingQuote Then
+                            strSplit = strSplit.Skip(1).ToArray()
                         End If
                     End If
 
