@@ -614,7 +614,7 @@ Partial Public Class PropertyForm
                                                         End Try
                                                     End If
                                                 Next
-                                                If j = lenElem - 1 Then
+                                                If j >= lenElem - 1 Then
                                                     i = j
                                                 End If
                                             End If
