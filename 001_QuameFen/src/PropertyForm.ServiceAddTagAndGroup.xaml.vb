@@ -192,7 +192,11 @@ Partial Public Class PropertyForm
         End If
         ' The root name is stripped so the service gets a path relative to the root. With root
         ' "Tags", "Tags.Area1" becomes "Area1" and "Tags" becomes "".
-        FullPath = FullPath.Replace(m_RootNameGroup & ".", "").Replace(m_RootNameGroup, "")
+        If FullPath.StartsWith(m_RootNameGroup & ".", StringComparison.Ordinal) Then
+            FullPath = FullPath.Substring(m_RootNameGroup.Length + 1)
+        ElseIf FullPath = m_RootNameGroup Then
+            FullPath = ""
+        End If
         If Me.btnApplyChanges.IsEnabled Then
             Dim dlg As New dlgApplyChanges
             If dlg.ShowDialog = True Then
