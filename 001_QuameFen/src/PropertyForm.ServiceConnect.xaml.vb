@@ -405,6 +405,10 @@ Partial Public Class PropertyForm
                                 Else
                                     cbTCPPort.Foreground = Media.Brushes.Black
                                 End If
+                                CloseClient(m_OPCWCF)
+                                CloseClient(m_OPCWCFForGetStatus)
+                                CloseClient(m_OPCWCFForGetTagValue)
+                                CloseClient(m_OPCWCFForWatchWindow)
                                 Dim oastcpclient As New OASTCPClient
                                 oastcpclient.Connect(strTCPNode, PortBackupToCheck)
                                 m_OPCWCF = oastcpclient
@@ -466,6 +470,7 @@ Partial Public Class PropertyForm
                                 End If
                             End If
                         End If
+                        If ENextConnectionType.NextConnectionType_UseBackup <> ConnectAttempt OrElse Version < 1 Then Throw
                     End Try
 
                 End If
@@ -762,7 +767,7 @@ Partial Public Class PropertyForm
                             Try
                                 Process.Start(AppDomain.CurrentDomain.BaseDirectory & "FENREVEL Engine\AdminCreate.exe")
                             Catch ex As Exception
-
+                                Xceed.Wpf.Toolkit.MessageBox.Show(ex.Message, "AdminCreate", MessageBoxButton.OK, MessageBoxImage.Error)
                             End Try
                             Return False
 
@@ -913,5 +918,9 @@ Partial Public Class PropertyForm
         UpdateLabelWelreZoServiceStatus()
         Return True
     End Function
+
+    Private Shared Sub CloseClient(ByVal client As IOPCWCF)
+        If TypeOf client Is OASTCPClient Then DirectCast(client, OASTCPClient).Close()
+    End Sub
 
 End Class
