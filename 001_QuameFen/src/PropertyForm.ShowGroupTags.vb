@@ -23,9 +23,9 @@ Partial Public Class PropertyForm
             Exit Sub
         End If
 
-        ' The server expects paths relative to the root group, so the root prefix is removed. If
-        ' m_RootNameGroup were "Root", "Root.Line1.Pumps" becomes "Line1.Pumps".
-        ReferenceGroup = ReferenceGroup.Replace(m_RootNameGroup & ".", "")
+        ' The server expects paths relative to the root group, so the leading root prefix is
+        ' removed. If m_RootNameGroup were "Root", "Root.Line1.Pumps" becomes "Line1.Pumps".
+        If ReferenceGroup.StartsWith(m_RootNameGroup & ".", StringComparison.Ordinal) Then ReferenceGroup = ReferenceGroup.Substring(m_RootNameGroup.Length + 1)
 
         Dim ListTags() As String
         Dim resultTags As Get_GroupNQsResult
@@ -154,9 +154,8 @@ Partial Public Class PropertyForm
             End If
 
             ' Lookup entries of the old children are removed before the children are cleared, so
-            ' the table does not keep detached items. This runs only when there is more than one
-            ' child.
-            If RootNode.Items.Count > 1 Then
+            ' the table does not keep detached items. This runs whenever the node has children.
+            If RootNode.Items.Count > 0 Then
                 For Each TVLast In RootNode.Items
                     If TVLast.Tag <> "" Then
                         m_TagTreeViewItems.Remove(CType(TVLast.Tag, String))
@@ -527,20 +526,24 @@ Partial Public Class PropertyForm
                                 Else
                                     Dim newFullName As String
 
-                                    ' Full names are built from the parent's Tag without the root
-                                    ' prefix. With m_RootNameGroup "Root", a top-level call gives
-                                    ' "Root" & "Tank1", and the next Replace turns that into
-                                    ' "Tank1". Under "Root.Line1" the result is "Line1.Tank1".
+                                    ' Full names are built from the parent's Tag without the
+                                    ' leading root prefix. With m_RootNameGroup "Root", a top-level
+                                    ' call gives "Root" & "Tank1", and the next check turns that
+                                    ' into "Tank1". Under "Root.Line1" the result is "Line1.Tank1".
+                                    Dim parentPath As String = RootNode.Tag
+                                    If parentPath.StartsWith(m_RootNameGroup & ".", StringComparison.Ordinal) Then parentPath = parentPath.Substring(m_RootNameGroup.Length + 1)
                                     If ReferenceGroup = "" Then
-                                        newFullName = RootNode.Tag.Replace(m_RootNameGroup & ".", "") & Tag
+                                        newFullName = parentPath & Tag
                                     Else
-                                        newFullName = RootNode.Tag.Replace(m_RootNameGroup & ".", "") & "." & Tag
+                                        newFullName = parentPath & "." & Tag
                                     End If
 
                                     ' Removes the root name that is left when the parent is the
                                     ' root itself, since its Tag has no trailing dot to match the
-                                    ' earlier Replace.
-                                    newFullName = newFullName.Replace(m_RootNameGroup, "")
+                                    ' prefix check above.
+                                    If CType(RootNode.Tag, String) = m_RootNameGroup AndAlso newFullName.StartsWith(m_RootNameGroup, StringComparison.Ordinal) Then
+                                        newFullName = newFullName.Substring(m_RootNameGroup.Length)
+                                    End If
                                     TagtoAdd.Tag = newFullName
                                     If m_TagTreeViewItems.ContainsKey(newFullName) = False Then
                                         m_TagTreeViewItems.Add(newFullName, TagtoAdd)
