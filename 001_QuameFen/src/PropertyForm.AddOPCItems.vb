@@ -219,7 +219,7 @@ Partial Public Class PropertyForm
                         frmABBrowse2.Show()
                     End If
                 Catch ex As Exception
-
+                    MessageBox.Show(ex.Message, "Error", MessageBoxButton.OK, MessageBoxImage.Error)
                 End Try
                 frmABBrowse.Close()
 
@@ -243,7 +243,7 @@ Partial Public Class PropertyForm
                     End If
 
                 Catch ex As Exception
-
+                    MessageBox.Show(ex.Message, "Error", MessageBoxButton.OK, MessageBoxImage.Error)
                 End Try
 
                 frmABBrowse.Close()
