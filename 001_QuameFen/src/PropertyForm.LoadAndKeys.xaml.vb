@@ -331,7 +331,7 @@ Partial Public Class PropertyForm
                     ' The result is discarded. The call only rejects text that is not an Int32,
                     ' which jumps to the Catch, leaves CustomPortNumber True and falls back to the
                     ' saved setting below.
-                    Convert.ToInt32(s1)
+                    Integer.Parse(s1)
                     tbTCPPort.Text = s1
                     LastUsedTCPPort = s1
                     CustomPortNumber = False
