@@ -365,7 +365,7 @@ Partial Public Class PropertyForm
         If TestReturn(0) <> "Success" Then
             Xceed.Wpf.Toolkit.MessageBox.Show(TestReturn(1), "Alarm Notification Group not tested in " & ModuleNetworkConnect.OEM_Engine_Service, MessageBoxButton.OK, MessageBoxImage.Error)
         Else
-            Xceed.Wpf.Toolkit.MessageBox.Show(TestReturn(1), "Verify From Number", MessageBoxButton.OK, MessageBoxImage.Error)
+            Xceed.Wpf.Toolkit.MessageBox.Show(TestReturn(1), "Verify From Number", MessageBoxButton.OK, MessageBoxImage.Information)
         End If
     End Sub
 
