@@ -67,10 +67,19 @@ Partial Public Class PropertyForm
         End If
 
         ' Both priorities have already passed IsNumeric above, so these conversions only see text
-        ' that IsNumeric accepted. Moving this check ahead of those two would let non-numeric text
-        ' reach Convert.ToInt32, which throws. Equal limits pass, for example Min 5 and Max 5,
+        ' that IsNumeric accepted. Values that are not whole numbers in Integer range are reported
+        ' here. Equal limits pass, for example Min 5 and Max 5,
         ' while Min 5 and Max 3 are rejected.
-        If Convert.ToInt32(m_controls("MinPriority").Prop.PropValue) > Convert.ToInt32(m_controls("MaxPriority").Prop.PropValue) Then
+        Dim minPriority As Integer
+        Dim maxPriority As Integer
+        If Not (Integer.TryParse(CStr(m_controls("MinPriority").Prop.PropValue), minPriority) AndAlso Integer.TryParse(CStr(m_controls("MaxPriority").Prop.PropValue), maxPriority)) Then
+
+            MessageBox.Show("The Minimum or Maximum Priority Is Not a Whole Number", "Minimum/Maximum Priority Filter is not a Valid Number", MessageBoxButton.OK, MessageBoxImage.Error, MessageBoxResult.None)
+            Return False
+
+        End If
+
+        If minPriority > maxPriority Then
 
             MessageBox.Show("The Minimum Priority Is Greater Than the Maximum Priority", "Minimum/Maximum Priority Filter is not a Valid Number", MessageBoxButton.OK, MessageBoxImage.Error, MessageBoxResult.None)
             Return False
