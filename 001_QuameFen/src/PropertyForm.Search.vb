@@ -85,15 +85,17 @@ Partial Public Class PropertyForm
                         Else
                             passwordForDecryptionSetup = m_OPCWCF.BaseInstanceID()
                         End If
-                        ' A failure here only records a message; Deserialize below still runs on
-                        ' the same bytes.
+                        ' A failure here only records a message; Deserialize below is then skipped
+                        ' and the message is shown.
                         Try
                             encryptedBytes = ABFunctions.ConfigUnPack(ABFunctions.ComputeABAsString(userAndPass.User, userAndPass.PasswordEncrypted), passwordForDecryptionSetup, encryptedBytes)
                         Catch ex As Exception
                             exceptionError = "Newtork Error"
                         End Try
                     End If
-                    str_vals = ProtoBuf.Serializer.Deserialize(Of String())(New MemoryStream(encryptedBytes))
+                    If exceptionError = "" Then
+                        str_vals = ProtoBuf.Serializer.Deserialize(Of String())(New MemoryStream(encryptedBytes))
+                    End If
                 ElseIf m_LastSelectedWelreZoVersionBaseOrRemoteSCADA >= 141 Then
                     If m_RemoteSCADAHostNameSelected <> "" Then
                         Dim tempParts(3) As Object
