@@ -337,7 +337,7 @@ Partial Public Class PropertyForm
 
                     'make sure root is selected
                     'select root item
-                    Dim RootItem As TreeViewItem = DirectCast(Me.TV.Items(0), TreeViewItem)
+                    Dim RootItem As TreeViewItem = If(Me.TV.Items.Count > 0, DirectCast(Me.TV.Items(0), TreeViewItem), Nothing)
                     If RootItem IsNot Nothing Then
                         RootItem.Focus()
                         RootItem.IsSelected = True
