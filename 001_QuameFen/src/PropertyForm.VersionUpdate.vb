@@ -297,11 +297,15 @@ Partial Public Class PropertyForm
 
                     lst.Sort()
 
-                    ' Any failure here is ignored and newestUpdateWebPath stays empty, so the
-                    ' update zip paths below are built without a version folder.
+                    ' Any failure here shows an error and stops, so the update zip paths below
+                    ' are always built with a version folder.
                     newestUpdateWebPath = lst(lst.Count - 1)
 
                 Catch ex As Exception
+
+                    MessageBox.Show("Could not access download server from Internet." & vbNewLine & vbNewLine & "If you do not have an Internet connection you can download the latest setup from another computer and perform a manual update." & vbNewLine & "Contact " & OEM_Support_Email & " for assistance if required." & vbNewLine & "Exception: " & ex.Message, "Error", MessageBoxButton.OK, MessageBoxImage.Error)
+
+                    Exit Sub
 
                 End Try
 
