@@ -103,6 +103,7 @@ Partial Public Class PropertyForm
         ' set the properties for the selected tag
         m_LoadingProperites = True
         If TV.SelectedItem Is Nothing Then
+            m_LoadingProperites = False
             Exit Sub
         End If
         'set the selected Tag TextBOX 
@@ -123,6 +124,7 @@ Partial Public Class PropertyForm
             GridProps.Children.Clear()
             SetUpUIProps()
             If m_Props Is Nothing Then
+                m_LoadingProperites = False
                 Exit Sub
             End If
             btnAddTag.IsEnabled = True
