@@ -88,7 +88,7 @@ Partial Public Class PropertyForm
                             TabItem.Style = Me.FindResource("TabItemLight")
                         End If
                     Catch ex As Exception
-                        Xceed.Wpf.Toolkit.MessageBox.Show("Missing Image " & ClassProp.PropBinding, 0, MessageBoxImage.Error)
+                        Xceed.Wpf.Toolkit.MessageBox.Show("Missing Image " & ClassProp.PropBinding, "SetupUIProps", MessageBoxButton.OK, MessageBoxImage.Error)
                     End Try
                     Dim MyImage As New Image
                     MyImage.Name = ClassProp.PropDescription & "Image"
@@ -297,7 +297,7 @@ Partial Public Class PropertyForm
                 myScrollViewer.HorizontalScrollBarVisibility = ScrollBarVisibility.Auto
                 myScrollViewer.VerticalScrollBarVisibility = ScrollBarVisibility.Auto
                 myScrollViewer.Content = MyTabStackPanel
-                MyTabStackPanel.ScrollOwner = myScrollViewer
+                If MyTabStackPanel IsNot Nothing Then MyTabStackPanel.ScrollOwner = myScrollViewer
                 myScrollViewer.SetValue(Grid.ColumnProperty, 1)
                 myScrollViewer.SetValue(Grid.RowProperty, 2)
                 GridProps.Children.Add(myScrollViewer)
