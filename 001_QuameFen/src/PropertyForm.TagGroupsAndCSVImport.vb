@@ -39,12 +39,16 @@ Partial Public Class PropertyForm
         Dim parentName As String = ""
         ' The copy is created beside the selected group, so the dialog title and the parent path
         ' come from the selected item's parent.
-        Dim gp As TreeViewItem = TV.SelectedItem.Parent
+        Dim gp As TreeViewItem = TryCast(parent_item.Parent, TreeViewItem)
+        If gp Is Nothing Then
+            MessageBox.Show("No Group selected.", "Cannot Duplicate", MessageBoxButton.OK, MessageBoxImage.Error)
+            Exit Sub
+        End If
         If gp.Header.ToolTip = "Group" Then
             Dim pName As String = gp.Tag
             ' Tags hold full paths that start with the root name; removing "Root." from
             ' "Root.Area1" leaves "Area1".
-            pName = pName.Replace(m_RootNameGroup & ".", "")
+            If pName.StartsWith(m_RootNameGroup & ".") Then pName = pName.Substring(m_RootNameGroup.Length + 1)
             CType(dlg, Window).Title = "Add Group to " & pName
             parentName = pName
             bGroup = True
@@ -143,7 +147,7 @@ Partial Public Class PropertyForm
                     End If
 
                     Dim oldName As String = parent_item.Tag
-                    oldName = oldName.Replace(m_RootNameGroup & ".", "")
+                    If oldName.StartsWith(m_RootNameGroup & ".") Then oldName = oldName.Substring(m_RootNameGroup.Length + 1)
                     Dim stream2 As New MemoryStream
                     Dim user_pass_string_string As New Ver_User_Pass_String_String
                     user_pass_string_string.Version = 2
@@ -291,13 +295,13 @@ Partial Public Class PropertyForm
                 End If
             Else
 
-                ' At root level the bare name is checked. An existing entry with that key blocks
+                ' At root level the root-prefixed name is checked. An existing entry with that key blocks
                 ' the add only when its tooltip content is "Group".
-                If m_TagTreeViewItems.ContainsKey(newTGName) = False Then
+                If m_TagTreeViewItems.ContainsKey(m_RootNameGroup & "." & newTGName) = False Then
                     ServiceAddGroup(parent_item, "", newTGName)
                 Else
-                    If m_TagTreeViewItems(newTGName).ToolTip IsNot Nothing Then
-                        If m_TagTreeViewItems(newTGName).ToolTip.content = "Group" Then
+                    If m_TagTreeViewItems(m_RootNameGroup & "." & newTGName).ToolTip IsNot Nothing Then
+                        If m_TagTreeViewItems(m_RootNameGroup & "." & newTGName).ToolTip.content = "Group" Then
                             MessageBox.Show("Group already exists", "Cannot add Group", MessageBoxButton.OK, MessageBoxImage.Error)
                             Exit Sub
                         Else
