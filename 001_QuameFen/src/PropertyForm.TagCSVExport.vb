@@ -125,7 +125,7 @@ Partial Public Class PropertyForm
                         Else
                             headerString = CStr(results(0))
                             headerParts = headerString.Split(New Char() {","c})
-                            columns = New String(headerParts.GetLength(0)) {}
+                            columns = New String(headerParts.GetLength(0) - 1) {}
                             For partIndex = 0 To headerParts.GetLength(0) - 1
                                 headerPart = headerParts(partIndex)
                                 headerPart = headerPart.Replace(" - ", ".")
