@@ -502,7 +502,7 @@ Partial Public Class PropertyForm
                     ' Tag holds the full path with the root name in front, and it is stripped to
                     ' match the dictionary keys. For example, root "Root" with tag
                     ' "Root.Area1.Pumps" gives "Area1.Pumps".
-                    GroupParentName = GroupParentName.Replace(m_RootNameGroup + ".", "")
+                    GroupParentName = If(GroupParentName.StartsWith(m_RootNameGroup + ".", StringComparison.Ordinal), GroupParentName.Substring(m_RootNameGroup.Length + 1), GroupParentName)
                     AddTagForm.Title = "Add Tag to " + GroupParentName
                     HasTreeViewItemAndGroup = True
 
@@ -541,7 +541,7 @@ Partial Public Class PropertyForm
                             ' This adds the tag beside the selected item, in its parent group,
                             ' with the path stripped of the root prefix as above.
                             Dim GPN As String = TVItem2.Tag
-                            GPN = GPN.Replace(m_RootNameGroup + ".", "")
+                            GPN = If(GPN.StartsWith(m_RootNameGroup + ".", StringComparison.Ordinal), GPN.Substring(m_RootNameGroup.Length + 1), GPN)
                             GroupParentName = GPN
                             AddTagForm.Title = "Add Tag to " + GPN
                             HasTreeViewItemAndGroup = True
