@@ -70,8 +70,8 @@ Partial Public Class PropertyForm
             ' The root name with a dot is stripped before the bare root name, so nested paths lose
             ' the separator too. With root "Tags", "Tags.Pumps.Line1" becomes "Pumps.Line1" and
             ' "Tags" alone becomes "", which means the root itself.
-            sName = sName.Replace(Me.m_RootNameGroup & ".", "")
-            sName = sName.Replace(Me.m_RootNameGroup, "")
+            If sName.StartsWith(Me.m_RootNameGroup & ".") Then sName = sName.Substring(Me.m_RootNameGroup.Length + 1)
+            If sName = Me.m_RootNameGroup Then sName = ""
             If sName = "" Then
                 MessageBox.Show("To delete all tags in the configuration right click and select Delete All Tags.", "Right Click to Delete All", MessageBoxButton.OK, MessageBoxImage.Information)
                 Exit Sub
@@ -195,7 +195,7 @@ Partial Public Class PropertyForm
                     End Try
                 End If
                 If rawData Is Nothing Then
-                    MessageBox.Show("Could not remove tag " & Me.Name, "Error", MessageBoxButton.OK, MessageBoxImage.Error)
+                    MessageBox.Show("Could not remove tag " & Me.m_TreeViewLastSelectedTag, "Error", MessageBoxButton.OK, MessageBoxImage.Error)
                 Else
                     ' Element 0 is "Success" when the delete worked. Otherwise element 1 is shown
                     ' as the error text.
@@ -207,7 +207,7 @@ Partial Public Class PropertyForm
                             m_AllTagsFromService.Clear()  'Only cache one scan
                         End SyncLock
                     Else
-                        MessageBox.Show(rawData(1), "Error Removing Tag " & Me.Name, MessageBoxButton.OK, MessageBoxImage.Error)
+                        MessageBox.Show(rawData(1), "Error Removing Tag " & Me.m_TreeViewLastSelectedTag, MessageBoxButton.OK, MessageBoxImage.Error)
                     End If
 
 
@@ -438,8 +438,8 @@ Partial Public Class PropertyForm
                         ' relative to the root. "Pumps.Line1" gives parent "Pumps" and short name
                         ' "Line1".
                         sName = Me.TV.SelectedItem.Tag 'This should be the Fully Qualified Group Name
-                        sName = sName.Replace(Me.m_RootNameGroup & ".", "")
-                        sName = sName.Replace(Me.m_RootNameGroup, "")
+                        If sName.StartsWith(Me.m_RootNameGroup & ".") Then sName = sName.Substring(Me.m_RootNameGroup.Length + 1)
+                        If sName = Me.m_RootNameGroup Then sName = ""
                         Dim sShortName As String
                         If sName.Contains(".") Then
 
@@ -684,7 +684,7 @@ Partial Public Class PropertyForm
                     ' and matches "Pumps.Line1" but not "PumpsB.X".
                     sDQMGroupName = RemovedTagName.Replace("!@#*^%gxrzbt*&%Group.", "") & "."
                     For Each sTagName In Me.m_TagTreeViewItems.Keys
-                        If sTagName.StartsWith(RemovedTagName) Then
+                        If sTagName = RemovedTagName OrElse sTagName.StartsWith(RemovedTagName & ".") Then
                             listOfProcessedProperties.Add(sTagName)
                         End If
                         If sTagName.StartsWith(sDQMGroupName) Then 'This is when removing a Group and expand flag is set in List Box.
