@@ -223,6 +223,10 @@ Partial Public Class PropertyForm
                                 Catch ex As Exception
                                     ' An unpack failure is reported as a security error and ends
                                     ' the export at once.
+                                    Try
+                                        objWriterCommon.Close()
+                                    Catch ex2 As Exception
+                                    End Try
                                     MessageBox.Show("Invalid security access.", "Error", MessageBoxButton.OK, MessageBoxImage.Error)
                                     Return
                                 End Try
@@ -414,12 +418,14 @@ Partial Public Class PropertyForm
 
                     ' Common rows are written only after all group files, so the common file stays
                     ' open for the whole loop.
-                    If Not HeaderStrings Is Nothing Then
+                    If Not HeaderStrings Is Nothing AndAlso Not objWriterCommon Is Nothing Then
                         For Each RowString In HeaderStrings
                             objWriterCommon.WriteLine(RowString)
                         Next
                     End If
-                    objWriterCommon.Close()
+                    If Not objWriterCommon Is Nothing Then
+                        objWriterCommon.Close()
+                    End If
                 End If
 
             Catch ex As Exception
