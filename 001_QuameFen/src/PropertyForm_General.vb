@@ -194,17 +194,22 @@ Partial Public Class PropertyForm
                 Else
                     Xceed.Wpf.Toolkit.MessageBox.Show(rowArray(1), "Error", MessageBoxButton.OK, MessageBoxImage.Error)
                 End If
-                If reportRows IsNot Nothing Then
+                ' Without the header there is no file, and the rows are not written: an import
+                ' takes the first line as the header.
+                If reportRows IsNot Nothing AndAlso sw Is Nothing Then
+                    Xceed.Wpf.Toolkit.MessageBox.Show("Error obtaining Report Header for Export", "Error", MessageBoxButton.OK, MessageBoxImage.Error)
+                ElseIf reportRows IsNot Nothing Then
                     For Each rowHeader In reportRows
                         sw.WriteLine(rowHeader)
                     Next
                 End If
 
                 ' Any failure while writing drops into the handler below, which closes the file
-                ' and reports nothing.
-                sw.Close()
+                ' and reports the error.
+                If sw IsNot Nothing Then sw.Close()
 
             Catch ex As Exception
+                Xceed.Wpf.Toolkit.MessageBox.Show("Error Exporting Configuration: " & ex.Message, "Error", MessageBoxButton.OK, MessageBoxImage.Error)
                 Try
                     sw.Close()
                 Catch ex1 As Exception
