@@ -298,10 +298,13 @@ Partial Public Class PropertyForm
             Else
                 FENREVELTagName = TV.SelectedItem.Tag
                 ' Group tags have the root group name stripped. With root "Tags", "Tags.Area1"
-                ' becomes "Area1" and the root itself becomes an empty string. Replace removes
-                ' every occurrence, not only the leading one.
-                FENREVELTagName = FENREVELTagName.Replace(m_RootNameGroup & ".", "")
-                FENREVELTagName = FENREVELTagName.Replace(m_RootNameGroup, "")
+                ' becomes "Area1" and the root itself becomes an empty string. Only the leading
+                ' root prefix is removed.
+                If FENREVELTagName.StartsWith(m_RootNameGroup & ".", StringComparison.Ordinal) Then
+                    FENREVELTagName = FENREVELTagName.Substring(m_RootNameGroup.Length + 1)
+                ElseIf FENREVELTagName = m_RootNameGroup Then
+                    FENREVELTagName = ""
+                End If
             End If
             ' The window is reused only while it is still loaded. A closed WPF Window cannot be
             ' shown again, so a new one is created instead.
