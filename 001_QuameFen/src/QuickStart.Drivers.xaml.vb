@@ -108,7 +108,7 @@ Partial Public Class QuickStart
         AddHandler helper.RequestNavigate, AddressOf LinkNavagate
         documentation.Inlines.Add(helper)
         documentation.Inlines.Add(vbCrLf)
-        FlowDocument.Blocks.Add(documentation)
+        If documentation.Parent Is Nothing Then FlowDocument.Blocks.Add(documentation)
 
         documentation.Inlines.Add("Modbus " + vbTab + vbTab)
         documentation.TextIndent = 10
@@ -136,7 +136,7 @@ Partial Public Class QuickStart
         AddHandler helper.RequestNavigate, AddressOf LinkNavagate
         documentation.Inlines.Add(helper)
         documentation.Inlines.Add(vbCrLf)
-        FlowDocument.Blocks.Add(documentation)
+        If documentation.Parent Is Nothing Then FlowDocument.Blocks.Add(documentation)
 
         documentation.Inlines.Add("MTConnect" + vbTab)
         documentation.TextIndent = 10
@@ -167,7 +167,7 @@ Partial Public Class QuickStart
         ' The second vbCrLf leaves a blank line between the PLC section and the OPC Servers
         ' heading that follows.
         documentation.Inlines.Add(vbCrLf)
-        FlowDocument.Blocks.Add(documentation)
+        If documentation.Parent Is Nothing Then FlowDocument.Blocks.Add(documentation)
 
         ' Section headings are bold Runs inside the same Paragraph, not separate blocks. They pick
         ' up the paragraph's indent and font size like the rows do.
@@ -198,7 +198,7 @@ Partial Public Class QuickStart
         AddHandler helper.RequestNavigate, AddressOf LinkNavagate
         documentation.Inlines.Add(helper)
         documentation.Inlines.Add(vbCrLf)
-        FlowDocument.Blocks.Add(documentation)
+        If documentation.Parent Is Nothing Then FlowDocument.Blocks.Add(documentation)
 
         documentation.Inlines.Add("OPC UA" + vbTab + vbTab)
         documentation.TextIndent = 10
@@ -226,7 +226,7 @@ Partial Public Class QuickStart
         AddHandler helper.RequestNavigate, AddressOf LinkNavagate
         documentation.Inlines.Add(helper)
         documentation.Inlines.Add(vbCrLf)
-        FlowDocument.Blocks.Add(documentation)
+        If documentation.Parent Is Nothing Then FlowDocument.Blocks.Add(documentation)
 
         ' The "&" here is plain Run text, not markup, so no escaping is needed. This row has only
         ' a Documentation link.
@@ -243,7 +243,7 @@ Partial Public Class QuickStart
         documentation.Inlines.Add(helper)
         ' Two line breaks end the OPC section and leave a gap before the IoT heading.
         documentation.Inlines.Add(vbCrLf + vbCrLf)
-        FlowDocument.Blocks.Add(documentation)
+        If documentation.Parent Is Nothing Then FlowDocument.Blocks.Add(documentation)
 
         documentation.Inlines.Add(New Bold(New Run("IoT:" + vbCrLf)))
         documentation.Inlines.Add("MQTT Client" + vbTab)
@@ -272,7 +272,7 @@ Partial Public Class QuickStart
         AddHandler helper.RequestNavigate, AddressOf LinkNavagate
         documentation.Inlines.Add(helper)
         documentation.Inlines.Add(vbCrLf)
-        FlowDocument.Blocks.Add(documentation)
+        If documentation.Parent Is Nothing Then FlowDocument.Blocks.Add(documentation)
 
         ' The MQTT Broker, Sparkplug B, Azure, AWS and Kafka rows have no Troubleshooting link.
         ' The Videos link therefore ends the row.
@@ -295,7 +295,7 @@ Partial Public Class QuickStart
         AddHandler helper.RequestNavigate, AddressOf LinkNavagate
         documentation.Inlines.Add(helper)
         documentation.Inlines.Add(vbCrLf)
-        FlowDocument.Blocks.Add(documentation)
+        If documentation.Parent Is Nothing Then FlowDocument.Blocks.Add(documentation)
 
         documentation.Inlines.Add("Sparkplug B EoN" + vbTab)
         documentation.TextIndent = 10
@@ -316,7 +316,7 @@ Partial Public Class QuickStart
         AddHandler helper.RequestNavigate, AddressOf LinkNavagate
         documentation.Inlines.Add(helper)
         documentation.Inlines.Add(vbCrLf)
-        FlowDocument.Blocks.Add(documentation)
+        If documentation.Parent Is Nothing Then FlowDocument.Blocks.Add(documentation)
 
         ' Both Sparkplug B rows point their Videos link at the same page.
         documentation.Inlines.Add("Sparkplug B Host" + vbTab)
@@ -338,7 +338,7 @@ Partial Public Class QuickStart
         AddHandler helper.RequestNavigate, AddressOf LinkNavagate
         documentation.Inlines.Add(helper)
         documentation.Inlines.Add(vbCrLf)
-        FlowDocument.Blocks.Add(documentation)
+        If documentation.Parent Is Nothing Then FlowDocument.Blocks.Add(documentation)
 
         documentation.Inlines.Add("Azure IoT Hub" + vbTab)
         documentation.TextIndent = 10
@@ -359,7 +359,7 @@ Partial Public Class QuickStart
         AddHandler helper.RequestNavigate, AddressOf LinkNavagate
         documentation.Inlines.Add(helper)
         documentation.Inlines.Add(vbCrLf)
-        FlowDocument.Blocks.Add(documentation)
+        If documentation.Parent Is Nothing Then FlowDocument.Blocks.Add(documentation)
 
         documentation.Inlines.Add("AWS IoT Gateway" + vbTab)
         documentation.TextIndent = 10
@@ -380,7 +380,7 @@ Partial Public Class QuickStart
         AddHandler helper.RequestNavigate, AddressOf LinkNavagate
         documentation.Inlines.Add(helper)
         documentation.Inlines.Add(vbCrLf)
-        FlowDocument.Blocks.Add(documentation)
+        If documentation.Parent Is Nothing Then FlowDocument.Blocks.Add(documentation)
 
         documentation.Inlines.Add("Kafka" + vbTab + vbTab)
         documentation.TextIndent = 10
@@ -401,7 +401,7 @@ Partial Public Class QuickStart
         AddHandler helper.RequestNavigate, AddressOf LinkNavagate
         documentation.Inlines.Add(helper)
         documentation.Inlines.Add(vbCrLf)
-        FlowDocument.Blocks.Add(documentation)
+        If documentation.Parent Is Nothing Then FlowDocument.Blocks.Add(documentation)
 
         ' The document is assigned only after all rows are built, so the box switches to the
         ' finished list in one step.
