@@ -359,8 +359,8 @@ Partial Public Class TagBrowser
                     ContentTag.Content = Tag
                     ContentTag.IsTabStop = False
                     ' Map keys are the bare name at the top level and "Parent.Child" paths below
-                    ' it. A tag replaces an existing entry with the same key; a group keeps the
-                    ' first entry.
+                    ' it. A tag replaces an existing entry with the same key; a group keeps an
+                    ' existing tag entry.
                     If RootNode Is Nothing Then
                         ContentTag.Tag = Tag
                         If Not m_TagTreeViewItems.ContainsKey(Tag) Then
@@ -423,6 +423,8 @@ Partial Public Class TagBrowser
                 TVIGroup.Items.Add(TVIChild)
                 If Not m_TagTreeViewItems.ContainsKey(RootNode.Tag & "." & GroupName) Then
                     m_TagTreeViewItems.Add((RootNode.Tag & "." & GroupName), TVIGroup)
+                ElseIf TypeOf m_TagTreeViewItems.Item(RootNode.Tag & "." & GroupName) Is TreeViewItem Then
+                    m_TagTreeViewItems.Item(RootNode.Tag & "." & GroupName) = TVIGroup
                 End If
                 RootNode.Items.Add(TVIGroup)
             End If
