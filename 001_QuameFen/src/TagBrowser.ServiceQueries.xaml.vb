@@ -126,7 +126,7 @@ Partial Public Class TagBrowser
         If m_LastSelectedWelreZoVersionBaseOrRemoteSCADA >= 128 Then
             Dim cu2 As ClassUserAndPassword = GetUserAndPassword(m_NetworkNode, m_RemoteSCADAHostNameSelected)
             Try
-                If m_LastSelectedWelreZoVersion >= 300 And m_OPCWCF.UseProtobuf = True Then
+                If m_LastSelectedWelreZoVersionBaseOrRemoteSCADA >= 300 And m_OPCWCF.UseProtobuf = True Then
                     '=======================================================
                     Dim memStream As IO.MemoryStream
                     Dim parBytes As Byte()
@@ -457,6 +457,11 @@ Partial Public Class TagBrowser
                 LastInd = SplitNode.LastIndexOf(":")
 
                 If LastInd > -1 Then
+                    Try
+                        NewBackupPort = Convert.ToInt32(StrAfter0)
+                    Catch
+                    End Try
+
                     StrAfter0 = SplitNode.Remove(0, LastInd + 1)
 
                     SplitNode = SplitNode.Remove(LastInd)
