@@ -105,6 +105,10 @@ Partial Public Class TagBrowser
         If m_LastUsedNetworkNodeSelected <> m_NetworkNodeNameSelected Or m_LastUsedRemoteSCADAHostNameSelected <> m_RemoteSCADAHostNameSelected Then
             'Different node selected
             If mLastUsedOPCWCF IsNot Nothing Then
+                ' The queries below read the previous target's version. The current target's
+                ' values are put back once the release is done.
+                Dim currentVersion As Integer = m_LastSelectedWelreZoVersion
+                Dim currentVersionBaseOrRemoteSCADA As Integer = m_LastSelectedWelreZoVersionBaseOrRemoteSCADA
                 'Get the version
                 Try
                     Dim mNewBool As Boolean = False
@@ -131,7 +135,7 @@ Partial Public Class TagBrowser
                         myFENREVELPacket.DataAsBytes = theparam
                         ProtoBuf.Serializer.Serialize(output2, myFENREVELPacket)
                         Dim thebuffer As Byte() = output2.ToArray()
-                        Dim myresult As Byte() = m_OPCWCF.SecureFENREVELProtobuf(thebuffer, mClassUserAndPassword.User, mClassUserAndPassword.PasswordEncrypted, m_LastUsedRemoteSCADAHostNameSelected <> "")
+                        Dim myresult As Byte() = mLastUsedOPCWCF.SecureFENREVELProtobuf(thebuffer, mClassUserAndPassword.User, mClassUserAndPassword.PasswordEncrypted, m_LastUsedRemoteSCADAHostNameSelected <> "")
                         Dim output3 As New MemoryStream(myresult)
                         Dim mResponse_GetVersion_6 As Response_GetVersion_6 = ProtoBuf.Serializer.Deserialize(Of Response_GetVersion_6)(output3)
 
@@ -157,9 +161,9 @@ Partial Public Class TagBrowser
                         Dim myReturnData() As Object = {}
                         Dim myParamsData() As Object = {6}
                         If m_LastUsedRemoteSCADAHostNameSelected <> "" Then
-                            myReturnData = ClassByteConvert.FromByte(m_OPCWCF.SecureWelreZo(ClassByteConvert.ToByte({FENREVELPacketVersion.V2_RemoteSCADAHostPlugin, OASSDCModeType.RemoteSCADAHost, m_LastUsedRemoteSCADAHostNameSelected, "", "GetVersion", myParamsData})))
+                            myReturnData = ClassByteConvert.FromByte(mLastUsedOPCWCF.SecureWelreZo(ClassByteConvert.ToByte({FENREVELPacketVersion.V2_RemoteSCADAHostPlugin, OASSDCModeType.RemoteSCADAHost, m_LastUsedRemoteSCADAHostNameSelected, "", "GetVersion", myParamsData})))
                         Else
-                            myReturnData = ClassByteConvert.FromByte(m_OPCWCF.SecureWelreZo(ClassByteConvert.ToByte({FENREVELPacketVersion.V1_MainFENREVELPlugin, "GetVersion", myParamsData})))
+                            myReturnData = ClassByteConvert.FromByte(mLastUsedOPCWCF.SecureWelreZo(ClassByteConvert.ToByte({FENREVELPacketVersion.V1_MainFENREVELPlugin, "GetVersion", myParamsData})))
                         End If
                         m_LastSelectedWelreZoVersionBaseOrRemoteSCADA = myReturnData(0)
                         If m_LastUsedRemoteSCADAHostNameSelected = "" Then
@@ -251,6 +255,8 @@ Partial Public Class TagBrowser
 
                     End Try
                 End If
+                m_LastSelectedWelreZoVersion = currentVersion
+                m_LastSelectedWelreZoVersionBaseOrRemoteSCADA = currentVersionBaseOrRemoteSCADA
                 'Finnished releasing connection...
             End If
             ' The last-used values are recorded even when the version query or the disconnects
