@@ -64,6 +64,7 @@ Friend Class U_EP
             Return m_UserEP.Username
         End Get
         Set(value As String)
+            If m_UserEP Is Nothing AndAlso DataAsBytes IsNot Nothing Then m_UserEP = GetUAndEP()
             If m_UserEP Is Nothing Then
                 m_UserEP = New User_EncryptedPassword
             End If
@@ -94,6 +95,7 @@ Friend Class U_EP
             Return m_UserEP.EncyprtedPassword
         End Get
         Set(value As String)
+            If m_UserEP Is Nothing AndAlso DataAsBytes IsNot Nothing Then m_UserEP = GetUAndEP()
             If m_UserEP Is Nothing Then
                 m_UserEP = New User_EncryptedPassword
             End If
