@@ -38,6 +38,12 @@ Public Class ConversionTests
     End Sub
 
     <Fact>
+    Public Sub ByteConvertReportsArgumentsItCannotSerialize()
+        ' A request holding a value that cannot be serialized fails, rather than going out without it.
+        Assert.ThrowsAny(Of Runtime.Serialization.SerializationException)(Function() ClassByteConvert.ToByte(1, "SetProperties", New Object() {New ClassAlarmGroup("Group1")}))
+    End Sub
+
+    <Fact>
     Public Sub ConfigPackAgreesWithTheLibrary()
         Dim data As Byte() = Encoding.UTF8.GetBytes("tag csv line, long enough for two AES blocks")
         Dim key As String = ABFunctions.ComputeABAsString("tester", "encrypted")
