@@ -349,7 +349,9 @@ Public Class FormBrowseMultipleOPCItems
     If Me.TreeViewOPCBrowseItems.SelectedItem.Tag = "NetworkNode" Then
       SetVisibleStateforAdd(False)
       If CType(Me.TreeViewOPCBrowseItems.SelectedItem, TreeViewItem).Items.Count < 1 Then
-        ShowServers(CType(Me.m_OPCTreeViewItems(Me.TreeViewOPCBrowseItems.SelectedItem.Header.Content), TreeViewItem))
+        Dim NodeName As String = CStr(Me.TreeViewOPCBrowseItems.SelectedItem.Header.Content)
+        If NodeName.StartsWith("_") Then NodeName = NodeName.Remove(0, 1)
+        ShowServers(CType(Me.m_OPCTreeViewItems(NodeName), TreeViewItem))
       End If
     End If
   End Sub
