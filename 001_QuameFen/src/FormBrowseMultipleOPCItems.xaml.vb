@@ -364,6 +364,7 @@ Public Class FormBrowseMultipleOPCItems
       Dim NodeAddress As String
       If RootNode.Tag = "NetworkNode" Then
         NodeAddress = RootNode.Header.Content
+        If NodeAddress.StartsWith("_") Then NodeAddress = NodeAddress.Remove(0, 1)
       Else
         NodeAddress = ""
       End If
