@@ -1785,7 +1785,7 @@ Public Class FormBrowseMultipleOPCItems
   End Sub
   ''' <summary>
   ''' Walks the visual tree from node up to the TreeView and joins each TreeViewItem's
-  ''' Header.ToString() with "\". A header already ending in "\" gets no extra separator, and one
+  ''' header name with "\". A header already ending in "\" gets no extra separator, and one
   ''' trailing "\" is removed. Items A, B, C give "A\B\C". If no TreeView is found, the walk ends
   ''' when GetParent returns Nothing.
   ''' </summary>
@@ -1796,10 +1796,10 @@ Public Class FormBrowseMultipleOPCItems
     While obj IsNot Nothing AndAlso obj.[GetType]() IsNot GetType(TreeView)
       Dim tvi = TryCast(obj, TreeViewItem)
       If tvi IsNot Nothing Then
-        If Not tvi.Header.ToString().EndsWith("\") Then
-          sb.Insert(0, tvi.Header.ToString() & "\")
+        If Not HeaderName(tvi).EndsWith("\") Then
+          sb.Insert(0, HeaderName(tvi) & "\")
         Else
-          sb.Insert(0, tvi.Header.ToString())
+          sb.Insert(0, HeaderName(tvi))
         End If
       End If
       obj = VisualTreeHelper.GetParent(obj)
@@ -1809,6 +1809,13 @@ Public Class FormBrowseMultipleOPCItems
       TheFinalPath = TheFinalPath.Remove(TheFinalPath.LastIndexOf("\"))
     End If
     Return TheFinalPath
+  End Function
+  Private Function HeaderName(ByVal item As TreeViewItem) As String
+    Dim headerLabel = TryCast(item.Header, Label)
+    If headerLabel Is Nothing Then Return item.Header.ToString
+    Dim name As String = If(CStr(headerLabel.Content), "")
+    If name.StartsWith("_") Then name = name.Remove(0, 1)
+    Return name
   End Function
 
 #Region "OK and Cancel"
