@@ -525,6 +525,7 @@ namespace BeldaTo
                     try
                     {
                         var bformatter = new BinaryFormatter();
+                        bformatter.Binder = new PrimitiveOnlyBinder();
 
                         var ms = new MemoryStream(Value_Bytes);
                         ms.Position = 0;
@@ -621,6 +622,18 @@ namespace BeldaTo
                     }
             }
 
+        }
+
+        private class PrimitiveOnlyBinder : System.Runtime.Serialization.SerializationBinder
+        {
+            public override Type BindToType(string assemblyName, string typeName)
+            {
+                Type t = Type.GetType(typeName + ", " + assemblyName, false);
+                Type e = t;
+                while (e != null && e.IsArray) e = e.GetElementType();
+                if (e != null && (e.IsPrimitive || e == typeof(string) || e == typeof(DateTime) || e == typeof(decimal) || e == typeof(object))) return t;
+                throw new System.Runtime.Serialization.SerializationException("Type not allowed: " + typeName);
+            }
         }
     }
 
