@@ -517,6 +517,8 @@ Partial Public Class PropertyForm
                     End If
                 Catch ex As Exception
                     SetAsOffline()
+                    MessageBox.Show(ex.Message, "No Driver Interface Retrieved", MessageBoxButton.OK, MessageBoxImage.Error, MessageBoxResult.OK)
+                    Exit Sub
                 End Try
             End If
 
