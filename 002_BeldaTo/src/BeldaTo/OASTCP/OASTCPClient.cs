@@ -108,9 +108,8 @@ namespace BeldaTo.OASTCP
         protected byte[] SendData(byte[] sdata, int startHeader, string A, string B, bool IsLDC)
         {
             //Only complete when all previous send messages have been received.
-            long currentCount = m_msgStartCount;
-            m_msgStartCount += 1;
-            while (currentCount > m_msgCompleteCount)
+            long currentCount = Interlocked.Increment(ref m_msgStartCount) - 1;
+            while (currentCount > Interlocked.Read(ref m_msgCompleteCount))
             {
                 Thread.Sleep(100);
             }
@@ -144,14 +143,13 @@ namespace BeldaTo.OASTCP
                     return null;
                 }
 
-                m_msgCompleteCount += 1;
-
                 //Only perform an A/B check if required
                 if (CheckAB(A, B, IsLDC) == false)
                 {
                     throw new ApplicationException("Network Error");
                 }
 
+                m_msgCompleteCount += 1;
                 return reply;
             }
             catch (Exception)
