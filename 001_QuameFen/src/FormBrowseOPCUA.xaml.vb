@@ -207,9 +207,10 @@ Public Class FormBrowseOPCUA
                 m_LastSelectedWelreZoVersion = CType(VersionReply(0), Integer)
             End If
         Catch ex As Exception
-            ' Any failure of the legacy version query ends here without a message. When browsing
+            ' Any failure of the legacy version query ends here with a message. When browsing
             ' the root, the tree and list are already cleared, and EnableBrowseSelection stays
             ' False.
+            Xceed.Wpf.Toolkit.MessageBox.Show(ex.Message, "Error Returning OPC UA Nodes", System.Windows.MessageBoxButton.OK, System.Windows.MessageBoxImage.Error)
             Return
         End Try
 
@@ -605,6 +606,7 @@ Public Class FormBrowseOPCUA
                 m_LastSelectedWelreZoVersion = CType(VersionReply(0), Integer)
             End If
         Catch ex As Exception
+            Xceed.Wpf.Toolkit.MessageBox.Show(ex.Message, "Error Returning OPC UA Nodes", System.Windows.MessageBoxButton.OK, System.Windows.MessageBoxImage.Error)
             Return
         End Try
 
