@@ -184,7 +184,7 @@ Partial Public Class PropertyForm
                                                                 End If
                                                             End If
                                                         Next
-                                                        If j = lineLength - 1 Then
+                                                        If j >= lineLength - 1 Then
                                                             i = j
                                                         End If
                                                     End If
@@ -554,7 +554,7 @@ Partial Public Class PropertyForm
                                                             End Try
                                                         End If
                                                     Next
-                                                    If s = WordLength - 1 Then
+                                                    If s >= WordLength - 1 Then
                                                         z = s
                                                     End If
                                                 End If
