@@ -193,7 +193,7 @@ Partial Public Class PropertyForm
                                                                 ' Inside a quoted field a doubled quote keeps one
                                                                 ' quote and skips the second, so "say ""hi""" yields
                                                                 ' say "hi".
-                                                                If strRowLine(j) = Chr(&H22) And strRowLine(j + 1) = Chr(&H22) Then
+                                                                If strRowLine(j) = Chr(&H22) AndAlso strRowLine(j + 1) = Chr(&H22) Then
                                                                     ExitSubString = True
                                                                 End If
                                                             End If
