@@ -198,7 +198,7 @@ Partial Public Class PropertyForm
                                                                 End If
                                                             End If
                                                         Next
-                                                        If j = End_Length - 1 Then
+                                                        If j >= End_Length - 1 Then
                                                             'when last letter in string is ["] quote we get here
                                                             'in this quote  by ending we must be in "_" pattern other may exit forcefully
                                                             i = j
