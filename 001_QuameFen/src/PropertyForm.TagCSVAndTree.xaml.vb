@@ -597,7 +597,7 @@ Partial Public Class PropertyForm
                                             End Try
                                         End If
                                     Next
-                                    If InnerIndex = LineLength - 1 Then
+                                    If InnerIndex >= LineLength - 1 Then
                                         CharIndex = InnerIndex
                                     End If
                                 End If
