@@ -553,9 +553,10 @@ Partial Public Class PropertyForm
                                 End If
                             End If
                         Catch ex As Exception
-                            ' After a failed row request the file is still closed below, holding
-                            ' only the header.
+                            ' After a failed row request the outer handler closes the file, holding
+                            ' only the header, and shows the error.
                             SetAsOffline()
+                            Throw
                         End Try
                     End If
                     aStreamWriter.Close()
