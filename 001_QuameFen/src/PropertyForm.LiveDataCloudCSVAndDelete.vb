@@ -448,9 +448,10 @@ Exit_ImportCSVLiveDataCloudConfiguration:
                             End If
 
                         Catch ex As Exception
-                            ' A failure while fetching rows marks the connection offline with no
-                            ' message. The file is then closed below with only its header.
+                            ' A failure while fetching rows marks the connection offline. The outer
+                            ' handler then closes the file with only its header and shows the error.
                             SetAsOffline()
+                            Throw
                         End Try
                     End If
 
