@@ -489,7 +489,7 @@ Partial Public Class PropertyForm
                 objReader = New System.IO.StreamReader(FileNameToRead)
 
                 ' An empty file leaves strLine Nothing, so IndexOf throws and the outer Catch
-                ' ends the import without a message.
+                ' ends the import with an error message.
                 strLine = objReader.ReadLine
                 Dim strlinetemp As String
                 strlinetemp = strLine
@@ -661,7 +661,7 @@ Partial Public Class PropertyForm
                         End If
 
                         ' The header positions index the parsed row. A row with fewer fields
-                        ' throws here, and the outer Catch closes the file with no message.
+                        ' throws here, and the outer Catch closes the file and shows the error.
                         ' Pairs from earlier rows stay added and later rows are skipped.
                         Primary = strElems1(primaryCol)
 
@@ -694,7 +694,7 @@ Partial Public Class PropertyForm
                         fc = New OPCServerFailOver(Primary, Backup)
 
                         ' ControlName must be a key of m_controls; a missing key throws and
-                        ' the outer Catch ends the import silently.
+                        ' the outer Catch ends the import with an error message.
                         m_controls(ControlName).AddOPCServerFailOvers(fc)
                     End If
 
@@ -709,6 +709,7 @@ Partial Public Class PropertyForm
                 Catch exx As Exception
 
                 End Try
+                MessageBox.Show("Error with CSV Import" & vbNewLine & ex.Message, "Error with CSV Import", MessageBoxButton.OK, MessageBoxImage.Error)
             End Try
         End If
 
