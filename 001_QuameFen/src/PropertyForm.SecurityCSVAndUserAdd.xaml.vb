@@ -142,7 +142,7 @@ Partial Public Class PropertyForm
         Try
             rowReader = New StreamReader(FileNameToRead)
             ' An empty file leaves the header as Nothing. The exception that follows is caught and
-            ' nothing is added.
+            ' shown, and nothing is added.
             FileReadMyName = rowReader.ReadLine
             rowString = FileReadMyName
             Dim DefaultSeparator As String = ","
@@ -279,7 +279,8 @@ Partial Public Class PropertyForm
                     End If
 
                     ' A row with fewer fields than TagColumn throws here. The outer Catch ends
-                    ' reading, and the rows already collected are still added below.
+                    ' reading and shows the error. The rows already collected are still added
+                    ' below.
                     Tags = strSplit(TagColumn)
                     ' One empty value aborts the whole import, including rows read before it.
                     If Tags = "" Then
@@ -306,7 +307,7 @@ Partial Public Class PropertyForm
             Catch ex2 As Exception
 
             End Try
-
+            Xceed.Wpf.Toolkit.MessageBox.Show("Error with CSV Import" & vbNewLine & ex.Message, "Error with CSV Import", MessageBoxButton.OK, MessageBoxImage.Error)
         End Try
         ' Runs after the Try too, so a read that failed part way still adds what it collected.
         If Dest.Count > 0 Then
