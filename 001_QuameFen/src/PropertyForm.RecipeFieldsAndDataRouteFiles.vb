@@ -71,12 +71,7 @@ Partial Public Class PropertyForm
         ' Declining either prompt returns before any state has changed.
         If m_ApplyChanges AndAlso Xceed.Wpf.Toolkit.MessageBox.Show("Load Without Applying Recent Changes", "Changes have not been applied", MessageBoxButton.YesNo, MessageBoxImage.Question).Equals(MessageBoxResult.Yes) = False Then Return
         If PromptForSaveChanges AndAlso Xceed.Wpf.Toolkit.MessageBox.Show("Load Without Saving Recent Changes", "Abort Recent Changes", MessageBoxButton.YesNo, MessageBoxImage.Question).Equals(MessageBoxResult.Yes) = False Then Return
-        ' These flags are cleared as soon as both prompts are accepted, before a file is
-        ' picked. Cancelling the dialog below still leaves them cleared.
-        PromptForSaveChanges = False
-        m_NameChanged = False
-
-        m_ApplyChanges = False
+        ' The change flags are cleared only after the server reports that the file was loaded.
 
         Dim DefaultConfigurationPathText As String = ""
         Dim FileNameSelected = ""
@@ -201,6 +196,11 @@ Partial Public Class PropertyForm
             Else
                 Xceed.Wpf.Toolkit.MessageBox.Show(LoadedSuccessfully(1), "Error", MessageBoxButton.OK, MessageBoxImage.Error)
             End If
+        End If
+        If LoadedSuccessfully(0) = "Success" OrElse LoadedSuccessfully(0) = "Warning" Then
+            PromptForSaveChanges = False
+            m_NameChanged = False
+            m_ApplyChanges = False
         End If
 
 
