@@ -165,13 +165,9 @@ Partial Public Class PropertyForm
                                                                     Exit For
                                                                 End If
                                                                 If line(j + 1) = Delimiter And nbrQuotesFound Mod 2 = 0 Then
-                                                                    ReDim Preserve TagWords(TagWords.GetLength(0))
-                                                                    TagWords(TagWords.GetLength(0) - 1) = TagWord.Trim
-                                                                    TagWord = ""
-                                                                    ' i is left on the delimiter after the closing
-                                                                    ' quote. The loop's Next then steps past it, because
-                                                                    ' this field has already been stored.
-                                                                    i = j + 1
+                                                                    ' i is left on the closing quote. The loop's Next
+                                                                    ' then lands on the delimiter, which stores the field.
+                                                                    i = j
                                                                     Exit For
                                                                 End If
                                                             End If
