@@ -179,10 +179,8 @@ Partial Public Class PropertyForm
                                                                     i = j
                                                                     Exit For
                                                                 ElseIf strRowLine(j + 1) = pattern And intStringQuoteNumbers Mod 2 = 0 Then
-                                                                    ReDim Preserve EachColumn(EachColumn.GetLength(0))
-                                                                    EachColumn(EachColumn.GetLength(0) - 1) = CurrentColumnField.Trim
-                                                                    CurrentColumnField = ""
-                                                                    i = j + 1
+                                                                    ' The separator after the closing quote adds the field on the next pass.
+                                                                    i = j
                                                                     Exit For
                                                                 End If
                                                             End If
