@@ -577,10 +577,8 @@ Partial Public Class PropertyForm
                                                 Exit For
                                             End If
                                             If CStr(DataLine(InnerIndex + 1)) = Delimiter And QuoteCount Mod 2 = 0 Then
-                                                ReDim Preserve Fields(Fields.GetLength(0))
-                                                Fields(Fields.GetLength(0) - 1) = FieldValue
-                                                FieldValue = ""
-                                                CharIndex = InnerIndex + 1
+                                                ' The delimiter after the closing quote adds the field on the next pass.
+                                                CharIndex = InnerIndex
                                                 Exit For
                                             End If
                                         End If
