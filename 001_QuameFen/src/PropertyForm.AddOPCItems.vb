@@ -637,7 +637,8 @@ Partial Public Class PropertyForm
                         Exit Sub
                     Else
 
-                        StringToUse = TV.SelectedItem.Tag.Replace(m_RootNameGroup & ".", "")
+                        StringToUse = TV.SelectedItem.Tag
+                        If StringToUse.StartsWith(m_RootNameGroup & ".") Then StringToUse = StringToUse.Substring(m_RootNameGroup.Length + 1)
                         HideGroupsOpen = True
                     End If
                 End If
