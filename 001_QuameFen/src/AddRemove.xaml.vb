@@ -57,7 +57,7 @@ Partial Public Class PropertyForm
         If parentTVI.Header.ToolTip = "Group" Then
             Dim parantTVIAs As String
             parantTVIAs = parentTVI.Tag
-            parantTVIAs = parantTVIAs.Replace(m_RootNameGroup & ".", "")
+            If parantTVIAs.StartsWith(m_RootNameGroup & ".") Then parantTVIAs = parantTVIAs.Substring(m_RootNameGroup.Length + 1)
             dlg.Title = "Add Tag to " & parantTVIAs
             GroupPath = parantTVIAs
             addTagToGroup = True
