@@ -52,11 +52,10 @@ Partial Public Class PropertyForm
         userandpassword = ModuleNetworkConnect.GetNetworkUserAndPassword(m_SelectedNetworkNode)
 
         Dim SGroup As String = m_SelectedGroup
-        ' Strip "Root." before the bare root name. In the other order "Root.Pumps" would become
-        ' ".Pumps". For example, with root "Tags", "Tags.Pumps.Line1" becomes "Pumps.Line1" and
-        ' "Tags" alone becomes "".
-        SGroup = SGroup.Replace(m_RootNameGroup + ".", "")
-        SGroup = SGroup.Replace(m_RootNameGroup, "")
+        ' Only the leading root prefix is stripped. For example, with root "Tags",
+        ' "Tags.Pumps.Line1" becomes "Pumps.Line1" and "Tags" alone becomes "".
+        If SGroup.StartsWith(m_RootNameGroup + ".") Then SGroup = SGroup.Substring(m_RootNameGroup.Length + 1)
+        If SGroup = m_RootNameGroup Then SGroup = ""
 
         Dim CurrentStep As Integer = 0
 
