@@ -124,7 +124,7 @@ Partial Public Class PropertyForm
                             ' splitting it on commas, with " - " turned into ".". For example,
                             ' "Value - High" becomes "Value.High".
                             Dim tmpString As String() = strFile.Split(",")
-                            columns = New String(tmpString.GetLength(0)) {}
+                            columns = New String(tmpString.GetLength(0) - 1) {}
                             For x = 0 To tmpString.GetLength(0) - 1 Step +1
                                 Dim col As String = tmpString(x)
                                 'for item replace just have to replace
