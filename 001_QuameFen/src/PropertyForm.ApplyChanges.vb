@@ -245,7 +245,7 @@ Partial Public Class PropertyForm
           ' ResultString is also Nothing when the version is below 128, because no request was
           ' sent.
           If ResultString Is Nothing Then
-            MessageBox.Show("Could Not remove old tag name" & Me.Name, "Error", MessageBoxButton.OK, MessageBoxImage.Error)
+            MessageBox.Show("Could Not remove old tag name " & tooltipdata, "Error", MessageBoxButton.OK, MessageBoxImage.Error)
           Else
             ' Replies are string arrays. Element 0 is "Success" on success; otherwise element 1
             ' carries the server's message.
@@ -258,7 +258,7 @@ Partial Public Class PropertyForm
 
               successful = True
             Else
-              MessageBox.Show(ResultString(1), "Error Removing old Tag name  " & Me.Name, MessageBoxButton.OK, MessageBoxImage.Error)
+              MessageBox.Show(ResultString(1), "Error Removing old Tag name  " & tooltipdata, MessageBoxButton.OK, MessageBoxImage.Error)
             End If
           End If
 
