@@ -400,6 +400,8 @@ Partial Public Class TagBrowser
                     Node.Items.Add(NodeFalseParent)
                     If Not m_TagTreeViewItems.ContainsKey(RootNode.Tag & "." & Group) Then
                         m_TagTreeViewItems.Add(RootNode.Tag & "." & Group, Node)
+                    ElseIf TypeOf m_TagTreeViewItems(RootNode.Tag & "." & Group) Is TreeViewItem Then
+                        m_TagTreeViewItems(RootNode.Tag & "." & Group) = Node
                     End If
                     RootNode.Items.Add(Node)
                 End If
