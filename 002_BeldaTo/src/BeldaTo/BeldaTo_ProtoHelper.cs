@@ -142,6 +142,7 @@ namespace BeldaTo
             }
             set
             {
+                if (m_UserEP == null && DataAsBytes != null) m_UserEP = GetUAndEP();
                 if (m_UserEP == null) m_UserEP = new User_EncryptedPassword();
                 m_UserEP.Username = value;
                 var ms = new MemoryStream();
@@ -166,6 +167,7 @@ namespace BeldaTo
             }
             set
             {
+                if (m_UserEP == null && DataAsBytes != null) m_UserEP = GetUAndEP();
                 if (m_UserEP == null) m_UserEP = new User_EncryptedPassword();
                 m_UserEP.EncyprtedPassword = value;
                 var ms = new MemoryStream();
