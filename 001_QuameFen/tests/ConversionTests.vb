@@ -56,4 +56,22 @@ Public Class ConversionTests
         Dim other As Byte() = ABFunctions.ConfigPack(ABFunctions.ComputeABAsString("other", "encrypted"), "id", data)
         Assert.ThrowsAny(Of CryptographicException)(Function() ABFunctions.ConfigUnPack(key, "id", other))
     End Sub
+
+    <Fact>
+    Public Sub ReadBackUEPKeepsTheOtherValueWhenOneIsSet()
+        ' Request classes read a U_EP from bytes and then set its user name or password.
+        Dim bytes As New IO.MemoryStream()
+        ProtoBuf.Serializer.Serialize(bytes, New U_EP("tester", "encrypted"))
+        Dim userSet As U_EP = ProtoBuf.Serializer.Deserialize(Of U_EP)(New IO.MemoryStream(bytes.ToArray()))
+        userSet.UserName = "other"
+        Dim passwordSet As U_EP = ProtoBuf.Serializer.Deserialize(Of U_EP)(New IO.MemoryStream(bytes.ToArray()))
+        passwordSet.EncryptedPassword = "changed"
+        Dim again As New IO.MemoryStream()
+        ProtoBuf.Serializer.Serialize(again, userSet)
+        userSet = ProtoBuf.Serializer.Deserialize(Of U_EP)(New IO.MemoryStream(again.ToArray()))
+        Assert.Equal("other", userSet.UserName)
+        Assert.Equal("encrypted", userSet.EncryptedPassword)
+        Assert.Equal("tester", passwordSet.UserName)
+        Assert.Equal("changed", passwordSet.EncryptedPassword)
+    End Sub
 End Class
