@@ -21,9 +21,8 @@ Partial Public Class PropertyForm
         dlg.FileName = ""
         dlg.Filter = "Recipe Files | *.Recipes"
 
-        ' Declining either prompt exits before any flag is reset. Once both are accepted the flags
-        ' are cleared here, before a file is chosen, so cancelling the file dialog below still
-        ' leaves them False.
+        ' Declining either prompt exits before any flag is reset. The flags are cleared only after
+        ' the server reports that the file was loaded.
         If m_ApplyChanges = True Then
             If MessageBox.Show("Load Without Applying Recent Changes", "Changes have not been applied", MessageBoxButton.YesNo, MessageBoxImage.Question).Equals(MessageBoxResult.Yes) = False Then Exit Sub
         End If
@@ -31,10 +30,6 @@ Partial Public Class PropertyForm
         If PromptForSaveChanges = True Then
             If MessageBox.Show("Load Without Saving Recent Changes", "Abort Recent Changes", MessageBoxButton.YesNo, MessageBoxImage.Question).Equals(MessageBoxResult.Yes) = False Then Exit Sub
         End If
-
-        PromptForSaveChanges = False
-        m_NameChanged = False
-        m_ApplyChanges = False
 
         Dim sDefaultConfigPath As String = ""
         Dim sFilePath As String = ""
@@ -176,6 +171,11 @@ Partial Public Class PropertyForm
                 Else
                     MessageBox.Show(sResults(1), "Error", MessageBoxButton.OK, MessageBoxImage.Error)
                 End If
+            End If
+            If sResults(0) = "Success" OrElse sResults(0) = "Warning" Then
+                PromptForSaveChanges = False
+                m_NameChanged = False
+                m_ApplyChanges = False
             End If
 
             ' Recipe names are refreshed whatever the outcome, including after a warning or an
