@@ -230,11 +230,7 @@ Partial Class PropertyForm
                 Exit Sub
             End If
         End If
-        ' Flags are cleared before the file is picked, so cancelling the dialog still leaves them
-        ' cleared.
-        PromptForSaveChanges = False
-        m_NameChanged = False
-        m_ApplyChanges = False
+        ' The flags are cleared only after the server reports that the file was loaded.
         Dim LastConfigFilePathString As String = ""
         Dim ConfigFilePath As String = ""
 
@@ -360,6 +356,11 @@ Partial Class PropertyForm
                     Else
                         Xceed.Wpf.Toolkit.MessageBox.Show(result(1), "Error", MessageBoxButton.OK, MessageBoxImage.Error)
                     End If
+                End If
+                If result(0) = "Success" OrElse result(0) = "Warning" Then
+                    PromptForSaveChanges = False
+                    m_NameChanged = False
+                    m_ApplyChanges = False
                 End If
             End If
             ' Runs after Success, Warning or an error reply, but not when no reply was received.
