@@ -39,11 +39,7 @@ Partial Public Class PropertyForm
                 Exit Sub
             End If
         End If
-        ' The flags are cleared before a file is picked, so cancelling the dialog afterwards still
-        ' drops the pending-change prompts.
-        PromptForSaveChanges = False
-        m_NameChanged = False
-        m_ApplyChanges = False
+        ' The flags are cleared only after the server reports that the file was loaded.
         Dim SecurityDir = ""
         Dim FullFileName = ""
         Dim user = GetNetworkUserAndPassword(m_SelectedNetworkNode)
@@ -182,6 +178,11 @@ Partial Public Class PropertyForm
                 Else
                     MessageBox.Show(tmpArray(1), "Error", MessageBoxButton.OK, MessageBoxImage.Error)
                 End If
+            End If
+            If tmpArray(0) = "Success" OrElse tmpArray(0) = "Warning" Then
+                PromptForSaveChanges = False
+                m_NameChanged = False
+                m_ApplyChanges = False
             End If
             ' Runs after success, warning or error alike, so the form always shows what the server
             ' now holds.
