@@ -220,11 +220,7 @@ Partial Public Class PropertyForm
                 Exit Sub
             End If
         End If
-        ' These flags are cleared before the file is picked, so cancelling the dialog or a failed
-        ' load still drops the unsaved-change warnings.
-        PromptForSaveChanges = False
-        m_NameChanged = False
-        m_ApplyChanges = False
+        ' These flags are cleared only after the server reports that the file was loaded.
         Dim Directory As String = ""
         Dim FileNameString As String = ""
 
@@ -352,6 +348,11 @@ Partial Public Class PropertyForm
                 Else
                     MessageBox.Show(results(1), "Error", MessageBoxButton.OK, MessageBoxImage.Error)
                 End If
+            End If
+            If results(0) = "Success" OrElse results(0) = "Warning" Then
+                PromptForSaveChanges = False
+                m_NameChanged = False
+                m_ApplyChanges = False
             End If
             SecureGetAlarmNotificationNames()
         End If
