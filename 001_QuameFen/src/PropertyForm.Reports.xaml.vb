@@ -247,12 +247,7 @@ Partial Public Class PropertyForm
 				Exit Sub
 			End If
 		End If
-		' The change flags are cleared before a file is chosen, so cancelling the file dialog
-		' still discards them.
-		PromptForSaveChanges = False
-
-		m_NameChanged = False
-		m_ApplyChanges = False
+		' The change flags are cleared only after the server reports that the file was loaded.
 
 		Dim LastReportConfigurationFilePath As String = ""
 		Dim NewReportsFilePath As String = ""
@@ -401,6 +396,11 @@ Partial Public Class PropertyForm
 					Else
 						Xceed.Wpf.Toolkit.MessageBox.Show(RetArray(1), "Error", MessageBoxButton.OK, MessageBoxImage.Error)
 					End If
+				End If
+				If RetArray(0) = "Success" OrElse RetArray(0) = "Warning" Then
+					PromptForSaveChanges = False
+					m_NameChanged = False
+					m_ApplyChanges = False
 				End If
 				SecureGetReportNames()
 			End If
