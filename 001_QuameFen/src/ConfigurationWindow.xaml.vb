@@ -419,11 +419,7 @@ Partial Public Class PropertyForm
                 Exit Sub
             End If
         End If
-        ' The change flags are cleared before a file is chosen. Cancelling the file dialog later
-        ' does not bring them back.
-        PromptForSaveChanges = False
-        m_NameChanged = False
-        m_ApplyChanges = False
+        ' The change flags are cleared only after the server reports that the file was loaded.
         Dim theLastLoadedData As String = ""
         Dim theReturnValConfigFilePath As String = ""
         Dim theNetworkUserAndPassword As ClassUserAndPassword = GetNetworkUserAndPassword(m_SelectedNetworkNode)
@@ -563,6 +559,11 @@ Partial Public Class PropertyForm
                                 MessageBoxButton.OK, MessageBoxImage.Error)
                     End If
 
+                End If
+                If theReturnVal(0) = "Success" OrElse theReturnVal(0) = "Warning" Then
+                    PromptForSaveChanges = False
+                    m_NameChanged = False
+                    m_ApplyChanges = False
                 End If
 
                 ' The database names are refreshed after every reply that arrived, including
