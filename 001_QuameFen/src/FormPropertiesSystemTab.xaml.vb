@@ -215,11 +215,7 @@ Partial Public Class PropertyForm
         If PromptForSaveChanges Then
             If MessageBox.Show("Load Without Saving Recent Changes", "Abort Recent Changes", MessageBoxButton.YesNo, MessageBoxImage.Question).Equals(MessageBoxResult.Yes) = False Then Exit Sub
         End If
-        ' The flags are cleared as soon as the user agrees. Cancelling the file dialog afterwards
-        ' does not restore them.
-        PromptForSaveChanges = False
-        m_NameChanged = False
-        m_ApplyChanges = False
+        ' The flags are cleared only after the server reports that the file was loaded.
 
 
         'get current filename
@@ -353,6 +349,11 @@ Partial Public Class PropertyForm
                     Else
                         MessageBox.Show(Arr(1), "Error", MessageBoxButton.OK, MessageBoxImage.Error)
                     End If
+                End If
+                If Arr(0) = "Success" OrElse Arr(0) = "Warning" Then
+                    PromptForSaveChanges = False
+                    m_NameChanged = False
+                    m_ApplyChanges = False
                 End If
             End If
             ' Reloads whichever view is current, so it shows the loaded configuration.
