@@ -22,8 +22,8 @@ Partial Public Class PropertyForm
             FileDialogT.FileName = "" ' Default file name
             FileDialogT.Filter = "Alarm And Event Files | *.AEOPCServers" ' Filter files by extension
 
-            ' Both confirmations must be answered Yes before the flags below are reset. Any
-            ' other answer leaves all state unchanged.
+            ' Both confirmations must be answered Yes before loading. Any other answer leaves
+            ' all state unchanged.
             If m_ApplyChanges AndAlso Not MessageBox.Show("Load Without Applying Recent Changes", "Changes have not been applied", MessageBoxButton.YesNo, MessageBoxImage.Question).Equals(MessageBoxResult.Yes) Then
                 Exit Sub
             End If
@@ -31,11 +31,7 @@ Partial Public Class PropertyForm
                 Exit Sub
             End If
 
-            ' These flags are cleared before a file is chosen, so cancelling the dialog below
-            ' still leaves them cleared.
-            PromptForSaveChanges = False
-            m_NameChanged = False
-            m_ApplyChanges = False
+            ' The flags are cleared only after the server reports that the file was loaded.
             Dim CurrentLastUsedConfig As String = ""
             Dim SelectedFile As String = ""
             ' These network credentials go to the transport call. The credentials from
@@ -210,6 +206,11 @@ Partial Public Class PropertyForm
                     ' least two elements.
                     If ConfigurationValuesArray(0) <> "Success" Then
                         MessageBox.Show(ConfigurationValuesArray(1), "Error Loading Alarm and Event OPC Servers Configuation", MessageBoxButton.OK, MessageBoxImage.Error)
+                    End If
+                    If ConfigurationValuesArray(0) = "Success" OrElse ConfigurationValuesArray(0) = "Warning" Then
+                        PromptForSaveChanges = False
+                        m_NameChanged = False
+                        m_ApplyChanges = False
                     End If
                 End If
             End If
