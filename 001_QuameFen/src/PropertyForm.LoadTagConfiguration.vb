@@ -41,13 +41,7 @@ Partial Public Class PropertyForm
                 End If
             End If
 
-            ' These flags are cleared only after both prompts are accepted, so declining either
-            ' one leaves them unchanged.
-            Me.PromptForSaveChanges = False
-
-            'make appy false
-            Me.m_NameChanged = False
-            Me.m_ApplyChanges = False
+            ' The unsaved flag is cleared only after the server reports that the file was loaded.
 
             Dim CurrentDirectory As String = ""
             Dim FilePath As String = ""
@@ -180,6 +174,10 @@ Partial Public Class PropertyForm
 
             'load file 
             If ok Then
+                ' The pending edits are dropped once a file is picked, because the view is reset
+                ' below whatever the outcome.
+                Me.m_NameChanged = False
+                Me.m_ApplyChanges = False
                 ' The polling timers are paused only for the tag view so they do not run while the
                 ' tree is cleared and rebuilt. They are restarted below.
                 If Me.ConfigurationType = ConfigType.Tags Then
@@ -286,6 +284,7 @@ Partial Public Class PropertyForm
                                 MessageBox.Show(CurrentDirectoryABF(1), "Error", MessageBoxButton.OK, MessageBoxImage.Error)
                             End If
                         End If
+                        If CurrentDirectoryABF(0) = "Success" OrElse CurrentDirectoryABF(0) = "Warning" Then Me.PromptForSaveChanges = False
                         If Me.ConfigurationType = ConfigType.Tags Then
                             Me.ShowGroupTags("", Nothing)
                         End If
@@ -304,6 +303,7 @@ Partial Public Class PropertyForm
                                 MessageBox.Show(res(1).ToString, "Error", MessageBoxButton.OK, MessageBoxImage.Error)
                             End If
                         End If
+                        If res(0).ToString = "Success" OrElse res(0).ToString = "Warning" Then Me.PromptForSaveChanges = False
                         If Me.ConfigurationType = ConfigType.Tags Then
                             Me.ShowGroupTags("", Nothing)
                         End If
