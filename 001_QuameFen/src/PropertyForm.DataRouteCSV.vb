@@ -135,6 +135,10 @@ Partial Public Class PropertyForm
                                 ' to exactly "Name".
                                 If WordIndex > -1 Then
                                     Dim TagWords As String() = {}
+                                    Dim leadingQuote As Boolean = (line(0) = """"c)
+                                    If leadingQuote Then
+                                        line = Delimiter & line
+                                    End If
                                     Dim lineLength As Integer = line.Length
                                     Dim TagWord As String = ""
                                     If lineLength > 0 Then
@@ -188,9 +192,9 @@ Partial Public Class PropertyForm
                                             Else
                                                 If i > 0 And i < lineLength - 1 Then
                                                     ' Quotes that touch a delimiter are dropped and all
-                                                    ' other characters are kept. The first field is
-                                                    ' never read as quoted, so a delimiter inside it
-                                                    ' still splits it.
+                                                    ' other characters are kept. A quoted first field
+                                                    ' gets a delimiter put in front of it, and the empty
+                                                    ' field that adds is removed afterwards.
                                                     If Not ((line(i - 1) = Delimiter Or line(i + 1) = Delimiter) And line(i) = """"c) Then
                                                         TagWord &= line(i)
                                                     End If
@@ -206,6 +210,9 @@ Partial Public Class PropertyForm
                                             ReDim Preserve TagWords(TagWords.GetLength(0))
                                             TagWords(TagWords.GetLength(0) - 1) = TagWord.Trim
                                             TagWord = ""
+                                        End If
+                                        If leadingQuote Then
+                                            TagWords = TagWords.Skip(1).ToArray()
                                         End If
                                     End If
                                     ' Only rows with exactly as many fields as the header are
