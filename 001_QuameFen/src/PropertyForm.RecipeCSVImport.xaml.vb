@@ -146,6 +146,10 @@ Partial Public Class PropertyForm
                                     ReDim EachColumn(-1)
                                     ' Data rows are split by hand so that quoted fields may hold
                                     ' the separator, which a plain Split would cut apart.
+                                    Dim LeadingQuote As Boolean = (strRowLine(0) = Chr(&H22))
+                                    If LeadingQuote Then
+                                        strRowLine = pattern & strRowLine
+                                    End If
                                     Dim End_Length As Integer = strRowLine.Length
                                     Dim CurrentColumnField As String = ""
                                     If End_Length > 0 Then
@@ -207,8 +211,8 @@ Partial Public Class PropertyForm
                                                 ' Outside a quoted scan, a quote next to a separator
                                                 ' or at either end of the line is dropped, and any
                                                 ' other quote is kept as text. A quoted first field
-                                                ' therefore only loses its outer quotes, and a
-                                                ' separator inside it still splits.
+                                                ' gets a separator put in front of it, and the empty
+                                                ' field that adds is removed afterwards.
                                                 If i > 0 And i < End_Length - 1 Then 'this clean quote invalid characters from mid fields and ensure fields that are not bound are sent
                                                     If (strRowLine(i - 1) = pattern Or strRowLine(i + 1) = pattern) And strRowLine(i) = Chr(&H22) Then
                                                         Continue For
@@ -228,6 +232,9 @@ Partial Public Class PropertyForm
                                             ReDim Preserve EachColumn(EachColumn.GetLength(0))
                                             EachColumn(EachColumn.GetLength(0) - 1) = CurrentColumnField.Trim
                                             CurrentColumnField = ""
+                                        End If
+                                        If LeadingQuote Then
+                                            EachColumn = EachColumn.Skip(1).ToArray()
                                         End If
                                     End If
                                     ' Rows whose field count differs from the header's are skipped
