@@ -548,6 +548,10 @@ Partial Public Class PropertyForm
                 If Line IsNot Nothing AndAlso Line.Length > 0 Then
                     DataLine = Line
                     Fields = New String() {}
+                    Dim LeadingQuote As Boolean = (DataLine(0) = """"c)
+                    If LeadingQuote Then
+                        DataLine = Delimiter & DataLine
+                    End If
                     LineLength = DataLine.Length
                     FieldValue = ""
                     If LineLength > 0 Then
@@ -613,6 +617,9 @@ Partial Public Class PropertyForm
                             ReDim Preserve Fields(Fields.GetLength(0))
                             Fields(Fields.GetLength(0) - 1) = FieldValue
                             FieldValue = ""
+                        End If
+                        If LeadingQuote Then
+                            Fields = Fields.Skip(1).ToArray()
                         End If
                     End If
                     ' A row with fewer fields than the tag column throws. The catch then stops
