@@ -646,7 +646,7 @@ Partial Public Class PropertyForm
 
 
                                                 Next g
-                                                If g = LastFieldCharacterIndex Then
+                                                If g >= LastFieldCharacterIndex Then
                                                     k = g
                                                 End If
                                             End If
