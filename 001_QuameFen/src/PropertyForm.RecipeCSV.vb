@@ -545,7 +545,7 @@ Partial Public Class PropertyForm
                                                         End Try
                                                     End If
                                                 Next
-                                                If Find = LenSplit - 1 Then
+                                                If Find >= LenSplit - 1 Then
                                                     Splits = Find 'Find would point to the last character in the line add this
                                                 End If
                                             End If
