@@ -280,7 +280,7 @@ Public Class AlarmGroupBrowser
             ButtonSelectNode.Background = Brushes.Green
         Catch ex As Exception
             Try
-                CloseServiceConnection()
+                CloseService(m_OPCWCF)
                 m_OPCWCF = Nothing
             Catch
 
@@ -365,7 +365,7 @@ Public Class AlarmGroupBrowser
                         ButtonSelectNode.Background = Brushes.Firebrick
                         ButtonSelectRemoteSCADANode.Background = Brushes.Gray
                         m_RemoteSCADAHostNameSelected = ""
-                        CloseServiceConnection()
+                        CloseService(m_OPCWCF)
                         m_OPCWCF = Nothing
                     End Try
                     If Not ResultNodes Is Nothing Then
@@ -551,7 +551,7 @@ Public Class AlarmGroupBrowser
             m_RemoteSCADAHostNameSelected = ""
             ServiceNodeRetrieved = ""
             Try
-                CloseServiceConnection()
+                CloseService(m_OPCWCF)
                 m_OPCWCF = Nothing
             Catch
 
@@ -720,7 +720,7 @@ Public Class AlarmGroupBrowser
                             If CheckResult = ENextConnectionType.NextConnectionType_UseBackup Then
                                 CheckBoxUseBackup.Foreground = Brushes.LimeGreen
                                 CheckBoxUseTCP.Foreground = New SolidColorBrush(System.Windows.Media.Color.FromArgb(255, 214, 214, 214))
-                                CloseServiceConnection()
+                                CloseService(m_OPCWCF)
                                 Dim tcpC As New OASTCPClient
                                 tcpC.Connect(HostName, BackupPortNumberUsed)
                                 m_OPCWCF = tcpC
@@ -768,7 +768,7 @@ Public Class AlarmGroupBrowser
                 ButtonSelectNode.Background = Brushes.Firebrick
                 ButtonSelectRemoteSCADANode.Background = Brushes.Gray
                 m_RemoteSCADAHostNameSelected = ""
-                CloseServiceConnection()
+                CloseService(m_OPCWCF)
                 m_OPCWCF = Nothing
                 Return False
             End Try
@@ -776,17 +776,6 @@ Public Class AlarmGroupBrowser
             Return True
         End If
     End Function
-
-    Private Sub CloseServiceConnection()
-        Try
-            If TypeOf m_OPCWCF Is OASTCPClient Then
-                DirectCast(m_OPCWCF, OASTCPClient).Close()
-            ElseIf TypeOf m_OPCWCF Is ICommunicationObject Then
-                DirectCast(m_OPCWCF, ICommunicationObject).Abort()
-            End If
-        Catch
-        End Try
-    End Sub
 
     Private Sub ComboBoxNetworkNodes_SelectedIndexChanged(sender As Object, e As EventArgs) Handles ComboBoxNetworkNodes.SelectionChanged
         If m_LoadedOnce = True Then

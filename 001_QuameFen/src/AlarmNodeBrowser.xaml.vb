@@ -413,17 +413,6 @@ Public Class NetworkNodesBrowser
         Return True
     End Function
 
-    Private Shared Sub CloseService(ByVal service As IOPCWCF)
-        Try
-            If TypeOf service Is OASTCPClient Then
-                DirectCast(service, OASTCPClient).Close()
-            ElseIf TypeOf service Is ICommunicationObject Then
-                DirectCast(service, ICommunicationObject).Abort()
-            End If
-        Catch
-        End Try
-    End Sub
-
     Private Sub tbNetworkNodes_Changed(sender As Object, e As TextChangedEventArgs) Handles tbNetworkNodes.TextChanged
         ButtonSelectNode.Background = Brushes.Green
     End Sub

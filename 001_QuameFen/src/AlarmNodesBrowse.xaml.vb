@@ -141,7 +141,8 @@ Public Class AlarmNodesBrowser
         Me.ButtonSelectNode.Background = Brushes.Firebrick
         Me.ButtonSelectRemoteSCADANode.Background = Brushes.Gray
         m_RemoteSCADAHostNameSelected = ""
-        CloseOPCWCF()
+        CloseService(m_OPCWCF)
+        m_OPCWCF = Nothing
       End Try
 
       If SCADAHostArray IsNot Nothing Then
@@ -264,7 +265,8 @@ Public Class AlarmNodesBrowser
     m_RemoteSCADAHostNameSelected = ""
     ServiceNodeRetrieved = ""
     Try
-      CloseOPCWCF()
+      CloseService(m_OPCWCF)
+      m_OPCWCF = Nothing
     Catch ex As Exception
     End Try
 
@@ -423,7 +425,7 @@ Public Class AlarmNodesBrowser
             If NetworkPreference = ENextConnectionType.NextConnectionType_UseBackup Then
               Me.CheckBoxUseBackup.Foreground = Brushes.LimeGreen
               Me.CheckBoxUseTCP.Foreground = New SolidColorBrush(Color.FromArgb(255, 214, 214, 214))
-              CloseOPCWCF()
+              CloseService(m_OPCWCF)
               Dim oasclient As New OASTCP.OASTCPClient
               oasclient.Connect(ActiveNetworkNode, m_BackupUsePort)
               Me.m_OPCWCF = oasclient
@@ -466,7 +468,8 @@ Public Class AlarmNodesBrowser
       Me.ButtonSelectNode.Background = Brushes.Firebrick
       Me.ButtonSelectRemoteSCADANode.Background = Brushes.Gray
       Me.m_RemoteSCADAHostNameSelected = ""
-      CloseOPCWCF()
+      CloseService(m_OPCWCF)
+      m_OPCWCF = Nothing
       ProgressRing.Visibility = Windows.Visibility.Hidden
       ProgressRing.IsActive = False
       Return False
@@ -476,18 +479,6 @@ Public Class AlarmNodesBrowser
     ProgressRing.IsActive = False
     Return True
   End Function
-
-  Private Sub CloseOPCWCF()
-    Try
-      If TypeOf m_OPCWCF Is OASTCP.OASTCPClient Then
-        DirectCast(m_OPCWCF, OASTCP.OASTCPClient).Close()
-      ElseIf TypeOf m_OPCWCF Is ServiceModel.ICommunicationObject Then
-        DirectCast(m_OPCWCF, ServiceModel.ICommunicationObject).Abort()
-      End If
-    Catch ex As Exception
-    End Try
-    m_OPCWCF = Nothing
-  End Sub
 
   Private Sub ButtonSelectRemoteSCADANode_Click(sender As System.Object, e As System.EventArgs) Handles ButtonSelectRemoteSCADANode.Click
     AddRemoteSCADANode()

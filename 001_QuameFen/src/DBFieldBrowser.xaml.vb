@@ -696,16 +696,6 @@ Public Class DBFieldBrowser
             Return True
         End If
     End Function
-    Private Sub CloseService(service As IOPCWCF)
-        Try
-            If TypeOf service Is OASTCP.OASTCPClient Then
-                CType(service, OASTCP.OASTCPClient).Close()
-            ElseIf TypeOf service Is ServiceModel.ICommunicationObject Then
-                CType(service, ServiceModel.ICommunicationObject).Abort()
-            End If
-        Catch
-        End Try
-    End Sub
     Private Sub ComboBoxNetworkNodes_SelectedIndexChanged(sender As Object, e As EventArgs) Handles ComboBoxNetworkNodes.SelectionChanged
         If Me.m_LoadedOnce Then
             DBListView.Items.Clear()

@@ -361,7 +361,7 @@ Public Class LDCNodesBrowser
                             ButtonSelectNode.Background = Brushes.Firebrick
                             ButtonSelectRemoteSCADANode.Background = Brushes.Gray
                             m_RemoteSCADAHostNameSelected = ""
-                            CloseServiceConnection()
+                            CloseService(m_OPCWCF)
                             m_OPCWCF = Nothing
                         End Try
 
@@ -518,7 +518,7 @@ Public Class LDCNodesBrowser
 
         Catch ex As Exception
             Try
-                CloseServiceConnection()
+                CloseService(m_OPCWCF)
                 m_OPCWCF = Nothing
 
             Catch ex1 As Exception
@@ -624,7 +624,7 @@ Public Class LDCNodesBrowser
         Try
 
 
-            CloseServiceConnection()
+            CloseService(m_OPCWCF)
             m_OPCWCF = Nothing
         Catch ex As Exception
 
@@ -797,7 +797,7 @@ Public Class LDCNodesBrowser
                         If PreferredNetwork = ENextConnectionType.NextConnectionType_UseBackup Then
                             CheckBoxUseBackup.Foreground = Brushes.LimeGreen
                             CheckBoxUseTCP.Foreground = New SolidColorBrush(Color.FromArgb(255, 214, 214, 214))
-                            CloseServiceConnection()
+                            CloseService(m_OPCWCF)
                             Dim OASTCPClient1 = New OASTCP.OASTCPClient
                             OASTCPClient1.Connect(Host, iBackUpPort)
                             m_OPCWCF = OASTCPClient1
@@ -836,7 +836,7 @@ Public Class LDCNodesBrowser
             ButtonSelectNode.Background = Brushes.Firebrick
             ButtonSelectRemoteSCADANode.Background = Brushes.Gray
             m_RemoteSCADAHostNameSelected = ""
-            CloseServiceConnection()
+            CloseService(m_OPCWCF)
             m_OPCWCF = Nothing
 
             ProgressRing.Visibility = Visibility.Hidden
@@ -853,17 +853,6 @@ Public Class LDCNodesBrowser
 
 
     End Function
-
-    Private Sub CloseServiceConnection()
-        Try
-            If TypeOf m_OPCWCF Is OASTCP.OASTCPClient Then
-                DirectCast(m_OPCWCF, OASTCP.OASTCPClient).Close()
-            ElseIf TypeOf m_OPCWCF Is System.ServiceModel.ICommunicationObject Then
-                DirectCast(m_OPCWCF, System.ServiceModel.ICommunicationObject).Abort()
-            End If
-        Catch
-        End Try
-    End Sub
 
     Private Sub ButtonSelectRemoteSCADANode_Click(sender As Object, e As EventArgs) Handles ButtonSelectRemoteSCADANode.Click
         SelectRemoteSCADANode()
@@ -969,7 +958,7 @@ Public Class LDCNodesBrowser
             ButtonSelectRemoteSCADANode.Background = Brushes.Gray
             m_RemoteSCADAHostNameSelected = ""
             Try
-                CloseServiceConnection()
+                CloseService(m_OPCWCF)
                 m_OPCWCF = Nothing
 
             Catch ex1 As Exception

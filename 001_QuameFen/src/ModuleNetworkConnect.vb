@@ -964,4 +964,18 @@ Module ModuleNetworkConnect
         Return SourceFieldName
     End Function
 
+    ''' <summary>
+    ''' Releases a service connection that is being dropped: a TCP client is closed, a channel aborted.
+    ''' </summary>
+    Friend Sub CloseService(ByVal service As IOPCWCF)
+        Try
+            If TypeOf service Is OASTCP.OASTCPClient Then
+                DirectCast(service, OASTCP.OASTCPClient).Close()
+            ElseIf TypeOf service Is System.ServiceModel.ICommunicationObject Then
+                DirectCast(service, System.ServiceModel.ICommunicationObject).Abort()
+            End If
+        Catch
+        End Try
+    End Sub
+
 End Module

@@ -65,14 +65,7 @@ Partial Public Class PropertyForm
         m_PageClosed = True
         CloseProperties()
         For Each Client As IOPCWCF In {m_OPCWCF, m_OPCWCFForGetStatus, m_OPCWCFForGetTagValue, m_OPCWCFForWatchWindow}
-            Try
-                If TypeOf Client Is OASTCP.OASTCPClient Then
-                    DirectCast(Client, OASTCP.OASTCPClient).Close()
-                ElseIf TypeOf Client Is System.ServiceModel.ICommunicationObject Then
-                    DirectCast(Client, System.ServiceModel.ICommunicationObject).Abort()
-                End If
-            Catch ex As Exception
-            End Try
+            CloseService(Client)
         Next
         m_OPCWCF = Nothing
         m_OPCWCFForGetStatus = Nothing

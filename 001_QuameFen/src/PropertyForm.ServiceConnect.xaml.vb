@@ -405,10 +405,10 @@ Partial Public Class PropertyForm
                                 Else
                                     cbTCPPort.Foreground = Media.Brushes.Black
                                 End If
-                                CloseClient(m_OPCWCF)
-                                CloseClient(m_OPCWCFForGetStatus)
-                                CloseClient(m_OPCWCFForGetTagValue)
-                                CloseClient(m_OPCWCFForWatchWindow)
+                                CloseService(m_OPCWCF)
+                                CloseService(m_OPCWCFForGetStatus)
+                                CloseService(m_OPCWCFForGetTagValue)
+                                CloseService(m_OPCWCFForWatchWindow)
                                 Dim oastcpclient As New OASTCPClient
                                 oastcpclient.Connect(strTCPNode, PortBackupToCheck)
                                 m_OPCWCF = oastcpclient
@@ -918,9 +918,5 @@ Partial Public Class PropertyForm
         UpdateLabelWelreZoServiceStatus()
         Return True
     End Function
-
-    Private Shared Sub CloseClient(ByVal client As IOPCWCF)
-        If TypeOf client Is OASTCPClient Then DirectCast(client, OASTCPClient).Close()
-    End Sub
 
 End Class

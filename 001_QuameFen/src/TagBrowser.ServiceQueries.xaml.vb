@@ -600,7 +600,7 @@ Partial Public Class TagBrowser
                         If PreferredNetworkReturn = ENextConnectionType.NextConnectionType_UseBackup Then
                             CheckBoxUseBackup.Foreground = Brushes.LimeGreen
                             CheckBoxUseTCP.Foreground = New SolidColorBrush(Color.FromArgb(255, 214, 214, 214))
-                            If TypeOf m_OPCWCF Is OASTCPClient Then DirectCast(m_OPCWCF, OASTCPClient).Close()
+                            CloseService(m_OPCWCF)
                             Dim NewTCPCommunication As New OASTCPClient
                             NewTCPCommunication.Connect(SplitNode, NewBackupPort)
                             m_OPCWCF = NewTCPCommunication
