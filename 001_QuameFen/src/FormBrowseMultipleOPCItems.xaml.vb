@@ -1810,13 +1810,6 @@ Public Class FormBrowseMultipleOPCItems
     End If
     Return TheFinalPath
   End Function
-  Private Function HeaderName(ByVal item As TreeViewItem) As String
-    Dim headerLabel = TryCast(item.Header, Label)
-    If headerLabel Is Nothing Then Return item.Header.ToString
-    Dim name As String = If(CStr(headerLabel.Content), "")
-    If name.StartsWith("_") Then name = name.Remove(0, 1)
-    Return name
-  End Function
 
 #Region "OK and Cancel"
   Private Sub ButtonOK_Click_1(sender As System.Object, e As System.Windows.RoutedEventArgs) Handles ButtonOK.Click

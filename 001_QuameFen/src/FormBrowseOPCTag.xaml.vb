@@ -1784,13 +1784,6 @@ try112:
 
         Return sPathNameSelected
     End Function
-    Private Function HeaderName(ByVal item As TreeViewItem) As String
-        Dim headerLabel = TryCast(item.Header, Label)
-        If headerLabel Is Nothing Then Return item.Header.ToString
-        Dim name As String = If(CStr(headerLabel.Content), "")
-        If name.StartsWith("_") Then name = name.Remove(0, 1)
-        Return name
-    End Function
     Private Sub NetworkOPCSelected()
         If TreeViewOPCBrowseItems.SelectedItem.Tag = "Network" Then
             ShowNetworkNodes(m_OPCTreeViewItems("Network"))

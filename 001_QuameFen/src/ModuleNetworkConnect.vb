@@ -978,4 +978,16 @@ Module ModuleNetworkConnect
         End Try
     End Sub
 
+    ''' <summary>
+    ''' The name shown by a browse tree item: a Label header's text without the leading "_" that
+    ''' keeps an underscore in the name from being read as an access key.
+    ''' </summary>
+    Friend Function HeaderName(ByVal item As TreeViewItem) As String
+        Dim headerLabel = TryCast(item.Header, Label)
+        If headerLabel Is Nothing Then Return item.Header.ToString
+        Dim name As String = If(CStr(headerLabel.Content), "")
+        If name.StartsWith("_") Then name = name.Remove(0, 1)
+        Return name
+    End Function
+
 End Module
