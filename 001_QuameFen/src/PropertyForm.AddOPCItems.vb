@@ -911,7 +911,7 @@ Partial Public Class PropertyForm
                         One_Click_AutomationP.OPCUAPassword = frmBrowseMultipleOPCUAItems.m_Password
                         One_Click_AutomationP.DriverInterface = frmBrowseMultipleOPCUAItems.DriverInterface
                         One_Click_AutomationP.EndPoint = EndPointName
-                        One_Click_AutomationP.AllowInvalidCertificate = True
+                        One_Click_AutomationP.AllowInvalidCertificate = False
 
                         Dim Val2 As Double = 100
                         Try
@@ -1030,7 +1030,7 @@ Partial Public Class PropertyForm
                         OneClickArgs(28) = frmBrowseMultipleOPCUAItems.m_Password
                         OneClickArgs(29) = frmBrowseMultipleOPCUAItems.DriverInterface
                         OneClickArgs(30) = EndPointName
-                        OneClickArgs(31) = True
+                        OneClickArgs(31) = False
                         Dim Val2 As Double = 100
                         Try
                             Val2 = Convert.ToDouble(frmBrowseMultipleOPCUAItems.TextBoxHighRange.Text)
