@@ -264,8 +264,8 @@ Partial Public Class PropertyForm
 
           ' For tags, the order is: remove the old name, then add the new one, then send the
           ' properties. If the removal did not succeed, nothing is added and the old tag stays. If
-          ' ServiceAddTag fails after a successful removal, the old tag is already gone on the
-          ' server, and this method does not put it back.
+          ' ServiceAddTag fails after a successful removal, the old name is added back and the
+          ' properties below are sent to it, so the tag keeps its configuration.
           If Not successful Then
             MessageBox.Show("Error in Removing old Tag name", "Error", MessageBoxButton.OK, MessageBoxImage.Error)
             m_UpdateValueTimer.Enabled = True
@@ -273,6 +273,10 @@ Partial Public Class PropertyForm
           End If
 
           Dim added = ServiceAddTag(subpart, tagname, True)
+          If Not added AndAlso ServiceAddTag(subpart, remaining, True) Then
+            tagname = remaining
+            added = True
+          End If
 
           If Not added Then
             m_UpdateValueTimer.Enabled = True
