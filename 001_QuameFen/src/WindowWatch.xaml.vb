@@ -95,15 +95,14 @@ Public Class WindowWatch : Inherits MahApps.Metro.Controls.MetroWindow
         If NetworkNode = "" Then NetworkNode = "localhost"
         ' Lets the key building and comparisons below treat a missing remote host as "".
         If RemoteSCADAHost Is Nothing Then RemoteSCADAHost = ""
-        ' Runs before m_LastNetworkNode is overwritten. When the node of the previous call differs
-        ' from the one the cached search list belongs to, the cache is dropped so SearchTag
-        ' fetches it again.
-        If m_LastNetworkNode <> m_LastSearchNetworkNode Or m_LastRemoteSCADAHost <> m_LastSearchRemoteSCADAHost Then
+        ' When the node of this call differs from the one the cached search list belongs to, the
+        ' cache is dropped so SearchTag fetches it again for this node.
+        If NetworkNode <> m_LastSearchNetworkNode Or RemoteSCADAHost <> m_LastSearchRemoteSCADAHost Then
             SyncLock m_AllTagsFromService.SyncRoot
                 m_AllTagsFromService.Clear()
             End SyncLock
-            m_LastSearchNetworkNode = m_LastNetworkNode
-            m_LastSearchRemoteSCADAHost = m_LastRemoteSCADAHost
+            m_LastSearchNetworkNode = NetworkNode
+            m_LastSearchRemoteSCADAHost = RemoteSCADAHost
         End If
         m_LastNetworkNode = NetworkNode
         m_LastRemoteSCADAHost = RemoteSCADAHost
