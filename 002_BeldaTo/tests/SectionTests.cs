@@ -94,6 +94,12 @@ namespace BeldaTo.Tests
                 Assert.Equal(true, values[Array.IndexOf(parameters, "Enabled")]);
                 Assert.Equal("second", s.Get(s.Text, group, m_Node, ref error));
 
+                // A log in the engine refuses: its reply cannot be unpacked, and the read gives the empty array.
+                Config intruder = new Config();
+                intruder.LogIn("intruder", "guess");
+                Assert.Empty(Of(name, intruder).GetAll(group, m_Node, ref error));
+                Assert.Equal("Network Error", error);
+
                 // CSV export, then import into the emptied section.
                 string[] csv = new[] { s.Header(m_Node) }.Concat(s.Export(m_Node, ref error)).ToArray();
                 Assert.Equal(2, csv.Length);

@@ -598,8 +598,7 @@ namespace BeldaTo
                         byte[] mybytes = m2.ToArray();
                         byte[] bdReturn = svrWelreZo.SecureFENREVELProtobuf(mybytes, theUser(), theEncryptedPassword(), !string.IsNullOrEmpty(RemoteSCADAHostingName));
                         // The same 311 unpack step as the single-value read. Its failure returns
-                        // null here, while the other failure paths in this method return the empty
-                        // array.
+                        // the empty array, as the other failure paths in this method do.
                         if (m_LastWelreZoVersion >= 311) {
                             string instanceID = "";
                             if (!string.IsNullOrEmpty(RemoteSCADAHostingName)) {
@@ -611,7 +610,7 @@ namespace BeldaTo
                                 bdReturn = ABFunctions.ConfigUnPack(ABFunctions.ComputeABAsString(theUser(), theEncryptedPassword()), instanceID, bdReturn);
                             } catch (Exception) {
                                 ErrorString = "Network Error";
-                                return null;
+                                return oEmptyReturn;
                             }
                         }
                         Result_FENREVELValues oaResult = ProtoBuf.Serializer.Deserialize<Result_FENREVELValues>(new System.IO.MemoryStream(bdReturn));
