@@ -266,6 +266,10 @@ namespace BeldaTo.Tests
             Assert.Equal("Modbus", c.GetDriverInterface_Parameter_Value("Driver", "PLC1", m_Node, ref error));
             object[] values = c.GetDriverInterface_Parameter_Values("PLC1", m_Node, ref error);
             Assert.Equal("127.0.0.1", values[Array.IndexOf(c.GetDriverInterfaceParameterStrings(m_Node), "IPAddress")]);
+            Config intruder = new Config();
+            intruder.LogIn("intruder", "guess");
+            Assert.Empty(intruder.GetDriverInterface_Parameter_Values("PLC1", m_Node, ref error));
+            Assert.Equal("Invalid security access.", error);
 
             string[] csv = new[] { c.DriverInterfaceCSVHeaderString(m_Node) }.Concat(c.DriverInterfaceCSVExport(m_Node, ref error)).ToArray();
             Assert.Equal(1, c.RemoveDriverInterface("PLC1", m_Node, ref error));

@@ -353,8 +353,8 @@ namespace BeldaTo
         private object[] localGetDriverInterface_Parameter_Values(string Group, string NetworkNode, ref string ErrorString, string RemoteSCADAHostingName = "")
         {
             // The empty array is returned for an unsupported or unreachable service, for an
-            // exception, and for a failed object-array reply. The protobuf branch returns null
-            // instead when unpacking fails or the service reports a failure, so callers should
+            // exception, for a failed unpack and for a failed object-array reply. The protobuf
+            // branch returns null instead when the service reports a failure, so callers should
             // check for both null and empty.
             object[] FunctionReturn = new object[0];
             if (string.IsNullOrEmpty(NetworkNode)) NetworkNode = "localhost";
@@ -415,7 +415,7 @@ namespace BeldaTo
                             catch (Exception)
                             {
                                 ErrorString = "Invalid security access.";
-                                return null;
+                                return FunctionReturn;
                             }
                         }
                         // A successful reply is converted value by value, so the result has the
