@@ -95,9 +95,9 @@ namespace BeldaTo.Tests
                 Assert.Equal("second", s.Get(s.Text, group, m_Node, ref error));
 
                 // A log in the engine refuses: its reply cannot be unpacked, and the read gives the empty array.
-                Config intruder = new Config();
-                intruder.LogIn("intruder", "guess");
-                Assert.Empty(Of(name, intruder).GetAll(group, m_Node, ref error));
+                Config refused = new Config();
+                refused.LogIn("operator", "wrong");
+                Assert.Empty(Of(name, refused).GetAll(group, m_Node, ref error));
                 Assert.Equal("Network Error", error);
 
                 // CSV export, then import into the emptied section.
@@ -266,10 +266,11 @@ namespace BeldaTo.Tests
             Assert.Equal("Modbus", c.GetDriverInterface_Parameter_Value("Driver", "PLC1", m_Node, ref error));
             object[] values = c.GetDriverInterface_Parameter_Values("PLC1", m_Node, ref error);
             Assert.Equal("127.0.0.1", values[Array.IndexOf(c.GetDriverInterfaceParameterStrings(m_Node), "IPAddress")]);
-            Config intruder = new Config();
-            intruder.LogIn("intruder", "guess");
-            Assert.Empty(intruder.GetDriverInterface_Parameter_Values("PLC1", m_Node, ref error));
+            Config refused = new Config();
+            refused.LogIn("operator", "wrong");
+            Assert.Empty(refused.GetDriverInterface_Parameter_Values("PLC1", m_Node, ref error));
             Assert.Equal("Invalid security access.", error);
+            Assert.Empty(c.GetDriverInterface_Parameter_Values("NoSuchInterface", m_Node, ref error));
 
             string[] csv = new[] { c.DriverInterfaceCSVHeaderString(m_Node) }.Concat(c.DriverInterfaceCSVExport(m_Node, ref error)).ToArray();
             Assert.Equal(1, c.RemoveDriverInterface("PLC1", m_Node, ref error));

@@ -353,9 +353,7 @@ namespace BeldaTo
         private object[] localGetDriverInterface_Parameter_Values(string Group, string NetworkNode, ref string ErrorString, string RemoteSCADAHostingName = "")
         {
             // The empty array is returned for an unsupported or unreachable service, for an
-            // exception, for a failed unpack and for a failed object-array reply. The protobuf
-            // branch returns null instead when the service reports a failure, so callers should
-            // check for both null and empty.
+            // exception, for a failed unpack and for a failed reply.
             object[] FunctionReturn = new object[0];
             if (string.IsNullOrEmpty(NetworkNode)) NetworkNode = "localhost";
             object[] aryReturn = null;
@@ -434,7 +432,7 @@ namespace BeldaTo
                         else
                         {
                             ErrorString = theResult.ErrorString;
-                            return null;
+                            return FunctionReturn;
                         }
                     }
                     else
