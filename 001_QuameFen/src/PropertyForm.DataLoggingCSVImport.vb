@@ -156,7 +156,13 @@ Partial Public Class PropertyForm
                                     'Logging Group Name Column Found
                                     Dim FileStringArray As String() = New String() {}
                                     ' Splits one data row by hand so that quoted fields may hold
-                                    ' the separator and doubled quotes.
+                                    ' the separator and doubled quotes. A quoted first field gets
+                                    ' a separator put in front of it, and the empty field that
+                                    ' adds is removed before the last field is added.
+                                    Dim LeadingQuote As Boolean = (DBFileText(0) = """")
+                                    If LeadingQuote Then
+                                        DBFileText = CSVSeparator & DBFileText
+                                    End If
                                     Dim CSVStringLength As Integer = DBFileText.Length
                                     Dim StringParsed As String = ""
                                     If (CSVStringLength > 0) Then
@@ -232,6 +238,9 @@ Partial Public Class PropertyForm
                                                 StringParsed &= DBFileText(FileTextIndex)
                                             End If
                                         Next FileTextIndex
+                                        If LeadingQuote Then
+                                            FileStringArray = FileStringArray.Skip(1).ToArray()
+                                        End If
                                         ' The last field has no trailing separator and is added
                                         ' here. A line ending in a separator adds an empty last
                                         ' field when that brings the count to the header's.
