@@ -623,7 +623,7 @@ Partial Public Class PropertyForm
                         End If
                     End If
                     ' A row with fewer fields than the tag column throws. The catch then stops
-                    ' reading and the tags gathered so far are returned.
+                    ' reading and shows the error, and the tags gathered so far are returned.
                     TagName = Fields(TagColumn)
                     If TagName = "" Then
                         Xceed.Wpf.Toolkit.MessageBox.Show("Must Enter Valid " + KeyColumn + " Name", KeyColumn + " Name Invalid", MessageBoxButton.OK, MessageBoxImage.Error)
@@ -645,6 +645,7 @@ Partial Public Class PropertyForm
                 reader.Close()
             Catch ex2 As Exception
             End Try
+            Xceed.Wpf.Toolkit.MessageBox.Show("Error with CSV Import" + vbNewLine + ex.Message, "Error with CSV Import", MessageBoxButton.OK, MessageBoxImage.Error)
         End Try
         If TagsFound.Count > 0 Then
             Dim TagList(TagsFound.Count - 1) As String

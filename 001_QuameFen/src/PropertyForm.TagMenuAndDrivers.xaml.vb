@@ -38,7 +38,7 @@ Partial Public Class PropertyForm
                     Dim strTags As String() = ReadTagsFromFile(filename)
                     Dim strResult As String()
                     Dim FENREVELUserNamePw As ClassUserAndPassword
-                    ' An empty file sends nothing and shows no message.
+                    ' A file with no tag rows sends nothing, and no message is shown here.
                     If strTags.Length > 0 Then
                         m_NameChanged = False
                         m_ApplyChanges = False
