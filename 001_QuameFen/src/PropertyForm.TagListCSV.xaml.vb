@@ -182,10 +182,10 @@ Partial Public Class PropertyForm
                                                     End If
 
                                                 Next
-                                                ' jBC equals OpcAddrLength - 1 only after the exit
-                                                ' on a final quote. If the loop runs to the end, jBC
-                                                ' is left one past it.
-                                                If jBC = OpcAddrLength - 1 Then
+                                                ' jBC equals OpcAddrLength - 1 after the exit on a
+                                                ' final quote. If the loop runs to the end, jBC is
+                                                ' left one past it, and the outer loop ends too.
+                                                If jBC >= OpcAddrLength - 1 Then
                                                     iBC = jBC
                                                 End If
                                             End If
