@@ -574,8 +574,9 @@ Partial Public Class PropertyForm
 
                 ' The writer is closed on both the normal and the exception path. A failure while
                 ' closing is swallowed.
-                Writer.Close()
+                If Writer IsNot Nothing Then Writer.Close()
             Catch ex As Exception
+                MessageBox.Show("Error obtaining Users for Export" & vbNewLine & "Exception: " & ex.Message, "Error", MessageBoxButton.OK, MessageBoxImage.Error)
                 Try : Writer.Close() : Catch exd As Exception : End Try
             End Try
         End If
