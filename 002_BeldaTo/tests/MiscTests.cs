@@ -61,6 +61,12 @@ namespace BeldaTo.Tests
                 string token = c.GetToken("admin", "secret", node);
                 Assert.Equal(32, token.Length);
                 Assert.NotEqual(token, c.GetToken("admin", "secret", node));
+
+                // A log-in the engine refuses gets no token, and the engine's error.
+                var refused = new Config();
+                refused.LogIn("admin", "wrong");
+                Assert.Equal("", refused.GetToken("admin", "secret", node, ref err));
+                Assert.Equal("Invalid user name or password", err);
             }
             finally
             {

@@ -613,14 +613,18 @@ namespace BeldaTo
 
                         byte[] byData = mStream2.ToArray();
 
-                        // This path has no unpack step for 311 or later, and any service-side
-                        // error is returned as the token string with ErrorString still set to
-                        // "Success".
                         byte[] byRespData = OPCWCF.SecureFENREVELProtobuf(byData, theUser(), theEncryptedPassword(), !string.IsNullOrEmpty(RemoteSCADAHostingName)); //byte array overload
 
                         //COMMAND	SCRIPT
                         //326		string
 
+                        // An error comes back in-band as the two-element array ["Error", message].
+                        var result = ProtoBuf.Serializer.Deserialize<string[]>(new System.IO.MemoryStream(byRespData));
+                        if (result.Length == 2 && result[0] == "Error")
+                        {
+                            ErrorString = result[1];
+                            return "";
+                        }
                         return ProtoBuf.Serializer.Deserialize<string>(new System.IO.MemoryStream(byRespData));
                     }
                     else
