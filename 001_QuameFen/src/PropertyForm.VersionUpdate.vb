@@ -223,10 +223,8 @@ Partial Public Class PropertyForm
                     ' lst(lst.Count - 1) then throws into the catch below.
                     Dim lst As List(Of String) = fl.Split(New String() {vbCrLf}, StringSplitOptions.RemoveEmptyEntries).ToList
 
-                    ' List.Sort compares strings, not numbers, so entries only order correctly
-                    ' when zero-padded to the V00.00.0000 layout. For example, "V9.1.1" sorts
-                    ' after "V10.0.0".
-                    lst.Sort()
+                    Dim vx As Version = Nothing, vy As Version = Nothing
+                    lst.Sort(Function(x, y) If(Version.TryParse(x.TrimStart("V"c), vx) AndAlso Version.TryParse(y.TrimStart("V"c), vy), vx.CompareTo(vy), String.Compare(x, y)))
 
                     NewestWebPath = lst(lst.Count - 1)
                     ' DotNetIdx keeps the leading "V" because it names the engine folder on the
@@ -295,7 +293,8 @@ Partial Public Class PropertyForm
 
                     Dim lst As List(Of String) = fl.Split(New String() {vbCrLf}, StringSplitOptions.RemoveEmptyEntries).ToList
 
-                    lst.Sort()
+                    Dim vx As Version = Nothing, vy As Version = Nothing
+                    lst.Sort(Function(x, y) If(Version.TryParse(x.TrimStart("V"c), vx) AndAlso Version.TryParse(y.TrimStart("V"c), vy), vx.CompareTo(vy), String.Compare(x, y)))
 
                     ' Any failure here shows an error and stops, so the update zip paths below
                     ' are always built with a version folder.

@@ -348,6 +348,8 @@ namespace BeldaTo.Tests
             File.WriteAllText(file, text);
             var c = new Config();
             Assert.Equal(expected, c.GetAvailableVersionsFromDownloadServer(file));
+            File.WriteAllText(file, string.Join(Environment.NewLine, "9.0.0.4", "10.0.0.1"));
+            Assert.Equal(new[] { "10.0.0.1", "9.0.0.4" }, c.GetAvailableVersionsFromDownloadServer(file));
 
             var listener = new TcpListener(IPAddress.Loopback, 0);
             listener.Start();

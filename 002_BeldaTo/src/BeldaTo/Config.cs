@@ -123,7 +123,7 @@ namespace BeldaTo
                         var colVersions = new System.Collections.Generic.List<string>();
                         foreach (var strLine in strVersions.Split(new string[] { System.Environment.NewLine }, System.StringSplitOptions.RemoveEmptyEntries))
                             colVersions.Add(strLine);
-                        colVersions.Sort();
+                        colVersions.Sort((a, b) => System.Version.TryParse(a.TrimStart('V'), out var va) && System.Version.TryParse(b.TrimStart('V'), out var vb) ? va.CompareTo(vb) : string.Compare(a, b));
                         strLatestVersion = colVersions[colVersions.Count - 1];
                         strFullVersion = strLatestVersion;
                         if (strFullVersion.StartsWith("V"))
@@ -169,7 +169,7 @@ namespace BeldaTo
                         var colUpdateVersions = new System.Collections.Generic.List<string>();
                         foreach (var strLine in strUpdateVersions.Split(new string[] { System.Environment.NewLine }, System.StringSplitOptions.RemoveEmptyEntries))
                             colUpdateVersions.Add(strLine);
-                        colUpdateVersions.Sort();
+                        colUpdateVersions.Sort((a, b) => System.Version.TryParse(a.TrimStart('V'), out var va) && System.Version.TryParse(b.TrimStart('V'), out var vb) ? va.CompareTo(vb) : string.Compare(a, b));
                         strUpdateLatestVersion = colUpdateVersions[colUpdateVersions.Count - 1];
                     }
                     catch (System.Exception)
@@ -469,7 +469,7 @@ namespace BeldaTo
                 foreach (var strLine in astrResult)
                     colVersions.Add(strLine);
                 if (colVersions.Count > 1)
-                    colVersions.Sort();
+                    colVersions.Sort((a, b) => System.Version.TryParse(a.TrimStart('V'), out var va) && System.Version.TryParse(b.TrimStart('V'), out var vb) ? va.CompareTo(vb) : string.Compare(a, b));
                 var retVersions = new string[colVersions.Count];
                 int i = colVersions.Count - 1;
                 foreach (var value in colVersions)
