@@ -315,12 +315,12 @@ Module ModuleNetworkConnect
                                                     ParseRemark = False
                                                 Else
                                                     TempString &= Line(p)
-                                                    If Line(p) = """"c And Line(p + 1) = """"c Then
+                                                    If Line(p) = """"c AndAlso Line(p + 1) = """"c Then
                                                         ParseRemark = True
                                                     End If
                                                 End If
                                             Next
-                                            If p = NumberOfCharacters - 1 Then
+                                            If p >= NumberOfCharacters - 1 Then
                                                 index = p
                                             End If
                                         End If
