@@ -248,6 +248,9 @@ Public Class MainWindow
                 Dim UseHttps As Boolean = FENREVEL_Value_Arr(0).GetValue
                 Dim HttpsPort As Integer = FENREVEL_Value_Arr(1).GetValue
                 lastNodeSelected = w.cbNetworkNode.Text
+                ' A port suffix on the node ("host:58727") is dropped, as the log-in keys drop it; the
+                ' page is served on the port the engine reports.
+                If lastNodeSelected.Contains(":") Then lastNodeSelected = lastNodeSelected.Remove(lastNodeSelected.IndexOf(":"))
                 Dim url As String
                 If UseHttps Then
                     url = "https://" & lastNodeSelected & ":" & HttpsPort.ToString & "/app/uiengine"
