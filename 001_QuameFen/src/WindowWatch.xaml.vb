@@ -908,7 +908,7 @@ Public Class WindowWatch : Inherits MahApps.Metro.Controls.MetroWindow
                         End Try
                     End If
 
-                    AllTagNames = ProtoBuf.Serializer.Deserialize(Of String())(New IO.MemoryStream(ReceivePacket))
+                    If ResultsErrors = "" Then AllTagNames = ProtoBuf.Serializer.Deserialize(Of String())(New IO.MemoryStream(ReceivePacket))
                 Else
 
 
