@@ -61,6 +61,12 @@ namespace BeldaTo.Tests
                 string token = c.GetToken("admin", "secret", node);
                 Assert.Equal(32, token.Length);
                 Assert.NotEqual(token, c.GetToken("admin", "secret", node));
+
+                // A log-in the engine refuses gets no token, and the engine's error.
+                var refused = new Config();
+                refused.LogIn("admin", "wrong");
+                Assert.Equal("", refused.GetToken("admin", "secret", node, ref err));
+                Assert.Equal("Invalid user name or password", err);
             }
             finally
             {
@@ -342,6 +348,8 @@ namespace BeldaTo.Tests
             File.WriteAllText(file, text);
             var c = new Config();
             Assert.Equal(expected, c.GetAvailableVersionsFromDownloadServer(file));
+            File.WriteAllText(file, string.Join(Environment.NewLine, "9.0.0.4", "10.0.0.1"));
+            Assert.Equal(new[] { "10.0.0.1", "9.0.0.4" }, c.GetAvailableVersionsFromDownloadServer(file));
 
             var listener = new TcpListener(IPAddress.Loopback, 0);
             listener.Start();
