@@ -357,7 +357,7 @@ Partial Public Class PropertyForm
                                     End Try
                                 End If
 
-                                StringResults = ProtoBuf.Serializer.Deserialize(Of String())(New MemoryStream(returnStringResultsPacketByteArray))
+                                If StringResults Is Nothing Then StringResults = ProtoBuf.Serializer.Deserialize(Of String())(New MemoryStream(returnStringResultsPacketByteArray))
                             Else
                                 CurrentStep = 17
                                 If m_RemoteSCADAHostNameSelected <> "" Then
