@@ -223,8 +223,7 @@ Partial Public Class PropertyForm
                     ' lst(lst.Count - 1) then throws into the catch below.
                     Dim lst As List(Of String) = fl.Split(New String() {vbCrLf}, StringSplitOptions.RemoveEmptyEntries).ToList
 
-                    Dim vx As Version = Nothing, vy As Version = Nothing
-                    lst.Sort(Function(x, y) If(Version.TryParse(x.TrimStart("V"c), vx) AndAlso Version.TryParse(y.TrimStart("V"c), vy), vx.CompareTo(vy), String.Compare(x, y)))
+                    lst.Sort(AddressOf CompareVersionNumbers)
 
                     NewestWebPath = lst(lst.Count - 1)
                     ' DotNetIdx keeps the leading "V" because it names the engine folder on the
@@ -293,8 +292,7 @@ Partial Public Class PropertyForm
 
                     Dim lst As List(Of String) = fl.Split(New String() {vbCrLf}, StringSplitOptions.RemoveEmptyEntries).ToList
 
-                    Dim vx As Version = Nothing, vy As Version = Nothing
-                    lst.Sort(Function(x, y) If(Version.TryParse(x.TrimStart("V"c), vx) AndAlso Version.TryParse(y.TrimStart("V"c), vy), vx.CompareTo(vy), String.Compare(x, y)))
+                    lst.Sort(AddressOf CompareVersionNumbers)
 
                     ' Any failure here shows an error and stops, so the update zip paths below
                     ' are always built with a version folder.
@@ -510,6 +508,13 @@ Partial Public Class PropertyForm
         End If
 
     End Sub
+
+    ' Orders version lines by their numbers (a leading V ignored), so V10.0.0 comes after V9.1.1;
+    ' lines that are not version numbers compare as text.
+    Private Shared Function CompareVersionNumbers(x As String, y As String) As Integer
+        Dim vx As Version = Nothing, vy As Version = Nothing
+        Return If(Version.TryParse(x.TrimStart("V"c), vx) AndAlso Version.TryParse(y.TrimStart("V"c), vy), vx.CompareTo(vy), String.Compare(x, y))
+    End Function
 
     Private Shared Function IsPathInsideDirectory(baseDirectory As String, candidatePath As String) As Boolean
         ' The trailing separator is added so a sibling such as "FENREVELDownloads2" cannot pass the

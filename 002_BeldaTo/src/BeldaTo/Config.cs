@@ -123,7 +123,7 @@ namespace BeldaTo
                         var colVersions = new System.Collections.Generic.List<string>();
                         foreach (var strLine in strVersions.Split(new string[] { System.Environment.NewLine }, System.StringSplitOptions.RemoveEmptyEntries))
                             colVersions.Add(strLine);
-                        colVersions.Sort((a, b) => System.Version.TryParse(a.TrimStart('V'), out var va) && System.Version.TryParse(b.TrimStart('V'), out var vb) ? va.CompareTo(vb) : string.Compare(a, b));
+                        colVersions.Sort(CompareVersionNumbers);
                         strLatestVersion = colVersions[colVersions.Count - 1];
                         strFullVersion = strLatestVersion;
                         if (strFullVersion.StartsWith("V"))
@@ -169,7 +169,7 @@ namespace BeldaTo
                         var colUpdateVersions = new System.Collections.Generic.List<string>();
                         foreach (var strLine in strUpdateVersions.Split(new string[] { System.Environment.NewLine }, System.StringSplitOptions.RemoveEmptyEntries))
                             colUpdateVersions.Add(strLine);
-                        colUpdateVersions.Sort((a, b) => System.Version.TryParse(a.TrimStart('V'), out var va) && System.Version.TryParse(b.TrimStart('V'), out var vb) ? va.CompareTo(vb) : string.Compare(a, b));
+                        colUpdateVersions.Sort(CompareVersionNumbers);
                         strUpdateLatestVersion = colUpdateVersions[colUpdateVersions.Count - 1];
                     }
                     catch (System.Exception)
@@ -407,6 +407,13 @@ namespace BeldaTo
             return "Success";
         }
 
+        // Orders version lines by their numbers (a leading V ignored), so 10.0.0.1 comes after
+        // 9.0.0.4; lines that are not version numbers compare as text.
+        private static int CompareVersionNumbers(string a, string b)
+        {
+            return System.Version.TryParse(a.TrimStart('V'), out var va) && System.Version.TryParse(b.TrimStart('V'), out var vb) ? va.CompareTo(vb) : string.Compare(a, b);
+        }
+
         public string[] GetAvailableVersionsFromDownloadServer()
         {
             return localGetAvailableVersionsFromDownloadServer("", "", "");
@@ -469,7 +476,7 @@ namespace BeldaTo
                 foreach (var strLine in astrResult)
                     colVersions.Add(strLine);
                 if (colVersions.Count > 1)
-                    colVersions.Sort((a, b) => System.Version.TryParse(a.TrimStart('V'), out var va) && System.Version.TryParse(b.TrimStart('V'), out var vb) ? va.CompareTo(vb) : string.Compare(a, b));
+                    colVersions.Sort(CompareVersionNumbers);
                 var retVersions = new string[colVersions.Count];
                 int i = colVersions.Count - 1;
                 foreach (var value in colVersions)
